@@ -9,7 +9,6 @@ Imports COMMON_GEN
 Imports BeamTSL.BtsLearning
 Partial Public Module JOB_02
     Partial Public NotInheritable Class JLayClass
-        Public BAR5TEN As Dictionary(Of UInteger(), Dictionary(Of Integer, List(Of Double())))()
         ''' <summary>
         ''' Walks the stored cells of one source cube page for map iMap0 and passes each cell whose
         ''' trailing members are all selected to SelADo4TENiMapDoDo. The head of the key comes from

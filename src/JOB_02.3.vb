@@ -367,7 +367,6 @@ Partial Public Module JOB_02
         Public BAR5128_GT1 As Dictionary(Of BoardUtilities.TypedPairFast(Of Integer, Decimal), List(Of BAR5dataType()))
         Public BAR5064_GT1 As Dictionary(Of BoardUtilities.TypedPairFast(Of Integer, Double), List(Of BAR5dataType()))
 
-        Public BAR5TEN() As Dictionary(Of UInt32(), Dictionary(Of Integer, List(Of Double())))
 
         Private SLK_TEN_MAP_TGT() As Object
         Private TimeLag As Dictionary(Of Integer, Integer)

@@ -5,12 +5,8 @@ Partial Public Module JOB_02
 
 	Partial Public NotInheritable Class JLayClass
 
-		Public DDeSelA As New Dictionary(Of Int16, Byte())
 
-		Public JarrModListTgt As New List(Of JOB_02.JarrModType)	 ' Lista degli array Modulatori ( valoriz. JOBjarr.Get(i)  FROM Nmin TO Nmax )
-		Public JarrModListBig As New List(Of JOB_02.JarrModAlignType)
 
-		Public BAR5TEN As Dictionary(Of UInteger(), Dictionary(Of Integer, List(Of Double())))()
 
 		Public Sub New(_oStm As oStmType, oDDv As DDvType)		' DFLT : usata CON RUNDAATA
 			oStm = _oStm

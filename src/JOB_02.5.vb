@@ -23,7 +23,6 @@ Partial Public Module JOB_02
         'TEN
 
 
-        Public BAR5TEN As Dictionary(Of UInteger(), Dictionary(Of Integer, List(Of Double())))()
 
 #End Region
 

@@ -9,7 +9,6 @@ Partial Public Module JOB_02
         ''' Per map, target coordinates lead to a field number, which leads to a list whose first
         ''' array holds the column values.
         ''' </summary>
-        Public BAR5TEN() As Generic.Dictionary(Of UInt32(), Generic.Dictionary(Of Integer, Generic.List(Of Double())))
 
         ''' <summary>
         ''' Joins block 1 and block 2 on their shared dimensions into block 3 and saves it. Returns

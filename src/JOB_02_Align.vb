@@ -7,7 +7,6 @@ Partial Class JLayClass
      ''' Per map: page key of head dimension indices, then page number, then a list whose entry 1
      ''' holds the field values.
      ''' </summary>
-     Public BAR5TEN() As Dictionary(Of UInt32(), Dictionary(Of Int32, List(Of Double())))
 
      'Delta (shift) 
      'Warning: TimeLagUse=True is effective only when the Timelag Tgt DV is filled at the end in time dimension + its related Big DV <> Tgt

@@ -9,7 +9,6 @@ Imports COMMON_TYPES_D
 Partial Public Module JOB_02
 
     Partial Public NotInheritable Class JLayClass
-        Public BAR5TEN() As Dictionary(Of UInteger(), Dictionary(Of Integer, List(Of Double())))
 
 
         ''' <summary>

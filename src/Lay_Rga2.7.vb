@@ -6,16 +6,9 @@ Partial Module Lay_Rga2
 
     Partial Public NotInheritable Class RGT
 
-        Public oStm As COMMON_TYPES_NET.oStmType
-        Public LP As TYPES_Layout.LayPropsType
-        Public BlkNEB As Lay_Rga3.NEBtype
         Public wDDv As Short
 
 
-        Private SL As TYPES_Layout.LayoutType
-        Private oDDv As TYPES_DB.DDvType
-        Private LayBlk As TYPES_Layout.BLOCKtype
-        Private dmk() As Decimal
 
 
         Private Sub NBuffer_3(ByRef JarrMIX As List(Of Double()), ByRef wDDv As Short, ByRef wAdd As Short, ByRef wtyp As Short, ByRef wWrite As Boolean)

@@ -13,29 +13,19 @@ Partial Module Lay_Rga2
 
 #Region " Dichiarazioni "
 
-        Public oStm As COMMON_TYPES_NET.oStmType
-        Public LP As LayPropsType
-        Public BlkNEB As Lay_Rga3.NEBtype
-        Public wDDv As Short
         Public UnaDwn As Boolean
         Public UnaAcr As Boolean
         Public wGetData As Boolean
-        Private SL As LayoutType
         Private i As Integer
         Private blkProgress As Short
         Private blkProgressNr As Short
         Private e As Short
-        Private wBlk As Short
         Private AcrAdded As Boolean
         Private NEBmax As Integer
-        Private oDDv As DDvType
         Private oDDj As DDjType
         Private IsByDay As Boolean
-        Private LayBlk As TYPES_Layout.BLOCKtype
         Private ThreadGuid As Guid
         Private BlkThreadString As String
-        Private dmk() As Decimal
-        Private BR As System.IO.BinaryReader
         Public SQLclear As Boolean = False
         Public VrbTotal As Double = 0
 

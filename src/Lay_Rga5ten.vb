@@ -18,21 +18,13 @@ Partial Public Module Lay_Rga5ten
         ''' Slot states: 0 is empty, UInt64.MaxValue is used or rejected, and any other value is a
         ''' packed member combination before the Instat pass or the combined key after it.
         ''' </summary>
-        Private jarrTENi As List(Of ULong())
         Public arr3() As UInteger
-        Private oStm As COMMON_TYPES_NET.oStmType
-        Private oDDv As TYPES_DB.DDvType
         Private oDDj As TYPES_DB.DDjType
         Private IsByDay As Boolean
-        Private LP As TYPES_Layout.LayPropsType
-        Private LPdyn As LayPropsDynType
         Public BlkNEB As Lay_Rga3.NEBtype
-        Private wBlk As Short
-        Private SL As TYPES_Layout.LayoutType
         Private BR As IO.BinaryReader
         Public BER(,) As Double
         Public BERtxt(,) As String
-        Private BERColIni As Integer
         Public VPeriods As Generic.Dictionary(Of BoardUtilities.TypedPairFast(Of Integer, Integer), Double())
         Public NrCycle As Integer
         Public NrCycleLogic As Integer

@@ -15,7 +15,6 @@ Partial Module NetInterface
     ''' Caps the element indexes listed per selection or pager in the change log. The loops run up
     ''' to this index inclusive, so at most 11 are listed.
     ''' </summary>
-    Private Const K_MAX_STATUS_LIST As Integer = 10
     Public Sub SpreadGetVertical(ByRef Response As LayoutResponse, ByVal oStm As COMMON_TYPES_NET.oStmType)
         Dim oLay As LayoutType = oStm.oLay
         Dim d As Object(,), TmpVal As Object(,)

@@ -17,7 +17,6 @@ Partial Module NetInterface
     ''' <summary>
     ''' Up to this many selected items are listed by name; above it only "selected/total" is shown.
     ''' </summary>
-    Private Const K_MAX_STATUS_LIST = 10
 
     ''' <summary>
     ''' Builds the engine BLOCKtype for one layout column block: type-specific fields first, then

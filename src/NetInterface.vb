@@ -9,7 +9,6 @@ Imports System.Text
 
 Partial Module NetInterface
 
-    Private Const K_MAX_STATUS_LIST As Integer = 10
     Private cn As Integer
     Private CpsLogLock As Object = New Object
 

@@ -1,0 +1,13 @@
+' Placeholder declarations: replaced one by one by the real types of this namespace.
+Namespace Global.BoardAdapters.DbTypes
+    Public Class oSctType
+    End Class
+End Namespace
+Namespace Global.BoardAdapters.Utils
+    Public Class BoardConnectorStreamReader
+    End Class
+    Public Class BoardConnectorUtils
+    End Class
+    Public Class BoardWebRequest
+    End Class
+End Namespace
