@@ -1,14 +1,7 @@
 ' Placeholder declarations: replaced one by one by the real types of this namespace.
 Namespace Global.BoardSharedStructures
-    Public Class ActionResponse
-        Inherits Global.BoardSharedStructures.ServerResponse
-    End Class
-    Public Class ADODB
-    End Class
     Public Class AlgorithmBlock
         Inherits Global.BoardSharedStructures.Block
-    End Class
-    Public Class Application
     End Class
     Public Enum ArrayComputationTypeEnum
         [BAR5DAT]
@@ -18,11 +11,6 @@ Namespace Global.BoardSharedStructures
         [BAR5STR]
         [BAR5STU]
     End Enum
-    Public Class AsciiDataReadField
-    End Class
-    Public Class AsciiDataReadProtocol
-        Inherits Global.BoardSharedStructures.DataReadProtocol
-    End Class
     Public Class ATONewElement
     End Class
     Public Enum AxisLocation
@@ -58,8 +46,6 @@ Namespace Global.BoardSharedStructures
     End Enum
     Public Class BeamScenarioModel
     End Class
-    Public Class BenchmarkUtilities
-    End Class
     Public Enum BEng_ROWmode
         [avr__]
         [sgma]
@@ -73,14 +59,6 @@ Namespace Global.BoardSharedStructures
     Public Enum BlkTyp
         [Area]
     End Enum
-    Public Class BLOBFileInfo
-    End Class
-    Public Class BLOBFileRequest
-    End Class
-    Public Class BLOBFileWriteInfo
-    End Class
-    Public Class BLOBType
-    End Class
     Public Class Block
     End Class
     Public Enum BlockFunctionEnum
@@ -111,135 +89,6 @@ Namespace Global.BoardSharedStructures
         [BlockUseEntry]
         [BlockUseTotal]
     End Enum
-    Public Class BoardConnectorAdapter
-    End Class
-    Public Class BoardConnectorConnection
-    End Class
-    Public Class BoardConnectorField
-    End Class
-    Public Class BoardConnectorQuery
-    End Class
-    Public Class BoardConnectorQueryMetaData
-    End Class
-    Public Class BoardConnectorRepositoryMetadata
-    End Class
-    Public Class BoardConnectorStreamReaderCallback
-    End Class
-    Public Class BoardConnectorTable
-    End Class
-    Public Class BoardContext
-    End Class
-    Public Class BoardDEFs
-    End Class
-    Public Class BoardDiagnostic
-    End Class
-    Public Enum BoardErrorCodes
-        [ATO_APPENDDATA_EXPORT_TAKINGTOOLONG]
-        [AlreadyScanningCRW]
-        [BDB_DrlChkMDXflat_001]
-        [BDB_DrlChkMDXflat_002]
-        [BE_InvalidCodeInRules]
-        [BackupDirectoryError]
-        [BeamSharedGenericServerError]
-        [BizFunctionCodeOnError]
-        [CANNOT_CREATE_DATA_LAYOUT]
-        [CANNOT_DO_PIVOT_TABLE_ON_COL]
-        [CLIENT_PASSWORD_CHECK_FAILED]
-        [CLIENT_USER_PERMISSION_DENIED]
-        [CannotManageSparsity]
-        [CantBuildSetOfElements]
-        [CapsuleManagerLicenceExhausted]
-        [CapsuleManagerLicenceUndefined]
-        [Class_oStmType_Base_folder_does_not_exists]
-        [Class_oStmType_Folder_does_not_exists]
-        [Classes_oSct_No_table_defined_for_this_group]
-        [ConnectMODE]
-        [ConnectMSofficeDENY]
-        [ConnectNOLICENSEleftDENY]
-        [ConnectPROdeny]
-        [ConnectionMOBILEdeny]
-        [ConnectionsDeserialization]
-        [ConnectionsSerialization]
-        [ConnectionsWriteFileXMLtoDAT]
-        [CrawlerDbForerstKo]
-        [CrawlerObjectDisabled]
-        [CrawlerScanning]
-        [CubeWriteDENY]
-        [DBSizeWillOverPass]
-        [DDVpass_DENY]
-        [DataReadSAPLicense]
-        [DatabaseSecurityProfileConversionError]
-        [DatabaseSecurityProfileDeserializeError]
-        [DatabaseSecurityProfileSerializeError]
-        [DatabaseSecurityProfilesDateMismatch]
-        [DtbFileMAKER_ERR]
-        [ErrorOnSelection]
-        [ExecLayoutError]
-        [FORMULA_CUBE_EXISTS]
-        [FastTrackDatabaseNotAvailable]
-        [FederatorLoad]
-        [FileDoesntExist]
-        [GENERIC_TIMEOUT]
-        [GeneralETLerror]
-        [GenericError]
-        [GenericServerError]
-        [HolderHasNoWrite]
-        [HolderIsReadOnly]
-        [HolderReadOnlyForInfocube]
-        [IDX_holding_the_KEY]
-        [IMPLICIT_RELATION_MISSING]
-        [InvalidAuthenticationPoco]
-        [InvalidIdentityType]
-        [JobOutOfMemory]
-        [LICENSE_QUERY_LIMIT]
-        [LicenseKEY_BAD]
-        [LicenseKEY_NOTsupported]
-        [LoginNotAuthorized]
-        [MachineCookieMultiUser]
-        [MaxiEntityOpened]
-        [MemoryException]
-        [MissingSparsity]
-        [MisuseOfFunctions]
-        [NotFound]
-        [PingDENY]
-        [ProtocolsDeserialization]
-        [RDBMSConnectionError]
-        [RDBMSQueryException]
-        [SECURITY_USER_NOCONNECT]
-        [SERVER_DATABASE_NOT_FOUND]
-        [SERVER_DATABASE_READONLY]
-        [SecurityServerAdmin]
-        [SelectID_SELECTION_BUILDER_EXCEPTION]
-        [SelectID_VALUE_BINDING_MISSING_DATASETDBNAME]
-        [ServerISConnectionEXPd3009]
-        [ServerSideUserNotFound]
-        [SetCrawlerScanStatus]
-        [StealthKeepers]
-        [SystemLoadDatabasesListError]
-        [SystemPrincipalNotFound]
-        [TEN_INVALID_SELECTION_ON_ELEMENTS]
-        [UnknownDataProtocol]
-        [UserLicenseInvalidation]
-        [UserNotAuthorizedForValet]
-        [UserNotFound]
-        [WindowsGroupNotFound]
-        [WrongPassword]
-    End Enum
-    Public Class BoardIdentity
-    End Class
-    Public Class BoardMailboxManager
-    End Class
-    Public Class BoardSAMLIdentity
-    End Class
-    Public Class BoardSecurityException
-        Inherits Exception
-    End Class
-    Public Class BoardServerException
-        Inherits Exception
-    End Class
-    Public Class BoardTaskInfo
-    End Class
-    Public Delegate Sub BoardTaskTerminatedDelegate()
     Public Enum BoardTypes
         [bul]
         [dat]
@@ -250,82 +99,13 @@ Namespace Global.BoardSharedStructures
     End Enum
     Public Class BreakType
     End Class
-    Public Enum CapsulesAccessMode
-        [Allow]
-        [Deny]
-    End Enum
     Public Class CellInfo
-    End Class
-    Public Class CellResponse
-    End Class
-    Public Enum CheckPasswordResult
-        [OldPassword]
-        [WrongPassword]
-    End Enum
-    Public Class ClientFilters
-    End Class
-    Public Class ClientRequest
-    End Class
-    Public Class ClientRequestWithFilters
-        Inherits Global.BoardSharedStructures.ClientRequest
-    End Class
-    Public Class CloseBehaviour
-    End Class
-    Public Enum ColumnTypeEnum
-        [ComboBox]
-        [DateTimePicker]
-        [TextBox]
-    End Enum
-    Public Class ConnectResponse
-        Inherits Global.BoardSharedStructures.ServerResponse
     End Class
     Public Class CoreEntity
     End Class
     Public Class CoreLayout
     End Class
     Public Class CovariateCls
-    End Class
-    Public Class CrawlerCubeResult
-    End Class
-    Public Class CrawlerEntityResult
-    End Class
-    Public Class CrawlerMemberResult
-    End Class
-    Public Class CrawlerResult
-    End Class
-    Public Class CrawlerScreenResult
-    End Class
-    Public Enum CrawlerSourceEnum
-        [Cube]
-        [SrcDDe]
-        [SrcDDv]
-        [SrcScr]
-        [ThisCapsule]
-    End Enum
-    Public Enum CrawlerStatusEnum
-        [Disabled]
-        [Ready]
-        [StartingUp]
-    End Enum
-    Public Enum Credentials
-        [Password]
-    End Enum
-    Public Enum CrwPropsScreenInfoNatureEnum
-        [CubeDescription]
-        [ScreenDescriptionOrTitle]
-    End Enum
-    Public Enum CrwPropsScreenInfoSourceEnum
-        [Algorithm]
-        [CapsuleScreen]
-        [CapsuleScreenAnnotation]
-        [CoreLayoutTitle]
-        [CubeMember]
-        [Entity]
-        [EntityShortName]
-        [EntityShortNameByCol]
-        [ThisCapsuleFileName]
-    End Enum
-    Public Class CSVParseFileResponse
     End Class
     Public Class Cube
     End Class
@@ -365,31 +145,7 @@ Namespace Global.BoardSharedStructures
         [FullCreation]
         [None]
     End Enum
-    Public Class DatabaseFileInfo
-    End Class
-    Public Class DatabaseFileRequest
-    End Class
-    Public Class DataBaseItem
-    End Class
-    Public Class DataBaseMaintenanceResponse
-    End Class
-    Public Class DatabaseProcedureEntry
-        Inherits Global.BoardSharedStructures.ImpactAnalysisEntry
-    End Class
     Public Class DataDictionary
-    End Class
-    Public Class DataReaderFile
-    End Class
-    Public Enum DataReadModeEnum
-        [Incremental]
-        [Merge]
-        [Replace]
-    End Enum
-    Public Class DataReadProtocol
-    End Class
-    Public Class DataReadProtocols
-    End Class
-    Public Class DataReadSqlTablesResponse
     End Class
     Public Enum DataTypeEnum
         [Alfanumeric]
@@ -409,60 +165,12 @@ Namespace Global.BoardSharedStructures
         [Absolute]
         [Cardinal]
     End Enum
-    Public Enum DBItemTypeEnum
-        [Entity]
-        [InfoCube]
-        [Selector]
-    End Enum
     Public Enum DBL_Engine
         [JOLLY1]
         [JOLLY2]
         [JOLLY3]
         [JOLLY4]
     End Enum
-    Public Enum DBManagerDataReaderFieldTypeEnum
-        [BRDCD]
-        [BRDDS]
-        [BRDDT]
-        [BRDHY]
-        [BRDMR]
-        [BRDNN]
-        [Code]
-        [CodeEntity]
-        [CubeEntity]
-        [Date]
-        [DateEntity]
-        [Des]
-        [DescEntity]
-        [Descriptor]
-        [Val]
-        [Value]
-    End Enum
-    Public Enum DbManagerLockType
-        [Undefined]
-    End Enum
-    Public Enum DBManagerReadTypeEnum
-        [APPEND]
-        [Constant]
-        [Expression]
-        [NONE]
-        [REPLACE]
-        [Table]
-    End Enum
-    Public Enum DbModeEnum
-        [DATA_ENTRY]
-        [DATA_FLOW]
-        [DD_RESETTABLE]
-        [EXCLUSIVE]
-        [READ_ONLY]
-        [READ_WRITE_FAST]
-        [READ_WRITE_SLOW]
-        [WRITE_BACK]
-    End Enum
-    Public Class DbSecuritySettings
-    End Class
-    Public Class DbVerifyActionResponse
-    End Class
     Public Enum DDC_TypeS
         [PD_TypeC]
         [PD_TypeD]
@@ -490,14 +198,6 @@ Namespace Global.BoardSharedStructures
         [MANY_JOB]
         [MANY_STS]
     End Enum
-    Public Class DisconnectMessage
-        Inherits Global.BoardSharedStructures.MailboxMessagesBoard.MailboxMessage
-    End Class
-    Public Class DrillThroughDataReadProtocol
-        Inherits Global.BoardSharedStructures.DataReadProtocol
-    End Class
-    Public Class DummyStreamInfo
-    End Class
     Public Class DynamicUserSelection
         Inherits Global.BoardSharedStructures.UserSelection
     End Class
@@ -506,8 +206,6 @@ Namespace Global.BoardSharedStructures
         [PeriodoSuFact]
     End Enum
     Public Class Element
-    End Class
-    Public Class ElementListServerResponse
     End Class
     Public Enum EngineBit
         [AllPers]
@@ -719,8 +417,6 @@ Namespace Global.BoardSharedStructures
         [Versions]
         [Years]
     End Enum
-    Public Class ETLFormula
-    End Class
     Public Class ExecuteLayoutArgument
     End Class
     Public Class ExpressionBlock
@@ -735,29 +431,11 @@ Namespace Global.BoardSharedStructures
     End Enum
     Public Class FilterParams
     End Class
-    Public Enum FiltersTypeEnum
-        [BitListUse]
-        [HideAll]
-        [IdxListRemoveItems]
-        [IdxListUse]
-        [NotFiltered]
-        [TotalyFiltered]
-    End Enum
     Public Class ForecastSeries
-    End Class
-    Public Class GetAvailableLicensesResponse
-    End Class
-    Public Class ImpactAnalysisEntry
-        Inherits Global.BoardSharedStructures.ScreenEntry
     End Class
     Public Class InfocubeBlock
         Inherits Global.BoardSharedStructures.Block
     End Class
-    Public Enum InnedModeEnum
-        [Authorized]
-        [Failed]
-        [NoValue]
-    End Enum
     Public Class ItemProt
     End Class
     Public Class ItemType
@@ -766,15 +444,6 @@ Namespace Global.BoardSharedStructures
     End Class
     Public Class LabelArea
     End Class
-    Public Enum LanguageEnum
-        [BRA]
-        [DEU]
-        [ESP]
-        [FRA]
-        [GBR]
-        [ITA]
-        [SWE]
-    End Enum
     Public Class LayoutEntity
     End Class
     Public Class LayoutEntityByPage
@@ -782,17 +451,12 @@ Namespace Global.BoardSharedStructures
     End Class
     Public Class LayoutEntityByPageComparer
     End Class
-    Public Class LayoutResponse
-        Inherits Global.BoardSharedStructures.SelectResponse
-    End Class
     Public Enum LayoutTypeEnum
         [RESULTS]
     End Enum
     Public Enum LayValuesEnum
         [Data]
     End Enum
-    Public Class LDAPAuthenticator
-    End Class
     Public Class ListOfDictionariesKeysEnumerable(Of T0, T1)
     End Class
     Public Class ListOfDictionariesValuesEnumerable(Of T0, T1)
@@ -805,37 +469,18 @@ Namespace Global.BoardSharedStructures
     End Enum
     Public Class MapModeEn
     End Class
-    Public Class MediaFileInfo
-    End Class
-    Public Class MediaFileRequest
-    End Class
     Public Enum ModelDataEnum
         [Past]
     End Enum
-    Public Class NewElementIdxServerResponse
-        Inherits Global.BoardSharedStructures.ServerResponse
-    End Class
     Public Class NexelConfiguration
     End Class
     Public Class NormalizationPath
     End Class
     Public Class oCubeEst
     End Class
-    Public Class ODBCDataReadField
-        Inherits Global.BoardSharedStructures.ROLAPDataReadField
-    End Class
-    Public Class ODBCDataReadProtocol
-        Inherits Global.BoardSharedStructures.ROLAPDataReadProtocol
-    End Class
     Public Class oLayType
     End Class
     Public Class OutlierType
-    End Class
-    Public Enum PagerActionEnum
-        [KeepCrossSparsity]
-        [None]
-    End Enum
-    Public Class ParseFileResponse
     End Class
     Public Enum PointAndClickMode
         [MultipleByLayoutDeepestEntity]
@@ -843,32 +488,12 @@ Namespace Global.BoardSharedStructures
         [None]
         [RuleByLayoutRowColumn]
     End Enum
-    Public Class PreconfiguredField
-    End Class
-    Public Class PresentationInfo
-    End Class
-    Public Class PresentationManager
-    End Class
-    Public Class PresentationModel
-    End Class
-    Public Class ProtocolConnection
-    End Class
     Public Class RankingBlock
         Inherits Global.BoardSharedStructures.Block
     End Class
-    Public Enum RDBMSType
-        [CSV]
-        [Informix]
-        [MySql]
-        [Oracle]
-    End Enum
     Public Class RecordDDv
     End Class
     Public Class RecordRule
-    End Class
-    Public Class ROLAPDataReadField
-    End Class
-    Public Class ROLAPDataReadProtocol
     End Class
     Public Class RowFormat
     End Class
@@ -889,30 +514,9 @@ Namespace Global.BoardSharedStructures
         [WEEKLY]
         [YEARLY]
     End Enum
-    Public Class SAPQueryMetaData
-    End Class
-    Public Class SAPRepositoryMetadata
-    End Class
-    Public Class SAPUtils
-    End Class
-    Public Class ScenarioRequest
-    End Class
-    Public Class ScreenEntry
-    End Class
-    Public Class ScreenFileInfo
-    End Class
-    Public Class ScreenFileRequest
-    End Class
-    Public Class SelectResponse
-        Inherits Global.BoardSharedStructures.ActionResponse
-    End Class
     Public Class SelModeType
     End Class
     Public Class ServerFilters
-    End Class
-    Public Class ServerResponse
-    End Class
-    Public Class ServerSettings
     End Class
     Public Class SimpleCovariate
     End Class
@@ -930,10 +534,6 @@ Namespace Global.BoardSharedStructures
     End Class
     Public Class SpreadRowAttribute
     End Class
-    Public Class SQLField
-    End Class
-    Public Class SqlJoin
-    End Class
     Public Enum tenModeEnum
         [OfFlat]
     End Enum
@@ -941,8 +541,6 @@ Namespace Global.BoardSharedStructures
         [Unspecified]
     End Enum
     Public Class TenutoCorrenteSrv
-    End Class
-    Public Class TheobaldConnection
     End Class
     Public Enum TimeEnts
         [Bimonth]
@@ -984,8 +582,6 @@ Namespace Global.BoardSharedStructures
         [Sum]
         [Variance]
     End Enum
-    Public Class TSECURITYACCESS
-    End Class
     Public Enum TsSamplingEnum
         [Month]
         [NotDefined]
@@ -1039,8 +635,6 @@ Namespace Global.BoardSharedStructures
         [Strict]
         [add]
     End Enum
-    Public Class UserStat
-    End Class
     Public Class UtiRecType
     End Class
     Public Enum VarianceModeEnum
@@ -1099,21 +693,9 @@ Namespace Global.BoardSharedStructures
     End Enum
     Public Class VS_TSL_PackageCls
     End Class
-    Public Class WinGroup
-    End Class
     Public Class XYBubbleSeries
     End Class
     Public Class XYPlotArea
-    End Class
-    Public Class CloudFileInfo
-    End Class
-    Public Class ExcelFileRequest
-    End Class
-    Public Class FileUploadGroupDefinition
-    End Class
-    Public Class FileUploadManager
-    End Class
-    Public Class ScenarioFileInfo
     End Class
 End Namespace
 Namespace Global.BoardSharedStructures.DBManagement
@@ -1122,88 +704,8 @@ Namespace Global.BoardSharedStructures.DBManagement
     Public Class DBManager_TimeProperties
     End Class
 End Namespace
-Namespace Global.BoardSharedStructures.FastTrack
-    Public Class FastTrackConfiguration
-    End Class
-End Namespace
-Namespace Global.BoardSharedStructures.Globalization
-    Public Class GlobalizationDictionaryFileInfo
-    End Class
-    Public Class GlobalizationDictionaryRequest
-    End Class
-End Namespace
-Namespace Global.BoardSharedStructures.MailboxMessagesBoard
-    Public Class MailboxMessage
-    End Class
-End Namespace
-Namespace Global.BoardSharedStructures.Security
-    Public Enum BindingSecurityMode
-        [Default]
-    End Enum
-    Public Class BoardAuthenticationObject
-        Inherits Global.BoardSharedStructures.Security.BoardUser
-    End Class
-    Public Class BoardDbProfile
-    End Class
-    Public Class BoardSecurityProfile
-    End Class
-    Public Class BoardUser
-    End Class
-    Public Class CapsulePermissionType
-    End Class
-    Public Class CapsulesSecurity
-    End Class
-    Public Enum CubeAccessMode
-        [NoAccess]
-        [Read]
-        [Write]
-    End Enum
-    Public Enum DatabaseAccessMode
-        [GrantRead]
-        [GrantWrite]
-    End Enum
-    Public Class FolderProfile
-    End Class
-    Public Class FolderProfileManager
-    End Class
-    Public Enum LicenseMode
-        [AdminSide]
-        [Automatic]
-        [ClientSide]
-        [Disabled]
-        [ReadWrite]
-    End Enum
-    Public Enum LicenseType
-        [Advanced]
-        [Base]
-        [Crystal]
-        [Full]
-        [FullPack]
-        [LimitedEdition]
-        [Lite]
-        [LitePlan]
-        [Litp]
-        [Mobile]
-        [NewDbTool]
-        [Office]
-        [Spreadsheet]
-        [Standard]
-        [User]
-        [Web]
-        [Work]
-    End Enum
-    Public Class PresentationSecurityRole
-    End Class
-End Namespace
 Namespace Global.BoardSharedStructures.TYPES_Layout
     Public Enum LAYOUT_blockTipo
         [BTP_NORMAL]
     End Enum
-End Namespace
-Namespace Global.BoardSharedStructures.Z_Users.FOREIGN_QUERY
-    Public Class Query
-    End Class
-    Public Class SqlQuery
-        Inherits Global.BoardSharedStructures.Z_Users.FOREIGN_QUERY.Query
-    End Class
 End Namespace
