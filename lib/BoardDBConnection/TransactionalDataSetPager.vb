@@ -86,7 +86,7 @@ Namespace Global.BoardDBConnection
                 ' Key columns let edited rows be written back by key.
                 _Adapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
                 _Adapter.Fill(Table)
-            Catch ex As DbException
+            Catch ex As Exception
                 ' Some drivers give no key information: the rows are read without it.
                 Table = New DataTable
                 _Adapter.MissingSchemaAction = MissingSchemaAction.Add
