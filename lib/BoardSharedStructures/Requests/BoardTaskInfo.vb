@@ -16,7 +16,7 @@ Namespace Global.BoardSharedStructures
         Public PercentCompleted As Byte
         Public CurrentOperationDescription As String
         ''' <summary>Set when the task was asked to stop at its next check.</summary>
-        Public IsStopRequested As Boolean
+        Public Property IsStopRequested As Boolean
         <NonSerialized()>
         Public RunningThread As Thread
 

@@ -72,7 +72,7 @@ Namespace Global.BoardSharedStructures
         Public BeamEnabled As Boolean
         Public ClusteringEnabled As Boolean
         Public NexelEnabled As Boolean
-        Public BlockStatisticalFunctionsEnablingProp As Boolean
+        Public BlockStatisticalFunctionsEnablingProp As List(Of BlockStatisticalFunctionsEnablingProperties)
         Public IsSecurityFolderProfileEnabled As Boolean
         Public FolderRights As Dictionary(Of String, TSECURITYACCESS)
     End Class

@@ -9,8 +9,8 @@ Namespace Global.BoardSharedStructures.Security
         Public Name As String
         ''' <summary>Name of the BoardSecurityProfile that applies.</summary>
         Public CommonProfile As String
-        ''' <summary>Selections applied to every session of this user or group.</summary>
-        Public UserSelections As List(Of UserSelection)
+        ''' <summary>Selections applied to every session of this user or group, per database name.</summary>
+        Public UserSelections As BoardUtilities.GenericSerializableHashtable(Of String, List(Of UserSelection))
 
         ''' <summary>SHA-256 of the UTF-8 password, as Base64; the empty string for no password.</summary>
         Public Shared Function ComputePasswordHash(ByVal Password As String) As String
