@@ -135,9 +135,9 @@ Namespace Global.FarPoint.Win.Spread.Model
                 End If
                 Return
             End If
-            Grow(row, column)
             EnsureBook()
             NpoiCell(row, column).SetCellFormula(text)
+            Grow(row, column)
             Dim entry As CellEntry = Nothing
             If Not _cells.TryGetValue(key, entry) Then
                 entry = New CellEntry()

@@ -86,7 +86,7 @@ Namespace Global.FarPoint.Win.Spread
             Next
             If Not String.IsNullOrEmpty(xAxis.Title) Then
                 Dim sz As SizeF = g.MeasureString(xAxis.Title, font)
-                Dim ty As Single = If(xAtTop, area.Top - 2 * font.GetHeight(g) - sz.Height, area.Bottom + font.GetHeight(g) + 4)
+                Dim ty As Single = If(xAtTop, Math.Max(0.0F, area.Top - font.GetHeight(g) - sz.Height - 4), area.Bottom + font.GetHeight(g) + 4)
                 g.DrawString(xAxis.Title, font, Brushes.Black, area.Left + (area.Width - sz.Width) / 2, ty)
             End If
             If Not String.IsNullOrEmpty(yAxis.Title) Then
