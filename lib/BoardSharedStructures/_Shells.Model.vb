@@ -13,10 +13,6 @@ Namespace Global.BoardSharedStructures
     End Enum
     Public Class ATONewElement
     End Class
-    Public Enum AxisLocation
-        [Far]
-        [Near]
-    End Enum
     Public Enum BasicType
         [bool]
         [dbl]
@@ -442,8 +438,6 @@ Namespace Global.BoardSharedStructures
     End Class
     Public Class KeyLightMonster
     End Class
-    Public Class LabelArea
-    End Class
     Public Class LayoutEntity
     End Class
     Public Class LayoutEntityByPage
@@ -692,10 +686,6 @@ Namespace Global.BoardSharedStructures
         [WFP5TBSp]
     End Enum
     Public Class VS_TSL_PackageCls
-    End Class
-    Public Class XYBubbleSeries
-    End Class
-    Public Class XYPlotArea
     End Class
 End Namespace
 Namespace Global.BoardSharedStructures.DBManagement
