@@ -1,0 +1,195 @@
+Namespace Global.BoardSharedStructures
+
+    ' Codes that the engine compares with the Short fields of its own structures (DDv.typ, .prot,
+    ' .time, .tenMode, BLOCKtype.tipo, .UseIt, LayoutType.LancioBreak...). Where the engine shows
+    ' the number (0 for a plain cube: tenMode = 0, prot = 0, time = 0), the value is that number.
+
+    Public Enum ArrayComputationTypeEnum
+        BAR5INT = 1
+        BAR5FLT = 2
+        BAR5FRM = 3
+        BAR5STR = 5
+        BAR5DAT = 7
+        BAR5STU = 8
+    End Enum
+
+    ''' <summary>Row modes of a layout block (LayPropsType.ROWmode).</summary>
+    Public Enum BEng_ROWmode
+        avr__ = 1
+        sgma = 2
+    End Enum
+
+    ''' <summary>Time granularity of a cube (DDv.time); 0 is a cube without time, 7 a daily one.</summary>
+    Public Enum BfinxTimeGran
+        unt = 0
+    End Enum
+
+    Public Enum BlkRowEnum
+        BlockValue = 0
+    End Enum
+
+    Public Enum LayValuesEnum
+        Data = 0
+    End Enum
+
+    ''' <summary>BLOCKtype.tipo of a layout block: 1 table/details, 2 table with variables.</summary>
+    Public Enum BlockTypeCode
+        BlockTypeCalc = 2
+    End Enum
+
+    Public Enum TipBlq
+        EvolBlq = 3
+    End Enum
+
+    Public Enum BlockUseCodes
+        BlockUseEntry = 1
+        BlockUseTotal = 2
+    End Enum
+
+    ''' <summary>LayoutType.LancioBreak: 0 while a job runs undisturbed.</summary>
+    Public Enum BreakType
+        none = 0
+    End Enum
+
+    ''' <summary>The jolly tensor engines of a join (EngineBit 11 to 14, JAR5T1Ds to JAR5T4Ds).</summary>
+    Public Enum DBL_Engine
+        JOLLY1 = 11
+        JOLLY2 = 12
+        JOLLY3 = 13
+        JOLLY4 = 14
+    End Enum
+
+    Public Enum DDC_TypeS
+        PD_TypeS = 0
+        PD_TypeD = 1
+        PD_TypeI = 2
+        PD_TypeC = 3
+    End Enum
+
+    Public Enum DDvBAR
+        TS = 0
+        TD = 1
+        TI = 2
+        TC = 3
+        T1 = 4
+        T3 = 5
+        G = 6
+        Bits = 7
+    End Enum
+
+    Public Enum DdvsS
+        never = 0
+    End Enum
+
+    Public Enum DIMtype
+        MANY_DVT2 = 2
+        MANY_DVT4 = 4
+        MANY_JOB = 5
+        MANY_STS = 6
+    End Enum
+
+    ''' <summary>BLOCKtype.BlockFunction values of the period functions.</summary>
+    Public Enum e_BlkFunction
+        PeriodoPrec = 6
+        PeriodoSuFact = 7
+    End Enum
+
+    Public Enum FFsT
+        alfa = 0
+        Number = 1
+        [Integer] = 2
+        valuta = 3
+        [Date] = 4
+    End Enum
+
+    ''' <summary>DDv.prot: 0 for values entered by hand, not read by a protocol.</summary>
+    Public Enum ItemProt
+        NoProceduralValue = 0
+    End Enum
+
+    Public Enum TYPE_DBtblType
+        Data_ = 0
+    End Enum
+
+    ''' <summary>DDv.typ of a cube.</summary>
+    Public Enum ItemType
+        oVar = 1
+    End Enum
+
+    Public Enum KeyLightMonster
+        KLS_DLA = 1
+    End Enum
+
+    Public Enum LayoutTypeEnum
+        RESULTS = 0
+    End Enum
+
+    ''' <summary>DDv.tenMode: 0 is a plain (flat) cube without a tensor map.</summary>
+    Public Enum MapModeEn
+        noMap = 0
+    End Enum
+
+    Public Enum tenModeEnum
+        OfFlat = 0
+    End Enum
+
+    Public Enum TenutoCorrenteSrv
+        LivelliNulliPresenti = 1
+    End Enum
+
+    ''' <summary>SelectionType.SelMode: 1 replaces the selection, 2 adds to it.</summary>
+    Public Enum SelModeType
+        SelAdd = 2
+    End Enum
+
+    Public Enum TimeYesCls
+        RecursionCase = -1
+    End Enum
+
+    Public Enum TipBD
+        i_BIT = 0
+        i_INT = 1
+        i_DBL = 2
+        i_BIG = 3
+        i_SNG = 4
+        i_CHR = 5
+        i_T1 = 6
+        i_T3 = 7
+        i_HI = 8
+        i_OBJ = 9
+    End Enum
+
+    Public Enum TYPE_
+        JVAR_ = 1
+        JGRID_ = 2
+        JFILt_ = 3
+        JINPT_ = 4
+        JSPAR_ = 5
+        JFORM_ = 6
+        JGRAF_ = 7
+    End Enum
+
+    Public Enum VERsDIMs
+        COS5T1 = 1
+        COS5T1d = 2
+        COS5T1ap = 3
+        COS5T1bp = 4
+        WFP5TBSp = 5
+        WFP5TBBp = 6
+        WFP5TBMlcf = 7
+    End Enum
+
+    ''' <summary>Row record of a protocol read (FRX_00.3 declares arrays of it).</summary>
+    <Serializable()>
+    Public Class UtiRecType
+    End Class
+
+    ''' <summary>Holder of the routes a layout read can take (LayPropsType.StradaH, .SubStrada).</summary>
+    Public Class VS_TSL_PackageCls
+        Public Enum enumStradaHFrom
+            None = 0
+            Buf_MX = 1
+        End Enum
+    End Class
+
+End Namespace

@@ -1,0 +1,156 @@
+Namespace Global.BoardSharedStructures
+
+    Public Enum EntityDisplay
+        [Nothing] = 0
+        CodeOnly = 1
+        TextOnly = 2
+        CodeAndText = 3
+    End Enum
+
+    Public Enum PointAndClickMode
+        None = 0
+        RuleByLayoutRowColumn = 1
+        MultipleByLayoutDeepestEntity = 2
+        MultipleByTextTypeInfocubeRow = 3
+    End Enum
+
+    ''' <summary>Total of a block: the engine turns every mode but None, First and Last into a summary function.</summary>
+    Public Enum TotalModeEnum
+        None = 0
+        Sum = 1
+        Mean = 2
+        StdDev = 3
+        Max = 4
+        Min = 5
+        Variance = 6
+        First = 7
+        Last = 8
+    End Enum
+
+    ''' <summary>Summary function of a block (TYPES_Layout.BLOCKtype.SummaryFunction).</summary>
+    Public Enum BlockSummaryEnum
+        Sum = 1
+        Mean = 2
+        StdDev = 3
+        Max = 4
+        Min = 5
+        Variance = 6
+    End Enum
+
+    ''' <summary>
+    ''' Block function of a layout block (TYPES_Layout.BLOCKtype.BlockFunction: 0 raw values,
+    ''' 1 sum, 2 average, 3 standard deviation, 4 max, 5 min); the analytical kinds follow.
+    ''' </summary>
+    Public Enum BlockFunctionEnum
+        Statistical = 10
+        Trend = 11
+    End Enum
+
+    Public Enum BlockStatisticalFunctionEnum
+        None = 0
+    End Enum
+
+    ''' <summary>Row and column cell kinds sent with a layout: label, total, value, group.</summary>
+    Public Enum LTVGenum
+        L = 0
+        T = 1
+        V = 2
+        G = 3
+    End Enum
+
+    Public Enum VarTypeEnum
+        avTypeNumeric = 0
+        avTypeVirtNumeric = 1
+        avTypeStaticVirtNumeric = 2
+        avTypeVirtText = 3
+        avTypeStaticVirtText = 4
+    End Enum
+
+    Public Enum UserSelectionMode
+        Standard = 0
+        [Single] = 1
+        [Include] = 2
+        Neg = 3
+        Inherited = 4
+        ByCode = 5
+        All = 6
+        Ins = 7
+        [Strict] = 8
+        [Partial] = 9
+        add = 10
+        Mode1281888 = 11
+    End Enum
+
+    Public Enum EntityIdentifier
+        Months = 1
+        Trimesters = 3
+        Semesters = 5
+        Years = 6
+        Days = 7
+        Versions = 100
+        Scenarios = 101
+        LoadGroups = 102
+        Layouts = 103
+        Users = 104
+    End Enum
+
+    ''' <summary>Positions (DDe slots) of the time entities that every database is created with.</summary>
+    Public Enum TimeEnts
+        Month = 1
+        Bimonth = 2
+        Quarter = 3
+        Year = 6
+        Day = 7
+        Week = 8
+        FiscalYear = 10
+    End Enum
+
+    Public Enum DateIdxTypeEnum
+        Absolute = 0
+        Cardinal = 1
+    End Enum
+
+    Public Enum TensorTypeEnum
+        Unspecified = 0
+    End Enum
+
+    Public Enum TimeSeriesSpecialFunction
+        BySum = 1
+        ByMovingAverage = 2
+    End Enum
+
+    Public Enum BasicType
+        str = 0
+        int = 1
+        lng = 2
+        dbl = 3
+        dec = 4
+        bool = 5
+        dtm = 6
+    End Enum
+
+    Public Enum BoardTypes
+        nbr = 0
+        int = 1
+        dbl = 2
+        dec = 3
+        bul = 4
+        dat = 5
+    End Enum
+
+    Public Enum TypeEnum
+        INT = 1
+        DBL = 2
+        S64 = 3
+        STR = 5
+        T1 = 7
+        BIT = 9
+    End Enum
+
+    Public Enum VarValTypeENUM
+        numVal = 0
+        strVal = 1
+        boolVal = 2
+    End Enum
+
+End Namespace
