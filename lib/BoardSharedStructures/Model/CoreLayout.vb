@@ -12,7 +12,7 @@ Namespace Global.BoardSharedStructures
         Public Property Title As String = String.Empty
         Public Property DatabaseName As String = String.Empty
         ''' <summary>Blocks by ID.</summary>
-        Public Property Blocks As New Dictionary(Of Guid, Block)
+        Public Property Blocks As New SortedList(Of Guid, Block)
         Public Property Entities As New List(Of LayoutEntity)
         Public Property EntitiesByPage As New List(Of LayoutEntityByPage)
         ''' <summary>Entity idxs by row.</summary>

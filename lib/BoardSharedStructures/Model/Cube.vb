@@ -32,6 +32,12 @@ Namespace Global.BoardSharedStructures
     <Serializable()>
     Public Class CubeVersionCollection
         Inherits List(Of CubeVersion)
+
+        ''' <summary>Removes the version at this index.</summary>
+        Public Overloads Sub Remove(Index As Integer)
+            RemoveAt(Index)
+        End Sub
+
     End Class
 
     ''' <summary>One version of a cube: its dimensions and where it is kept.</summary>
@@ -72,9 +78,23 @@ Namespace Global.BoardSharedStructures
     <Serializable()>
     Public Class CubesLoadedPeriodsType
 
+        ''' <summary>DDv position of the cube version.</summary>
+        Public Property CubeDDv As Integer
+        Public Property VersionNumber As Integer
         Public Property TimeEntityIdx As Integer
         Public Property FirstLoadedPeriod As Integer
         Public Property LastLoadedPeriod As Integer
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(CubeDDv As Integer, VersionNumber As Integer, TimeEntityIdx As Integer, FirstLoadedPeriod As Integer, LastLoadedPeriod As Integer)
+            Me.CubeDDv = CubeDDv
+            Me.VersionNumber = VersionNumber
+            Me.TimeEntityIdx = TimeEntityIdx
+            Me.FirstLoadedPeriod = FirstLoadedPeriod
+            Me.LastLoadedPeriod = LastLoadedPeriod
+        End Sub
 
     End Class
 

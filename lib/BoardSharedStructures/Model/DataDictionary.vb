@@ -132,6 +132,15 @@ Namespace Global.BoardSharedStructures
         Public Property Code As String = String.Empty
         Public Property Description As String = String.Empty
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(Idx As Integer, Code As String, Description As String)
+            Me.Idx = Idx
+            Me.Code = Code
+            Me.Description = Description
+        End Sub
+
     End Class
 
     ''' <summary>A member to add to an entity, with the members it aggregates into.</summary>
@@ -154,6 +163,16 @@ Namespace Global.BoardSharedStructures
         Public Property MoreEntityIdx As Integer
         Public Property ImplicitIdx As Integer
         Public Property CanExec As Boolean
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(LessEntityIdx As Integer, MoreEntityIdx As Integer, ImplicitIdx As Integer, CanExec As Boolean)
+            Me.LessEntityIdx = LessEntityIdx
+            Me.MoreEntityIdx = MoreEntityIdx
+            Me.ImplicitIdx = ImplicitIdx
+            Me.CanExec = CanExec
+        End Sub
 
     End Class
 

@@ -12,6 +12,16 @@ Namespace Global.BoardSharedStructures
         Public Property BasedOnCubeName As String
         Public Property BasedOnPreviousYear As Boolean
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(Row As Integer, Col As Integer, NewValue As Object, OldValue As Object)
+            Me.Row = Row
+            Me.Col = Col
+            Me.NewValue = NewValue
+            Me.OldValue = OldValue
+        End Sub
+
     End Class
 
     ''' <summary>What a row of a layout sheet shows.</summary>
