@@ -81,17 +81,22 @@ Namespace Global.BoardSharedStructures
         Mode1281888 = 11
     End Enum
 
+    ''' <summary>
+    ''' Entities a data reader field can name besides the database's own: the time entities by
+    ''' their idx (the DDe slots a database is created with, see TimeEnts), the others below 0
+    ''' so that they never match an entity of the database.
+    ''' </summary>
     Public Enum EntityIdentifier
         Months = 1
         Trimesters = 3
-        Semesters = 5
+        Semesters = 4
         Years = 6
         Days = 7
-        Versions = 100
-        Scenarios = 101
-        LoadGroups = 102
-        Layouts = 103
-        Users = 104
+        Versions = -1
+        Scenarios = -2
+        LoadGroups = -3
+        Layouts = -4
+        Users = -5
     End Enum
 
     ''' <summary>Positions (DDe slots) of the time entities that every database is created with.</summary>
