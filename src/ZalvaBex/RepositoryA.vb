@@ -1,5 +1,5 @@
 Imports BEng
-Namespace Global.ZalvaBex
+Namespace Global.BEng
  
  ''' <summary>
  ''' Flattens a cell set into row records. Fields holds one four-letter code per output field, for

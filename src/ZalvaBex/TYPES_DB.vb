@@ -1,20 +1,9 @@
 Imports BEng
 Imports BoardSharedStructures
 
-Namespace Global.ZalvaBex
+Namespace Global.BEng
 Partial Public Module TYPES_DB
     Partial Public Class BAR5TENtypeMAP
-
-        ''' <summary>
-        ''' The data-type descriptor whose type (typ) decides which BAR5TEN tables each method reads
-        ''' and writes.
-        ''' </summary>
-        Private oDDv As DDvType
-        ''' <summary>
-        ''' The index into every per-map table of oDDv.BAR5TEN; all methods here work on this one
-        ''' slot only.
-        ''' </summary>
-        Private iMap0 As Integer
 
 #Region "ConvertToHBMPdo"
 
