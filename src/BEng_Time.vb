@@ -11,7 +11,7 @@ Module BEng_Time
     ''' PreTime holds the stored properties as they were when ExFrmTime started, and SetTimeEnts
     ''' compares against it.
     ''' </summary>
-    Private PreTime As New KeyFileSupporter.DtbTimePropertiesClass
+    Private PreTime As New DtbTimePropertiesClass
     Private Clearing As Boolean
 
     ''' <summary>
@@ -807,7 +807,7 @@ Module BEng_Time
     ''' Returns the fiscal end year as the code. ayy/ayyyy receive the begin year and pYY/pYYYY the
     ''' end year.
     ''' </summary>
-    Private Function GetFiscalYearNR(ByRef g As Int32, ByVal NewTime As KeyFileSupporter.DtbTimePropertiesClass, ByRef ayy As String, ByRef ayyyy As String, ByRef pYY As String, ByRef pYYYY As String) As Int32
+    Private Function GetFiscalYearNR(ByRef g As Int32, ByVal NewTime As DtbTimePropertiesClass, ByRef ayy As String, ByRef ayyyy As String, ByRef pYY As String, ByRef pYYYY As String) As Int32
         Dim FiscalYear, y, mon, nextFiscalYear As Int16
 
         y = CShort(Format(DateTime.FromOADate(g), "yyyy"))
@@ -844,7 +844,7 @@ Module BEng_Time
     ''' <summary>
     ''' Returns yyyyww using the week's own year. wNN, wYY and wYYYY receive the parts for the mask.
     ''' </summary>
-    Private Function GetWeekNRextended(ByVal NewTime As KeyFileSupporter.DtbTimePropertiesClass, ByRef g As Int32, ByRef wNN As String, ByRef wYY As String, ByRef wYYYY As String) As Int32
+    Private Function GetWeekNRextended(ByVal NewTime As DtbTimePropertiesClass, ByRef g As Int32, ByRef wNN As String, ByRef wYY As String, ByRef wYYYY As String) As Int32
         Dim w, y, mon As Int16
 
         ' For Monday weeks with the first-four-days rule, DatePart can return 53 for late December

@@ -189,7 +189,7 @@ Module BEng_Verify
 
             For wDDe = 1 To oStm.oDtb.DDv(wDDv).Dims.nrd
                 If Math.Abs(oStm.oDtb.DDv(wDDv).Dims.dms(wDDe)) = 0 Then
-                    Dim w_DDr As New BERecord.RecordDDv
+                    Dim w_DDr As New RecordDDv
                     w_DDr.nam = oStm.oDtb.DDv(wDDv).nam
                     w_DDr.ver = oStm.oDtb.DDv(wDDv).ver
 
@@ -444,7 +444,7 @@ ErrorHandler:
         Dim wDMSdms As String
         Dim wDDriX As Short
         Dim wCheckSpars As Boolean
-        Dim wDDvsparse As New BERecord.RecordDDv
+        Dim wDDvsparse As New RecordDDv
         Dim wDDi As String
         Dim NIquidSimboh As Short
 

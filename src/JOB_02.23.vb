@@ -30,6 +30,7 @@ Imports BoardCMP.MyDataSource
 Imports BoardSharedStructures.CALCULATION_CONSTANTS
 Imports BoardSharedStructures.CALCULATION_KEYS
 Imports BoardUtilities
+Imports BEng.WCF_ServiceObjectTypes
 
 Partial Public Module JOB_02
 

@@ -97,7 +97,7 @@ Public Module NetBeamUtils
                         ' Each target version adds one cloned record for the cube, taking nam,
                         ' typ, est and Group from the cube's first version (iVer = 0).
                         Dim ddv2 As TYPES_DB.DDvType = oStm.oDtb.HDDv(idxCube)(iVer)
-                        Dim record0 As BoardSharedStructures.RecordDDv
+                        Dim record0 As RecordDDv
                         For Each tmpRecordDDv In oStm.oDtb.BeXmlDDv.Records
                             If (tmpRecordDDv.idx = DDv0.idx AndAlso tmpRecordDDv.ver = DDv0.ver) Then
                                 record0 = tmpRecordDDv

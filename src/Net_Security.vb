@@ -264,7 +264,7 @@ Public NotInheritable Class Net_Security
                 'Save files every database 
                 If cliListDbProfiles.Count > 0 Then
                     If IsNothing(ocPath.SessionDTB) Then ocPath.SessionDTB = New TYPES_DB.clsSessionDTB
-                    ocPath.SessionDTB.oSct = New TYPES_DB.oSctType
+                    ocPath.SessionDTB.oSct = New oSctType
                     ocPath.SessionDTB.oSct.Profile = PITAGORA()
                 End If
 

@@ -272,7 +272,7 @@ ErrEnd:
                     ' Upper bound for progress: the product of the Instat counts of the combining
                     ' entities. Example: 3 and 4 selected members give 12 steps.
                     JOBstepNr *= oStm.SessionDTB.oEnt(Ent).Instat 'IMPORTANTISSIMO, come calcola JOBstepNr=maximum number of possible combinations?
-                    oStm.SessionDTB.oJob.JOBents(JOBents) = New STRU.JOBentsType
+                    oStm.SessionDTB.oJob.JOBents(JOBents) = New JOBentsType
                     oStm.SessionDTB.oJob.JOBents(JOBents).DDe = Ent
                     oStm.SessionDTB.oJob.JOBents(JOBents).Tree = oStm.oDtb.DDe(Ent).Tree
                     oStm.SessionDTB.oJob.JOBents(JOBents).SelIni = oStm.oDtb.DDe(Ent).SelIni

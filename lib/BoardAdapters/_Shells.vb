@@ -1,7 +1,5 @@
 ' Placeholder declarations: replaced one by one by the real types of this namespace.
 Namespace Global.BoardAdapters.DbTypes
-    Public Class oSctType
-    End Class
 End Namespace
 Namespace Global.BoardAdapters.Utils
     Public Class BoardConnectorStreamReader

@@ -491,8 +491,6 @@ Namespace Global.BoardSharedStructures
     Public Class RankingBlock
         Inherits Global.BoardSharedStructures.Block
     End Class
-    Public Class RecordDDv
-    End Class
     Public Class RecordRule
     End Class
     Public Class RowFormat
