@@ -446,7 +446,7 @@ L2:
                     t1.Add(wEvent1)
                     ThreadPool.QueueUserWorkItem(New Threading.WaitCallback( _
                                                  Sub(state As Object)
-                                                     xx.loadAndWhatsMore(state)
+                                                     xx.LoadEntsMoreSidx(state)
                                                  End Sub), wEvent1)
                     ' Without MultiCore each worker is awaited at once and its event is removed,
                     ' so the final join waits only on events still in the list.

@@ -624,7 +624,7 @@ L0:
                         Dim pullWaiter As New Threading.AutoResetEvent(False)
 
                         ThreadItemsWaitHandles.Add(pullWaiter)
-                        Threading.ThreadPool.QueueUserWorkItem(AddressOf XT.EMLX, pullWaiter)
+                        Threading.ThreadPool.QueueUserWorkItem(AddressOf XT.LoadEntsMoreSidx, pullWaiter)
 
                         ' Without MultiCore, each work item is awaited before the next is queued,
                         ' so the offsets run one at a time. Its handle is removed so the join

@@ -1925,12 +1925,12 @@ Public Module ClusterModule
                             For Each A As UInt32() In .Keys
                                 Dim ThisUnit As UInt32
                                 Dim ThisPageExists As Boolean
-                                If oDDv.BAR5TEN.tenDICD(iMap0).ContainsKey(A) Then
-                                    ThisUnit = oDDv.BAR5TEN.tenDICD(iMap0).Item(A)
+                                If oDDv.BAR5TEN.tenDICS(iMap0).ContainsKey(A) Then
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Item(A)
                                     ThisPageExists = True
                                 Else
-                                    ThisUnit = oDDv.BAR5TEN.tenDICD(iMap0).Count
-                                    oDDv.BAR5TEN.tenDICD(iMap0).Add(A, ThisUnit)
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Count
+                                    oDDv.BAR5TEN.tenDICS(iMap0).Add(A, ThisUnit)
                                     ThisPageExists = False
                                 End If
                                 Dim oTen As BAR5TENpageTypeD
@@ -1968,12 +1968,12 @@ Public Module ClusterModule
                             For Each A As UInt32() In .Keys
                                 Dim ThisUnit As UInt32
                                 Dim ThisPageExists As Boolean
-                                If oDDv.BAR5TEN.tenDICI(iMap0).ContainsKey(A) Then
-                                    ThisUnit = oDDv.BAR5TEN.tenDICI(iMap0).Item(A)
+                                If oDDv.BAR5TEN.tenDICS(iMap0).ContainsKey(A) Then
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Item(A)
                                     ThisPageExists = True
                                 Else
-                                    ThisUnit = oDDv.BAR5TEN.tenDICI(iMap0).Count
-                                    oDDv.BAR5TEN.tenDICI(iMap0).Add(A, ThisUnit)
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Count
+                                    oDDv.BAR5TEN.tenDICS(iMap0).Add(A, ThisUnit)
                                     ThisPageExists = False
                                 End If
                                 Dim oTen As BAR5TENpageTypeI
@@ -2013,12 +2013,12 @@ Public Module ClusterModule
                             For Each A As UInt32() In .Keys
                                 Dim ThisUnit As UInt32
                                 Dim ThisPageExists As Boolean
-                                If oDDv.BAR5TEN.tenDICT1(iMap0).ContainsKey(A) Then
-                                    ThisUnit = oDDv.BAR5TEN.tenDICT1(iMap0).Item(A)
+                                If oDDv.BAR5TEN.tenDICS(iMap0).ContainsKey(A) Then
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Item(A)
                                     ThisPageExists = True
                                 Else
-                                    ThisUnit = oDDv.BAR5TEN.tenDICT1(iMap0).Count
-                                    oDDv.BAR5TEN.tenDICT1(iMap0).Add(A, ThisUnit)
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Count
+                                    oDDv.BAR5TEN.tenDICS(iMap0).Add(A, ThisUnit)
                                     ThisPageExists = False
                                 End If
                                 Dim oTen As BAR5TENpageTypeT1
@@ -2056,12 +2056,12 @@ Public Module ClusterModule
                             For Each A As UInt32() In .Keys
                                 Dim ThisUnit As UInt32
                                 Dim ThisPageExists As Boolean
-                                If oDDv.BAR5TEN.tenDICG(iMap0).ContainsKey(A) Then
-                                    ThisUnit = oDDv.BAR5TEN.tenDICG(iMap0).Item(A)
+                                If oDDv.BAR5TEN.tenDICS(iMap0).ContainsKey(A) Then
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Item(A)
                                     ThisPageExists = True
                                 Else
-                                    ThisUnit = oDDv.BAR5TEN.tenDICG(iMap0).Count
-                                    oDDv.BAR5TEN.tenDICG(iMap0).Add(A, ThisUnit)
+                                    ThisUnit = oDDv.BAR5TEN.tenDICS(iMap0).Count
+                                    oDDv.BAR5TEN.tenDICS(iMap0).Add(A, ThisUnit)
                                     ThisPageExists = False
                                 End If
                                 Dim oTen As BAR5TENpageTypeG

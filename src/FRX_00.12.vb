@@ -17,7 +17,7 @@ Partial Public Module FRX_00
         ' LOADING > 
         '
         ' creano le liste BAR5lstx (castings);    per la gestione della chiave in memoria provvede la collection  
-        Dim oStmGr As oStmType = oStm.oDtb
+        Dim oStmGr As oDtbType = oStm.oDtb
 
 #End Region
 

@@ -55,7 +55,7 @@ Partial Public Module JOB_02
                     ' InStatus, are skipped entirely. bKey.First must be a valid index into
                     ' JarrModListTgt.
                     If InstatH(bKey.Second) AndAlso JarrModListTgt(bKey.First).InStatus Then
-                        sLong = oDDvTgt.BAR5128.val(bKey)
+                        sLong = oDDvTgt.BAR5128.Item(bKey)
                         ' s32 indexes vals, which holds one entry per set bit only. It starts at
                         ' -1 and advances on each set bit before vals is read, so the first set
                         ' field maps to vals(0). Moving the increment, or counting clear bits,
@@ -151,7 +151,7 @@ Partial Public Module JOB_02
                     End If
 
                     If InstatH(bKey.Second) AndAlso JarrModListTgt(bKey.First).InStatus Then
-                        sLong = oDDvTgt.BAR5064.val(bKey)
+                        sLong = oDDvTgt.BAR5064.Item(bKey)
                         s32 = -1
                         Select Case oDDvTgt.typ
                             Case Is = TipBD.i_BIT
@@ -315,7 +315,7 @@ Partial Public Module JOB_02
                     ' MxDynH decides for each key whether it is written, and receives indvA. Keys
                     ' it rejects leave the buffers untouched.
                     If MxDynH(bKey.Second, indvA) Then
-                        sLong = oDDvTgt.BAR5128MxDyn.val(bKey)
+                        sLong = oDDvTgt.BAR5128MxDyn.Item(bKey)
                         s32 = -1
                         Select Case oDDvTgt.typ
                             Case Is = TipBD.i_BIT
@@ -443,7 +443,7 @@ Partial Public Module JOB_02
                                         ' What is written for this type is not the cell value but
                                         ' the page and field key built below.
                                         Dim bVal = COMMON_GEN.RTrimT3(oStm, Nothing, oDDvTgt,
-                                                                      oDB.BAR5128MxDyn.val(bKey),
+                                                                      oDB.BAR5128MxDyn.Item(bKey),
                                                                       bBit.pagIdx, f, 0, oStm.oLay.LayProps)
                                         If IsNothing(bVal) Then Continue For
 
@@ -469,7 +469,7 @@ Partial Public Module JOB_02
                 For i As Integer = 0 To oDDvTgt.BAR5064MxDyn.Count - 1
                     Dim bKey = oDDvTgt.BAR5064MxDyn.tpKeys(i)
                     If MxDynH(bKey.Second, indvA) Then
-                        sLong = oDDvTgt.BAR5064MxDyn.val(bKey)
+                        sLong = oDDvTgt.BAR5064MxDyn.Item(bKey)
                         s32 = -1
                         Select Case oDDvTgt.typ
                             Case Is = TipBD.i_BIT
@@ -587,7 +587,7 @@ Partial Public Module JOB_02
                                 For f = 0 To CShort(oDDvTgt.h_FLD_UB)
                                     If TmpBAR(f) Then
                                         Dim bVal = COMMON_GEN.RTrimT3(oStm, Nothing, oDDvTgt,
-                                                                      oDB.BAR5064MxDyn.val(bKey),
+                                                                      oDB.BAR5064MxDyn.Item(bKey),
                                                                       bBit.pagIdx, f, 0, oStm.oLay.LayProps)
                                         If IsNothing(bVal) Then Continue For
 

@@ -1,5 +1,6 @@
 Partial Public Module JOB_02
     Partial Public NotInheritable Class JLayClass
+        Public Event OnError(ByVal ex As Exception, ByVal state As Object)
 
         ''' <summary>
         ''' Clears every selected cell of oDDvTgt for its engine layout and data type. It records

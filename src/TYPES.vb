@@ -174,6 +174,122 @@ Partial Public Module TYPES_DB
 
     End Class
 
+
+    ''' <summary>
+    ''' Storage kinds of a cube (DDvType.typ), one per BAR5lst list: S, D, I, C, T1, G and T3.
+    ''' </summary>
+    Public Enum DDtype As Short
+        Snp = 1
+        Dbl = 2
+        Int = 3
+        Chr = 4
+        T10 = 5
+        Dte = 7
+        Txt = 8
+    End Enum
+
+    ''' <summary>
+    ''' Non-numeric cube kinds (DDvType.typ): string, note, date and external file (BLOB).
+    ''' </summary>
+    Public Enum DDvTypEnum As Short
+        STR = 5
+        NOTE = 6
+        DAT = 7
+        XFS = 8
+    End Enum
+
+    ''' <summary>
+    ''' DDvType.typ of a cube with no type yet, and the integer type given to it by default.
+    ''' </summary>
+    Public Enum EngineTypeEnum As Short
+        TypeNone = 0
+        TypeInt32 = 3
+    End Enum
+
+    ''' <summary>
+    ''' Sort order of an entity's members (DDe.srt): by index, by code or by description.
+    ''' </summary>
+    Public Enum EntSortEnum As Short
+        Idx = 0
+        Cod = 1
+        Des = 2
+    End Enum
+
+    ''' <summary>
+    ''' Selection state of a session entity (clsSessionENT.Instat): IstatB is a single member
+    ''' selected.
+    ''' </summary>
+    Public Enum ENTinstatEnum As Short
+        IstatB = 1
+    End Enum
+
+    ''' <summary>
+    ''' Block view mode (BLOCKtype.UseIt): VmPhysRC is the physical, writable block.
+    ''' </summary>
+    Public Enum ViewModeCode As Short
+        VmPhysRC = 1
+    End Enum
+
+    ''' <summary>
+    ''' Codes of the ten-map cube kinds (DDvType.typ) as the BAR5TEN maps see them.
+    ''' </summary>
+    Public NotInheritable Class BAR5TEN
+        ''' <summary>
+        ''' Page layouts by typ: S pages (1), D pages (2 and 4), I pages (3); the others keep no
+        ''' aligned pages.
+        ''' </summary>
+        Public Enum TMap As Short
+            _3D5TEN = 1
+            _2D5TEN1d = 2
+            _1D5TEN = 3
+            _3D5TEN1 = 4
+            _2D5TEN1 = 5
+            _2D5TEN2 = 6
+            _3Ds = 7
+        End Enum
+
+        ''' <summary>
+        ''' Value kinds by typ: Single, Double, Integer, Duration (Double store), Text, List and
+        ''' LastEntryWins (date pages).
+        ''' </summary>
+        Public Enum DataTypeEnum As Short
+            iSingle = 1
+            iDouble = 2
+            iInteger = 3
+            dDuration = 4
+            iText = 5
+            iList = 6
+            iLastEntryWins = 7
+        End Enum
+    End Class
+
+    Partial Public Class DDvType
+        ' Storage kinds of typ as the ten-map tables see them.
+        Public Const ntyp_S As Short = 1
+        Public Const ntyp_D1 As Short = 2
+        Public Const ntyp_I As Short = 3
+        Public Const ntyp_D2 As Short = 4
+        Public Const ntyp_T1 As Short = 5
+        Public Const ntyp_G As Short = 7
+
+        ' The same codes by value kind: bool and short values share the Double store.
+        Public Const ALF_float As Short = 1
+        Public Const ALF_bool As Short = 2
+        Public Const ALF_int As Short = 3
+        Public Const ALF_short As Short = 4
+        Public Const ALF_string As Short = 5
+        Public Const ALF_date As Short = 7
+
+        ''' <summary>
+        ''' Per map: MAPSx is the offset of the map's first field in the cube's field numbering.
+        ''' </summary>
+        Public MAPSbyte() As MAPSbyteType
+    End Class
+
+    <Serializable>
+    Public NotInheritable Class MAPSbyteType
+        Public MAPSx As Integer
+    End Class
 End Module
 
 Public Module COMMON_TYPES_NET
@@ -460,6 +576,19 @@ Public Module COMMON_TYPES_NET
 
 #End Region
 
+        ''' <summary>
+        ''' Orders entity numbers by the idx of their entity definition, for List.Sort.
+        ''' </summary>
+        Public Function ENTindexNew(ByVal e1 As Short, ByVal e2 As Short) As Integer
+            Return oDtb.DDe(e1).idx.CompareTo(oDtb.DDe(e2).idx)
+        End Function
+
+        ''' <summary>
+        ''' Job sparsity cases: Woptim is a job that runs on no sparsity (JOBcnj 0).
+        ''' </summary>
+        Public Enum enuJobProblem As Short
+            Woptim = 0
+        End Enum
     End Class
 
     Public NotInheritable Class oUsrType
@@ -606,6 +735,22 @@ Public Module COMMON_TYPES_NET
 
     End Class
 
+    ''' <summary>
+    ''' Jarred-map engines of a DDj, one per JAR5TnDs table (see DDjType.InitializeJAR5).
+    ''' </summary>
+    Public Enum Engines
+        BAR5T1 = BoardSharedStructures.EngineBit.E4
+        BAR5T2 = BoardSharedStructures.EngineBit.E5
+        BAR5T3 = BoardSharedStructures.EngineBit.E6
+        BAR5T4 = BoardSharedStructures.EngineBit.E7
+    End Enum
+
+    ''' <summary>
+    ''' Connection kinds stored in oCon.RDBMStype that the engine tests by name.
+    ''' </summary>
+    Public Enum DBMS_Type As Short
+        SAS = 51
+    End Enum
 End Module
 
 Namespace VISIBLE_CLASSES

@@ -394,10 +394,10 @@ Partial Public Module TYPES_DB
         End Sub
 
         Public Sub ConvertToHBMP(ByVal oStm As oStmType, ByVal DataReadMode As DataReadModeEnum)
-            Dim oDDvJ00 As DDvType = oStm.oDtb.DDj(oDDv.CNJ)
+            Dim oDDvJ00 As DDjType = oStm.oDtb.DDj(oDDv.CNJ)
             Parallel.ForEach(MAPSlist,
                    Sub(p)
-                       p.ConvertToHBMP(oStm, oDDvJ00, DataReadMode)
+                       p.ConvertToHBMPdo(oStm, DataReadMode, oDDvJ00)
                    End Sub)
             ' Parallel.ForEach returns only after every map is converted. Only then is it safe to
             ' release the temporary read buffers for this array type.
@@ -423,7 +423,7 @@ Partial Public Module TYPES_DB
                     ' The lock keeps the shared += from losing updates. Because the maps finish in
                     ' a different order each time, the last digits of the total can vary.
                     SyncLock Me
-                        Totl += p.GetTotalJ00
+                        p.TotalGetJ00(Totl)
                     End SyncLock
                 End Sub)
             Return Totl
@@ -434,7 +434,7 @@ Partial Public Module TYPES_DB
             Parallel.ForEach(MAPSlist,
                 Sub(p)
                     SyncLock Me
-                        Totl += p.GetTotalHBMP
+                        p.TotalGetHBMP(Totl)
                     End SyncLock
                 End Sub)
             Return Totl
@@ -460,7 +460,7 @@ Partial Public Module TYPES_DB
             oStm.SLK_TEN_GENERIC = New Object()
             Parallel.ForEach(MAPSlist,
                     Sub(p)
-                        p.ExtractAscii(oStm, TW, FloatingPoint, TabDelimited, AsciiFileName)
+                        p.ExtractAsciiDo(oStm, TW, FloatingPoint, TabDelimited, AsciiFileName)
                     End Sub)
             Return True
         End Function
@@ -471,7 +471,7 @@ Partial Public Module TYPES_DB
             ReDim oStm.oLay.Block(blk).JoinTable(oStm.oDtb.MAPSnr0)
             Parallel.ForEach(MAPSlist,
                 Sub(p)
-                    p.JoinBlockTable(oStm, blk, DDeSelA)
+                    p.JoinBlockTableDo(oStm, blk, DDeSelA)
                 End Sub)
             Return True
         End Function

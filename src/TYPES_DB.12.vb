@@ -152,7 +152,7 @@ Partial Public Module TYPES_DB
         ''' can only replace an existing cell: new cells must go through Add. Set never changes
         ''' tpKeys or Count.
         ''' </summary>
-        Default Public Property VVV(ByVal tp As TypedPairFast(Of Integer, Double)) As Long
+        Default Public Property Item(ByVal tp As TypedPairFast(Of Integer, Double)) As Long
             Get
                 Return tps(tp.First Mod K_MOD).Item(tp)
             End Get

@@ -265,7 +265,7 @@ Partial Module TYPES_DB
             Count = 0
         End Sub
 
-        Public Default Property VVV(ByVal b5pos As Long) As BAR5typeS
+        Public Default Property Item(ByVal b5pos As Long) As BAR5typeS
             Get
                 ' With 200,000-item pages, position 450,123 maps to page 2, offset 50,123. The
                 ' position must be below Count, because the setter only overwrites and never
@@ -334,7 +334,7 @@ Partial Module TYPES_DB
             Count = 0
         End Sub
 
-        Public Default Property VVV(ByVal b5pos As Long) As BAR5typeD
+        Public Default Property Item(ByVal b5pos As Long) As BAR5typeD
             Get
                 Return DicVLst(b5pos \ K_PAGES)(b5pos Mod K_PAGES)
             End Get
@@ -395,7 +395,7 @@ Partial Module TYPES_DB
             Count = 0
         End Sub
 
-        Public Default Property VVV(ByVal b5pos As Long) As BAR5typeC
+        Public Default Property Item(ByVal b5pos As Long) As BAR5typeC
             Get
                 Return DicVLst(b5pos \ K_PAGES)(b5pos Mod K_PAGES)
             End Get
@@ -535,7 +535,7 @@ Partial Module TYPES_DB
             End SyncLock
         End Sub
 
-        Public Default Property VVV(ByVal tp As TypedPairFast(Of Integer, Decimal)) As Long
+        Public Default Property Item(ByVal tp As TypedPairFast(Of Integer, Decimal)) As Long
             Get
                 Return tps(tp.First Mod K_MOD)(tp)
             End Get

@@ -180,10 +180,10 @@ Partial Public Module TYPES_DB
                 Dim i0 As Int32 = en * oDDv.h_FLD_NR + fld
                 Dim Sdis() As Int32
                 Select Case tenDDj.EngineBit
-                  Case COMMON_TYPES_NET.Engines.BAR5T1 : Sdis = tenDDj.JAR5T1Ds.Item(iMap0).SidxsOf(tenDDj.JAR5T1Ds.Item(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
-                  Case COMMON_TYPES_NET.Engines.BAR5T2 : Sdis = tenDDj.JAR5T2Ds.Item(iMap0).SidxsOf(tenDDj.JAR5T2Ds.Item(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
-                  Case COMMON_TYPES_NET.Engines.BAR5T3 : Sdis = tenDDj.JAR5T3Ds.Item(iMap0).SidxsOf(tenDDj.JAR5T3Ds.Item(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
-                  Case COMMON_TYPES_NET.Engines.BAR5T4 : Sdis = tenDDj.JAR5T4Ds.Item(iMap0).SidxsOf(tenDDj.JAR5T4Ds.Item(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
+                  Case COMMON_TYPES_NET.Engines.BAR5T1 : Sdis = tenDDj.JAR5T1Ds(iMap0).SidxsOf(tenDDj.JAR5T1Ds(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
+                  Case COMMON_TYPES_NET.Engines.BAR5T2 : Sdis = tenDDj.JAR5T2Ds(iMap0).SidxsOf(tenDDj.JAR5T2Ds(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
+                  Case COMMON_TYPES_NET.Engines.BAR5T3 : Sdis = tenDDj.JAR5T3Ds(iMap0).SidxsOf(tenDDj.JAR5T3Ds(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
+                  Case COMMON_TYPES_NET.Engines.BAR5T4 : Sdis = tenDDj.JAR5T4Ds(iMap0).SidxsOf(tenDDj.JAR5T4Ds(iMap0).Arr5(i0 \ K_JARR)(i0 Mod K_JARR))
                 End Select
                 ' vals is packed: it holds values only for set bits, so str counts the set bits
                 ' seen in this chapter.
@@ -237,7 +237,7 @@ Partial Public Module TYPES_DB
           Dim bb As UInt32 = tenDICS.Item(sa)
           Select Case oDDv.typ
             Case 1
-              Dim pag As BAR5TENpageTypeS = oDDv.BAR5TEN.PageGet_S(iMap0, bb, COMMON_TYPES_NET.VarianceModeEnum.NONE)
+              Dim pag As BAR5TENpageTypeS = oDDv.BAR5TEN.PageGet_S(iMap0, bb, BoardSharedStructures.VarianceModeEnum.NONE)
               For Each en As Int32 In pag.cptr.Keys
                 Dim str As Int32 = -1
                 Dim ch As BAR5TENchapterTypeS = pag.cptr.Item(en)
@@ -271,7 +271,7 @@ Partial Public Module TYPES_DB
                 Next
               Next
             Case 2, 4
-              Dim pag As BAR5TENpageTypeD = oDDv.BAR5TEN.PageGet_D(iMap0, bb, COMMON_TYPES_NET.VarianceModeEnum.NONE)
+              Dim pag As BAR5TENpageTypeD = oDDv.BAR5TEN.PageGet_D(iMap0, bb, BoardSharedStructures.VarianceModeEnum.NONE)
               For Each en As Int32 In pag.cptr.Keys
                 Dim str As Int32 = -1
                 Dim ch As BAR5TENchapterTypeD = pag.cptr.Item(en)
@@ -403,7 +403,7 @@ Partial Public Module TYPES_DB
         Next i
         If sel Then
           Dim bb As UInt32 = tenDICS.Item(sa)
-          Dim pag As BAR5TENpageTypeS = oDDv.BAR5TEN.PageGet_S(iMap0, bb, COMMON_TYPES_NET.VarianceModeEnum.NONE)
+          Dim pag As BAR5TENpageTypeS = oDDv.BAR5TEN.PageGet_S(iMap0, bb, BoardSharedStructures.VarianceModeEnum.NONE)
           For Each en As Int32 In pag.cptr.Keys
             Dim str As Int32 = -1
             Dim ch As BAR5TENchapterTypeS = pag.cptr.Item(en)

@@ -1582,12 +1582,10 @@ Bye:
 #Region "Engine licences"
     ''' <summary>
     ''' Refuses a profile whose License value is greater than LicenseRequired. Procedures are
-    ''' checked only at Medium or High; other calls are checked at any level but None.
+    ''' checked only at Medium or High; other calls are checked at any level.
     ''' </summary>
     Public Sub LicenseLevelCheck(oUsr As oUsrType, LicenseRequired As LicenseType,
                                  Optional ThisIsProcedure As Boolean = False)
-
-        If DB10params.LicenseLevelCheck = DB10paramsType.LicenseLevelCheckEnum.None Then Exit Sub
 
         'this check has been deprecated for anything but web procedures
         If ThisIsProcedure Then

@@ -11,7 +11,7 @@ Partial Public Module TYPES_DB
             ' The outer index is the page number and the inner list holds the freshly read
             ' key/value pairs for that page.
             Dim iMapReadContainerTMP As List(Of List(Of Z_Test.tenKeyValPair(Of Double))) = oDDv.BAR5TEN.tmpREAD_D(iMap0)
-            Dim wrecPage As Z_Test.BAR5TENpageLookUpTypeD = oDDv.BAR5TEN.tenHBMP_D(iMap0)
+            Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeD) = oDDv.BAR5TEN.tenHBMP_D(iMap0)
             ' This is the last existing page index, or -1 when there are no pages, in which case
             ' every page with read data is created new.
             Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_D(iMap0).Count - 1
@@ -169,7 +169,7 @@ Partial Public Module TYPES_DB
         ''' </summary>
         Private Sub ConvertToHBMPdo_I(ByVal oStm As oStmType, ByVal DataReadMode As DataReadModeEnum)
             Dim iMapReadContainerTMP As List(Of List(Of Z_Test.tenKeyValPair(Of Int16))) = oDDv.BAR5TEN.tmpREAD_I(iMap0)
-            Dim wrecPage As Z_Test.BAR5TENpageLookUpTypeI = oDDv.BAR5TEN.tenHBMP_I(iMap0)
+            Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeI) = oDDv.BAR5TEN.tenHBMP_I(iMap0)
             Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_I(iMap0).Count - 1
             Dim wrecTmpPage As Z_Test.BAR5TENpageTypeI
             Dim wrecVarARR32 As Dictionary(Of UInt32, UInt32())
@@ -221,7 +221,7 @@ Partial Public Module TYPES_DB
         ''' </summary>
         Private Sub ConvertToHBMPdo_T1(ByVal oStm As oStmType)
             Dim iMapReadContainerTMP As List(Of List(Of Z_Test.tenKeyValPair(Of String))) = oDDv.BAR5TEN.tmpREAD_T1(iMap0)
-            Dim wrecPage As Z_Test.BAR5TENpageLookUpTypeT1 = oDDv.BAR5TEN.tenHBMP_T1(iMap0)
+            Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeT1) = oDDv.BAR5TEN.tenHBMP_T1(iMap0)
             Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_T1(iMap0).Count - 1
             Dim wrecTmpPage As Z_Test.BAR5TENpageTypeT1
             Dim wrecVarARR32 As Dictionary(Of UInt32, UInt32())
@@ -270,7 +270,7 @@ Partial Public Module TYPES_DB
         ''' </summary>
         Private Sub ConvertToHBMPdo_G(ByVal oStm As oStmType)
             Dim iMapReadContainerTMP As List(Of List(Of Z_Test.tenKeyValPair(Of Date))) = oDDv.BAR5TEN.tmpREAD_G(iMap0)
-            Dim wrecPage As Z_Test.BAR5TENpageLookUpTypeG = oDDv.BAR5TEN.tenHBMP_G(iMap0)
+            Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeG) = oDDv.BAR5TEN.tenHBMP_G(iMap0)
             Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_G(iMap0).Count - 1
             Dim wrecTmpPage As Z_Test.BAR5TENpageTypeG
             Dim wrecVarARR32 As Dictionary(Of UInt32, UInt32())
