@@ -77,7 +77,7 @@ Partial Public Module BEng_DB
                     .BeXmlHDR.DtbLocale = COMMON_GEN.WinLocale
                     .BeDDheaderSerialize()
                 End If
-                SetDDeXmax(oStm, , True)
+                SetDDeXmax(oStm, 0, True)
             End If
         End With
 
@@ -124,7 +124,7 @@ L2:
         ' Callers that reload the dictionary themselves pass AvoidDDreset = True to skip this
         ' reset.
         If AvoidDDreset = False Then
-            DD_Reset(oStm)
+            DD_Reset(oStm, False, True, True, False, False)
         End If
     End Sub
 
@@ -164,7 +164,7 @@ L2:
                     ChiudiCNJ(oStm, j)
                     Dim wCNJ As String = .DDj(j).nam
                     Dim jIDX As Integer = .DDj(j).idx
-                    DTBdltCNJ(oStm, jIDX, wCNJ)
+                    DTBdltCNJ(oStm, jIDX, wCNJ, 0)
                 End If
             Next
             Dim i As Int16
@@ -239,7 +239,7 @@ L2:
                     ChiudiCNJ(oStm, j)
                     Dim wCNJ As String = .DDj(j).nam
                     Dim jIDX As Integer = .DDj(j).idx
-                    DTBdltCNJ(oStm, jIDX, wCNJ)
+                    DTBdltCNJ(oStm, jIDX, wCNJ, 0)
                 End If
             Next
 
@@ -330,7 +330,7 @@ L2:
                 End If
             End If
 
-            DD_Reset(oStm, , True)
+            DD_Reset(oStm, False, True, True, False, False)
         End With
     End Sub
 

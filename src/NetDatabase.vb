@@ -140,7 +140,7 @@ Module NetDatabase
 
         ' DD_Close runs between removing the name and killing its files; DD_Reset then reloads
         ' after the second maintenance phase.
-        BEng_DD.DD_Close(oStm, False)
+        BEng_DD.DD_Close(oStm, False, True)
 
         rD.nam = CubeName
         BeMaintain_DDv(oStm, "kill_files", rD)
@@ -149,7 +149,7 @@ Module NetDatabase
         rD.idx = 0
         BeMaintain_DDv(oStm, "SecondaFase", rD)
 
-        BEng_DD.DD_Reset(oStm, False, True)
+        BEng_DD.DD_Reset(oStm, False, True, True, False, False)
 
         If BEng_DB.DTBsSecurityActive Then
             '' adjust Auth and Protocols cube
@@ -408,7 +408,7 @@ Module NetDatabase
                 ' batches therefore take the DtbVerSet(0) path, as does a failure before any other
                 ' action.
                 If res Then
-                    BEng_DD.DD_Reset(oStm, False, False)
+                    BEng_DD.DD_Reset(oStm, False, False, True, False, False)
                 Else
                     oStm.oDtb.DtbVerSet(0)
                 End If
@@ -874,7 +874,7 @@ Module NetDatabase
             Next
 
             ' With ResetJustDDv the dictionary is not reset here.
-            If ResetJustDDv = False Then BEng_DD.DD_Reset(oStm, False, True)
+            If ResetJustDDv = False Then BEng_DD.DD_Reset(oStm, False, True, True, False, False)
         End If
 
     End Sub
@@ -1344,7 +1344,7 @@ Fine:
             BoardUtilities.SerializationHelper.SerializeToBinaryFile(oStm.oDtb.ExpressionsList, oStm.oDtb.pathDTB + "\Tools\Expressions.dat")
 
 
-            BEng_DD.DD_Reset(oStm, True, False)
+            BEng_DD.DD_Reset(oStm, True, False, True, False, False)
             res.DD = oStm.oDtb.DDChangedAsk(oStm, Request.CacheVersion)
         End If
         Z_Users.ServerResponseFinalize(res, oStm.oUsr)
@@ -1469,7 +1469,7 @@ Fine:
 
             BoardUtilities.SerializationHelper.SerializeToBinaryFile(oStm.oDtb.ExpressionsList, oStm.oDtb.pathDTB + "\Tools\Expressions.dat")
 
-            BEng_DD.DD_Reset(oStm, True, False)
+            BEng_DD.DD_Reset(oStm, True, False, True, False, False)
 
             SKE_FastTrack.SetMyDDvGroup(oStm.oDtb, "Expressions", exp.idx)
             oStm.oDtb.BeXmlDDSave(True)

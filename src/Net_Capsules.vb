@@ -863,7 +863,7 @@ Public NotInheritable Class Net_Capsules
         oU = Nothing
         PreStreamStatus = Z_Users.PreStreamIN(oU)
         If PreStreamStatus = InnedModeEnum.Authorized Then
-            Z_Users.LicenseLevelCheck(oU)
+            Z_Users.LicenseLevelCheck(oU, LicenseType.Advanced)
             BoardCapsuleManager.BoardCapsuleManager.ConsumeStream(capsuleFile)
         End If
     End Sub

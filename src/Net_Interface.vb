@@ -102,7 +102,7 @@ Public NotInheritable Class Net_Interface
 		Dim XuserMODE As InnedModeEnum = InnedModeEnum.NoValue
 		Try
 			XuserMODE = PreStreamIN(oStm, Request)
-			LicenseLevelCheck(oStm.oUsr)
+			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
 			Dim List As New List(Of String)
 			Dim dirs As String()
 			Dim DtbNam As String
@@ -1882,7 +1882,7 @@ NON_DOWNLOADING_SLAVE:
 	Public Shared Function NET_SpeedTest(ByVal Request As ClientRequest) As String
 		Dim oStm As oUsrType = Nothing
 		If PreStreamIN(oStm) = InnedModeEnum.Authorized Then
-			LicenseLevelCheck(oStm)
+			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
 			Dim Response As String = BenchmarkUtilities.RunBenchmark()
 			Return Response
 		End If
@@ -2218,7 +2218,7 @@ NON_DOWNLOADING_SLAVE:
 		Dim XuserMODE As InnedModeEnum = InnedModeEnum.NoValue
 		Try
 			XuserMODE = PreStreamIN(oStm, Request,, False, True)
-			LicenseLevelCheck(oStm.oUsr)
+			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
 			SyncLock SLK_SECURITY_SAVING 'SECURITY or LOG file save&encr
 				Dim x = New IO.DirectoryInfo(pathBASE & "\Dataset").EnumerateFiles
 				Dim response = x.Select(Function(y) y.Name).ToList()
@@ -2236,7 +2236,7 @@ NON_DOWNLOADING_SLAVE:
 		Dim XuserMODE As InnedModeEnum = InnedModeEnum.NoValue
 		Try
 			XuserMODE = PreStreamIN(oStm, mediaInfo.Request,, False, True)
-			LicenseLevelCheck(oStm.oUsr)
+			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
 			Dim filePath As String = GetDatasetFilePath(mediaInfo.FileName)
 			Dim bytesRead As Integer
 			Dim buffer(4096) As Byte
@@ -2261,7 +2261,7 @@ NON_DOWNLOADING_SLAVE:
 		Dim XuserMODE As InnedModeEnum = InnedModeEnum.NoValue
 		Try
 			XuserMODE = PreStreamIN(oStm, Request,, False, True)
-			LicenseLevelCheck(oStm.oUsr)
+			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
 			Dim myFile = New IO.FileInfo(GetDatasetFilePath(path))
 			myFile.Delete()
 		Finally
@@ -2283,7 +2283,7 @@ NON_DOWNLOADING_SLAVE:
 		Dim XuserMODE As InnedModeEnum = InnedModeEnum.NoValue
 		Try
 			XuserMODE = PreStreamIN(oStm, Request,, False, True)
-			LicenseLevelCheck(oStm.oUsr)
+			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
 			FileUploadManager.SaveDefinitions(table)
 		Finally
 			PreStreamOUT(Request, oStm, XuserMODE)
@@ -2295,7 +2295,7 @@ NON_DOWNLOADING_SLAVE:
 		Dim XuserMODE As InnedModeEnum = InnedModeEnum.NoValue
 		Try
 			XuserMODE = PreStreamIN(oStm, Request,, False, True)
-			LicenseLevelCheck(oStm.oUsr)
+			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
 			Dim response = FileUploadManager.LoadDefinitions()
 			Return response
 		Finally
