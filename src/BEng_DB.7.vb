@@ -428,7 +428,7 @@ L2:
 
         Dim r1 As Integer
         For Each r1 In EntList
-            oStm.oDtb.ENT(r1).ENT5saveBook(oStm)
+            oStm.oDtb.ENT(r1).ENT5saveBook(oStm, False)
             Dim totrelmore As Int16
             Dim ENTS As New List(Of THREADS.EMLXthreadClass)
             If oStm.oDtb.ENT(r1).GetItemNr > 0 And oStm.oDtb.DDe(r1).RelOffsMax > 0 Then

@@ -1416,7 +1416,7 @@ Module BLK_00
         CatRatDone = False
       End If
 
-      SelPush(oStm)
+      SelPush(oStm, "Push")
 
       For d2 = 1 To .BlockNr
 
@@ -1602,7 +1602,7 @@ Module BLK_00
         End If
       Next
 
-      SelPush(oStm)
+      SelPush(oStm, "Push")
 
       For d3 = 1 To oStm.oDtb.DDeNr
         ENTindex(oStm, d3)
@@ -1844,7 +1844,7 @@ Module BLK_00
                   Return True
                 End If
 
-                SelPush(oStm)
+                SelPush(oStm, "Push")
 
                 ' Otherwise the selection is narrowed to the elements of the enclosing rows and
                 ' the column in the same tree, and then Instat is read.
@@ -1958,7 +1958,7 @@ Module BLK_00
                   wValue = oStm.SessionDTB.oEnt(wDDe).Instat
                   Return True
                 Else
-                  SelPush(oStm)
+                  SelPush(oStm, "Push")
 
                   If ENT_By_Row > 0 Then
                     For d1 = 1 To LevCur
@@ -3996,7 +3996,7 @@ Module BLK_00
       End If
 
 
-      If oStm.oLay.WintOn > 0 Then Frcst_Do(oStm)
+      If oStm.oLay.WintOn > 0 Then Frcst_Do(oStm, 0, False)
 
       If DB10params.ShowElapsedTime Then
         oStm.oLay.LayTitle = String.Empty
@@ -4025,7 +4025,7 @@ Module BLK_00
 
       If ENT_Released Then DoPicker(oStm)
 
-      If oStm.oLay.WintOn > 0 Then Frcst_Do(oStm, 1)
+      If oStm.oLay.WintOn > 0 Then Frcst_Do(oStm, 1, False)
 
       If Oindex <> -7 Then
         ' ### COREPOINT NUMERO 1

@@ -1285,7 +1285,7 @@ Public Module COMMON_TYPES_D
                         '
                         Dim MyParam As BoardUtilities.TypedPairFast(Of Integer, Double) = .BAR5064.tpKeys(I4)
                         '
-                        Dim oBAR5typeT1 As BAR5typeT1 = .BAR5lstT1get(.BAR5064(MyParam))
+                        Dim oBAR5typeT1 As BAR5typeT1 = .BAR5lstT1get(.BAR5064(MyParam), Nothing)
                         ' Bit n marks position n as present. vals holds only the present
                         ' positions, so PosPack counts set bits to reach the matching value.
                         Dim BArr As New System.Collections.BitArray(oBAR5typeT1.bits)

@@ -2098,7 +2098,7 @@ Public Module ClusterModule
                     End Select
                     ' With SaveBook set, the cube book is saved once per map merger.
                     If SaveBook Then
-                        oDDv.BAR5saveBook(oStm)
+                        oDDv.BAR5saveBook(oStm, False, False)
                     End If
                 End With
             Catch ex As Exception

@@ -16,7 +16,7 @@ Partial Public Module FRX_00
     Dim ElemPhyIdx As Integer
     Dim par As TypedPairFast(Of Integer, Double)
 
-    Dim DeltaCubeBitsAndValues As New WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType
+    Dim DeltaCubeBitsAndValues As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType
 
 
     ' Evaluated once per page. Delta cube bits and values are filled only when it is true, and

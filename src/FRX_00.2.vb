@@ -909,7 +909,7 @@ Partial Public Module FRX_00
                 oStm.oDtb.ENT(2).MoveFirst(oStm)
                 oStm.oFrx.frI = 1
                 Do
-                    oStm.oDtb.BimList += "_" & Left$(oStm.oDtb.ENT(2).B_DescGet(oStm), 2)
+                    oStm.oDtb.BimList += "_" & Left$(oStm.oDtb.ENT(2).B_DescGet(oStm, False), 2)
                     oStm.oDtb.ENT(2).MoveNext(oStm)
                     oStm.oFrx.frI = oStm.oFrx.frI + 1
                 Loop While oStm.oFrx.frI <= 6

@@ -177,7 +177,7 @@ Partial Public Module FRX_00
                             '-- loop x on repeat line
                             Do While hasRow
                                 If .ETLon Then       'E' una query N->1 -> nESSUNA DIMENSIONE SOTTOSTANTE E' NECESSARIO FARE 2 READERs
-                                    If ReadETL(oStm, Line) Then
+                                    If ReadETL(oStm, Line, True) Then
                                         'prparo x i 2 iteration
                                         .etcod = .Rents(.ReaderFieldID(CliPosForTMrec)).code
                                     Else
@@ -274,7 +274,7 @@ Partial Public Module FRX_00
                                 End If
 
                                 If .ETLon Then       'Rimando alla Logica: per adesso nessuna dimens sottostanteE' NECESSARIO FARE 2 READERs
-                                    If ReadETL(oStm, Line) Then
+                                    If ReadETL(oStm, Line, True) Then
                                         .etcod = .Rents(.ReaderFieldID(CliPosForTMrec)).code
                                     Else
                                         .etcod = String.Empty
@@ -358,7 +358,7 @@ Mark1:
                         ' With no time entity, or a first entity above 10, the whole cube is
                         ' cleared; r1ok then triggers the code dictionary reload at the end.
                         If .et = 0 OrElse (.Rents(.wE).eidx > 10) Then ' NO TIME hence delete whole cube or SLICE 
-                            VRBclearEntirely(oStm, ddvz.nam)
+                            VRBclearEntirely(oStm, ddvz.nam, False)
                             r1ok = True
                             C = -1 'flag all clear
                         Else
@@ -392,7 +392,7 @@ Mark1:
                         SelEntDoneDo(oStm)
                         ' Clears only the cells under the selection built above, that is the
                         ' periods present in the source.
-                        VRBclearBasedOnTPkey(oStm, ddvz, , -1)
+                        VRBclearBasedOnTPkey(oStm, ddvz, False, -1)
                         ' Selections are reset again so the temporary period filter does not
                         ' carry into the next cube or later work.
                         SelResetAll(oStm, True)

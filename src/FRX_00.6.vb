@@ -168,7 +168,7 @@ Partial Public Module FRX_00
                 If .ETLon Then
                     ' A row that ReadETL refuses is skipped silently and is not counted as
                     ' rejected.
-                    If Not ReadETL(oStm, RigaMono) Then GoTo prossimo
+                    If Not ReadETL(oStm, RigaMono, False) Then GoTo prossimo
                 End If
 
                 'PRIMO CICLO: leggere modificare e accodare

@@ -207,7 +207,7 @@ Partial Public Module JOB_02
                     ' blocked readers resume even when the save throws.
                     JL.oDDvTgt.SLK_WRITING.Reset()
                     JL.oDDvTgt.SLK_READING.WaitOne()
-                    JL.DBL_Save(False, False)
+                    JL.DBL_Save(False, False, False)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -215,7 +215,7 @@ Partial Public Module JOB_02
                 End Try
             End SyncLock
             ' Runs after the lock is released and the write gate is reopened.
-            JL.oDDvTgt.BAR5saveBook(oStm, True)
+            JL.oDDvTgt.BAR5saveBook(oStm, True, False)
 
         Catch ex As Exception
             Return False
@@ -235,7 +235,7 @@ Partial Public Module JOB_02
                     ret = JL.EqConstant(oStm)
 
                     JL.DBL_Save(False, True, False)
-                    JL.oDDvTgt.BAR5saveBook(oStm, True)
+                    JL.oDDvTgt.BAR5saveBook(oStm, True, False)
                 Catch ex As Exception
                     ret = False
                     ' The rethrow is caught by the outer handler, so callers still get False

@@ -538,7 +538,7 @@ Public Module Lay_Nexel
 
                         oStm.oLay.IsJOB = True
 
-                        JOB_00.JOBentsSet(oStm, 0, True, False)
+                        JOB_00.JOBentsSet(oStm, 0, True, False, Nothing)
 
                         oStm.SessionDTB.oJob.JOBtargetDDv = DDv.iDDv
                         oStm.SessionDTB.oJob.JOBbiggestDDv = oStm.SessionDTB.oJob.JOBtargetDDv

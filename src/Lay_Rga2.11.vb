@@ -198,7 +198,7 @@ Partial Module Lay_Rga2
             bIns = bIns And LayBlk.DirtyValues
 
             If oDDv.prot = eProtType.None Then
-                oDDv.BAR5Load(oStm)
+                oDDv.BAR5Load(oStm, False)
                 nRec = oDDv.GetNrRec()
                 ' With no records this leaves before any LP field changes. Protected variables
                 ' skip the load and keep nRec at 0.
@@ -395,7 +395,7 @@ L0:
             bIns = bIns And LayBlk.DirtyValues
 
             If oDDv.prot = eProtType.None Then
-                oDDv.BAR5Load(oStm)
+                oDDv.BAR5Load(oStm, False)
                 nRec = oDDv.GetNrRec()
                 If nRec = 0 Then
                     Exit Sub 'EXIT POINT

@@ -385,7 +385,7 @@ Module NetDatabase
 
             If PreviousNrofItems.Count > 0 Then
                 '' FIX BEH-5262
-                Mx_Dyn.MxDynGo(oStm, 1.1F, PreviousNrofItems)
+                Mx_Dyn.MxDynGo(oStm, 1.1F, PreviousNrofItems, True, False, Nothing)
             End If
 
             If IsNothing(DbGroups) = False AndAlso DbGroups.Count > 0 Then
@@ -524,7 +524,7 @@ Module NetDatabase
                 If icub(nv1x) > 0 Then
                     If oStm.oDtb.DDv(icub(nv1x)).prot = 0 Then
                         If oStm.oDtb.DDv(icub(nv1x)).IsEmpty = False Then
-                            oStm.oDtb.DDv(icub(nv1x)).BAR5Load(oStm)
+                            oStm.oDtb.DDv(icub(nv1x)).BAR5Load(oStm, False)
 
                             Dim ct As New THREADS2.DoTotalClass(oStm, cubTotalNam, icub(nv1x), verifyResults, nv1x)
                             eventObject = New System.Threading.AutoResetEvent(False)
@@ -548,7 +548,7 @@ Module NetDatabase
                             .SQLclear = False,
                             .VrbTotal = oc
                         }
-                        RGT.RdbMain()
+                        RGT.RdbMain(Nothing)
                         oc = RGT.VrbTotal
                         verifyResults.Add(nv1x, oc)
                     End If
@@ -855,7 +855,7 @@ Module NetDatabase
             oStm.oDtb.BeXmlHDR.h_FLD_NR = oStm.oDtb.h_FLD_NR
             oStm.oDtb.BeXmlHDR.h_FLD_NR_DAY = oStm.oDtb.h_FLD_NR_DAY
             oStm.oDtb.BeXmlHDR.IdxRead = 1
-            oStm.oDtb.Initialize(oStm)
+            oStm.oDtb.Initialize(oStm, True)
             oStm.oDtb.BeDDheaderSerialize()
 
             For nd1y As Short = 1 To oStm.oDtb.DDvNr

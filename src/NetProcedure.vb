@@ -65,7 +65,7 @@ Public NotInheritable Class NetProcedure
                         oStm.oDtb.ENT(iEnt).BIdxSeek(oStm, iRowEnt)
                         DataMartName = String.Empty
                         If oStm.oDtb.DDe(iEnt).wde > 0 AndAlso Not IsNothing(oStm.oDtb.ENT(iEnt).XCDR.lstDES) AndAlso oStm.oDtb.ENT(iEnt).XCDR.lstDES_Count > 0 Then
-                            DataMartName = Trim(oStm.oDtb.ENT(iEnt).B_DescGet(oStm))
+                            DataMartName = Trim(oStm.oDtb.ENT(iEnt).B_DescGet(oStm, False))
                         Else
                             DataMartName = Trim(oStm.oDtb.ENT(iEnt).B_CodeGet(oStm))
                         End If
@@ -355,7 +355,7 @@ Public NotInheritable Class NetProcedure
             For Each fs In Directory.GetFiles(basesPathWorking, "*" & fileExtension)
                 If FileLenght(fs) > 0 Then
                     tmp = Microsoft.VisualBasic.Mid(fs, InStrRev(fs, "\") + 1)
-                    ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp)
+                    ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp, 1)
                     If Not IsNothing(ParseFileResponse) Then
                         FilesDoneList.Add(fs)
                         If EachClearedBefore Then
@@ -410,7 +410,7 @@ Public NotInheritable Class NetProcedure
             Next
             For Each fileName In FilesDoneList
                 tmp = Microsoft.VisualBasic.Mid(fileName, InStrRev(fileName, "\") + 1)
-                ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp)
+                ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp, 1)
                 If Not IsNothing(ParseFileResponse) Then
 
                     Dim DReadProtocol As New DReadProtocol
@@ -548,7 +548,7 @@ Public NotInheritable Class NetProcedure
                 Dim tmp As String
                 tmp = Mid(item.First, InStrRev(item.First, "\") + 1)
                 Dim isVersionsExcessive As Boolean = False
-                ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp)
+                ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp, 1)
                 If Not IsNothing(ParseFileResponse) Then
 
                     Dim DReadProtocol As New DReadProtocol
@@ -1083,7 +1083,7 @@ Public NotInheritable Class NetProcedure
                                                 wLine += vbTab & wRiga.ToString()
                                             Else
                                                 wCodi = Microsoft.VisualBasic.RTrim(oStm.oDtb.ENT(wHier(iFo)).B_CodeGet(oStm))
-                                                wDesc = Microsoft.VisualBasic.RTrim(oStm.oDtb.ENT(wHier(iFo)).B_DescGet(oStm))
+                                                wDesc = Microsoft.VisualBasic.RTrim(oStm.oDtb.ENT(wHier(iFo)).B_DescGet(oStm, False))
                                                 If oStm.oDtb.DDe(wHier(iFo)).wde = 0 Then
                                                     wLine += vbTab & wCodi
                                                 Else
@@ -1096,7 +1096,7 @@ Public NotInheritable Class NetProcedure
                                             wLine += New String(" "c, oStm.oDtb.DDe(wHier(iFo)).wco) + New String(" "c, oStm.oDtb.DDe(wHier(iFo)).wde)
                                         Else
                                             wCodi = Z_Common.FixedLenString(Microsoft.VisualBasic.RTrim(oStm.oDtb.ENT(wHier(iFo)).B_CodeGet(oStm)), oStm.oDtb.DDe(wHier(iFo)).wco)
-                                            wDesc = Z_Common.FixedLenString(Microsoft.VisualBasic.RTrim(oStm.oDtb.ENT(wHier(iFo)).B_DescGet(oStm)), oStm.oDtb.DDe(wHier(iFo)).wde)
+                                            wDesc = Z_Common.FixedLenString(Microsoft.VisualBasic.RTrim(oStm.oDtb.ENT(wHier(iFo)).B_DescGet(oStm, False)), oStm.oDtb.DDe(wHier(iFo)).wde)
                                             wLine += wCodi + wDesc
                                         End If
                                     End If

@@ -448,7 +448,7 @@ Public Module NetTransport
                                     ToLog = ""
                                     ToLog = String.Concat(oStm.oDtb.DDv(i).est, " [Version:", HereVersion.ToString(),
                                                           "]")
-                                    CadOk = JOB_00.JOBdoSum(oStm, 0, "", i, , , True)
+                                    CadOk = JOB_00.JOBdoSum(oStm, 0, "", i, False, , True)
                                     DbTransportLogAdd(LogFile, cmd.Substring(0, 9), ToLog, CadOk)
                                     Exit For
                                 Catch ex As Exception

@@ -1031,7 +1031,7 @@ NON_DOWNLOADING_SLAVE:
 			Dim list As New List(Of String)
 			For Each dbName As String In DTBs.Keys
 				Try
-					If Not BEng_DB.BDB_SessionOpen_Init(oStm, dbName) Then Continue For
+					If Not BEng_DB.BDB_SessionOpen_Init(oStm, dbName, False) Then Continue For
 					list.Add(dbName)
 				Catch
 				End Try
@@ -2144,7 +2144,7 @@ NON_DOWNLOADING_SLAVE:
 				AnswerSel(oStm, Request, , Trov)
 
 				If IsNothing(NewValue) Then
-					BLK_00.Lancio(oStm, "none")
+					BLK_00.Lancio(oStm, "none", 1, True)
 					If oStm.oLay.Semaforo > 1 Then
 						Dim wRow As Integer = oStm.oLay.ValuesROW(2).Vrow
 						Response.ObjectResponse = oStm.oLay.ValuesN(wRow, 2)
@@ -2309,7 +2309,7 @@ NON_DOWNLOADING_SLAVE:
 		Try
 			XuserMODE = PreStreamIN(oStm, Request,, False, True)
 
-			BEng_DB.BDB_SessionOpen_Init(oStm, Request.DbName)
+			BEng_DB.BDB_SessionOpen_Init(oStm, Request.DbName, False)
 			Dim Extra As String = "-" & wDDe.ToString("00") & CInt(periodOption)
 			Dim retIdx As Integer = 0
 			XelPeriods(oStm, Extra, True, retIdx)

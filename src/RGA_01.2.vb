@@ -231,7 +231,7 @@ Partial Module RGA_01
             FileKill(AsciiFileName)
 
             ' Closed by ChiudiVRB in the Finally block, which runs on every exit from here on.
-            ApriVRBone(oStm, oDDv)
+            ApriVRBone(oStm, oDDv, False)
 
             oDDv.BAR5Load(oStm, False)
             Dim nrTotRec As Integer

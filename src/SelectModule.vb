@@ -218,7 +218,7 @@ Partial Module SelectModule
         ' The layout is loaded only when missing, since DrillCur is read from it below.
         If IsNothing(oStm.oLay) Then oStm.oLay = NetInterface.GetMyLayout(oStm, oStm.oDtb.h_FLD_NR)
 
-        SelResetAll(oStm)
+        SelResetAll(oStm, True)
         AnswerClientSelection = NetChkSelSet(oStm, QuestionClientSelection, , , DynPerFound)
 
         Dim iim As Integer
@@ -307,7 +307,7 @@ Partial Module SelectModule
 
                 SelSetOrder(oStm)
 
-                SelLancio(oStm)
+                SelLancio(oStm, False)
                 SelRicalaAll(oStm)
 
                 SelEntDoneDo(oStm)
