@@ -621,7 +621,7 @@ Public Module JOB_02
                                     , ByVal DimTgtNeeded() As Boolean, ByVal RelsToTgtBol() As Boolean, ByVal RelsToTgtPtr() As Int16, ByVal RelsToTgtRel() As Int16, ByVal RelsToTgtDDe() As Int16, ByVal RelsToTgtOff() As Int16 _
                                     , ByVal ReferToBlk() As Integer, ByVal HsLag As Decimal, ByVal TimeLagUse As Boolean) As System.Threading.Tasks.Task
 
-            Return Task.Factory.StartNew(Sub() TEN_FillDo4iMap(iMap0, oStm, iBlkPointer, oDDv, vSidxTgt, DimTgtNeeded, RelsToTgtBol, RelsToTgtPtr, RelsToTgtRel, RelsToTgtDDe, RelsToTgtOff, ReferToBlk, HsLag, TimeLagUse))
+            Return Task.Factory.StartNew(Sub() TEN_FillDo4iMap(iMap0, oStm, iBlkPointer, oDDv, DDeTgt, vSidxTgt, DimTgtNeeded, RelsToTgtBol, RelsToTgtPtr, RelsToTgtRel, RelsToTgtDDe, RelsToTgtOff, ReferToBlk, HsLag, TimeLagUse))
         End Function
 
 #End Region

@@ -78,7 +78,7 @@ Partial Module RGA_01
             MkFolder(pathBASE & "\Dataset\" & oStm.oDtb.DbNam & "\BLOBs")
 
             BLOBfName = pathBASE & "\Dataset\" & oStm.oDtb.DbNam & "\BLOBs\"
-            BLOBext = oDDv.BLOBExtension()
+            BLOBext = oDDv.BLOBExtension
             BLOBfi = 0
             ' The counter is padded to ten digits, so every attachment path has this same length
             ' while BLOBfi stays below 10^10. For example, a 40-character folder, tbl "T1", the
