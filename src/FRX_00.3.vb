@@ -10,6 +10,7 @@ Imports TYPES_DB
 Imports TYPES_LKP
 Imports BoardSharedStructures
 Imports KeyFileController
+Imports BEng.NetTask
 
 Partial Public Module FRX_00
 #Region " Read "

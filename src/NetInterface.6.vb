@@ -318,7 +318,7 @@ Partial Module NetInterface
             For iNdo = 1 To .BlockNr
                 ' Client positions are 0-based, while layout blocks are 1-based.
                 .Block(iNdo) = TranslateLayoutBlock(oStm, cliLay.GetBlockByPos(iNdo - 1), cliLay)
-                If .Block(iNdo).NexelFormulaBlkID <> Guid.Empty OrElse .Block(iNdo).NexelMode <> Lay_Nexel.NexelBlockModesEnum.Off Then
+                If .Block(iNdo).NexelFormulaBlkID <> Guid.Empty OrElse .Block(iNdo).NexelMode <> Lay_Nexel.NexelBlockModesEnum.None Then
                     .NexelON = True
                     If .Block(iNdo).NexelMode = Lay_Nexel.NexelBlockModesEnum.LayoutDeepestEntity AndAlso IsNothing(.Block(iNdo).NexelFormulas) = False Then
                         For Each key In CType(.Block(iNdo).NexelFormulas, BoardUtilities.SerializableHashtable).Keys

@@ -2,6 +2,7 @@ Imports System.IO
 Imports BoardSharedStructures
 Imports BoardSharedStructures.Extensions
 Imports BoardUtilities
+Imports BEng.NetTask
 
 Public Module NetSecurity
 

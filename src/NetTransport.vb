@@ -2,6 +2,7 @@ Imports System.IO
 Imports BoardUtilities
 Imports BoardSharedStructures
 Imports BEng.VISIBLE_UTILS
+Imports BEng.NetProcedure
 
 Public Module NetTransport
 

@@ -1,3 +1,4 @@
+Imports BEng.NetTask
 Public NotInheritable Class Net_Task
 
 

@@ -49,7 +49,7 @@ Partial Module RGA_01
                         oStm.oLay.Block(oStm.oLay.LayProps.blk).IsRefQdr Mod 10 = 1 Then
 
                     If oStm.oLay.LayProps.blk <> oStm.SessionDTB.oJob.JOBtargetBlk And
-                        .Block(oStm.oLay.LayProps.blk).tipo = COMMON_GEN.BlockType.b0_VAR Then
+                        .Block(oStm.oLay.LayProps.blk).tipo = TYPES_Layout.enuBlockType.DTVttt Then
                         If .Block(oStm.oLay.LayProps.blk).DDv > 0 Then
                             RgbJ = .Block(oStm.oLay.LayProps.blk).DDv
                             If oStm.oDtb.DDv(RgbJ).CNJ > 0 Then

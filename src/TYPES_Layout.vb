@@ -1073,4 +1073,56 @@ Public Module TYPES_Layout
     End Class
 #End Region
 
+    ''' <summary>
+    ''' Block functions (BLOCKtype.BlockFunction) set from the block's function string: Area is
+    ''' none, UT (YTD) is 3, FY (YMT) is 4, the moving average 6 and the last value 100.
+    ''' </summary>
+    Public Enum BlkTyp As Short
+        Area = 0
+        PyPy = 1
+        YTD = 3
+        YMT = 4
+        YMA = 6
+        LastValue = 100
+    End Enum
+
+    ''' <summary>
+    ''' Block kinds (BLOCKtype.tipo) as the compute pass sees them: numbers, the unknown solved
+    ''' for, a cycling list and a constant.
+    ''' </summary>
+    Public Enum enBlkTipo As Short
+        DatoNum = 1
+        Incognita = 2
+        ListaCiclante = 3
+        DatoConstante = 4
+    End Enum
+
+    ''' <summary>
+    ''' Block kinds (BLOCKtype.tipo): a data value block and a calculated column.
+    ''' </summary>
+    Public Enum enuBlockType As Short
+        DTVttt = 1
+        COLcal = 2
+    End Enum
+
+    ''' <summary>
+    ''' Row-reading modes of a block (LayPropsType.ROWmode) during a job.
+    ''' </summary>
+    Public Enum ROWmode As Short
+        _none = 0
+        fullReadAll = 1
+        forwarderFiltered = 2
+        forwarder = 3
+    End Enum
+
+    ''' <summary>
+    ''' Letters of ValuesCOLtype.LTVG.
+    ''' </summary>
+    Public NotInheritable Class lettTV
+        Public Const L As String = "L"
+        Public Const T As String = "T"
+        Public Const V As String = "V"
+        Public Const G As String = "G"
+    End Class
+
 End Module

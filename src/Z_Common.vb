@@ -6,6 +6,7 @@ Imports System.Threading
 
 Imports BoardSharedStructures
 Imports ValetSharedStructures.NewPassword
+Imports BEng.NetTask
 
 Module Z_Common
   Private Const K_DAYSEC As Integer = 60 * 60 * 24

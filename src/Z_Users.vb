@@ -7,6 +7,7 @@ Imports BoardSharedStructures.Security
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports COMMON_TYPES_NET
 Imports BoardUtilities
+Imports BEng.NetTask
 
 
 Module Z_Users

@@ -56,9 +56,6 @@ Namespace Global.BoardSharedStructures
     Public Enum BlkRowEnum
         [BlockValue]
     End Enum
-    Public Enum BlkTyp
-        [Area]
-    End Enum
     Public Class Block
     End Class
     Public Enum BlockFunctionEnum
