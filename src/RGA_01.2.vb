@@ -78,7 +78,7 @@ Partial Module RGA_01
             MkFolder(pathBASE & "\Dataset\" & oStm.oDtb.DbNam & "\BLOBs")
 
             BLOBfName = pathBASE & "\Dataset\" & oStm.oDtb.DbNam & "\BLOBs\"
-            BLOBext = oDDv.BLOBExtension()
+            BLOBext = oDDv.BLOBExtension
             BLOBfi = 0
             ' The counter is padded to ten digits, so every attachment path has this same length
             ' while BLOBfi stays below 10^10. For example, a 40-character folder, tbl "T1", the
@@ -231,7 +231,7 @@ Partial Module RGA_01
             FileKill(AsciiFileName)
 
             ' Closed by ChiudiVRB in the Finally block, which runs on every exit from here on.
-            ApriVRBone(oStm, oDDv)
+            ApriVRBone(oStm, oDDv, False)
 
             oDDv.BAR5Load(oStm, False)
             Dim nrTotRec As Integer

@@ -1,15 +1,10 @@
 ' Placeholder declarations: replaced one by one by the real types of this namespace.
 Namespace Global.BoardSharedStructures
-    Public Enum BlkTyp
-        [Area]
-    End Enum
     Public Enum BlockTypeEnum
         [Cube]
     End Enum
     Public Class oCubeEst
     End Class
     Public Class oLayType
-    End Class
-    Public Class RecordDDv
     End Class
 End Namespace
