@@ -17,8 +17,6 @@ Namespace Global.BoardUtilities
     Public Class BoardMasterIgnoreMethod
         Inherits Attribute
     End Class
-    Public Class Cloner
-    End Class
     Public Enum CodeDesc
         [Both]
         [Code]
@@ -53,9 +51,6 @@ Namespace Global.BoardUtilities
     Public Class DBZipper
     End Class
     Public Class Declarations
-    End Class
-    Public Class DeepestEntityHashtable
-        Inherits Global.BoardUtilities.SerializableHashtable
     End Class
     Public Enum DimTimeDef
         [year]
@@ -96,10 +91,6 @@ Namespace Global.BoardUtilities
     Public Class FullTreeBuilder
     End Class
     Public Class FUN_CODE
-    End Class
-    Public Class GenericSerializableHashtable(Of T0, T1)
-    End Class
-    Public Class GenericSerializableHashtableFast(Of T0, T1)
     End Class
     Public Class HorizontalAlign
     End Class
@@ -149,20 +140,12 @@ Namespace Global.BoardUtilities
     End Enum
     Public Class SecureSerializer
     End Class
-    Public Class SerializableHashtable
-    End Class
-    Public Class SerializationHelper
-    End Class
     Public Enum SortByEnum
         [DefinitionASC]
     End Enum
     Public Enum SparseModeEnum
         [Undefined]
     End Enum
-    Public Class TypedPair(Of T0, T1)
-    End Class
-    Public Class TypedPairFast(Of T0, T1)
-    End Class
     Public Enum TypeOfFieldEnum
         [AAAA_stringvalue]
         [BLOB_stringvalue]
