@@ -10,8 +10,6 @@ Namespace Global.BoardUtilities
     End Class
     Public Class BindingFactory
     End Class
-    Public Class BoardAsyncLogger
-    End Class
     Public Class BoardIntervalTime
     End Class
     Public Class BoardMasterIgnoreMethod
@@ -48,8 +46,6 @@ Namespace Global.BoardUtilities
         [Remove]
         [Update]
     End Enum
-    Public Class DBZipper
-    End Class
     Public Class Declarations
     End Class
     Public Enum DimTimeDef
@@ -86,10 +82,6 @@ Namespace Global.BoardUtilities
         [tipS]
         [tipT1]
     End Enum
-    Public Class FullSelectableDirectory
-    End Class
-    Public Class FullTreeBuilder
-    End Class
     Public Class FUN_CODE
     End Class
     Public Class HorizontalAlign
@@ -138,8 +130,6 @@ Namespace Global.BoardUtilities
         [NoEmptyCode]
         [NoEmptySearch]
     End Enum
-    Public Class SecureSerializer
-    End Class
     Public Enum SortByEnum
         [DefinitionASC]
     End Enum
