@@ -10,14 +10,10 @@ Namespace Global.BoardUtilities
     End Class
     Public Class BindingFactory
     End Class
-    Public Class BoardAsyncLogger
-    End Class
     Public Class BoardIntervalTime
     End Class
     Public Class BoardMasterIgnoreMethod
         Inherits Attribute
-    End Class
-    Public Class Cloner
     End Class
     Public Enum CodeDesc
         [Both]
@@ -50,12 +46,7 @@ Namespace Global.BoardUtilities
         [Remove]
         [Update]
     End Enum
-    Public Class DBZipper
-    End Class
     Public Class Declarations
-    End Class
-    Public Class DeepestEntityHashtable
-        Inherits Global.BoardUtilities.SerializableHashtable
     End Class
     Public Enum DimTimeDef
         [year]
@@ -91,15 +82,7 @@ Namespace Global.BoardUtilities
         [tipS]
         [tipT1]
     End Enum
-    Public Class FullSelectableDirectory
-    End Class
-    Public Class FullTreeBuilder
-    End Class
     Public Class FUN_CODE
-    End Class
-    Public Class GenericSerializableHashtable(Of T0, T1)
-    End Class
-    Public Class GenericSerializableHashtableFast(Of T0, T1)
     End Class
     Public Class HorizontalAlign
     End Class
@@ -147,22 +130,12 @@ Namespace Global.BoardUtilities
         [NoEmptyCode]
         [NoEmptySearch]
     End Enum
-    Public Class SecureSerializer
-    End Class
-    Public Class SerializableHashtable
-    End Class
-    Public Class SerializationHelper
-    End Class
     Public Enum SortByEnum
         [DefinitionASC]
     End Enum
     Public Enum SparseModeEnum
         [Undefined]
     End Enum
-    Public Class TypedPair(Of T0, T1)
-    End Class
-    Public Class TypedPairFast(Of T0, T1)
-    End Class
     Public Enum TypeOfFieldEnum
         [AAAA_stringvalue]
         [BLOB_stringvalue]
