@@ -72,6 +72,19 @@ Namespace Global.BoardCapsuleManager
             End SyncLock
         End Sub
 
+        ''' <summary>Runs Change on the archive opened for update, creating the archive if it is missing.</summary>
+        Friend Shared Sub Update(ByVal ZipFile As String, ByVal Change As Action(Of ZipArchive))
+            Dim dir As String = Path.GetDirectoryName(ZipFile)
+            If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
+            SyncLock WriteLock
+                Using fs As FileStream = File.Open(ZipFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+                    Using zip As New ZipArchive(fs, ZipArchiveMode.Update)
+                        Change(zip)
+                    End Using
+                End Using
+            End SyncLock
+        End Sub
+
         ''' <summary>Removes entry Name; returns False when the archive or the entry is missing.</summary>
         Friend Shared Function DeleteInZip(ByVal ZipFile As String, ByVal Name As String) As Boolean
             If Not File.Exists(ZipFile) Then Return False

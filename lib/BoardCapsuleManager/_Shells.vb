@@ -1,7 +1,5 @@
 ' Placeholder declarations: replaced one by one by the real types of this namespace.
 Namespace Global.BoardCapsuleManager
-    Public Class BoardCapsuleManager
-    End Class
     Public Class CapsuleGlobalizationUtils
     End Class
 End Namespace
