@@ -1882,7 +1882,7 @@ NON_DOWNLOADING_SLAVE:
 	Public Shared Function NET_SpeedTest(ByVal Request As ClientRequest) As String
 		Dim oStm As oUsrType = Nothing
 		If PreStreamIN(oStm) = InnedModeEnum.Authorized Then
-			LicenseLevelCheck(oStm.oUsr, LicenseType.Advanced)
+			LicenseLevelCheck(oStm, LicenseType.Advanced)
 			Dim Response As String = BenchmarkUtilities.RunBenchmark()
 			Return Response
 		End If
