@@ -41,9 +41,18 @@ Module COMMON_GEN '05/04/2014
     Public K_DATE_FMT As String
     Public K_TIME_FMT As String
 
-    Public Declare Function GetTickCount Lib "kernel32" () As Integer
-    Public Declare Function GetSystemDirectory Lib "kernel32" Alias "GetSystemDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
-    Public Declare Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
+    ''' <summary>Milliseconds since the system started, as the kernel32 call gave them.</summary>
+    Public Function GetTickCount() As Integer
+        Return Environment.TickCount
+    End Function
+    Public Function GetSystemDirectory(ByRef lpBuffer As String, ByVal nSize As Integer) As Integer
+        lpBuffer = Left(Environment.SystemDirectory, nSize)
+        Return Len(lpBuffer)
+    End Function
+    Public Function GetWindowsDirectory(ByRef lpBuffer As String, ByVal nSize As Integer) As Integer
+        lpBuffer = Left(Environment.GetFolderPath(Environment.SpecialFolder.Windows), nSize)
+        Return Len(lpBuffer)
+    End Function
     Private Declare Function GetDiskFreeSpace Lib "kernel32" Alias "GetDiskFreeSpaceA" (ByVal lpRootPathName As String, ByRef lpSectorsPerCluster As Integer, ByRef lpBytesPerSector As Integer, ByRef lpNumberOfFreeClusters As Integer, ByRef lpTotalNumberOfClusters As Integer) As Integer
 
     ''' <summary>
@@ -68,7 +77,7 @@ Module COMMON_GEN '05/04/2014
             WinSysDir = GetWinDir(True) '13/03/2014
             ' A licence error stops start-up here, before any setting or folder below is touched.
             KeyCtr = New KeyController(KeyFileController.BoardApplicationEnum.Board, KeyFilePath) '08/07/2014
-            If KeyCtr.KeyMessageErr Then '07/01/2009
+            If Not String.IsNullOrEmpty(KeyCtr.KeyMessageErr) Then '07/01/2009
                 Throw New BoardServerException(KeyCtr.KeyMessageErr)
             End If
             Err().Clear()

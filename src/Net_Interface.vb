@@ -406,7 +406,7 @@ NON_DOWNLOADING_SLAVE:
 		End If
 		If ServerSettings.Default.SaveAtMidnight Then
 			If IsNothing(TimerSaveAtMidnigh) Then
-				TimerSaveAtMidnigh = New System.Timers.Timer(CDbl(86400000 - GetTickCount()))
+				TimerSaveAtMidnigh = New System.Timers.Timer((Today.AddDays(1) - Now).TotalMilliseconds)
 				TimerSaveAtMidnigh.AutoReset = True : TimerSaveAtMidnigh.Start()
 				GC.KeepAlive(TimerSaveAtMidnigh)
 			End If
