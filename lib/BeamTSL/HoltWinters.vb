@@ -61,7 +61,8 @@ Namespace Global.BeamTSL
         ''' <summary>
         ''' Chooses the kind and the weights. A weight above 0 is kept as given; the others are
         ''' searched on a grid and refined. Kinds are compared on the same periods by
-        ''' n * ln(SSE / n) + 2 * (number of weights and free seasonal states).
+        ''' n * ln(SSE / n) + 2 * (number of smoothing weights); the starting states
+        ''' are taken from the first periods, not fitted.
         ''' </summary>
         Public Shared Function Best(ByVal Y As Double(), ByVal Season As Integer, ByVal FixedAlpha As Double, ByVal FixedBeta As Double, ByVal FixedGamma As Double,
                                     Optional ByVal OnlyKind As Integer = -1) As HoltWinters
@@ -84,7 +85,7 @@ Namespace Global.BeamTSL
                     Sse += (Y(t) - Model.Fitted(t)) ^ 2
                     Count += 1
                 Next
-                Dim Weights As Integer = 1 + If(k = HoltWintersKind.Level, 0, 1) + If(k = HoltWintersKind.Seasonal, Season, 0)
+                Dim Weights As Integer = 1 + If(k = HoltWintersKind.Level, 0, 1) + If(k = HoltWintersKind.Seasonal, 1, 0)
                 Dim Score As Double
                 If Count = 0 Then
                     Score = Double.MaxValue / 2
