@@ -164,12 +164,43 @@ Namespace Global.BoardCapsuleManager
 #Region "Tree"
 
         ''' <summary>
-        ''' The folders and files under Capsules. The tree itself is not cut down to the profile's
-        ''' folders: each capsule and folder call checks them.
+        ''' The capsule folders and .cpsx files under Capsules. Unless IgnoreProfile, a folder the
+        ''' profile does not reach is shown without its capsules and cannot be selected, and is left
+        ''' out when no folder below it is reached either.
         ''' </summary>
         Public Shared Function GetCapsulesTree(ByVal SecProfile As BoardSecurityProfile, ByVal IgnoreProfile As Boolean) As Global.BoardUtilities.FullSelectableDirectory
-            If Not IgnoreProfile Then CheckFolder(String.Empty, SecProfile)
-            Return Tree()
+            Dim root As Global.BoardUtilities.FullSelectableDirectory = Tree()
+            Prune(root, String.Empty, If(IgnoreProfile, Nothing, SecProfile))
+            Return root
+        End Function
+
+        Private Shared Function Reaches(ByVal Folder As String, ByVal SecProfile As BoardSecurityProfile) As Boolean
+            Try
+                CheckFolder(Folder, SecProfile)
+                Return True
+            Catch ex As UnauthorizedAccessException
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>Cuts a tree node down to capsules and the profile's folders; False when nothing of it is left to show.</summary>
+        Private Shared Function Prune(ByVal Node As Object, ByVal Folder As String, ByVal SecProfile As BoardSecurityProfile) As Boolean
+            Dim files As List(Of String) = Node.Files
+            If files IsNot Nothing Then files.RemoveAll(Function(f) Not f.EndsWith(".cpsx", StringComparison.OrdinalIgnoreCase))
+            Dim reached As Boolean = Reaches(Folder, SecProfile)
+            If Not reached Then
+                Node.IsSelectable = False
+                If files IsNot Nothing Then files.Clear()
+            End If
+            Dim children As IList = Node.Directories
+            If children IsNot Nothing Then
+                For i As Integer = children.Count - 1 To 0 Step -1
+                    Dim child As Object = children(i)
+                    Dim childFolder As String = If(Folder = String.Empty, CStr(child.Name), Folder & "\" & CStr(child.Name))
+                    If Not Prune(child, childFolder, SecProfile) Then children.RemoveAt(i)
+                Next
+            End If
+            Return reached OrElse (children IsNot Nothing AndAlso children.Count > 0)
         End Function
 
         Private Shared Function Tree() As Global.BoardUtilities.FullSelectableDirectory
@@ -356,8 +387,15 @@ Namespace Global.BoardCapsuleManager
 
 #Region "Media"
 
-        Friend Shared Function MediaEntry(ByVal MediaGuid As Guid) As String
-            Return "Media/" & MediaGuid.ToString
+        ' A media file is kept as the entry Media/<guid>/<file name>.
+        Private Shared Function MediaFolder(ByVal MediaGuid As Guid) As String
+            Return "Media/" & MediaGuid.ToString & "/"
+        End Function
+
+        ''' <summary>The entry holding the media, or Nothing when the capsule has none.</summary>
+        Private Shared Function MediaEntry(ByVal CapsuleFile As String, ByVal MediaGuid As Guid) As String
+            Dim prefix As String = MediaFolder(MediaGuid)
+            Return Zipper.ViewZipFiles(CapsuleFile).LastOrDefault(Function(e) e.StartsWith(prefix, StringComparison.OrdinalIgnoreCase))
         End Function
 
         Public Shared Function GetMedia(ByVal mediaRequest As Global.BoardSharedStructures.MediaFileRequest, ByVal SecProfile As BoardSecurityProfile) As Global.BoardSharedStructures.MediaFileInfo
@@ -365,32 +403,48 @@ Namespace Global.BoardCapsuleManager
             Dim capsulePath As String = req.CapsulePath
             Dim mediaGuid As Guid = req.MediaGuid
             Dim full As String = ExistingCapsuleFile(capsulePath, SecProfile)
-            Dim modified As DateTime? = Zipper.EntryLastWriteTime(full, MediaEntry(mediaGuid))
+            Dim entry As String = MediaEntry(full, mediaGuid)
+            If entry Is Nothing Then Throw New EntryNotFoundException(full, MediaFolder(mediaGuid))
             Dim result As New Global.BoardSharedStructures.MediaFileInfo
             Dim info As Object = result
             info.CapsulePath = capsulePath
             info.MediaGuid = mediaGuid
-            info.LastModified = If(modified, DateTime.MinValue)
-            info.Stream = Zipper.ReadFromZip(full, MediaEntry(mediaGuid))
+            info.FileName = entry.Substring(MediaFolder(mediaGuid).Length)
+            info.Stream = Zipper.ReadFromZip(full, entry)
             Return result
         End Function
 
+        ''' <summary>Stores the media in the capsule, replacing any media of the same Guid.</summary>
         Public Shared Sub AddMedia(ByVal mediaInfo As Global.BoardSharedStructures.MediaFileInfo, ByVal SecProfile As BoardSecurityProfile)
             Dim info As Object = mediaInfo
             Dim mediaGuid As Guid = info.MediaGuid
+            Dim fileName As String = info.FileName
             Dim full As String = ExistingCapsuleFile(CStr(info.CapsulePath), SecProfile)
-            Zipper.WriteInZip(ToMemory(CType(info.Stream, Stream)), full, MediaEntry(mediaGuid), True)
+            Dim content As Stream = ToMemory(CType(info.Stream, Stream))
+            Dim entryName As String = MediaFolder(mediaGuid) & If(String.IsNullOrEmpty(fileName), "media", SafeFileName(Path.GetFileName(fileName)))
+            RemoveMedia(full, mediaGuid)
+            Zipper.WriteInZip(content, full, entryName, True)
+        End Sub
+
+        Private Shared Sub RemoveMedia(ByVal CapsuleFile As String, ByVal MediaGuid As Guid)
+            Dim entry As String = MediaEntry(CapsuleFile, MediaGuid)
+            Do While entry IsNot Nothing
+                Zipper.DeleteInZip(CapsuleFile, entry)
+                entry = MediaEntry(CapsuleFile, MediaGuid)
+            Loop
         End Sub
 
         Public Shared Sub DeleteMedia(ByVal path As String, ByVal mediaGuid As Guid, ByVal SecProfile As BoardSecurityProfile)
-            Zipper.DeleteInZip(ExistingCapsuleFile(path, SecProfile), MediaEntry(mediaGuid))
+            RemoveMedia(ExistingCapsuleFile(path, SecProfile), mediaGuid)
         End Sub
 
         ''' <summary>True when the media was saved after LastModifiedDate, or is gone.</summary>
         Public Shared Function IsMediaChanged(ByVal path As String, ByVal ImageID As Guid, ByVal LastModifiedDate As DateTime, ByVal SecProfile As BoardSecurityProfile) As Boolean
-            Dim modified As DateTime? = Zipper.EntryLastWriteTime(ExistingCapsuleFile(path, SecProfile), MediaEntry(ImageID))
-            If Not modified.HasValue Then Return True
-            Return modified.Value.ToUniversalTime > LastModifiedDate.ToUniversalTime
+            Dim full As String = ExistingCapsuleFile(path, SecProfile)
+            Dim entry As String = MediaEntry(full, ImageID)
+            If entry Is Nothing Then Return True
+            Dim modified As DateTime? = Zipper.EntryLastWriteTime(full, entry)
+            Return Not modified.HasValue OrElse modified.Value.ToUniversalTime > LastModifiedDate.ToUniversalTime
         End Function
 
 #End Region
