@@ -421,7 +421,7 @@ Namespace Global.BoardCapsuleManager
             Dim fileName As String = info.FileName
             Dim full As String = ExistingCapsuleFile(CStr(info.CapsulePath), SecProfile)
             Dim content As Stream = ToMemory(CType(info.Stream, Stream))
-            Dim entryName As String = MediaFolder(mediaGuid) & If(String.IsNullOrEmpty(fileName), "media", SafeFileName(Path.GetFileName(fileName)))
+            Dim entryName As String = MediaFolder(mediaGuid) & If(String.IsNullOrEmpty(fileName), "media", SafeFileName(fileName.Substring(fileName.LastIndexOfAny({"\"c, "/"c}) + 1)))
             RemoveMedia(full, mediaGuid)
             Zipper.WriteInZip(content, full, entryName, True)
         End Sub
