@@ -421,7 +421,8 @@ Namespace Global.BoardCapsuleManager
             Dim fileName As String = info.FileName
             Dim full As String = ExistingCapsuleFile(CStr(info.CapsulePath), SecProfile)
             Dim content As Stream = ToMemory(CType(info.Stream, Stream))
-            Dim entryName As String = MediaFolder(mediaGuid) & If(String.IsNullOrEmpty(fileName), "media", SafeFileName(fileName.Substring(fileName.LastIndexOfAny({"\"c, "/"c}) + 1)))
+            If fileName IsNot Nothing Then fileName = fileName.Substring(fileName.LastIndexOfAny({"\"c, "/"c}) + 1)
+            Dim entryName As String = MediaFolder(mediaGuid) & If(String.IsNullOrEmpty(fileName), "media", SafeFileName(fileName))
             RemoveMedia(full, mediaGuid)
             Zipper.WriteInZip(content, full, entryName, True)
         End Sub
