@@ -660,7 +660,7 @@ Public Class ImpactAnalysis
                 If infocubeAdded.Contains(cubeName) Then Continue For
                 infocubeAdded.Add(cubeName)
                 If tmpCRW.CubeEstFromName.ContainsKey(cubeName) Then
-                    Dim cube As oCubeEst = tmpCRW.CubeEstFromName(cubeName)
+                    Dim cube As String = tmpCRW.CubeEstFromName(cubeName)
                     Dim CubeIdx As Integer = tmpCRW.CubeIdxFromName(cubeName)
 
 

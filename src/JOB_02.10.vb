@@ -358,7 +358,7 @@ Partial Public Module JOB_02
 			Dim vSidxSrc(oDDv.Dims.nrd) As Integer
 			' First-level cache: the same target index as the previous call for this block returns
 			' the last value with no lookups.
-			If vSidxTgt.SequenceEqual(Of Integer)(oLay.Block(iBlk).vSidxTgtPre) Then
+			If vSidxTgt.SequenceEqual(oLay.Block(iBlk).vSidxTgtPre) Then
 				Return oStm.oLay.Block(iBlk).ThisValueTypedPre_DBL
 			End If
 			' vSidxTgtPre is recorded before the source key is known, so early returns below still
@@ -418,7 +418,7 @@ Partial Public Module JOB_02
 
 			' Second-level cache: different target keys that map to the same source key reuse the
 			' stored value.
-			If Not vSidxSrc.SequenceEqual(Of Integer)(oStm.oLay.Block(iBlk).vSidxPre) Then
+			If Not vSidxSrc.SequenceEqual(oStm.oLay.Block(iBlk).vSidxPre) Then
 				' The reference is stored, not copied. That is fine because vSidxSrc is a new
 				' array on every call.
 				oStm.oLay.Block(iBlk).vSidxPre = vSidxSrc

@@ -650,10 +650,6 @@ LHh:
                     Dim tmpDic2 As Dictionary(Of Integer, List(Of Double())) = BAR5TEN(iMap0).Item(lv1IDX)
                     For Each tmpArr1 As Integer In tmpDic2.Keys
                         Dim tmpList1 As List(Of Double()) = tmpDic2.Item(tmpArr1)
-                        ' This one-element index array is used for the delta lookup. The Integer
-                        ' key is converted to UInt32, so a negative key would throw an
-                        ' OverflowException under default overflow checking.
-                        Dim strIDX As UInt32() = New UInt32() {tmpArr1}
                         Dim eltrec As Integer = -1
                         Select Case oDDvTgt.typ
                             Case TYPES_DB.DDtype.Snp
@@ -691,7 +687,7 @@ LHh:
                                             End If
 
                                             If HereBitsAndValuesUse Then
-                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, tmpArr1, strIDX)
+                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, iMap0, lv1IDX, tmpArr1)
 
                                                 theDeltaArrays.Bits(j) = True
                                                 theDeltaArrays.wrecX(j) = Nothing
@@ -733,7 +729,7 @@ LHh:
                                             End If
 
                                             If HereBitsAndValuesUse Then
-                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, tmpArr1, strIDX)
+                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, iMap0, lv1IDX, tmpArr1)
 
                                                 theDeltaArrays.Bits(j) = True
                                                 theDeltaArrays.wrecX(j) = Nothing
@@ -772,7 +768,7 @@ LHh:
                                             End If
 
                                             If HereBitsAndValuesUse Then
-                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, tmpArr1, strIDX)
+                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, iMap0, lv1IDX, tmpArr1)
 
                                                 theDeltaArrays.Bits(j) = True
                                                 theDeltaArrays.wrecX(j) = Nothing
@@ -811,7 +807,7 @@ LHh:
                                             End If
 
                                             If HereBitsAndValuesUse Then
-                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, tmpArr1, strIDX)
+                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, iMap0, lv1IDX, tmpArr1)
 
                                                 theDeltaArrays.Bits(j) = True
                                                 theDeltaArrays.wrecX(j) = Nothing
@@ -850,7 +846,7 @@ LHh:
                                             End If
 
                                             If HereBitsAndValuesUse Then
-                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, tmpArr1, strIDX)
+                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, iMap0, lv1IDX, tmpArr1)
 
                                                 theDeltaArrays.Bits(j) = True
                                                 theDeltaArrays.wrecX(j) = Nothing
@@ -889,7 +885,7 @@ LHh:
                                             End If
 
                                             If HereBitsAndValuesUse Then
-                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, tmpArr1, strIDX)
+                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, iMap0, lv1IDX, tmpArr1)
 
                                                 theDeltaArrays.Bits(j) = True
                                                 theDeltaArrays.wrecX(j) = Nothing
@@ -929,7 +925,7 @@ LHh:
                                             End Try
 
                                             If HereBitsAndValuesUse Then
-                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, tmpArr1, strIDX)
+                                                Dim theDeltaArrays As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, oDDvTgt, iMap0, lv1IDX, tmpArr1)
 
                                                 theDeltaArrays.Bits(j) = True
                                                 theDeltaArrays.wrecX(j) = Nothing

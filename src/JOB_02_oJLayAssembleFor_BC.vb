@@ -93,7 +93,7 @@ Partial Public Module JOB_02
 
                         L = -1
                         Select Case oDDvTgt.typ
-                            Case DTypeENUM.Alfa
+                            Case TYPES_DB.DDtype.Snp
                                 Dim bts As TYPES_DB.BAR5typeS = New TYPES_DB.BAR5typeS(jlay_FLD_UB_bytes)
 
                                 For fld0 = 0 To CShort(oDDvTgt.h_FLD_UB)
@@ -143,7 +143,7 @@ Partial Public Module JOB_02
                                     oDDvTgt.BAR5lstS.Add(bts)
                                     oDDvTgt.BAR5128.Add(IC1struc, bts.pos)
                                 End If
-                            Case DTypeENUM.Float
+                            Case TYPES_DB.DDtype.Dbl
                                 ' These are the same two passes as the text case, with values kept
                                 ' as Double.
                                 Dim btd As TYPES_DB.BAR5typeD = New TYPES_DB.BAR5typeD(jlay_FLD_UB_bytes)
@@ -176,7 +176,7 @@ Partial Public Module JOB_02
                                     oDDvTgt.BAR5lstD.Add(btd)
                                     oDDvTgt.BAR5128.Add(IC1struc, btd.pos)
                                 End If
-                            Case DTypeENUM.Integer
+                            Case TYPES_DB.DDtype.Int
                                 ' These are the same two passes, with values narrowed to Int16
                                 ' below.
                                 Dim bti As TYPES_DB.BAR5typeI = New TYPES_DB.BAR5typeI(jlay_FLD_UB_bytes)
@@ -216,7 +216,7 @@ Partial Public Module JOB_02
                                     oDDvTgt.BAR5lstI.Add(bti)
                                     oDDvTgt.BAR5128.Add(IC1struc, bti.pos)
                                 End If
-                            Case DTypeENUM.CurrenC
+                            Case TYPES_DB.DDtype.Chr
                                 Dim btc As TYPES_DB.BAR5typeC = New TYPES_DB.BAR5typeC(jlay_FLD_UB_bytes)
 
                                 For fld0 = 0 To CShort(oDDvTgt.h_FLD_UB)
@@ -256,7 +256,7 @@ Partial Public Module JOB_02
                         ' bit, whether or not that field is rewritten.
                         L = -1
                         Select Case oDDvTgt.typ
-                            Case DTypeENUM.Alfa
+                            Case TYPES_DB.DDtype.Snp
                                 BAR5pos = oDDvTgt.BAR5128(IC1struc)
                                 Dim bts As TYPES_DB.BAR5typeS = oDDvTgt.BAR5lstS(BAR5pos)
                                 Dim jLayIsNotNullBits As BitArray = bts.BitArr
@@ -301,7 +301,7 @@ Partial Public Module JOB_02
                                 bts.BitArr = jLayIsNotNullBits
                                 oDDvTgt.BAR5lstS(BAR5pos) = bts
 
-                            Case DTypeENUM.Float
+                            Case TYPES_DB.DDtype.Dbl
                                 BAR5pos = oDDvTgt.BAR5128(IC1struc)
                                 Dim btd As TYPES_DB.BAR5typeD = oDDvTgt.BAR5lstD(BAR5pos)
                                 Dim jLayIsNotNullBits As BitArray = btd.BitArr
@@ -333,7 +333,7 @@ Partial Public Module JOB_02
                                 btd.BitArr = jLayIsNotNullBits
                                 oDDvTgt.BAR5lstD(BAR5pos) = btd
 
-                            Case DTypeENUM.Integer
+                            Case TYPES_DB.DDtype.Int
                                 BAR5pos = oDDvTgt.BAR5128(IC1struc)
                                 Dim bti As TYPES_DB.BAR5typeI = oDDvTgt.BAR5lstI(BAR5pos)
                                 ' The mask is rebuilt from the stored bits and copied back with
@@ -368,7 +368,7 @@ Partial Public Module JOB_02
                                 jLayIsNotNullBits.CopyTo(bti.bits, 0)
                                 oDDvTgt.BAR5lstI(BAR5pos) = bti
 
-                            Case DTypeENUM.CurrenC
+                            Case TYPES_DB.DDtype.Chr
                                 BAR5pos = oDDvTgt.BAR5128(IC1struc)
                                 Dim btc As TYPES_DB.BAR5typeC = oDDvTgt.BAR5lstC(BAR5pos)
                                 Dim jLayIsNotNullBits As BitArray = btc.BitArr

@@ -352,6 +352,14 @@ Partial Public Module JOB_02
 
 
         ''' <summary>
+        ''' The save of one map outside alignment: the values of BAR5TEN(iMap0) are written into
+        ''' the target cube's pages of that map.
+        ''' </summary>
+        Private Sub BAR5064_SavePt2(ByVal iMap0 As Short, ByVal EqConstant As Boolean, ByVal JoinOrPatternMode As Boolean)
+            TEN_SaveiMap(iMap0, False, EqConstant, JoinOrPatternMode)
+        End Sub
+
+        ''' <summary>
         ''' Runs the save on the thread pool and returns at once. The caller must wait on the
         ''' returned task before reading or changing oDDvTgt, since nothing here synchronises
         ''' access. When Aligning is set, iMap0, EqConstant and JoinOrPatternMode are not used.

@@ -627,7 +627,7 @@ Public Module NetBeam
         ' A version left out of the order ends the run with Nothing rather than an ActionResponse.
         If SrtIDDV.Count <> oStm.oDtb.HDDv(BeamScenario.TargetCubeIdx).Count Then Return Nothing
 
-        oStm.TimerBegin = Timer
+        oStm.TimerBegin = DateAndTime.Timer
 
         BeamOutputsSetSameStructures(oStm, BeamScenario)
 

@@ -543,7 +543,7 @@ Module NetDatabase
                         ' Versions with a protocol are totalled synchronously through RGT, which
                         ' starts from -7.
                         oc = -7
-                        Dim RGT As New Lay_Rga2.RGT(oStm, New TYPES_Layout.LayPropsType, New Lay_Rga3.NEBtype, icub(nv1x)) With
+                        Dim RGT As New Lay_Rga2.RGT(oStm, New TYPES_Layout.LayPropsType, New Lay_Rga3.NEBtype, oStm.oDtb.DDv(icub(nv1x))) With
                         {
                             .SQLclear = False,
                             .VrbTotal = oc

@@ -1,3 +1,4 @@
+#Const CLIENTONLY = "OFF"
 #If CLIENTONLY = "OFF" Then
 Imports BoardSharedStructures
 Imports BoardUtilities
@@ -267,7 +268,7 @@ Errexit:
         ' With no down entities and more than one block, the spread column is shifted by one
         ' before it is mapped to a category.
         If oStm.oLay.EntsDwnNr = 0 AndAlso 1 < oStm.oLay.BlockNr Then SpreadCol += 1
-        Dim WorkRowN As Int32 = oStm.oLay.SpreadRatLng(LayoutSection.SpreadOldValues, SpreadRow)
+        Dim WorkRowN As Int32 = oStm.oLay.SpreadRatLng(oSpreadlng.RowInValues, SpreadRow)
         Dim DstCat As Int32 = oStm.oLay.SpreadCat(SpreadCol)
         Dim Dst_BLKnr As Int16 = oStm.oLay.ValuesCOL(DstCat).blk
         oStm.oLay.Block(Dst_BLKnr).AllowEntry = True

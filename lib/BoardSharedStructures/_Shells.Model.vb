@@ -3,8 +3,6 @@ Namespace Global.BoardSharedStructures
     Public Enum BlockTypeEnum
         [Cube]
     End Enum
-    Public Class oCubeEst
-    End Class
     Public Class oLayType
     End Class
 End Namespace
