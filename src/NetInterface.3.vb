@@ -475,8 +475,8 @@ Partial Module NetInterface
             For Each item As BoardSharedStructures.SpreadCellChangedClass In CellChanged
                 Dim abc As BoardSharedStructures.SpreadCellChangedClass = item
                 Try
-                    Dim spreadCol As TYPES_Layout.ValuesCOLtype = oStm.oLay.ValuesCOL.FirstOrDefault(Function(v) v.curr = abc.Col)
-                    Dim spreadRow As TYPES_Layout.ValuesROWtype = oStm.oLay.ValuesROW.FirstOrDefault(Function(v) v.hrow = abc.Row)
+                    Dim spreadCol As TYPES_Layout.ValuesCOLtype = oStm.oLay.ValuesCOL.FirstOrDefault(Function(v) v.SScol = abc.Col)
+                    Dim spreadRow As TYPES_Layout.ValuesROWtype = oStm.oLay.ValuesROW.FirstOrDefault(Function(v) v.SSrow = abc.Row)
                     ' A failure anywhere while building one cell's entry falls to the outer Catch.
                     ' That writes a single error line and leaves the other cells' entries
                     ' unaffected.

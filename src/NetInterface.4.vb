@@ -320,7 +320,7 @@ Errexit:
                     If oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).tenMode = 0 Then oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).InRAM = True
                 End If
                 ' With a comma decimal character, numeric cube entries are stored as Double.
-                If wbDecChar = CChar(",") AndAlso oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).typ < 5 AndAlso Not oStm.oLay.ValNew.GetIsNothingALL(WorkRowN, DstCat) Then oStm.oLay.ValNew(WorkRowN, DstCat) = CDbl(Val(oStm.oLay.ValNew(WorkRowN, DstCat)))
+                If wbDecChar = Asc(",") AndAlso oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).typ < 5 AndAlso Not oStm.oLay.ValNew.GetIsNothingALL(WorkRowN, DstCat) Then oStm.oLay.ValNew(WorkRowN, DstCat) = CDbl(Val(oStm.oLay.ValNew(WorkRowN, DstCat)))
             End If
         End If
     End Sub

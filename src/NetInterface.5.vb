@@ -73,7 +73,7 @@ Partial Module NetInterface
           Dim DEntryAsync As New TYPES_Layout.DEntryAsyncAllClass(oStm, oDDv, dBlocks(BlockNrPhysical).ToArray)
           Dim DEntryFinished As New Threading.ManualResetEvent(False)
           oStm.oUsr.DEntryAsyncState.Add(DEntryFinished)
-          Dim idare As Threading.WaitCallback = AddressOf DEntryAsync.DEntryAsyncAll
+          Dim idare As Threading.WaitCallback = AddressOf DEntryAsync.Save
           System.Threading.ThreadPool.QueueUserWorkItem(idare, DEntryFinished)
         Next
       Else

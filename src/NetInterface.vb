@@ -623,7 +623,7 @@ Partial Module NetInterface
             Dim lay As LayoutType = oStm.oLay
             Dim db As COMMON_TYPES_D.oDtbType = oStm.oDtb
             ' One log file per calendar day, in the database's Common folder, shared by all users.
-            Dim fileName As String = Path.Combine(Path.Combine(db.pathDbNam, "Common"), "DbTrace_" & Format(Now(), "yyyyMMdd") & ".log")
+            Dim fileName As String = Path.Combine(Path.Combine(db.pathDbNam, "Common"), "DbTrace_" & Strings.Format(Now(), "yyyyMMdd") & ".log")
             Dim sb As New StringBuilder
 
             'user information

@@ -1679,7 +1679,7 @@ Public NotInheritable Class NetProcedure
 
         FileSpecs = Trim(FileSpecs)
 
-        Dim DReadProtocol As DReadProtocol = LoadProtocol(oStm, iDRP)
+        Dim DReadProtocol As DReadProtocol = DReadProtocols.LoadProtocol(oStm, iDRP)
         Dim basePathProtocols As String
         Dim nFilePro As String
         If Not DReadProtocol.HTTPmode Then

@@ -941,7 +941,7 @@ Public Module NetSecurity
           ' below decides whether to go on.
           DTBsSecurityActive = False
           Try
-            DTB_EntitiesDefinitionSet(cRequest, groupsList, allEntities, oDtb.BeXmlHDR.EntCutOff, False)
+            Net_Database.DTB_EntitiesDefinitionSet(cRequest, groupsList, allEntities, oDtb.BeXmlHDR.EntCutOff, False)
           Catch ex As Exception
           End Try
           DTBsSecurityActive = True

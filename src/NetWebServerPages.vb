@@ -640,7 +640,8 @@ Module NetWebServerPages
 
         'Refer To
         If InStr(currentRow, " REFERTO") > 0 Then
-            ' Each item inside the square brackets adds one ReferTo entry.
+            ' Each entity named inside the square brackets adds one ReferTo entry, with the element
+            ' that follows it: :{index} or :"name".
             Dim useru As String() = ParseDelimiters(" REFERTO", currentRow, "[", "]").Split(ap1)
             useru = ArrayClean(useru)
             Blk.ReferTo = New List(Of UserSelection)
@@ -648,20 +649,20 @@ Module NetWebServerPages
             For i = 0 To UBound(useru)
                 Dim userSelection As New UserSelection
                 If oStm.oDtb.WSP_Entity.ContainsKey(useru(i).ToUpper) Then
-                    If InStr(useru(i), "{") > 0 Then
+                    If InStr(useru(i + 1), "{") > 0 Then
                         Dim element As String = ParseDelimiters(":", useru(i + 1), "{", "}")
                         userSelection.EntityIdx = oStm.oDtb.WSP_Entity(useru(i).ToUpper)
                         ElementIndex = Val(element)
                     Else
-                        Dim Idxs As List(Of Int32) = GetElementList(oStm, oStm.oDtb.WSP_Entity(useru(i).ToUpper), useru(2))
+                        Dim Idxs As List(Of Int32) = GetElementList(oStm, oStm.oDtb.WSP_Entity(useru(i).ToUpper), useru(i + 2))
                         userSelection.EntityIdx = oStm.oDtb.WSP_Entity(useru(i).ToUpper)
                         ElementIndex = Idxs(0)
                     End If
+                    Dim userSelectionElement As New UserSelectionElement(ElementIndex)
+                    userSelection.ElementsList.Add(userSelectionElement)
+                    Blk.ReferTo.Add(userSelection)
+                    Blk.IsRefTo = -1
                 End If
-                Dim userSelectionElement As New UserSelectionElement(ElementIndex)
-                userSelection.ElementsList.Add(userSelectionElement)
-                Blk.ReferTo.Add(userSelection)
-                Blk.IsRefTo = -1
             Next
         End If
 

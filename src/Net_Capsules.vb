@@ -770,11 +770,11 @@ Public NotInheritable Class Net_Capsules
             Z_Users.LicenseLevelCheck(oU, Security.LicenseType.Advanced)
             BoardCapsuleManager.BoardCapsuleManager.SaveCapsuleContent(capsuleFile, oU.SecProfile)
             If DB10params.CpsModificationLogEvents Then
-                BoardUtilities.BoardAsyncLogger.Log(pathBASE + "\Dataset\Log\CapsuleModification.log", _
+                BoardUtilities.BoardAsyncLogger.Log(pathBASE + "\Dataset\Log\CapsuleModification.log", New String() { _
                                                     "Capsule Content Modified (" + System.IO.Path.GetDirectoryName(capsuleFile.SubPath) + ")", _
                                                     "Capsule Path: " + capsuleFile.CapsulePath, _
                                                     "User: " + oU.UserName, _
-                                                    " Action date: " + Date.Now.ToString)
+                                                    " Action date: " + Date.Now.ToString})
             End If
         End If
     End Sub

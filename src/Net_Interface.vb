@@ -824,7 +824,7 @@ NON_DOWNLOADING_SLAVE:
 			XuserMODE = PreStreamIN(oStm, Request)
 			Dim REPLY As New List(Of Element)
 			For Each i As Integer In ListElementIdx
-				REPLY.AddRange(NetInterface.GetElementByIdx(oStm, EntityIdx, i))
+				REPLY.Add(NetInterface.GetElementByIdx(oStm, EntityIdx, i))
 			Next
 			Return REPLY
 

@@ -714,7 +714,7 @@ Public NotInheritable Class Net_Procedure
             End If
 
             Dim BackupRoot As String
-            Dim GlobalLoadedBackupDir As String = Utils.ParseFilePath(ServerSettings.Default.BackupDirectory, Nothing)
+            Dim GlobalLoadedBackupDir As String = BoardUtilities.Utils.ParseFilePath(ServerSettings.Default.BackupDirectory, Nothing)
 
             If String.IsNullOrEmpty(BkupFolderName) Then
                 If String.IsNullOrEmpty(GlobalLoadedBackupDir) Then
