@@ -559,6 +559,36 @@ NON_DOWNLOADING_SLAVE:
 		Return SAMLUtils.CreateAuthenticationRequest(CType(GetSAMLSettings(), SAMLSettings))
 	End Function
 
+	''' <summary>
+	''' At sign-in, the check points that the user's procedures left when an earlier session ended
+	''' while they ran (the store keeps them under &lt;base&gt;\Users\Procedures\&lt;user&gt;\Checkpoints)
+	''' become frozen procedures, which the client lists and can run again from where they stopped.
+	''' </summary>
+	Private Shared Sub LoadCheckpointedProcedures(ByVal UserName As String)
+		If String.IsNullOrEmpty(UserName) Then Exit Sub
+		Dim SafeUser As String = UserName
+		For Each c As Char In "\/:*?""<>|"
+			SafeUser = SafeUser.Replace(c, "_"c)
+		Next
+		Dim Folder As String = (BoardCapsuleManager.BoardCapsuleManager.BasePath & "\Users\Procedures\" & SafeUser & "\Checkpoints").Replace("\"c, IO.Path.DirectorySeparatorChar)
+		If Not IO.Directory.Exists(Folder) Then Exit Sub
+		For Each CheckpointFile As String In IO.Directory.GetFiles(Folder, "*.ctx")
+			Dim ContextID As Guid
+			If Not Guid.TryParse(IO.Path.GetFileNameWithoutExtension(CheckpointFile), ContextID) Then Continue For
+			Dim ProcedureName As String = String.Empty
+			Try
+				Dim Root As XElement = XDocument.Parse(BoardProcedureRunner.BoardProcedureRunner.GetCheckpoint(ContextID.ToString, UserName)).Root
+				Dim NameNode = Root.Attributes.FirstOrDefault(Function(a) String.Equals(a.Name.LocalName, "ProcedureName", StringComparison.OrdinalIgnoreCase))
+				If NameNode IsNot Nothing Then ProcedureName = NameNode.Value
+			Catch ex As Exception
+			End Try
+			Try
+				BoardProcedureRunner.BoardProcedureRunner.ProcessFailedProcedure(ContextID, ProcedureName, UserName, String.Empty, String.Empty, "Interrupted: the session ended while the procedure ran")
+			Catch ex As IO.IOException
+			End Try
+		Next
+	End Sub
+
 	Private Shared Function GetSAMLSettings() As Object
 		If samlSettings Is Nothing Then
 
