@@ -562,7 +562,7 @@ NON_DOWNLOADING_SLAVE:
 	''' <summary>
 	''' At sign-in, the check points that the user's procedures left when an earlier session ended
 	''' while they ran (the store keeps them under &lt;base&gt;\Users\Procedures\&lt;user&gt;\Checkpoints)
-	''' become frozen procedures, which the client lists and can run again from where they stopped.
+	''' become frozen procedures, which the client can fetch and run again from where they stopped.
 	''' </summary>
 	Private Shared Sub LoadCheckpointedProcedures(ByVal UserName As String)
 		If String.IsNullOrEmpty(UserName) Then Exit Sub
