@@ -1,3 +1,4 @@
+#Const CLIENTONLY = "OFF"
 #If CLIENTONLY = "OFF" Then
 Imports BoardSharedStructures
 Imports BoardUtilities
@@ -267,7 +268,7 @@ Errexit:
         ' With no down entities and more than one block, the spread column is shifted by one
         ' before it is mapped to a category.
         If oStm.oLay.EntsDwnNr = 0 AndAlso 1 < oStm.oLay.BlockNr Then SpreadCol += 1
-        Dim WorkRowN As Int32 = oStm.oLay.SpreadRatLng(LayoutSection.SpreadOldValues, SpreadRow)
+        Dim WorkRowN As Int32 = oStm.oLay.SpreadRatLng(oSpreadlng.RowInValues, SpreadRow)
         Dim DstCat As Int32 = oStm.oLay.SpreadCat(SpreadCol)
         Dim Dst_BLKnr As Int16 = oStm.oLay.ValuesCOL(DstCat).blk
         oStm.oLay.Block(Dst_BLKnr).AllowEntry = True
@@ -319,7 +320,7 @@ Errexit:
                     If oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).tenMode = 0 Then oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).InRAM = True
                 End If
                 ' With a comma decimal character, numeric cube entries are stored as Double.
-                If wbDecChar = CChar(",") AndAlso oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).typ < 5 AndAlso Not oStm.oLay.ValNew.GetIsNothingALL(WorkRowN, DstCat) Then oStm.oLay.ValNew(WorkRowN, DstCat) = CDbl(Val(oStm.oLay.ValNew(WorkRowN, DstCat)))
+                If wbDecChar = Asc(",") AndAlso oStm.oDtb.DDv(oStm.oLay.Block(Dst_BLKnr).DDv).typ < 5 AndAlso Not oStm.oLay.ValNew.GetIsNothingALL(WorkRowN, DstCat) Then oStm.oLay.ValNew(WorkRowN, DstCat) = CDbl(Val(oStm.oLay.ValNew(WorkRowN, DstCat)))
             End If
         End If
     End Sub
