@@ -79,6 +79,7 @@ Namespace Global.BoardSharedStructures
         [Partial] = 9
         add = 10
         Mode1281888 = 11
+        Keep = 12
     End Enum
 
     ''' <summary>

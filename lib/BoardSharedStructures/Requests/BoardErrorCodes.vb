@@ -97,5 +97,8 @@ Namespace Global.BoardSharedStructures
         UserNotFound = 184
         WindowsGroupNotFound = 185
         WrongPassword = 186
+        LayOutResponseZeroRowsOrCols = 187
+        PvtLayoutNoVertItems = 188
+        NoValueInSelOutpWEoSTO = 189
     End Enum
 End Namespace
