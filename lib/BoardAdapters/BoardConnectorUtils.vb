@@ -1,3 +1,4 @@
+' Stand-in for the connector server's client, which can't be had here: every call fails with a NotSupportedException.
 Imports BoardSharedStructures
 
 Namespace Global.BoardAdapters.Utils
