@@ -40,7 +40,7 @@ Public Module Lay_Rga3
         ''' NEBList0 is reached at least once.
         ''' </summary>
         Public Sub NEBList(ByVal oStm As COMMON_TYPES_NET.oStmType, ByRef FisPos As Short, ByRef SetNEJ As Boolean, ByRef AcrAdded As Boolean)
-            Dim oLay As oLayType = oStm.oLay
+            Dim oLay As TYPES_Layout.LayoutType = oStm.oLay
             Dim oDtb As oDtbType = oStm.oDtb
 
             Dim iEnt, x As Short

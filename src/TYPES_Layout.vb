@@ -1106,6 +1106,13 @@ Public Module TYPES_Layout
     End Enum
 
     ''' <summary>
+    ''' Block kinds (BLOCKtype.tipo) of a procedure's layout: a cube's data block.
+    ''' </summary>
+    Public Enum BlockTypeEnum As Short
+        Cube = 1
+    End Enum
+
+    ''' <summary>
     ''' Row-reading modes of a block (LayPropsType.ROWmode) during a job.
     ''' </summary>
     Public Enum ROWmode As Short
