@@ -1113,6 +1113,22 @@ Public Module TYPES_Layout
     End Enum
 
     ''' <summary>
+    ''' Columns of LayoutType.SpreadRatLng for a spread row: member index, entity, row level,
+    ''' reverse and direct position of the row's entity, rows since the last break, ValuesROW
+    ''' index and row in values.
+    ''' </summary>
+    Public Enum oSpreadlng As Short
+        AcrossEidx = 1
+        AcrossDDeidx = 2
+        Type = 3
+        EpoB = 4
+        EpoA = 5
+        BreakVert = 6
+        ValueRowRef = 7
+        RowInValues = 8
+    End Enum
+
+    ''' <summary>
     ''' Row-reading modes of a block (LayPropsType.ROWmode) during a job.
     ''' </summary>
     Public Enum ROWmode As Short
