@@ -415,7 +415,7 @@ TheEnd:
             End If
         Next ci
         BDB_RelMoreRet = res
-        ii = BEng_DD.ENTindex(oStm, k10)
+        BEng_DD.ENTindex(oStm, k10)
     End Function
 
     ''' <summary>

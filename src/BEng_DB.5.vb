@@ -247,13 +247,13 @@ Partial Public Module BEng_DB
     If Not IsNothing(oStm.SessionDTB.oCon) Then
 
       If Not IsNothing(oStm.SessionDTB.oCon.NCAT) Then
-        If oStm.SessionDTB.oCon.NCAT.State <> ADODB.ObjectStateEnum.adStateClosed Then
+        If oStm.SessionDTB.oCon.NCAT.State <> ConnectionState.Closed Then
           oStm.SessionDTB.oCon.NCAT.Dispose()
         End If
       End If
 
       If Not IsNothing(oStm.SessionDTB.oCon.NCON) Then
-        If oStm.SessionDTB.oCon.NCON.State <> ADODB.ObjectStateEnum.adStateClosed Then
+        If oStm.SessionDTB.oCon.NCON.State <> ConnectionState.Closed Then
           oStm.SessionDTB.oCon.NCON.Dispose()
         End If
       End If

@@ -487,9 +487,9 @@ Partial Public Module BEng_DB
             RelsRun = False
             If xDDr.impl > 0 AndAlso xDDr.exec Then
                 RelsRun = True
-                idxLess = oStm.oDtb.EntTbl.Item(xDDr.lessidx)
-                idxMore = oStm.oDtb.EntTbl.Item(xDDr.moreidx)
-                idxImpl = oStm.oDtb.EntTbl.Item(xDDr.impl)
+                idxLess = oStm.oDtb.EntTbl(xDDr.lessidx)
+                idxMore = oStm.oDtb.EntTbl(xDDr.moreidx)
+                idxImpl = oStm.oDtb.EntTbl(xDDr.impl)
             End If
             If RelsRun Then
                 RelsNormal = RelsNormal And BDB_RelNorDo(oStm, idxLess, idxMore, idxImpl)
@@ -524,9 +524,9 @@ L0:
         For Each NormPath As NormalizationPath In NormalizeList
             ' A single path always runs, even without CanExec.
             RelsRun = NormPath.CanExec Or NormalizeList.Count = 1
-            idxLess = oStm.oDtb.EntTbl.Item(NormPath.LessEntityIdx)
-            idxMore = oStm.oDtb.EntTbl.Item(NormPath.MoreEntityIdx)
-            idxImpl = oStm.oDtb.EntTbl.Item(NormPath.ImplicitIdx)
+            idxLess = oStm.oDtb.EntTbl(NormPath.LessEntityIdx)
+            idxMore = oStm.oDtb.EntTbl(NormPath.MoreEntityIdx)
+            idxImpl = oStm.oDtb.EntTbl(NormPath.ImplicitIdx)
             If RelsRun Then
                 RelsNormal = RelsNormal And BDB_RelNorDo(oStm, idxLess, idxMore, idxImpl)
             End If

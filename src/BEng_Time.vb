@@ -860,7 +860,7 @@ Module BEng_Time
         Else
             ' WeekFirstDay+1 gives FirstDayOfWeek (Sunday 1, Monday 2), and WeekFirstOfTheYear
             ' maps directly onto FirstWeekOfYear.
-            w = DateAndTime.DatePart(DateInterval.WeekOfYear, DateTime.FromOADate(g), NewTime.WeekFirstDay + 1, NewTime.WeekFirstOfTheYear)
+            w = DateAndTime.DatePart(DateInterval.WeekOfYear, DateTime.FromOADate(g), CType(NewTime.WeekFirstDay + 1, FirstDayOfWeek), CType(NewTime.WeekFirstOfTheYear, FirstWeekOfYear))
         End If
 
         y = CShort(Format(DateTime.FromOADate(g), "yyyy"))
@@ -902,7 +902,7 @@ Module BEng_Time
                 End If
             End If
         Else
-            w = DateAndTime.DatePart(DateInterval.WeekOfYear, DateTime.FromOADate(g), NewTime.WeekFirstDay + 1, NewTime.WeekFirstOfTheYear)
+            w = DateAndTime.DatePart(DateInterval.WeekOfYear, DateTime.FromOADate(g), CType(NewTime.WeekFirstDay + 1, FirstDayOfWeek), CType(NewTime.WeekFirstOfTheYear, FirstWeekOfYear))
         End If
 
         GetWeekNRpure = w

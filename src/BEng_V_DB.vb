@@ -214,7 +214,7 @@ Public NotInheritable Class DReadConnections
             For Each con In ThisReadCON.Records
                 ' Every connection is listed when there is no filter or no user name. Otherwise
                 ' the filter decides per user.
-                If IsNothing(ConnFilter) OrElse IsNothing(oStm) OrElse IsNothing(oStm.oUsr) OrElse String.IsNullOrEmpty(oStm.oUsr.UserName) OrElse ConnFilterType.Allowed(oStm.oUsr.UserName, con.conName) Then
+                If IsNothing(ConnFilter) OrElse IsNothing(oStm) OrElse IsNothing(oStm.oUsr) OrElse String.IsNullOrEmpty(oStm.oUsr.UserName) OrElse VISIBLE_CLASSES.ConnFilterType.Allowed(oStm.oUsr.UserName, con.conName) Then
                     conArray(conCount) = "@" & con.conName
                     conCaption = conCaption & con.conName & "|"
                     conCount += 1

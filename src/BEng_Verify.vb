@@ -256,6 +256,32 @@ ExitSub:
 
     End Function
 
+    ''' <summary>
+    ''' Checks the database part by part: entities, relations, sparsities, sparsity groups and
+    ''' cubes. Each finding is appended to wErr as a line with its section marker. Returns False
+    ''' when a check fails or cannot be completed.
+    ''' </summary>
+    Private Function DtbVerifyDoDo(ByVal oStm As oStmType, ByRef wErr As String, ByVal DoOptimize As Boolean) As Boolean
+        Dim CheckIfOK As Boolean = True
+        Dim DoVer As Boolean = False
+        Try
+            For wDDe As Short = 1 To oStm.oDtb.DDeNr
+                Verify_DDe(oStm, wDDe)
+            Next wDDe
+            Verify_DDr(oStm, wErr)
+            ' Verify_DDr leaves its lines without the last line break.
+            If wErr <> String.Empty AndAlso Not wErr.EndsWith(vbCrLf) Then wErr &= vbCrLf
+            Verify_DDj(oStm, CheckIfOK, wErr)
+            If Not CheckIfOK Then Return False
+            Verify_DDvSparsity(oStm, CheckIfOK, wErr, DoVer)
+            If Not CheckIfOK Then Return False
+            Verify_DDv(oStm, CheckIfOK, wErr, DoVer)
+            Return CheckIfOK
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
     Private Function DtbVerifyFullVrb(ByVal oStm As oStmType, ByRef wDDv As Short) As String
 
     End Function
