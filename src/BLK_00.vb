@@ -1402,7 +1402,7 @@ Module BLK_00
       retVal = True
 
       For d3 = 1 To oStm.oDtb.DDeNr
-        oStm.SessionDTB.oEnt.Item(d3).Index = ENTindexEnum.idx
+        oStm.SessionDTB.oEnt(d3).Index = ENTindexEnum.idx
       Next
 
       ' The spread is built here without filters, because rows and levels are read from

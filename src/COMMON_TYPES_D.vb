@@ -2617,4 +2617,27 @@ Cont1:
         Public entities As Short
     End Structure
     '
+    ''' <summary>
+    ''' Storage modes of a tensor cube (DDv.tenMode), as BDB_VrbDfn receives them from the cube's
+    ''' sparsity (none, top-bottom, mega sparse) and versioning (off, on demand) levels.
+    ''' </summary>
+    Public NotInheritable Class M
+        Public Enum TENmode As Short
+            FlexDataCube = 1
+            BigDataVersioningCube = 2
+            FlexDataVersioningCube = 3
+            SmartDataCube = 4
+            SmartDataVersioningCube = 5
+            BigDataCube = 6
+        End Enum
+    End Class
+    '
+    ''' <summary>
+    ''' Quarter of the year of a date, 1 to 4.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function GetQuarter(ByVal d As Date) As Integer
+        Return (d.Month - 1) \ 3 + 1
+    End Function
+    '
 End Module
