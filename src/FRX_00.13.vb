@@ -64,7 +64,7 @@ Partial Public Module FRX_00
                 BAR5elem.vals(ElemPhyIdx) = oBuf.FbufS(iRnd).f(fld)
                 If DoSendData2DeltaCubes Then
                   DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                  DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                  DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
                 End If
               End If
             Next fld
@@ -101,7 +101,7 @@ Partial Public Module FRX_00
                 BAR5elem.vals(ElemPhyIdx) = oBuf.FbufD(iRnd).f(fld)
                 If DoSendData2DeltaCubes Then
                   DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                  DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                  DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
                 End If
               End If
             Next fld
@@ -134,7 +134,7 @@ Partial Public Module FRX_00
                 BAR5elem.vals(ElemPhyIdx) = oBuf.FbufI(iRnd).f(fld)
                 If DoSendData2DeltaCubes Then
                   DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                  DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                  DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
                 End If
               End If
             Next fld
@@ -166,7 +166,7 @@ Partial Public Module FRX_00
                 BAR5elem.vals(ElemPhyIdx) = oBuf.FbufC(iRnd).f(fld) * 10000.0R
                 If DoSendData2DeltaCubes Then
                   DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                  DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                  DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
                 End If
               End If
             Next fld
@@ -200,7 +200,7 @@ Partial Public Module FRX_00
                 BAR5elem.vals(ElemPhyIdx) = oBuf.FbufT1(iRnd).f(fld)
                 If DoSendData2DeltaCubes Then
                   DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                  DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                  DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
                 End If
               End If
             Next fld
@@ -234,7 +234,7 @@ Partial Public Module FRX_00
                 BAR5elem.vals(ElemPhyIdx) = oBuf.FbufG(iRnd).f(fld)
                 If DoSendData2DeltaCubes Then
                   DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                  DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                  DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
                 End If
               End If
             Next fld
@@ -317,7 +317,7 @@ Partial Public Module FRX_00
 
               If DoSendData2DeltaCubes AndAlso BitArr.Item(fld) Then
                 DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
               End If
             Next fld
 
@@ -354,7 +354,7 @@ Partial Public Module FRX_00
 
               If DoSendData2DeltaCubes AndAlso BitArr.Item(fld) Then
                 DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
               End If
             Next fld
 
@@ -389,7 +389,7 @@ Partial Public Module FRX_00
 
               If DoSendData2DeltaCubes AndAlso BitArr.Item(fld) Then
                 DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
               End If
             Next fld
 
@@ -425,7 +425,7 @@ Partial Public Module FRX_00
 
               If DoSendData2DeltaCubes AndAlso BitArr.Item(fld) Then
                 DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
               End If
             Next fld
 
@@ -460,7 +460,7 @@ Partial Public Module FRX_00
 
               If DoSendData2DeltaCubes AndAlso BitArr.Item(fld) Then
                 DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
               End If
             Next fld
 
@@ -492,7 +492,7 @@ Partial Public Module FRX_00
 
               If DoSendData2DeltaCubes AndAlso BitArr.Item(fld) Then
                 DeltaCubeBitsAndValues.Bits.Item(fld) = True
-                DeltaCubeBitsAndValues.wrecX.Item(fld) = BAR5elem.vals(ElemPhyIdx)
+                DeltaCubeBitsAndValues.wrecX(fld) = BAR5elem.vals(ElemPhyIdx)
               End If
             Next fld
 

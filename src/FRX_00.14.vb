@@ -192,6 +192,158 @@ Partial Public Module FRX_00
         End If
     End Sub
     ''' <summary>
+    ''' Writes the across (EX) values gathered in ValAcr for rows 1 to iacr into the page buffers
+    ''' of their cubes, one column d per across member Eax(d), at the coordinates kept in PghAcr064
+    ''' with the across dimension added. The buffer then starts again: its slots are emptied and the
+    ''' row being read is kept at slot 1.
+    ''' </summary>
+    Public Sub ReadSUBacrbuf2064(ByVal oStm As oStmType, ByVal oFrx As oFrxType)
+        ReadSUBacrbufDo(oStm, oFrx, False)
+    End Sub
+
+    ''' <summary>
+    ''' As ReadSUBacrbuf2064, for the 128 read, whose coordinates are kept in PghAcr128.
+    ''' </summary>
+    Public Sub ReadSUBacrbuf2128(ByVal oStm As oStmType, ByVal oFrx As oFrxType)
+        ReadSUBacrbufDo(oStm, oFrx, True)
+    End Sub
+
+    Private Sub ReadSUBacrbufDo(ByVal oStm As oStmType, ByVal oFrx As oFrxType, ByVal Is128 As Boolean)
+        Dim oDtb As oDtbType = oStm.oDtb
+        Dim RV As readCubeVerType
+        Dim DDv As DDvType
+        Dim oBuf As THREADS.oBufType
+        Dim keyBase, offBase, keyVal, off1, acrPos As Decimal
+        Dim idxBase, idx1, off, idx2, v As Integer
+        Dim found As Boolean
+        Dim wVal As Object
+        Dim bitv As String
+
+        If oFrx.eacr > 0 AndAlso oFrx.iacr > 0 AndAlso oFrx.frCubeVer > 0 AndAlso Not IsNothing(oFrx.ValAcr) AndAlso
+           ((Is128 AndAlso Not IsNothing(oFrx.PghAcr128)) OrElse (Not Is128 AndAlso Not IsNothing(oFrx.PghAcr064))) Then
+
+            For i As Integer = 1 To oFrx.iacr
+                For r As Short = 1 To oFrx.frCubeVer
+                    RV = oFrx.RVars(r)
+                    If RV.tbl = "XESCLUDI" OrElse RV.acr = 0 Then Continue For
+                    DDv = oDtb.DDv(RV.DDv)
+                    oBuf = RV.oBuf
+                    ' A read that keeps no page buffers for the cube (the tensor read) loads no
+                    ' across values here.
+                    If IsNothing(oBuf) OrElse IsNothing(oBuf.Jbuf) Then Continue For
+                    If Is128 Then
+                        keyBase = oFrx.PghAcr128(0, i, r)
+                        offBase = oFrx.PghAcr128(1, i, r)
+                        idxBase = CInt(oFrx.PghAcr128(2, i, r))
+                    Else
+                        keyBase = CDec(oFrx.PghAcr064(0, i, r))
+                        offBase = CDec(oFrx.PghAcr064(1, i, r))
+                        idxBase = CInt(oFrx.PghAcr064(2, i, r))
+                    End If
+
+                    For d As Integer = 1 To oFrx.EaMax
+                        ' A column whose across member is unknown, or whose value is empty (or 0
+                        ' for a number), is not loaded.
+                        If oFrx.Eax(d) <= 0 Then Continue For
+                        wVal = oFrx.ValAcr(i, d, RV.valn)
+                        If Not ReadTypeNotNull(oStm, RV.DDv, wVal) Then Continue For
+
+                        ' The across member takes the place of the across dimension's coordinate.
+                        acrPos = oFrx.Eax(d) - 1
+                        keyVal = keyBase
+                        off1 = offBase
+                        idx1 = idxBase
+                        If RV.CNJ = 0 Then
+                            If RV.acr = 1 Then
+                                idx1 = CInt(acrPos)
+                            Else
+                                off1 += RV.kpag(RV.acr) * acrPos
+                            End If
+                        ElseIf RV.isj(RV.acr) Then
+                            ' The join's index can only be found now that its key is complete.
+                            keyVal += RV.kpag(RV.acr) * acrPos
+                            If Is128 AndAlso oDtb.DDj(RV.CNJ).EngineBit = BoardSharedStructures.EngineBit.ENG128 Then
+                                idx1 = oDtb.DDj(RV.CNJ).JAR5128.IdxOf(keyVal, oDtb.DDj(RV.CNJ).IdxMax, False, False, False)
+                            Else
+                                idx1 = oDtb.DDj(RV.CNJ).JAR5064.IdxOf(CDbl(keyVal), oDtb.DDj(RV.CNJ).IdxMax, False, False, False)
+                            End If
+                        Else
+                            off1 += RV.kpag(RV.acr) * acrPos
+                        End If
+
+                        ' Page and slot of the cell, as for the other values of the read.
+                        off = CInt(Int(idx1 / DDv.h_FLD_NR))
+                        idx2 = idx1 - off * DDv.h_FLD_NR
+                        found = False
+                        For v = oBuf.PageVRB To 1 Step -1
+                            If oBuf.Jbuf(v) = off AndAlso ((Is128 AndAlso oBuf.Pbuf128(v) = off1) OrElse (Not Is128 AndAlso oBuf.Pbuf064(v) = CDbl(off1))) Then
+                                found = True
+                                Exit For
+                            End If
+                        Next
+                        If Not found Then
+                            If oBuf.PageVRB = oFrx.MaxBuf Then
+                                If Not Is128 Then
+                                    ReadGo4Esegui064BUF_H(oStm, r, DDv, oBuf)
+                                ElseIf DDv.EngineBit = BoardSharedStructures.EngineBit.ENG128 Then
+                                    ReadGo4Esegui128BUF_H(oStm, r, DDv, oBuf)
+                                Else
+                                    ReadGo4Esegui064128BUF_H(oStm, r, DDv, oBuf)
+                                End If
+                                If oFrx.oReadFinalize.OutMem Then Exit Sub
+                                oBuf.PageVRB = 0
+                            End If
+                            oBuf.PageVRB += 1
+                            v = oBuf.PageVRB
+                            oBuf.Jbuf(v) = off
+                            If Is128 Then
+                                oBuf.Pbuf128(v) = off1
+                            Else
+                                oBuf.Pbuf064(v) = CDbl(off1)
+                            End If
+                            Select Case DDv.typ
+                                Case 1 : Array.Clear(oBuf.FbufS(v).f, 0, oBuf.FbufS(v).f.Length)
+                                Case 2 : Array.Clear(oBuf.FbufD(v).f, 0, oBuf.FbufD(v).f.Length)
+                                Case 3 : Array.Clear(oBuf.FbufI(v).f, 0, oBuf.FbufI(v).f.Length)
+                                Case 4 : Array.Clear(oBuf.FbufC(v).f, 0, oBuf.FbufC(v).f.Length)
+                                Case 5 : Array.Clear(oBuf.FbufT1(v).f, 0, oBuf.FbufT1(v).f.Length)
+                                Case 7 : Array.Clear(oBuf.FbufG(v).f, 0, oBuf.FbufG(v).f.Length)
+                                Case 8
+                                    Array.Clear(oBuf.FbufT3(v).f, 0, oBuf.FbufT3(v).f.Length)
+                                    Array.Clear(oBuf.FbufB(v).f, 0, oBuf.FbufB(v).f.Length)
+                            End Select
+                        End If
+
+                        ' Numbers add up in the cell; text, dates and files replace it.
+                        Select Case DDv.typ
+                            Case 1 : oBuf.FbufS(v).f(idx2) += Val(wVal) / oFrx.Vals(RV.valn).divi
+                            Case 2 : oBuf.FbufD(v).f(idx2) += Val(wVal) / oFrx.Vals(RV.valn).divi
+                            Case 3 : oBuf.FbufI(v).f(idx2) += Val(wVal) / oFrx.Vals(RV.valn).divi
+                            Case 4 : oBuf.FbufC(v).f(idx2) += Val(wVal) / oFrx.Vals(RV.valn).divi
+                            Case 5 : oBuf.FbufT1(v).f(idx2) = ReadType(oStm, RV.DDv, wVal)
+                            Case 7 : oBuf.FbufG(v).f(idx2) = CDate(wVal)
+                            Case 8
+                                bitv = ReadType(oStm, RV.DDv, wVal)
+                                If Not String.IsNullOrEmpty(bitv) AndAlso Z_Users.FileExists(bitv) Then
+                                    oBuf.FbufT3(v).f(idx2) = 1
+                                    oBuf.FbufB(v).f(idx2) = bitv
+                                Else
+                                    oBuf.FbufT3(v).f(idx2) = 0
+                                    oBuf.FbufB(v).f(idx2) = String.Empty
+                                End If
+                        End Select
+                    Next d
+                Next r
+            Next i
+        End If
+
+        If Not IsNothing(oFrx.ValAcr) Then Array.Clear(oFrx.ValAcr, 0, oFrx.ValAcr.Length)
+        If Not IsNothing(oFrx.PghAcr064) Then Array.Clear(oFrx.PghAcr064, 0, oFrx.PghAcr064.Length)
+        If Not IsNothing(oFrx.PghAcr128) Then Array.Clear(oFrx.PghAcr128, 0, oFrx.PghAcr128.Length)
+        If oFrx.iacr > 0 Then oFrx.iacr = 1
+    End Sub
+
+    ''' <summary>
     ''' Returns False for DBNull, Nothing, empty text, numeric values that Val reads as zero, blank
     ''' text, unparsable dates and any type other than 1 to 8. For type 7 it also trims wVal in
     ''' place.

@@ -92,7 +92,7 @@ Partial Public Module FRX_00
 
             r1ok = False
             SelRep = False
-            If .DataReadMode = BoardAdapters.Utils.DataReadModeEnum.Replace Then
+            If .DataReadMode = DataReadModeEnum.Replace Then
                 ' SQL
                 If .et > 0 Then
                     ' -----------------------------------------------------------------------
@@ -205,7 +205,7 @@ Partial Public Module FRX_00
                                     '--
                                     If .etcodl <> .etcodl1 Then
                                         .etcodl1 = .etcodl
-                                        oStm.SessionDTB.oEnt(.et).BCodSeekIdx(oStm, .etcodl, 0)
+                                        oStm.oDtb.ENT(.et).BCodSeekIdx(oStm, .etcodl, 0)
                                         If oStm.SessionDTB.oEnt(.et).NoMatch Then 'not found
                                         Else
                                             I = oStm.SessionDTB.oEnt(.et).Sidx
@@ -297,7 +297,7 @@ Partial Public Module FRX_00
                                 End If
                                 If .etcodl <> .etcodl1 Then
                                     .etcodl1 = .etcodl
-                                    oStm.SessionDTB.oEnt(.et).BCodSeekIdx(oStm, .etcodl, 0)
+                                    oStm.oDtb.ENT(.et).BCodSeekIdx(oStm, .etcodl, 0)
                                     If oStm.SessionDTB.oEnt(.et).NoMatch Then 'not found
                                     Else
                                         I = oStm.SessionDTB.oEnt(.et).Sidx

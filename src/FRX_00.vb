@@ -284,7 +284,7 @@ Partial Public Module FRX_00
                 ' The appending flag is set to 1 only if setup asked for the database to be
                 ' locked.
                 If oStm.oFrx.LockDtb Then oStm.oDtb.DataReadAppendingSet(1, oStm.oUsr.UserName)
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 If HasTen Then
                     Z_TestUtils.TestStart()
                     If oStm.oFrx.AnyAppend Then Call ReadGo4EseguiTREES(oStm, FileName, prot, errSTOP, doLog)
