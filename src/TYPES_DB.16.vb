@@ -116,6 +116,16 @@ Partial Public Module TYPES_DB
                 End If
             End If
         End Sub
+        ''' <summary>
+        ''' Drops the row arr3 from map iMap0 of the tensor storage: its key leaves tenDICS, so the
+        ''' row is no longer found. The page or value it pointed to stays where it is, so that the
+        ''' positions kept for the other rows do not move. The caller marks the delta cells.
+        ''' </summary>
+        Public Sub BAR5removeTEN(ByVal oStm As COMMON_TYPES_NET.oStmType, ByVal iMap0 As Int16, ByVal arr3() As UInt32)
+            If IsNothing(Me.BAR5TEN) OrElse IsNothing(Me.BAR5TEN.tenDICS) OrElse iMap0 > UBound(Me.BAR5TEN.tenDICS) Then Exit Sub
+            If IsNothing(Me.BAR5TEN.tenDICS(iMap0)) Then Exit Sub
+            Me.BAR5TEN.tenDICS(iMap0).Remove(arr3)
+        End Sub
         Public Sub BAR5removeTENcptr(ByVal oStm As COMMON_TYPES_NET.oStmType, ByVal iMap0 As Int16, ByVal arr3() As UInt32, ByVal cptrI As Integer, Optional ByVal KLMdownloading As Boolean = False)
         End Sub
 
