@@ -58,7 +58,7 @@ Module Lay_Fct
         If oStm.oLay.EntsDwnNr = 0 Then
             wRows = 3
         Else
-            wRows = oStm.oLay.ValuesRN()
+            wRows = oStm.oLay.ValuesRN
         End If
 
 
@@ -95,7 +95,7 @@ Module Lay_Fct
             If oStm.oLay.WintOn = 1 Then
                 ' For time down, every row shares the down entity's DDe, and a row with no data is
                 ' zeroed from column 2 to ValuesCN.
-                wDDe = oStm.oLay.EntsDwnNr()
+                wDDe = oStm.oLay.EntsDwnNr
                 Dim oDDe As Short = oStm.oLay.Ents(wDDe).DDe
                 For iRow = 2 To wRows - 1
                     If oStm.oLay.ValuesROW(iRow).rife > 0 Then
@@ -224,7 +224,7 @@ Module Lay_Fct
 
                                         ' dati lists the rows of the series; index 0 is unused and
                                         ' the array is trimmed to wVals entries.
-                                        ReDim dati(.ValuesRN())
+                                        ReDim dati(.ValuesRN)
                                         ' A member whose code, with the year characters replaced
                                         ' by "^^^^", equals SingularPeriodMask is left out of the
                                         ' series and kept in wSkippedPeriodsHSet. Example:

@@ -136,7 +136,7 @@ Partial Module Lay_Rga2
                 ' SELECT Statement will be built here
                 If DontCallRdb = False Then
 
-                    IsRubberCube = oStm.oDtb.DDv(wDDv).IsRubberCube()
+                    IsRubberCube = oStm.oDtb.DDv(wDDv).IsRubberCube
                     SQLizzaQuery = "Select Non Empty "
                     If IsRubberCube = True Then
                         For Dxx = 1 To oStm.oDtb.DDv(wDDv).Dims.nrd

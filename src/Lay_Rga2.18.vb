@@ -43,7 +43,7 @@ Partial Module Lay_Rga2
 
             NewValT = NewValT.ToString
             RubberCubeEdited = True
-            If oStm.oDtb.DDv(wDDv).typ <> 7 AndAlso wbDecChar = ","c Then
+            If oStm.oDtb.DDv(wDDv).typ <> 7 AndAlso wbDecChar = Asc(","c) Then
                 NewValT = Replace(NewValT, ",", ".")
             End If
 
@@ -136,7 +136,7 @@ Partial Module Lay_Rga2
             If oStm.oDtb.DDv(wDDv).typ = 7 Then
             Else
                 NewValT = NewValT.ToString
-                If wbDecChar = ","c Then NewValT = Replace(NewValT, ",", ".")
+                If wbDecChar = Asc(","c) Then NewValT = Replace(NewValT, ",", ".")
             End If
 
             Dim cmd As System.Data.Common.DbCommand

@@ -564,21 +564,21 @@ Partial Public Module Lay_Rga5ten
                             Case 7 'BEx7
                                 Continue For
                             Case 1 'R
-                                Dim Valore As Single = oDDv.BAR5TEN.tenVals_S.Item(iMap0)(idx3)
+                                Dim Valore As Single = oDDv.BAR5TEN.tenVals_S(iMap0)(idx3)
                                 If pianoBand Then
                                     pianoCol(i, iCol) += Valore
                                 Else
                                     pianoCol1(iCol) += Valore
                                 End If
                             Case 2, 4
-                                Dim Valore As Double = oDDv.BAR5TEN.tenVals_D.Item(iMap0)(idx3)
+                                Dim Valore As Double = oDDv.BAR5TEN.tenVals_D(iMap0)(idx3)
                                 If pianoBand Then
                                     pianoCol(i, iCol) += Valore
                                 Else
                                     pianoCol1(iCol) += Valore
                                 End If
                             Case 3
-                                Dim Valore As Integer = oDDv.BAR5TEN.tenVals_I.Item(iMap0)(idx3)
+                                Dim Valore As Integer = oDDv.BAR5TEN.tenVals_I(iMap0)(idx3)
                                 If pianoBand Then
                                     pianoCol(i, iCol) += Valore
                                 Else
@@ -657,7 +657,7 @@ Partial Public Module Lay_Rga5ten
                                 If pageI.cptr.ContainsKey(jm) Then
                                     bFound = True
                                     Dim chapterI As Z_Test.BAR5TENchapterTypeI = pageI.cptr(jm)
-                                    Dim val1() As Integer = chapterI.vals
+                                    Dim val1() As Short = chapterI.vals
                                     Dim bits1 As Collections.BitArray = chapterI.bits
                                     ipos = -1
                                     If pianoBand Then
@@ -758,7 +758,7 @@ Partial Public Module Lay_Rga5ten
                         ' jarrTENi is split into chunks of K_JARR. With K_JARR 1000, SparCur 2503
                         ' reads chunk 2, item 503. A MaxValue entry is skipped, but SparCur has
                         ' already advanced, so later fields keep their positions.
-                        endArr = jarrTENi(SparCur \ COMMON_GEN.K_JARR).Item(SparCur Mod COMMON_GEN.K_JARR) = _
+                        endArr = jarrTENi(SparCur \ COMMON_GEN.K_JARR)(SparCur Mod COMMON_GEN.K_JARR) = _
                                  UInt64.MaxValue
 
                         If endArr Then Continue For

@@ -186,7 +186,7 @@ Partial Module SelectModule
                 Dim cnt0 As Integer = 0
                 e = Eordr(d)
                 'Ricalcolo degli elementi selezionati (Instat)
-                For i = oStm.oDtb.DDe(e).SelIni + 1 To oStm.oDtb.DDe(e).SelEnd()
+                For i = oStm.oDtb.DDe(e).SelIni + 1 To oStm.oDtb.DDe(e).SelEnd
                     If oStm.SessionDTB.oSel.SelA(i) = NewSval(d) Then cnt0 += 1
                 Next
                 ' Instat is zeroed for every displayed entity on the same tree, and only then set
@@ -200,7 +200,7 @@ Partial Module SelectModule
                 oStm.SessionDTB.oEnt(e).Instat = cnt0
                 oStm.SessionDTB.oSel.SelSingIdx(e) = 0                  'missione 444
                 If cnt0 = 1 Then                                        'missione 444
-                    For i = oStm.oDtb.DDe(e).SelIni + 1 To oStm.oDtb.DDe(e).SelEnd()
+                    For i = oStm.oDtb.DDe(e).SelIni + 1 To oStm.oDtb.DDe(e).SelEnd
                         If oStm.SessionDTB.oSel.SelA(i) = NewSval(d) Then
                             ' This inverts the position formula, turning the array slot back into
                             ' a member number, and records it only when exactly one member is
@@ -240,7 +240,7 @@ Partial Module SelectModule
 
     Public Sub RedimArraysSub(oStm As oStmType, ByRef e As Short)                  'tolta da Select
         ' Every member counts as in; use is True only when the entity has members.
-        oStm.SessionDTB.oEnt(e).Instat = oStm.oDtb.DDe(e).ItemNr() 'apro l'EX
+        oStm.SessionDTB.oEnt(e).Instat = oStm.oDtb.DDe(e).ItemNr 'apro l'EX
         If oStm.oDtb.DDe(e).ItemNr > 0 Then oStm.oDtb.DDe(e).use = True Else oStm.oDtb.DDe(e).use = False
     End Sub
 

@@ -134,9 +134,7 @@ Partial Module TYPES_DB
         Public BitArr As BitArray
         Public vals() As Single
         Public Sub New(ByVal bytesUB As Short)
-            ' Assigning a new value resets every field, so pos is 0 and BitArr and vals stay
-            ' Nothing.
-            Me = New BAR5typeS()
+            ' Every field starts at its default, so pos is 0 and BitArr and vals stay Nothing.
         End Sub
     End Structure
     Public Structure BAR5typeD
@@ -144,7 +142,6 @@ Partial Module TYPES_DB
         Public BitArr As BitArray
         Public vals() As Double
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeD()
         End Sub
     End Structure
     Public Structure BAR5typeI
@@ -152,7 +149,6 @@ Partial Module TYPES_DB
         Public bits() As Byte
         Public vals() As Short
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeI()
             ' ReDim takes an upper bound, so bits holds bytesUB + 1 bytes. The structures below
             ' that ReDim bits follow the same rule, and vals stays Nothing.
             ReDim bits(bytesUB)
@@ -163,7 +159,6 @@ Partial Module TYPES_DB
         Public BitArr As BitArray
         Public vals() As Double
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeC()
         End Sub
     End Structure
     Public Structure BAR5typeT1
@@ -171,7 +166,6 @@ Partial Module TYPES_DB
         Public bits() As Byte
         Public vals() As String
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeT1()
             ReDim bits(bytesUB)
         End Sub
     End Structure
@@ -180,7 +174,6 @@ Partial Module TYPES_DB
         Public bits() As Byte
         Public pagIdx As Integer
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeT3()
             ReDim bits(bytesUB)
         End Sub
     End Structure
@@ -189,7 +182,6 @@ Partial Module TYPES_DB
         Public bits() As Byte
         Public vals() As String
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeB()
             ReDim bits(bytesUB)
         End Sub
     End Structure
@@ -198,7 +190,6 @@ Partial Module TYPES_DB
         Public bits() As Byte
         Public vals() As DateTime
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeG()
             ReDim bits(bytesUB)
         End Sub
     End Structure
@@ -207,7 +198,6 @@ Partial Module TYPES_DB
         Public pos As Long
         Public bits() As Byte
         Public Sub New(ByVal bytesUB As Short)
-            Me = New BAR5typeBit()
             ReDim bits(bytesUB)
         End Sub
     End Structure
