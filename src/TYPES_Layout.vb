@@ -1113,6 +1113,38 @@ Public Module TYPES_Layout
     End Enum
 
     ''' <summary>
+    ''' Entry kinds of a block (BLOCKtype.UseIt) as data entry sees them: a single physical value,
+    ''' the opposite (logical) entry, and the entry spread over the rows in proportion to their
+    ''' previous values.
+    ''' </summary>
+    Public Enum STMalgEnum As Short
+        SINGolo = 1
+        OPPOSTO = 2
+        ITFRAN = 4
+    End Enum
+
+    ''' <summary>
+    ''' BLOCKtype.UseIt of a block that reads its cube through the full byte map of the join.
+    ''' </summary>
+    Public Enum LAY_useIt As Short
+        arrByte = 4
+    End Enum
+
+    ''' <summary>
+    ''' BLOCKtype.pyear of a block without a year offset.
+    ''' </summary>
+    Public Enum Lay_Pyear As Short
+        None = 0
+    End Enum
+
+    ''' <summary>
+    ''' BLOCKtype.BlockFunction of the function that reads the same period of the previous year.
+    ''' </summary>
+    Public Enum FUN_CODE As Short
+        EventImpact = 2
+    End Enum
+
+    ''' <summary>
     ''' Columns of LayoutType.SpreadRatLng for a spread row: member index, entity, row level,
     ''' reverse and direct position of the row's entity, rows since the last break, ValuesROW
     ''' index and row in values.
