@@ -111,7 +111,7 @@ Partial Module RGA_01
                             ' Entities set for AcrDDe here are restored by NSetEntsParkGet after
                             ' the block. The two steps must stay paired.
                             If oStm.oLay.Block(.blk).AcrDDe > 0 Then
-                                oStm.oDtb.NSetEntsBlockAcrDDe(oStm.oLay, oStm.SessionDTB, .blk)
+                                RGB_00.NSetEntsBlockAcrDDe(oStm.oDtb, oStm.oLay, oStm.SessionDTB, .blk)
                                 SelNEXList(oStm, 2, 0)
                             End If
 
@@ -291,7 +291,7 @@ Partial Module RGA_01
                             End If
 
                             If oStm.oLay.Block(.blk).AcrDDe > 0 Then
-                                oStm.oDtb.NSetEntsParkGet(oStm.oLay)
+                                RGB_00.NSetEntsParkGet(oStm.oDtb, oStm.oLay)
                                 SelNEXList(oStm, 2, 0)
                             End If
 
