@@ -81,7 +81,7 @@ Partial Module TYPES_DB
 
     Public WithEvents TimerBoardIdle As Timers.Timer
     Private Sub TimerBoardIdle_tick() Handles TimerBoardIdle.Elapsed
-        NET_SavePendingChanges(False)
+        Net_Interface.NET_SavePendingChanges(False)
     End Sub
 
     Public WithEvents TimerSaveAtMidnigh As Timers.Timer
@@ -94,7 +94,7 @@ Partial Module TYPES_DB
             TimerSaveAtMidnigh.Interval = 8.64E+07
         End If
 
-        NET_SavePendingChanges(False)
+        Net_Interface.NET_SavePendingChanges(False)
 
     End Sub
 
@@ -105,7 +105,7 @@ Partial Module TYPES_DB
     ''' </summary>
     Public WithEvents TimerSaveEvery_N_Minutes As Timers.Timer
     Private Sub TimerSaveEvery_N_Minutes_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles TimerSaveEvery_N_Minutes.Elapsed
-        NET_SavePendingChanges(False)
+        Net_Interface.NET_SavePendingChanges(False)
     End Sub
 #End Region
 

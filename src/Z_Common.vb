@@ -366,7 +366,7 @@ Module Z_Common
     ' Timer counts seconds since midnight, so a run that crosses midnight gives a negative
     ' difference; adding one day fixes it. For example begin 86390 and now 15 gives -86375 + 86400
     ' = 25, shown as "00h00m25s".
-    Dim Tempo As Integer = CType(Timer - TimerBegin, Integer)
+    Dim Tempo As Integer = CType(DateAndTime.Timer - TimerBegin, Integer)
     If Tempo < 0 Then Tempo += K_DAYSEC
     Dim tempoStr As String
 
