@@ -8,13 +8,6 @@ Namespace Global.BoardUtilities
     End Class
     Public Class AscDesc
     End Class
-    Public Class BindingFactory
-    End Class
-    Public Class BoardIntervalTime
-    End Class
-    Public Class BoardMasterIgnoreMethod
-        Inherits Attribute
-    End Class
     Public Enum CodeDesc
         [Both]
         [Code]
@@ -145,10 +138,6 @@ Namespace Global.BoardUtilities
         [DESC_stringvalue]
         [UBYT_integervalue]
     End Enum
-    Public Class Utils
-    End Class
 End Namespace
 Namespace Global.BoardUtilities.WcfExceptionManagement
-    Public Class ExceptionMarshallingBehavior
-    End Class
 End Namespace
