@@ -89,8 +89,8 @@ Namespace Global.BoardUtilities
         End Sub
 
         ''' <summary>Queues one line made of the fields separated by tabs.</summary>
-        Public Shared Sub Log(ByVal fileName As String, ByVal fields As String(), Optional ByVal dailyFile As Boolean = False)
-            Log(fileName, If(fields Is Nothing, String.Empty, String.Join(vbTab, fields)), dailyFile)
+        Public Shared Sub Log(ByVal fileName As String, ByVal ParamArray fields As String())
+            Log(fileName, If(fields Is Nothing, String.Empty, String.Join(vbTab, fields)), False)
         End Sub
 
         ''' <summary>Waits until every line queued so far is on disk.</summary>

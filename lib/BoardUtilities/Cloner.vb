@@ -34,6 +34,11 @@ Namespace Global.BoardUtilities
             Return CType(CopyGraph(obj, New Dictionary(Of Object, Object)(ReferenceComparer.Instance)), T)
         End Function
 
+        ''' <summary>The same deep copy for a source whose type is only known at run time.</summary>
+        Public Shared Function Clone(ByVal source As Object) As Object
+            Return Clone(Of Object)(source)
+        End Function
+
         Private Shared Function IsImmutable(ByVal t As Type) As Boolean
             Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse
                    t Is GetType(Date) OrElse t Is GetType(TimeSpan) OrElse t Is GetType(Guid) OrElse
