@@ -357,11 +357,11 @@ Partial Public Module JOB_02
 
             Dim fxf As New ComputeClass
 
-            fxf.ev2 = New Evaluator(eParserSyntax.Vb, False)
+            fxf.ev2 = New EvalBEng.Evaluator(EvalBEng.eParserSyntax.Vb, False)
             For Each ckey As Char In VinBbs.Keys
                 ' Variables must be declared before Parse. They start at 0 and get their block
                 ' totals only after parsing.
-                fxf.ev2.AddVariable(New EvalVariable(ckey, 0.0#, ckey, GetType(System.Double)))
+                fxf.ev2.AddVariable(New EvalBEng.EvalVariable(ckey, 0.0#, ckey, GetType(System.Double)))
             Next
             fxf.formula = fxf.ev2.Parse(PkrExpression, True)
 

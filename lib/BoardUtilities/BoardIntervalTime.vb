@@ -10,9 +10,9 @@ Namespace Global.BoardUtilities
     <DataContract()>
     Public Structure BoardIntervalTime
         <DataMember()>
-        Public First As Date
+        Public First As Date?
         <DataMember()>
-        Public Last As Date
+        Public Last As Date?
 
         Public Sub New(ByVal first As Date, ByVal last As Date)
             Me.First = first

@@ -42,6 +42,17 @@ Namespace Global.BoardUtilities
             Return sb.ToString()
         End Function
 
+        ''' <summary>
+        ''' A folder or file path from a setting: environment variables expanded, blanks trimmed. A
+        ''' relative path is taken under BasePath when one is given; an empty setting gives "".
+        ''' </summary>
+        Public Shared Function ParseFilePath(ByVal FilePath As String, ByVal BasePath As String) As String
+            If String.IsNullOrWhiteSpace(FilePath) Then Return String.Empty
+            Dim result As String = Environment.ExpandEnvironmentVariables(FilePath.Trim())
+            If Not String.IsNullOrEmpty(BasePath) AndAlso Not Path.IsPathRooted(result) Then result = Path.Combine(BasePath, result)
+            Return result
+        End Function
+
         ''' <summary>The SHA-256 of the file's content in hexadecimal, or an empty string when there is no file.</summary>
         Public Shared Function GetFileHash(ByVal path As String) As String
             If String.IsNullOrEmpty(path) OrElse Not File.Exists(path) Then Return String.Empty

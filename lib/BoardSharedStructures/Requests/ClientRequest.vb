@@ -43,6 +43,16 @@ Namespace Global.BoardSharedStructures
 
         Public ClientFilters As New ClientFilters
         Public IsNexelDesigner As Boolean
+
+        Public Sub New()
+        End Sub
+
+        ''' <summary>A request with the same fields as Request and no filters.</summary>
+        Public Sub New(ByVal Request As ClientRequest)
+            For Each f In GetType(ClientRequest).GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
+                f.SetValue(Me, f.GetValue(Request))
+            Next
+        End Sub
     End Class
 
     ''' <summary>
