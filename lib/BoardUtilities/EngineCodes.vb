@@ -65,24 +65,6 @@ Namespace Global.BoardUtilities
         year = 7
     End Enum
 
-    ''' <summary>Block pyear setting; 0 is no previous-year shift.</summary>
-    Public Enum Lay_Pyear As Short
-        None = 0
-    End Enum
-
-    ''' <summary>
-    ''' Block UseIt values: 1 physical entry, 2 logical entry, 4 reverse. 3 is the block that
-    ''' needs the whole byte map of the join read.
-    ''' </summary>
-    Public Enum LAY_useIt As Short
-        arrByte = 3
-    End Enum
-
-    ''' <summary>Block functions (BlockFunction) besides the numbered statistics.</summary>
-    Public Enum FUN_CODE As Short
-        EventImpact = 7
-    End Enum
-
     ''' <summary>Relative block functions (BlockFunction) that shift the time offset.</summary>
     Public Enum LayoutBlockType As Short
         RelativeTimeBlock = 10
