@@ -76,7 +76,7 @@ Partial Public Module FRX_00
         If oFrx.ODBCmode OrElse oFrx.HTTPmode Then
             ' Database and HTTP loads log under dataset, named from the first four characters of
             ' the database name and prot - 10000. For example, prot 10007 gives "_007".
-            errFname = pathBASE & "\dataset\" & Left(hDtb.DbNam, 4) & "_" & Format$(prot - 10000, "000") & ".LOG"
+            errFname = pathBASE & "\Dataset\" & Left(hDtb.DbNam, 4) & "_" & Format$(prot - 10000, "000") & ".LOG"
             BoardAsyncLogger.KillLogFile(errFname, False)
             fstr = Left(hDtb.DbNam, 4) & "_" & Format$(prot - 10000, "000")
         Else

@@ -50,7 +50,7 @@ Partial Public Module FRX_00
                 FileKill(FileLog)
                 FileTitle = FileGetName(FileName)
             Else
-                FileLog = pathBASE & "\dataset\" &
+                FileLog = pathBASE & "\Dataset\" &
                           Left(oStm.oDtb.DbNam, 4) & "_" & Format(prot - 10000, "000") & ".LOG"
                 BoardUtilities.BoardAsyncLogger.KillLogFile(FileLog, False)
                 FileTitle = Left(oDtb.DbNam, 4) & "_" & Format(prot - 10000, "000")

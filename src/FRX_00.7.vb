@@ -89,7 +89,7 @@ Partial Public Module FRX_00
         Else
             ' prot is offset by 10000. For example, prot 10007 gives "<first 4 chars of
             ' DbNam>_007.LOG".
-            NomeLog = pathBASE & "\dataset\" & Left(DTB.DbNam, 4) & "_" & Format(prot - 10000, "000") & ".LOG"
+            NomeLog = pathBASE & "\Dataset\" & Left(DTB.DbNam, 4) & "_" & Format(prot - 10000, "000") & ".LOG"
             BoardUtilities.BoardAsyncLogger.KillLogFile(NomeLog, False)
             bud = Left(DTB.DbNam, 4) & "_" & Format(prot - 10000, "000")
         End If

@@ -112,7 +112,7 @@ Partial Public Module FRX_00
             '---------------------------------------------------------------------------------------------------
             '
             i = Left(oDtb.DbNam, 4) & "_" & (prot - 10000).ToString("000")
-            i = pathBASE & "\dataset\" & i & ".LOG"
+            i = pathBASE & "\Dataset\" & i & ".LOG"
             BoardAsyncLogger.KillLogFile(i, False)
             srcName = Left(oDtb.DbNam, 4) & "_" & (prot - 10000).ToString("000")
         End If

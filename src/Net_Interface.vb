@@ -109,7 +109,7 @@ Public NotInheritable Class Net_Interface
 
 			If String.IsNullOrEmpty(BkupFolderName) Then
 				If String.IsNullOrEmpty(ServerSettings.Default.BackupDirectory) Then
-					BkupFolderName = pathBASE & "\database\_Backup"
+					BkupFolderName = pathBASE & "\Database\_Backup"
 				Else
 					BkupFolderName = ServerSettings.Default.BackupDirectory
 				End If

@@ -719,7 +719,7 @@ Public NotInheritable Class Net_Procedure
             If String.IsNullOrEmpty(BkupFolderName) Then
                 If String.IsNullOrEmpty(GlobalLoadedBackupDir) Then
                     BkupFolderName = DbFullPath.Insert(DbFullPath.ToLower().IndexOf("\board\database\") + 16, "_Backup\").Replace(RQdbName & ".hbmp", DestDbName)
-                    BackupRoot = BEng_DB.pathBASE & "\database\_Backup"
+                    BackupRoot = BEng_DB.pathBASE & "\Database\_Backup"
 
                 Else
 

@@ -1551,7 +1551,7 @@ Bye:
                 KLS_TmpClusteredDBsHistory = Nothing
             End If
             'file changed for db mask received
-            m_FileSystemWatcher = New IO.FileSystemWatcher(pathBASE & "\database", "*.hbmp")
+            m_FileSystemWatcher = New IO.FileSystemWatcher(pathBASE & "\Database", "*.hbmp")
             ' Only DirectoryName changes are watched, matching the "*.hbmp" folders that
             ' DtbListGet reads. Only Created is handled, so removed folders stay in DtbList until
             ' the next full load.
@@ -1571,7 +1571,7 @@ Bye:
         Dim DtbList As List(Of String)
         Try
             DtbList = New List(Of String)
-            Dim hbmp_Dir As New IO.DirectoryInfo(pathBASE & "\database")
+            Dim hbmp_Dir As New IO.DirectoryInfo(pathBASE & "\Database")
             For Each Fsi As IO.DirectoryInfo In hbmp_Dir.GetDirectories("*.hbmp")
                 DtbList.Add(IO.Path.GetFileNameWithoutExtension(Fsi.Name))
             Next

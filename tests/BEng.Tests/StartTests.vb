@@ -1,0 +1,21 @@
+Imports BoardSharedStructures
+
+Public Class StartTests
+
+    <Fact>
+    Public Sub StartIsRefusedWithoutAValidKey()
+        TestEngine.UseTestPrincipal()
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_ServerInitialize(TestEngine.KeyFile()))
+        Assert.Contains("licence", ex.Message.ToLower())
+    End Sub
+
+    <Fact>
+    Public Sub StartUpBehindTheKeyCheckLaysOutTheBaseFolder()
+        TestEngine.Start()
+        For Each folder In {"Capsules", "Database", "Datamart", "Dataset", "Dataset/Log", "Dataset/FastTrack", "Job", "Users"}
+            Assert.True(Directory.Exists(Path.Combine(TestEngine.BoardFolder, folder)), folder)
+        Next
+        Assert.Equal(TestEngine.BoardFolder.Replace("/", "\"), BEng_DB.pathBASE.Replace("/", "\"))
+    End Sub
+
+End Class
