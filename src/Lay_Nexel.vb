@@ -391,6 +391,398 @@ Public Module Lay_Nexel
     End Sub
 
     ''' <summary>
+    ''' Nexel calculation of the current layout, once its values are loaded. Every cell of a target
+    ''' block (NexelBlkList: rule block -> target block) gets the formula its rule block gives it:
+    ''' algNX on value rows and algNXtot on total rows (SingleRule), the formula of the row's member
+    ''' of the deepest down entity (LayoutDeepestEntity), or the text of the rule block's cell at the
+    ''' same row and column position (CubeTypeText). A formula is a sheet formula whose references
+    ''' are written as [block,row,column] (see NexelReference), with data pickers "@[...]" and an
+    ''' optional "!" write-back part (see NexelCellClass). The layout's grid is copied into a sheet
+    ''' (sheet row and column = layout row and column), the formulas are translated and calculated
+    ''' together, and the results go back into the grid, into the target block's own cube where
+    ''' WriteBack_IN_Allowed, and into the cubes of the SET commands where WriteBack_EX_Allowed.
+    ''' Totals of target blocks without a total formula are then summed again.
+    ''' SheetsShared: the layouts of one request share oStm.Nexels, one sheet per layout named by its
+    ''' title, and the results are copied into this layout's sheet. CrossSheet: the formulas may
+    ''' read another layout of the request, "#Title[...]"; without it such a reference is an error.
+    ''' </summary>
+    Public Sub NexelDo(oStm As oStmType, SheetsShared As Boolean, CrossSheet As Boolean)
+
+        Dim SL = oStm.oLay
+        If IsNothing(SL) OrElse Not SL.NexelON OrElse IsNothing(SL.NexelBlkList) OrElse IsNothing(SL.ValuesN) Then Exit Sub
+        If NexelCmdListMain.Count = 0 Then NexelCmdListSet()
+
+        ' Rows may have changed since the last calculation, so the runs are built again.
+        SL.NexelVrow = Nothing
+        SetNexelVrow(SL)
+
+        Dim SF As New FarPoint.Win.Spread.Model.DefaultSheetDataModel(SL.ValuesRN + 1, SL.ValuesCN + 1)
+        SF.AutoCalculation = False
+        NexelGridCopy(SL, 0, AddressOf SF.SetValue)
+
+        ' Other layouts read by the formulas are copied below this one: sheet name -> row offset.
+        Dim Foreign As New Dictionary(Of String, Integer)(StringComparer.InvariantCultureIgnoreCase)
+
+        SL.NexelFFlst.Clear()
+        For Each Rules In SL.NexelBlkList.Keys
+            Dim Target = SL.NexelBlkList(Rules)
+            Dim B = SL.Block(Target)
+            ' The last column of a multi-column block with totals is its row total, summed again
+            ' below.
+            Dim ColLast = If(B.tot AndAlso B.Bend - B.Bini > 1, B.Bend - 1, B.Bend)
+            For v As Integer = 2 To SL.ValuesRN
+                If SL.ValuesROW(v).Vrow <= 0 Then Continue For
+                For c As Integer = B.Bini + 1 To ColLast
+                    Dim Formula As String = Nothing
+                    Try
+                        Formula = NexelFormulaOf(oStm, SL, Rules, v, c - B.Bini)
+                    Catch ex As Exception
+                    End Try
+                    If String.IsNullOrWhiteSpace(Formula) Then Continue For
+                    Dim Ante = If(Formula.Contains("!"), Formula.Substring(0, Formula.IndexOf("!")), Formula).Trim
+                    If Ante.StartsWith("=") Then Ante = Ante.Substring(1).Trim
+                    If Ante = String.Empty Then Continue For
+                    Dim HasPkr = Ante.Contains("@[")
+                    ' A value cell is one picker and nothing else.
+                    Dim IsValue = Ante.StartsWith("@[") AndAlso Ante.EndsWith("]") AndAlso Ante.IndexOf("@[", 1) = -1
+                    SL.NexelFFlst.Add(New NexelCellClass(oStm, Target, Rules, v, B.Bini, c - B.Bini, Formula, Ante, CrossSheet AndAlso Ante.Contains("#"), IsValue, B.AsDbl, 0, Nothing, HasPkr, False, Not IsValue))
+                Next
+            Next
+        Next
+
+        For Each FFi In SL.NexelFFlst
+            If FFi.HasError Then Continue For
+            Try
+                If FFi.IsValue Then
+                    SF.SetValue(FFi.Row, FFi.Col, FFi.ValueDBL)
+                Else
+                    FFi.FormulaPost = NexelTranslate(oStm, SL, FFi, SF, CrossSheet, Foreign)
+                    If Not FFi.HasError Then SF.SetFormula(FFi.Row, FFi.Col, FFi.FormulaPost)
+                End If
+            Catch ex As Exception
+                FFi.HasError = True
+            End Try
+        Next
+
+        SF.Recalculate()
+
+        ' A cell in error keeps the value it was loaded with.
+        For Each FFi In SL.NexelFFlst
+            If FFi.HasError Then Continue For
+            Dim Vrow = SL.ValuesROW(FFi.Row).Vrow
+            Dim Result = SF.GetValue(FFi.Row, FFi.Col)
+            Dim Changed As Boolean
+            If FFi.AsDbl Then
+                If IsNothing(Result) Then Result = 0.0
+                ' Spreadsheet errors such as #DIV/0! come back as text.
+                If TypeOf Result Is String AndAlso Not IsNumeric(Result) Then
+                    FFi.HasError = True
+                    Continue For
+                End If
+                FFi.ValueDBL = CDbl(Result)
+                FFi.ValueOBJ = FFi.ValueDBL
+                Changed = SL.ValuesN.DBL(Vrow, FFi.Col) <> FFi.ValueDBL
+                SL.ValuesN.DBL(Vrow, FFi.Col) = FFi.ValueDBL
+            Else
+                FFi.ValueOBJ = Result
+                If IsNumeric(Result) Then FFi.ValueDBL = CDbl(Result)
+                Changed = Not Object.Equals(SL.ValuesN(Vrow, FFi.Col), Result)
+                SL.ValuesN(Vrow, FFi.Col) = Result
+            End If
+            Try
+                If Changed AndAlso FFi.WriteBack_IN_Allowed() Then NexelWriteIn(oStm, FFi)
+                If FFi.ThenSETs.Count > 0 AndAlso FFi.WriteBack_EX_Allowed() Then
+                    DoEntrySaveValuesFromRowColToTargetCube(oStm, FFi, FFi.ValueDBL, FFi.ValueOBJ)
+                End If
+            Catch ex As Exception
+                FFi.HasError = True
+            End Try
+        Next
+
+        BLK_00.DoDwnTotals(oStm, 3, False)
+
+        If SheetsShared AndAlso Not IsNothing(oStm.Nexels) Then
+            For Each Sheet In oStm.Nexels.Sheets
+                If Sheet.SheetName = SL.LayTitle.Trim Then NexelGridCopy(SL, 0, AddressOf Sheet.SetValue)
+            Next
+        End If
+
+        ' The designer's check file: this layout's sheet, or every sheet of the request.
+        If SL.NexelToExcelCheckFileMake AndAlso Not IsNothing(oStm.oUsr) Then
+            Dim Book = If(SheetsShared, oStm.Nexels, Nothing)
+            If IsNothing(Book) Then
+                Book = New FarPoint.Win.Spread.FpSpread
+                Dim Sheet As New FarPoint.Win.Spread.SheetView With {.SheetName = SL.LayTitle.Trim.ToUpper}
+                NexelGridCopy(SL, 0, AddressOf Sheet.SetValue)
+                Book.Sheets.Add(Sheet)
+            End If
+            SyncLock oStm.oUsr.SLK_NexelChkFile
+                Directory.CreateDirectory(NexelTmpPathName)
+                Dim FileName = Path.Combine(NexelTmpPathName, Guid.NewGuid.ToString("N") & ".xls")
+                Book.SaveExcel(FileName)
+                If Not String.IsNullOrEmpty(oStm.oUsr.NexelToExcelCheckFileName) AndAlso File.Exists(oStm.oUsr.NexelToExcelCheckFileName) Then
+                    File.Delete(oStm.oUsr.NexelToExcelCheckFileName)
+                End If
+                oStm.oUsr.NexelToExcelCheckFileName = FileName
+            End SyncLock
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' The formula of one target cell, from its rule block; Nothing for a row that is neither a
+    ''' value row (rife &gt; 0) nor a closing total (rife ending in -1, or the last row). Pos is the
+    ''' cell's column position in its block, from 1.
+    ''' </summary>
+    Private Function NexelFormulaOf(oStm As oStmType, SL As LayoutType, Rules As Short, v As Integer, Pos As Integer) As String
+
+        Dim IsValueRow = SL.ValuesROW(v).rife > 0
+        If Not IsValueRow AndAlso v <> SL.ValuesRN AndAlso SL.ValuesROW(v).rife Mod 10 <> -1 Then Return Nothing
+
+        Dim B = SL.Block(Rules)
+        Select Case B.NexelMode
+            Case NexelBlockModesEnum.CubeTypeText
+                If B.Bini + Pos <= B.Bend Then
+                    Dim Text = SL.ValuesN(SL.ValuesROW(v).Vrow, B.Bini + Pos)
+                    If Not IsNothing(Text) AndAlso CStr(Text).Trim <> String.Empty Then Return CStr(Text)
+                End If
+                Return If(IsValueRow, Nothing, B.algNXtot)
+            Case NexelBlockModesEnum.LayoutDeepestEntity
+                If Not IsValueRow Then Return B.algNXtot
+                If IsNothing(B.NexelFormulas) Then Return Nothing
+                ' Formulas are keyed by the deepest down entity, then by its member (index or code).
+                Dim Members As Hashtable = Nothing
+                For Each EntKey In B.NexelFormulas.Keys
+                    If CInt(EntKey) = SL.NexelByRowEidx Then Members = B.NexelFormulas(EntKey)
+                Next
+                If IsNothing(Members) Then Return Nothing
+                Dim sIdx = SL.ValuesROW(v).sIdx
+                Dim Code = oStm.oDtb.ENT(SL.NexelByRowDDe).XCDR.lstCOD_Get(sIdx).Trim
+                For Each MemberKey In Members.Keys
+                    If CStr(MemberKey).Trim = Code OrElse CStr(MemberKey) = sIdx.ToString Then Return CStr(Members(MemberKey))
+                Next
+                Return Nothing
+            Case Else
+                Return If(IsValueRow, B.algNX, B.algNXtot)
+        End Select
+
+    End Function
+
+    ''' <summary>
+    ''' Copies a layout's grid into a sheet, RowOffset rows down: numeric blocks with every value,
+    ''' others with the cells that hold one.
+    ''' </summary>
+    Private Sub NexelGridCopy(SLg As LayoutType, RowOffset As Integer, Put As Action(Of Integer, Integer, Object))
+        For v As Integer = 1 To SLg.ValuesRN
+            Dim Vrow = SLg.ValuesROW(v).Vrow
+            If Vrow <= 0 Then Continue For
+            For b As Short = 1 To SLg.BlockNr
+                For c As Integer = SLg.Block(b).Bini + 1 To SLg.Block(b).Bend
+                    If SLg.Block(b).AsDbl Then
+                        Put(RowOffset + v, c, SLg.ValuesN.DBL(Vrow, c))
+                    ElseIf Not IsNothing(SLg.ValuesN(Vrow, c)) Then
+                        Put(RowOffset + v, c, SLg.ValuesN(Vrow, c))
+                    End If
+                Next
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Turns a cell's formula (pickers already replaced) into a sheet formula: every reference,
+    ''' "[...]" or "#Title[...]", becomes an address, a range or a count; text in double quotes and
+    ''' everything else is kept. Example: "[1]*(1+[2,-1])" on row 5 of a target whose cell is the
+    ''' first column of its block, with blocks 1 and 2 starting at layout columns 2 and 3, gives
+    ''' "C6*(1+D5)". A reference that cannot be resolved sets HasError.
+    ''' </summary>
+    Private Function NexelTranslate(oStm As oStmType, SL As LayoutType, FFi As NexelCellClass, SF As FarPoint.Win.Spread.Model.DefaultSheetDataModel, CrossSheet As Boolean, Foreign As Dictionary(Of String, Integer)) As String
+
+        Dim F = FFi.FormulaAnte
+        Dim Post As New System.Text.StringBuilder
+        Dim i As Integer = 0
+        While i < F.Length
+            Select Case F(i)
+                Case """"c
+                    Dim q = F.IndexOf(""""c, i + 1)
+                    If q = -1 Then q = F.Length - 1
+                    Post.Append(F, i, q - i + 1)
+                    i = q + 1
+                Case "#"c, "["c
+                    Dim SheetName As String = String.Empty
+                    Dim o = F.IndexOf("["c, i)
+                    Dim e = F.IndexOf("]"c, i)
+                    If o = -1 OrElse e < o Then
+                        FFi.HasError = True
+                        Return Nothing
+                    End If
+                    If F(i) = "#"c Then SheetName = F.Substring(i + 1, o - i - 1).Trim
+                    Dim Aim = NexelReference(oStm, SL, FFi, F.Substring(o + 1, e - o), SheetName, SF, CrossSheet, Foreign)
+                    If String.IsNullOrEmpty(Aim) Then
+                        FFi.HasError = True
+                        Return Nothing
+                    End If
+                    Post.Append(Aim)
+                    i = e + 1
+                Case Else
+                    Post.Append(F(i))
+                    i += 1
+            End Select
+        End While
+        Return Post.ToString
+
+    End Function
+
+    ''' <summary>
+    ''' One reference, Body being the text after "[" up to and with "]". Fields, each "*" or empty
+    ''' for the cell's own: block (a position in the layout from 1, +n/-n from the target block, or
+    ''' a cube name or heading), row (+n/-n rows, or a member code of the deepest down entity) and
+    ''' column (+n/-n from the cell's position in the block, or a member code of the across entity).
+    ''' The row or the column field may instead hold a range command such as RANGE.UP or
+    ''' COUNT.WHOLE (NexelGetRange), measured from the cell the other fields point at. Another
+    ''' layout's cells are copied below this layout in SF, and its addresses moved there. Returns
+    ''' Nothing when the reference cannot be resolved.
+    ''' </summary>
+    Private Function NexelReference(oStm As oStmType, SL As LayoutType, FFi As NexelCellClass, Body As String, SheetName As String, SF As FarPoint.Win.Spread.Model.DefaultSheetDataModel, CrossSheet As Boolean, Foreign As Dictionary(Of String, Integer)) As String
+
+        Try
+            Dim SLr = SL
+            If SheetName <> String.Empty Then
+                If Not CrossSheet OrElse IsNothing(oStm.NexelsLays) OrElse Not oStm.NexelsLays.ContainsKey(SheetName) Then Return Nothing
+                SLr = oStm.NexelsLays(SheetName)
+            End If
+
+            Dim Words(3) As String, WordsAsIs(3) As String
+            Dim Rest = Body
+            For Fld As Short = 1 To 3
+                Dim n = NexelGetJumpCharsNr(False, Rest, Words(Fld), WordsAsIs(Fld), Fld)
+                If n <= 0 Then Words(Fld) = String.Empty : n = 0
+                Dim Sep = Rest.Substring(n, 1)
+                Rest = Rest.Substring(n + 1)
+                If Sep = "]" Then Exit For
+                If Sep <> "," OrElse Fld = 3 Then Return Nothing
+            Next
+            For Fld As Short = 1 To 3
+                If String.IsNullOrEmpty(Words(Fld)) Then Words(Fld) = "*"
+                If String.IsNullOrEmpty(WordsAsIs(Fld)) Then WordsAsIs(Fld) = Words(Fld)
+            Next
+
+            Dim Off As Integer
+            Dim Blk As Integer = 0
+            If NexelGetRelativeOffset(Words(1), Off) Then
+                Blk = If(SheetName = String.Empty, FFi.blkTarget, 1) + Off
+            ElseIf Not Integer.TryParse(Words(1), Blk) Then
+                For b As Short = 1 To SLr.BlockNr
+                    If Trim(SLr.Block(b).nam) = Words(1) OrElse Trim(SLr.Block(b).hdn) = Words(1) Then
+                        Blk = b
+                        Exit For
+                    End If
+                Next
+            End If
+            If Blk < 1 OrElse Blk > SLr.BlockNr Then Return Nothing
+            FFi.blkRif = CShort(Blk)
+
+            Dim Cmd As String = Nothing
+            Dim IsCmd = Function(w As String) w.Length > 6 AndAlso w.Substring(5, 1) = "." AndAlso NexelCmdListMain.ContainsKey(w.Substring(0, 5).ToUpper)
+
+            Dim ColBase = SLr.Block(Blk).Bini + FFi.ColOffset
+            Dim Col = ColBase
+            If IsCmd(Words(3)) Then
+                Cmd = Words(3)
+            ElseIf NexelGetRelativeOffset(Words(3), Off) Then
+                Col = ColBase + Off
+            Else
+                Dim AcrDDe = If(SLr.Block(Blk).AcrDDe > 0, SLr.Block(Blk).AcrDDe, SLr.Ents(SLr.EntsDwnNr + 1).DDe)
+                Col = NexelGetColBySidx(oStm.oDtb, SLr, FFi, AcrDDe, Words(3), WordsAsIs(3), SLr.Block(Blk).Bini - SLr.Block(FFi.blkTarget).Bini)
+            End If
+            If Col <= SLr.Block(Blk).Bini OrElse Col > SLr.Block(Blk).Bend Then Return Nothing
+
+            Dim Row = FFi.Row
+            If IsCmd(Words(2)) Then
+                Cmd = Words(2)
+            ElseIf NexelGetRelativeOffset(Words(2), Off) Then
+                Row = FFi.Row + Off
+            Else
+                Row = NexelGetRowBySidx(oStm, SL, SheetName, Words(2), WordsAsIs(2), FFi.Row)
+            End If
+            If Row < 1 OrElse Row > SLr.ValuesRN Then Return Nothing
+
+            Dim Aim As String
+            If IsNothing(Cmd) Then
+                Aim = NexelWrap(SheetName) & ColChar(Col + 1) & (Row + 1).ToString
+            Else
+                Dim SheetNameCmd = SheetName
+                Aim = NexelGetRange(oStm, True, Cmd, SL, FFi, Row, Col, SheetNameCmd, If(SheetName = String.Empty, SF, Nothing))
+            End If
+            If String.IsNullOrEmpty(Aim) Then Return Nothing
+
+            If SheetName <> String.Empty AndAlso Aim.Contains("!") Then
+                Dim RowOffset As Integer
+                If Not Foreign.TryGetValue(SheetName, RowOffset) Then
+                    RowOffset = SF.RowCount
+                    NexelGridCopy(SLr, RowOffset, AddressOf SF.SetValue)
+                    SF.RowCount = RowOffset + SLr.ValuesRN + 1
+                    Foreign.Add(SheetName, RowOffset)
+                End If
+                Aim = Text.RegularExpressions.Regex.Replace(Aim.Substring(Aim.IndexOf("!") + 1), "([A-Z]+)([0-9]+)",
+                    Function(m) m.Groups(1).Value & (CInt(m.Groups(2).Value) + RowOffset).ToString)
+            End If
+            ' ColChar gives "-" for a column out of its range.
+            Return If(Aim.Contains("-"), Nothing, Aim)
+
+        Catch ex As Exception
+            Return Nothing
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Writes a calculated value into the target block's own cube, at the cell's members; a
+    ''' dimension the cell does not fix takes the single selected member of its entity. Nothing is
+    ''' written unless every dimension has a member.
+    ''' </summary>
+    Private Sub NexelWriteIn(oStm As oStmType, FFi As NexelCellClass)
+
+        Dim B = oStm.oLay.Block(FFi.blkTarget)
+        If B.DDv <= 0 Then Exit Sub
+        Dim DDv = oStm.oDtb.DDv(B.DDv)
+        If IsNothing(FFi.CellMembers) Then
+            FFi.CellMembers = ThisCellGetCubeMembersUsingValuesAndNED(oStm, FFi.Row, FFi.Col, Nothing, 0, Nothing, 0, False)
+        End If
+
+        Dim Idxs(32) As Integer
+        For d As Short = 1 To DDv.Dims.nrd
+            Dim dde = DDv.Dims.DDe(d)
+            If FFi.CellMembers.ContainsKey(dde) Then
+                Idxs(d) = FFi.CellMembers(dde)
+            ElseIf oStm.SessionDTB.oEnt(dde).Instat = 1 AndAlso oStm.SessionDTB.DDeSingIdx(dde) > 0 Then
+                Idxs(d) = oStm.SessionDTB.DDeSingIdx(dde)
+            Else
+                Exit Sub
+            End If
+        Next
+
+        Dim NewVal As Object = If(FFi.AsDbl, CObj(FFi.ValueDBL), FFi.ValueOBJ)
+        Dim Parsed As Boolean = False
+        SyncLock DDv.SLK_DDV_COUNTERS
+            DDv.SLK_WRITING.Reset()
+            DDv.SLK_WRITING_COUNTER += 1
+        End SyncLock
+        Try
+            RGA_01.DoEntrySaveDoFis(oStm, DDv, Idxs, NewVal, False, Parsed, False)
+        Finally
+            SyncLock DDv.SLK_DDV_COUNTERS
+                DDv.SLK_WRITING_COUNTER = Math.Max(0, DDv.SLK_WRITING_COUNTER - 1)
+                If DDv.SLK_WRITING_COUNTER = 0 Then DDv.SLK_WRITING.Set()
+            End SyncLock
+        End Try
+        If Parsed Then
+            Dim CnjThread = New THREADS.CNJthreadClass(oStm, oStm.oDtb.DDj(DDv.CNJ), False)
+            CnjThread.BEngCNJsave()
+        End If
+
+    End Sub
+
+    ''' <summary>
     ''' Writes a calculated cell value into the cubes listed in the cell's SET commands. The cell's
     ''' condition picks the Then or the Else lists.
     ''' </summary>
