@@ -474,6 +474,7 @@ Public Module Lay_Nexel
             Dim Changed As Boolean
             If FFi.AsDbl Then
                 If IsNothing(Result) Then Result = 0.0
+                If TypeOf Result Is Boolean Then Result = If(CBool(Result), 1.0, 0.0)
                 ' Spreadsheet errors such as #DIV/0! come back as text.
                 If TypeOf Result Is String AndAlso Not IsNumeric(Result) Then
                     FFi.HasError = True
@@ -503,7 +504,7 @@ Public Module Lay_Nexel
 
         If SheetsShared AndAlso Not IsNothing(oStm.Nexels) Then
             For Each Sheet In oStm.Nexels.Sheets
-                If Sheet.SheetName = SL.LayTitle.Trim Then NexelGridCopy(SL, 0, AddressOf Sheet.SetValue)
+                If Sheet.SheetName = Trim(SL.LayTitle) Then NexelGridCopy(SL, 0, AddressOf Sheet.SetValue)
             Next
         End If
 
@@ -512,7 +513,7 @@ Public Module Lay_Nexel
             Dim Book = If(SheetsShared, oStm.Nexels, Nothing)
             If IsNothing(Book) Then
                 Book = New FarPoint.Win.Spread.FpSpread
-                Dim Sheet As New FarPoint.Win.Spread.SheetView With {.SheetName = SL.LayTitle.Trim.ToUpper}
+                Dim Sheet As New FarPoint.Win.Spread.SheetView With {.SheetName = UCase(Trim(SL.LayTitle))}
                 NexelGridCopy(SL, 0, AddressOf Sheet.SetValue)
                 Book.Sheets.Add(Sheet)
             End If
