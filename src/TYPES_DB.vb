@@ -17,7 +17,7 @@ Partial Module TYPES_DB
     ''' Enum.GetValues returns the members sorted by their underlying values, not in declaration
     ''' order.
     ''' </summary>
-    Public VarianceModeEnumList As Array = [Enum].GetValues(GetType(VarianceModeEnum))
+    Public VarianceModeEnumList As Array = [Enum].GetValues(GetType(VarianceModeEnum)).Cast(Of VarianceModeEnum)().Distinct().ToArray()
     Public VarianceModeEnumListTimedReversed As List(Of VarianceModeEnum)
 
 

@@ -4,9 +4,10 @@ Public Class StartTests
 
     <Fact>
     Public Sub StartIsRefusedWithoutAValidKey()
-        TestEngine.UseTestPrincipal()
-        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_ServerInitialize(TestEngine.KeyFile()))
+        TestEngine.Start()
+        Dim ex = Assert.IsType(Of BoardServerException)(TestEngine.StartError)
         Assert.Contains("licence", ex.Message.ToLower())
+        Assert.False(KeyCtr.KeyMasterFileOK)
     End Sub
 
     <Fact>

@@ -15,6 +15,8 @@ Friend Module TestEngine
     Public Const TestUser As String = "tester"
     Public ReadOnly BaseFolder As String = Path.Combine(Path.GetTempPath(), "BEngTests_" & Guid.NewGuid.ToString("N"))
     Private started As Boolean
+    ''' <summary>What the engine's own start (NET_ServerInitialize) threw.</summary>
+    Public StartError As Exception
     Private cookie As String
 
     ''' <summary>pathBASE of the engine: the configured folder plus \Board.</summary>
@@ -41,7 +43,8 @@ Friend Module TestEngine
         BoardContext.Current.IsServer = True
         Try
             Net_Interface.NET_ServerInitialize(KeyFile())
-        Catch ex As BoardServerException
+        Catch ex As Exception
+            StartError = ex
         End Try
         ' MainEx after the key check.
         COMMON_GEN.K_DATE_FMT = "yyyy-MM-dd"
@@ -64,6 +67,8 @@ Friend Module TestEngine
         oUsr.SecProfile.IsAdmin = True
         oUsr.SecProfile.License = LicenseType.Full
         oUsr.FirstLogin = Now
+        oUsr.IsActive = True
+        oUsr.LastActivityTime = Now
         NetTask.oUsrList(TestUser) = oUsr
         started = True
     End Sub
