@@ -32,7 +32,7 @@ Namespace Global.BoardCapsuleManager
         ''' </summary>
         Public Shared Property BasePath As String
             Get
-                If String.IsNullOrEmpty(_BasePath) Then Return ExtendBoardPath(PeerLibraries.ConfiguredBoardPath())
+                If String.IsNullOrEmpty(_BasePath) Then Return ExtendBoardPath(Global.BoardSharedStructures.ServerSettings.Default.BoardPath)
                 Return _BasePath
             End Get
             Set(value As String)
@@ -205,7 +205,7 @@ Namespace Global.BoardCapsuleManager
 
         Private Shared Function Tree() As Global.BoardUtilities.FullSelectableDirectory
             Directory.CreateDirectory(CAPSULE_DIR)
-            Return PeerLibraries.BuildTree(New DirectoryInfo(CAPSULE_DIR))
+            Return Global.BoardUtilities.FullTreeBuilder.BuildTree(New DirectoryInfo(CAPSULE_DIR))
         End Function
 
         Public Shared Function MakeDirectory(ByVal path As String, ByVal SecProfile As BoardSecurityProfile) As Global.BoardUtilities.FullSelectableDirectory
