@@ -695,7 +695,7 @@ Public Module COMMON_TYPES_NET
         Public Locked As Boolean = False
         Public LockDateTime As Date = Now
 
-        Public QueryMessages As List(Of String)
+        Public QueryMessages As New List(Of String)
 
 
         Public CrwProps As Dictionary(Of Guid, CRW_01.CrwPropsType)

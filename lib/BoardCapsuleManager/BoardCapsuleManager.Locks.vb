@@ -65,7 +65,7 @@ Namespace Global.BoardCapsuleManager
         End Sub
 
         Public Shared Sub LockScreen(ByVal path As String, ByVal ScreenID As Guid, ByVal UserName As String, ByVal clientOpenedTime As DateTime)
-            Dim newer As Boolean = ScreenHasNewVersion(path, ScreenID, clientOpenedTime)
+            Dim newer As Boolean = ScreenSavedAfter(path, ScreenID, clientOpenedTime)
             LockPart(LockKey("S", path, ScreenID.ToString), "The screen", path, UserName, Nothing, newer)
         End Sub
 

@@ -377,8 +377,13 @@ Namespace Global.BoardCapsuleManager
             Return FormatTime(modified.Value)
         End Function
 
+        ''' <summary>Refuses the client's copy of the screen (an error) when the screen was saved after clientOpenedTime.</summary>
+        Public Shared Sub ScreenHasNewVersion(ByVal path As String, ByVal ScreenID As Guid, ByVal clientOpenedTime As DateTime)
+            If ScreenSavedAfter(path, ScreenID, clientOpenedTime) Then Throw New InvalidOperationException("The screen was saved after it was opened: open it again.")
+        End Sub
+
         ''' <summary>True when the screen was saved after clientOpenedTime (the client's copy is old).</summary>
-        Public Shared Function ScreenHasNewVersion(ByVal path As String, ByVal ScreenID As Guid, ByVal clientOpenedTime As DateTime) As Boolean
+        Friend Shared Function ScreenSavedAfter(ByVal path As String, ByVal ScreenID As Guid, ByVal clientOpenedTime As DateTime) As Boolean
             Dim modified As DateTime? = Zipper.EntryLastWriteTime(ExistingCapsuleFile(path, Nothing), ScreenEntry(ScreenID))
             Return modified.HasValue AndAlso modified.Value.ToUniversalTime > clientOpenedTime.ToUniversalTime
         End Function
