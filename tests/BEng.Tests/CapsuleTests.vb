@@ -329,6 +329,16 @@ Public Class CapsuleTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub C5_SecuredDatabaseProcedureGoesThroughTheDatabaseSession()
+        Net_Database.DTB_TimeSet(TestEngine.Request("C5Sec"), New DBManagement.DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2021}, True)
+        Net_Database.DTB_SecuritySave(TestEngine.Request("C5Sec"), Nothing)
+        Assert.True(BEng_Security.DtbHasSecurityFile("C5Sec"))
+        Net_Capsules.PRO_SaveDatabaseProcedure(TestEngine.Request("C5Sec"), "P1", "C5Sec", "<Procedure Name='Secured'/>")
+        Assert.Equal({"Secured"}, Net_Capsules.PRO_GetDatabaseProcedures(Req, "C5Sec"))
+        Net_Capsules.DBM_LockDBProcedure(TestEngine.Request("C5Sec"), "C5Sec", "P1")
+    End Sub
+
 #End Region
 
 #Region "C6 media"
