@@ -383,7 +383,7 @@ Partial Public Module BEng_DB
         Else
             'Task 2502 - se wpath è vuoto uso il dataset come path
             If wPath = String.Empty Then
-                wPath = LCase(pathBASE & "\Dataset")
+                wPath = pathBASE & "\Dataset"
             End If
             If Trim(wPath) = String.Empty Then
                 FileAdress = wFile
@@ -494,7 +494,7 @@ Partial Public Module BEng_DB
             Else
                 'Task 2502 - se wpath è vuoto uso il dataset come path
                 If wPath = String.Empty Then
-                    wPath = LCase(pathBASE & "\Dataset")
+                    wPath = pathBASE & "\Dataset"
                 End If
                 If Trim(wPath) = String.Empty Then
                     FileAdress = wFile

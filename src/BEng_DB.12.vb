@@ -113,7 +113,7 @@ Partial Public Module BEng_DB
             wPattern = "*.*"
         End If
         If wPath = String.Empty Then
-            wPath = LCase(pathBASE & "\Dataset")
+            wPath = pathBASE & "\Dataset"
         End If
         ' DtbStr is cleared on every call, even when no files are found.
         DtbStr = String.Empty

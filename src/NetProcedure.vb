@@ -1690,14 +1690,14 @@ Public NotInheritable Class NetProcedure
                 iPos = InStr(FileSpecs, "?", CompareMethod.Binary)
                 If iPos = 0 Then iPos = InStr(FileSpecs, "*", CompareMethod.Binary)
                 If iPos = 0 Then
-                    iPos = InStrRev(FileSpecs, "\", CompareMethod.Binary)
+                    iPos = InStrRev(FileSpecs, "\", , CompareMethod.Binary)
 
 
                     basePathProtocols = Microsoft.VisualBasic.Left(FileSpecs, iPos)
                     nFilePro = Microsoft.VisualBasic.Mid(FileSpecs, iPos + 1)
                 Else
                     basePathProtocols = Microsoft.VisualBasic.Left(FileSpecs, iPos - 1)
-                    iPos = InStrRev(basePathProtocols, "\", CompareMethod.Binary)
+                    iPos = InStrRev(basePathProtocols, "\", , CompareMethod.Binary)
 
                     basePathProtocols = Microsoft.VisualBasic.Left(FileSpecs, iPos)
                     nFilePro = Microsoft.VisualBasic.Mid(FileSpecs, iPos + 1)

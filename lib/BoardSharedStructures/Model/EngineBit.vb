@@ -2,7 +2,7 @@ Namespace Global.BoardSharedStructures
 
     ''' <summary>
     ''' Storage engine of a cube version, stored with the cube (RecordDDv.EngineBit). 0 is the
-    ''' plain database engine, 2 the 128-bit aligned one (JOB_02.19 tests EngineBit = 2 before
+    ''' plain database engine, 1 the 64-bit one (Large64, X1), 2 the 128-bit aligned one (HUGE, X2) (JOB_02.19 tests EngineBit = 2 before
     ''' AlignDo128), and 11 to 14 the one- to four-dimension tensor engines (BEng_FRX4ten reads
     ''' JAR5T1Ds to JAR5T4Ds for them). The other engines follow from 20.
     ''' </summary>
@@ -78,7 +78,7 @@ Namespace Global.BoardSharedStructures
         HBME = 85
         HBMP = 86
         HBMT = 87
-        HUGE = 88
+        HUGE = 2
         J = 89
         J00 = 90
         J064 = 91
@@ -116,7 +116,7 @@ Namespace Global.BoardSharedStructures
         Jarr128 = 119
         KO = 120
         LGP = 121
-        Large64 = 122
+        Large64 = 1
         LockStatic = 123
         Locks2vars = 124
         M128 = 125
@@ -163,9 +163,9 @@ Namespace Global.BoardSharedStructures
         TwoEngine = 162
         WFP_ACT = 163
         WFP_PLAN = 164
-        X1 = 165
-        X2 = 166
-        X3 = 167
+        X1 = 1
+        X2 = 2
+        X3 = 3
         X4 = 168
         _101_1D = 169
         _101_2D = 170
