@@ -49,7 +49,7 @@ Public Module NetValet
     Public Function VLTSQLtoCSV(oStm As COMMON_TYPES_NET.oStmType, TableName As String, ThisDataTable As DataTable, FlatMode As Boolean, CodeDescMode As Boolean) As String
 
         Try
-            Dim CsvFullFileName As String = Path.Combine(pathBASE, "dataset", "FastTrack", (TableName & ".csv~"))
+            Dim CsvFullFileName As String = Path.Combine(pathBASE, "Dataset", "FastTrack", (TableName & ".csv~"))
             FileKill(CsvFullFileName)
             Using MyStream = New StreamWriter(File.OpenWrite(CsvFullFileName), New Text.UTF8Encoding(False))
                 WriteDataTable(ThisDataTable, MyStream, True, FlatMode, CodeDescMode) 'pay attention here, with file open for write must be : first file open for write, then dataset write, then file close read

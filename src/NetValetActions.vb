@@ -1371,7 +1371,7 @@ TimeChecked:
                 If ThisValet.IsSharedSource Then
                     TempCSVfile = ThisValet.FinalFileName
                 Else
-                    TempCSVfile = System.IO.Path.Combine(pathBASE, "dataset", "FastTrack", ThisValet.DataSourceName + ".csv~")
+                    TempCSVfile = System.IO.Path.Combine(pathBASE, "Dataset", "FastTrack", ThisValet.DataSourceName + ".csv~")
                     ThisValet.FileCreateCSV(ThisValetValues, TempCSVfile)
                     prR.CSVchar = ControlChars.Tab
                 End If
@@ -1405,7 +1405,7 @@ TimeChecked:
                             If oStm.oUsr.UserValetCurrentQuerySQL.TableName = ThisValet.DataSourceName Then
                                 oStm.oUsr.UserValetCurrentQuerySQL.Filters = BoardUtilities.Cloner.Clone(oStm.oUsr.UserValetFilters)
                                 oStm.oUsr.UserValetCurrentQuerySQL.Filters.IsDefault = False
-                                Dim NewQueryFileNamePath As String = System.IO.Path.Combine(pathBASE, "dataset", "FastTrack", ThisValet.DataSourceName + ".qry")
+                                Dim NewQueryFileNamePath As String = System.IO.Path.Combine(pathBASE, "Dataset", "FastTrack", ThisValet.DataSourceName + ".qry")
                                 Z_Users.FileKill(NewQueryFileNamePath)  'NOT ENCRYPTING FOR GT
                                 BoardUtilities.SerializationHelper.SerializeToBinaryFile(oStm.oUsr.UserValetCurrentQuerySQL, NewQueryFileNamePath)
                                 ValetSharedStructures.ValetMethods.ServerSharedFilesFullPathName(ThisValet.DataSourceName + ".qry") = NewQueryFileNamePath ''  This QRY belongs to FT (the original one can be overwritten on client by the REST/flat valet because is an Api call)

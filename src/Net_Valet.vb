@@ -287,7 +287,7 @@ Public NotInheritable Class Net_Valet
             ' and a name seen again is overwritten with its new full path.
             If IsNothing(ValetSharedStructures.ValetMethods.ServerSharedFilesFullPathName) Then _
                 ValetSharedStructures.ValetMethods.ServerSharedFilesFullPathName = New Dictionary(Of String, String)
-            Dim DatasetPathBase As String = IO.Path.Combine(BEng_DB.pathBASE, "dataset", "FastTrack")
+            Dim DatasetPathBase As String = IO.Path.Combine(BEng_DB.pathBASE, "Dataset", "FastTrack")
             Dim SearchFiles As List(Of String) = New List(Of String)
             Dim FileExtensionForMSOffice As New List(Of String)
             FileExtensionForMSOffice.Add(".xls")

@@ -21,22 +21,24 @@ Namespace Global.BoardSharedStructures
 
     <Serializable()>
     Public Class ActionResponse
-        Inherits ServerResponse
+        Inherits SelectResponse
 
         Public Succeeded As Boolean
-        Public ClientFilters As ClientFilters
-        Public ServerFilters As ServerFilters
     End Class
 
+    ' The engine passes and casts every action answer as a selection answer.
     <Serializable()>
     Public Class SelectResponse
-        Inherits ActionResponse
+        Inherits ServerResponse
+
+        Public ClientFilters As ClientFilters
+        Public ServerFilters As ServerFilters
     End Class
 
     ''' <summary>A rendered layout: values, cell details, row and column attributes.</summary>
     <Serializable()>
     Public Class LayoutResponse
-        Inherits SelectResponse
+        Inherits ActionResponse
 
         Public Values As Object(,)
         Public CellsInfo As New List(Of CellInfo)
