@@ -128,7 +128,7 @@ Partial Module SelectModule
                             .ClientFilters.Selections.Add(oStm.oDtb.DbNam, ClientSelection)
 
                             Dim ServerSelection As New List(Of FilterParams)
-                            If IsNothing(.ClientFilters) Then .ServerFilters = New ServerFilters
+                            If IsNothing(.ServerFilters) Then .ServerFilters = New ServerFilters
                             .ServerFilters.Selections.Add(oStm.oDtb.DbNam, ServerSelection)
 
                             .ClientFilters.Selections(oStm.oDtb.DbNam) = AnswerClientSelection

@@ -141,6 +141,16 @@ Namespace Global.BoardSharedStructures
             Me.Description = Description
         End Sub
 
+        ''' <summary>Two answers name the same member when index and code agree (lists of one entity are compared so).</summary>
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Dim other = TryCast(obj, Element)
+            Return other IsNot Nothing AndAlso other.Idx = Idx AndAlso String.Equals(other.Code, Code)
+        End Function
+
+        Public Overrides Function GetHashCode() As Integer
+            Return Idx
+        End Function
+
     End Class
 
     ''' <summary>A member to add to an entity, with the members it aggregates into.</summary>
