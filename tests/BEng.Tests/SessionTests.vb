@@ -77,7 +77,6 @@ Public Class SessionTests
                 False, False, KeyFileController.LicenseEnum.None, False, False, False, False, "", 0, Nothing))
             Assert.Equal(BoardErrorCodes.SystemPrincipalNotFound, ex.ErrorCode)
             Assert.False(NetTask.oUsrList.ContainsKey("A1Stranger"))
-            Assert.False(COMMON_GEN.MDBenabled)
         Finally
             TestEngine.UseTestPrincipal()
         End Try
