@@ -2357,7 +2357,7 @@ Exit00:
                     oStm.oDtb.ENT(EntIdx).BIdxSeek(oStm, ElementIdx)
 
                     If Not oStm.SessionDTB.oEnt(EntIdx).NoMatch Then
-                        Dim EntIdx2 As Integer = EntIdx + 1
+                        Dim EntIdx2 As Short = EntIdx
 
                         BEng_DB.BEngIdxDelete(oStm, EntIdx2, ElementIdx)        ' ... write idx = -1
 

@@ -1,13 +1,108 @@
 Imports BoardSharedStructures
+Imports BoardSharedStructures.DBManagement
+Imports BoardUtilities
 
 Public Class DatabaseTests
 
+    Private Shared Function Years(Optional yFrom As Integer = 2020, Optional yTo As Integer = 2022) As DBManager_TimeProperties
+        Return New DBManager_TimeProperties With {.YearFrom = yFrom, .YearTo = yTo, .ActiveQuarter = True}
+    End Function
+
+    Private Shared Function NewDb(Name As String) As ServerResponse
+        Return Net_Database.DTB_TimeSet(TestEngine.Request(Name), Years(), True)
+    End Function
+
+    Private Shared Function DbFolder(Name As String) As String
+        Return Path.Combine(TestEngine.BoardFolder, "Database", Name & ".hbmp")
+    End Function
+
+    ''' <summary>Adds an entity to the database and gives its idx.</summary>
+    Private Shared Function AddEntity(Db As String, Description As String) As Integer
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = Description, .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        Dim r = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Db), Nothing, ents, -1, False)
+        Return r.DD.Entities.Values.First(Function(e) e.CoreEntity.Description.Trim = Description).Idx
+    End Function
+
+    Private Shared Function SetElements(Db As String, EntIdx As Integer, Action As DBActionEnum, ParamArray Elements As Element()) As ServerResponse
+        Dim lst As New List(Of TypedPair(Of Element, DBActionEnum))
+        For Each e In Elements
+            lst.Add(New TypedPair(Of Element, DBActionEnum)(e, Action))
+        Next
+        Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Db), EntIdx, lst)
+    End Function
+
+    ' J1
     <Fact>
     Public Sub CreateDatabaseWritesItsTimeDictionary()
-        Dim t As New DBManagement.DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022, .ActiveQuarter = True}
-        Dim r = Net_Database.DTB_TimeSet(TestEngine.Request("Sales"), t, True)
-        Dim folder = Path.Combine(TestEngine.BoardFolder, "Database", "Sales.hbmp")
-        Assert.True(File.Exists(Path.Combine(folder, "bm1Hdr.dat")))
+        Dim r = Net_Database.DTB_TimeSet(TestEngine.Request("BSales"), Years(), True)
+        Assert.True(File.Exists(Path.Combine(DbFolder("BSales"), "bm1Hdr.dat")))
+        Dim t = Net_Database.DTB_TimeGet(TestEngine.Request("BSales"))
+        Assert.Equal(2020, t.YearFrom)
+        Assert.Equal(2022, t.YearTo)
+    End Sub
+
+    ' J2
+    <Fact>
+    Public Sub UnloadThenOpenReadsTheDatabaseBack()
+        NewDb("BOpen")
+        Assert.True(Net_Database.DTB_Unload(TestEngine.Request("BOpen"), True))
+        Assert.False(BEng_DB.DTBs.ContainsKey("BOpen"))
+        Dim r = Net_Database.DTB_OpenByName(TestEngine.Request("BOpen"))
+        Assert.NotNull(r)
+        Assert.True(BEng_DB.DTBs.ContainsKey("BOpen"))
+        Dim log = Net_Database.DTB_Log(TestEngine.Request("BOpen"), False)
+        Assert.Contains("BOpen", log("DB List"))
+    End Sub
+
+    ' J3
+    <Fact>
+    Public Sub RenameThenDeleteMovesAndRemovesTheFolder()
+        NewDb("BOld")
+        Net_Database.DTB_RenameDataBase(TestEngine.Request("BOld"), "BNew")
+        Assert.False(Directory.Exists(DbFolder("BOld")))
+        Assert.True(Directory.Exists(DbFolder("BNew")))
+        Dim r = Net_Database.DTB_DeleteDataBase(TestEngine.Request("BNew"))
+        Assert.False(Directory.Exists(DbFolder("BNew")))
+    End Sub
+
+    ' J4
+    <Fact>
+    Public Sub NewEntityIsDefined()
+        NewDb("BEnt")
+        Dim idx = AddEntity("BEnt", "Customer")
+        Assert.True(idx > 10)
+    End Sub
+
+    ' J5
+    <Fact>
+    Public Sub ElementsAreAddedAndFoundByCode()
+        NewDb("BElm")
+        Dim idx = AddEntity("BElm", "Product")
+        Dim r = SetElements("BElm", idx, DBActionEnum.Insert, New Element(0, "P1", "Bike"), New Element(0, "P2", "Car"))
+        Assert.Equal(2, r.DD.GetEntity(idx).ItemNumber)
+        Assert.True(Net_Database.DTB_CodeExists(TestEngine.Request("BElm"), idx, 0, "P2"))
+    End Sub
+
+    <Fact>
+    Public Sub DeletedElementLeavesTheEntity()
+        NewDb("BElmDel")
+        Dim idx = AddEntity("BElmDel", "Store")
+        AddEntity("BElmDel", "Region")
+        SetElements("BElmDel", idx, DBActionEnum.Insert, New Element(0, "S1", "North"), New Element(0, "S2", "South"))
+        Dim r = SetElements("BElmDel", idx, DBActionEnum.Delete, New Element(1, "S1", ""))
+        Assert.Equal(1, r.DD.GetEntity(idx).ItemNumber)
+        Assert.False(Net_Database.DTB_CodeExists(TestEngine.Request("BElmDel"), idx, 0, "S1"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedElementTakesItsNewCode()
+        NewDb("BElmUpd")
+        Dim idx = AddEntity("BElmUpd", "Item")
+        SetElements("BElmUpd", idx, DBActionEnum.Insert, New Element(0, "I1", "One"))
+        SetElements("BElmUpd", idx, DBActionEnum.Update, New Element(1, "I9", "Nine"))
+        Assert.True(Net_Database.DTB_CodeExists(TestEngine.Request("BElmUpd"), idx, 0, "I9"))
+        Assert.False(Net_Database.DTB_CodeExists(TestEngine.Request("BElmUpd"), idx, 0, "I1"))
     End Sub
 
 End Class
