@@ -105,4 +105,67 @@ Public Class DatabaseTests
         Assert.False(Net_Database.DTB_CodeExists(TestEngine.Request("BElmUpd"), idx, 0, "I1"))
     End Sub
 
+    ' J6
+    <Fact>
+    Public Sub RelationIsDefinedAndItsElementsLinked()
+        NewDb("BRel")
+        Dim city = AddEntity("BRel", "City")
+        Dim state = AddEntity("BRel", "State")
+        SetElements("BRel", city, DBActionEnum.Insert, New Element(0, "C1", "Rome"), New Element(0, "C2", "Milan"))
+        SetElements("BRel", state, DBActionEnum.Insert, New Element(0, "IT", "Italy"))
+        Net_Database.DTB_RelationDefine(TestEngine.Request("BRel"), city, New List(Of Integer) From {state})
+        Assert.Contains(Net_Database.DTB_RelationsScan(TestEngine.Request("BRel")), Function(p) p.First = city AndAlso p.Second = state)
+        Dim links As New GenericSerializableHashtable(Of Integer, Integer)
+        links.Add(1, 1) : links.Add(2, 1)
+        Assert.True(Net_Database.DTB_RelationElementsSetIdx(TestEngine.Request("BRel"), city, state, links))
+        Dim got = Net_Database.DTB_RelationElementsGetIdx(TestEngine.Request("BRel"), city, state)
+        Assert.Equal(1, got(1))
+        Assert.Equal(1, got(2))
+    End Sub
+
+    ' J7
+    <Fact>
+    Public Sub CubeIsDefinedThenDeleted()
+        NewDb("BCub")
+        Dim prod = AddEntity("BCub", "Product")
+        Dim c As New Cube With {.Idx = -1, .Extended = "Revenue", .DataType = DataTypeEnum.Amount}
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = New List(Of Dimension) From {New Dimension With {.EntityIdx = prod}, New Dimension With {.EntityIdx = 9}}})
+        Dim r = Net_Database.DTB_CubeDefine(TestEngine.Request("BCub"), c, CType(0, CubeVersionsCreationMode), Nothing, False, False)
+        Dim made = r.DD.Cubes.Single(Function(x) x.Extended.Trim = "Revenue")
+        Assert.StartsWith("V", made.Name)
+        r = Net_Database.DTB_CubeDelete(TestEngine.Request("BCub"), made.Name, r.DD.CubeGroups)
+        Assert.DoesNotContain(r.DD.Cubes, Function(x) x.Extended.Trim = "Revenue")
+    End Sub
+
+    ' J8
+    <Fact>
+    Public Sub RulesAreSavedAndLoadedBack()
+        NewDb("BRul")
+        Dim acc = AddEntity("BRul", "Account")
+        SetElements("BRul", acc, DBActionEnum.Insert, New Element(0, "A1", "Sales"), New Element(0, "A2", "Costs"))
+        Dim rules As New RulesXmlList
+        rules.Records.Add(New RecordRule With {.RuleIdx = 1, .Title = "Margin", .EntityIdx = acc, .RuleElement = {New RuleElementType With {.ElementIdx = 2, .Formula = "A1*0.5"}}})
+        Net_Database.DTB_RulesSave(TestEngine.Request("BRul"), rules)
+        Assert.True(File.Exists(Path.Combine(DbFolder("BRul"), "bm1Rules.dat")))
+        Dim back = Net_Database.DTB_RulesLoad(TestEngine.Request("BRul"))
+        Dim rule = back.Records.Single()
+        Assert.Equal("Margin", rule.Title.Trim)
+        Assert.Equal("A1*0.5", rule.RuleElement.Single(Function(e) e.ElementIdx = 2).Formula.Trim)
+    End Sub
+
+    ' J9
+    <Fact>
+    Public Sub SecurityProfilesAreSavedAndLoadedBack()
+        NewDb("BSec")
+        Dim profiles As New GenericSerializableHashtable(Of String, Security.BoardDbProfile)
+        Dim cubes As New GenericSerializableHashtable(Of String, Security.CubeAccessMode)
+        cubes.Add("V001", Security.CubeAccessMode.Read)
+        profiles.Add("Readers", New Security.BoardDbProfile With {.ProfileName = "Readers", .DbAccessMode = Security.DatabaseAccessMode.GrantRead, .CubesProfiles = cubes})
+        Assert.True(Net_Database.DTB_SecuritySave(TestEngine.Request("BSec"), profiles))
+        Assert.True(File.Exists(Path.Combine(DbFolder("BSec"), "bm1Sct.dat")))
+        Dim back = Net_Database.DTB_SecurityLoad(TestEngine.Request("BSec"))
+        Assert.Equal(Security.DatabaseAccessMode.GrantRead, back("Readers").DbAccessMode)
+        Assert.Equal(Security.CubeAccessMode.Read, back("Readers").CubesProfiles("V001"))
+    End Sub
+
 End Class
