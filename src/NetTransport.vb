@@ -577,17 +577,17 @@ Public Module NetTransport
         Dim tpath As New DirectoryInfo(Path.Combine(t, "Board\Database\" & DbName & ".hbmp"))
 
         If tpath.Exists Then
-            For Each curfile As String In Directory.GetFiles(tpath.FullName, "sp*.bms")
+            For Each curfile As String In Directory.GetFiles(tpath.FullName, "SP*.bms")
                 Dim rfile As New FileInfo(curfile)
                 answer.Add(rfile.Name, New TypedPair(Of Integer, Date)(rfile.Length, rfile.LastWriteTime))
             Next
 
-            For Each Cfile As String In Directory.GetFiles(tpath.FullName, "v*.bm5")
+            For Each Cfile As String In Directory.GetFiles(tpath.FullName, "V*.bm5")
                 Dim rfile As New FileInfo(Cfile)
                 answer.Add(rfile.Name, New TypedPair(Of Integer, Date)(rfile.Length, rfile.LastWriteTime))
             Next
             tpath = New DirectoryInfo(tpath.FullName & "\Vectors\")
-            For Each cfile As String In Directory.GetFiles(tpath.FullName, "e_*.*")
+            For Each cfile As String In Directory.GetFiles(tpath.FullName, "E_*.*")
                 Dim rfile As New FileInfo(cfile)
                 answer.Add(rfile.Name, New TypedPair(Of Integer, Date)(rfile.Length, rfile.LastWriteTime))
             Next

@@ -168,4 +168,49 @@ Public Class DatabaseTests
         Assert.Equal(Security.CubeAccessMode.Read, back("Readers").CubesProfiles("V001"))
     End Sub
 
+    ' J10
+    <Fact>
+    Public Sub DatabaseImageGoesFromOneDatabaseToAnother()
+        NewDb("BTrpSrc")
+        AddEntity("BTrpSrc", "Supplier")
+        NewDb("BTrpDst")
+        Dim img = Net_Database.TRP_DbImageGet(New DatabaseFileRequest With {.Database = "BTrpSrc", .Files = New List(Of String) From {"bm1DD*.dat"}})
+        Assert.True(img.Length > 0)
+        img.DatabaseName = "BTrpDst"
+        img.MoreActions = New List(Of String) From {"ENTCREATESupplier"}
+        Net_Database.TRP_DbImageSet(img)
+        Assert.Equal(File.ReadAllBytes(Path.Combine(DbFolder("BTrpSrc"), "bm1DDe.dat")), File.ReadAllBytes(Path.Combine(DbFolder("BTrpDst"), "bm1DDe.dat")))
+        Assert.Contains("ENTCREATE", Net_Database.TRP_DbImageSetGetResult(TestEngine.Request("BTrpDst")))
+        Dim files = Net_Database.TRP_GetDbListOfFiles(TestEngine.Request("BTrpSrc"))
+        Assert.Contains(files.Keys, Function(k) k.StartsWith("E_", StringComparison.OrdinalIgnoreCase))
+    End Sub
+
+    ' J11
+    <Fact>
+    Public Sub SideConfigurationsAreSavedAndLoadedBack()
+        NewDb("BSide")
+        Net_Database.DTB_SaveDatabaseFederator(TestEngine.Request("BSide"), "<fed>one</fed>")
+        Assert.Equal("<fed>one</fed>", Net_Database.DTB_LoadDatabaseFederator(TestEngine.Request("BSide")))
+        Net_Database.FTK_FastTrackSave(TestEngine.Request("BSide"), New FastTrack.FastTrackConfiguration, "BProto")
+        Assert.Contains("BProto", Net_Database.FTK_FastTrackLoadProtocols(TestEngine.Request("BSide")))
+        Assert.NotNull(Net_Database.FTK_FastTrackLoad(TestEngine.Request("BSide"), "BProto"))
+        Net_Database.BEAM_PredictiveScenarioSave(TestEngine.Request("BSide"), New BeamScenarioModel With {.Name = "Fc", .Horizon = 6}, "Fc")
+        Assert.Equal(6, Net_Database.BEAM_PredictiveScenariosLoad(TestEngine.Request("BSide")).Single().Horizon)
+        Net_Database.NXL_ConfigurationSave(TestEngine.Request("BSide"), New NexelConfiguration, "Nx")
+        Assert.Single(Net_Database.NXL_ConfigurationsLoad(TestEngine.Request("BSide")))
+    End Sub
+
+    ' J12
+    <Fact>
+    Public Sub RandomizerListsEntitiesWithItemsAndCubes()
+        NewDb("BRnd")
+        Dim idx = AddEntity("BRnd", "Client")
+        AddEntity("BRnd", "Empty")
+        SetElements("BRnd", idx, DBActionEnum.Insert, New Element(0, "K1", "Ann"))
+        Dim txt = Net_Database.DTB_RandomizerText(TestEngine.Request("BRnd"), "", "", "")
+        Assert.Single(txt)
+        Assert.EndsWith(";Action=D", txt(0))
+        Assert.Contains("Client", txt(0))
+    End Sub
+
 End Class
