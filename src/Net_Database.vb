@@ -1489,8 +1489,8 @@ Step3:
             HERE.Name = ToCube.Name
             HERE.Extended = ToCube.Extended
             HERE.Idx = ToCube.Idx
-            oStm.dummyStr = String.Empty
             DTB_CubeDefine(Request, HERE, 0, DbGroups, BeamCalling, BeamAutoComplete)
+            oStm.dummyStr = HERE.Name
 
             If oStm.dummyStr <> "" Then
                 For XreDDv = 1 To oStm.oDtb.DDvNr

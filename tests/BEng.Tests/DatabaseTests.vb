@@ -123,14 +123,18 @@ Public Class DatabaseTests
         Assert.Equal(1, got(2))
     End Sub
 
+    Private Shared Function DefineCube(Db As String, Description As String, ParamArray Dims As Integer()) As ServerResponse
+        Dim c As New Cube With {.Idx = -1, .Extended = Description, .DataType = DataTypeEnum.Amount}
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = Dims.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
+        Return Net_Database.DTB_CubeDefine(TestEngine.Request(Db), c, CType(0, CubeVersionsCreationMode), New List(Of DB_Group), False, False)
+    End Function
+
     ' J7
     <Fact>
     Public Sub CubeIsDefinedThenDeleted()
         NewDb("BCub")
         Dim prod = AddEntity("BCub", "Product")
-        Dim c As New Cube With {.Idx = -1, .Extended = "Revenue", .DataType = DataTypeEnum.Amount}
-        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = New List(Of Dimension) From {New Dimension With {.EntityIdx = prod}, New Dimension With {.EntityIdx = 9}}})
-        Dim r = Net_Database.DTB_CubeDefine(TestEngine.Request("BCub"), c, CType(0, CubeVersionsCreationMode), Nothing, False, False)
+        Dim r = DefineCube("BCub", "Revenue", prod, 9)
         Dim made = r.DD.Cubes.Single(Function(x) x.Extended.Trim = "Revenue")
         Assert.StartsWith("V", made.Name)
         r = Net_Database.DTB_CubeDelete(TestEngine.Request("BCub"), made.Name, r.DD.CubeGroups)
@@ -211,6 +215,18 @@ Public Class DatabaseTests
         Assert.Single(txt)
         Assert.EndsWith(";Action=D", txt(0))
         Assert.Contains("Client", txt(0))
+    End Sub
+
+    <Fact>
+    Public Sub CubeCopyCarriesTheDataFileOfTheSourceCube()
+        NewDb("BCubCopy")
+        Dim prod = AddEntity("BCubCopy", "Product")
+        Dim r = DefineCube("BCubCopy", "Units", prod)
+        Dim src = r.DD.Cubes.Single()
+        File.WriteAllBytes(Path.Combine(DbFolder("BCubCopy"), "V0010001.bm5"), {1, 2, 3})
+        r = Net_Database.DTB_CubeCopy(TestEngine.Request("BCubCopy"), src, New Cube With {.Idx = -1, .Extended = "Units copy"}, r.DD.CubeGroups, False, False)
+        Dim copy = r.DD.Cubes.Single(Function(x) x.Extended.Trim = "Units copy")
+        Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(Path.Combine(DbFolder("BCubCopy"), copy.Name & "0001.bm5")))
     End Sub
 
 End Class
