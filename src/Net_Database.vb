@@ -2484,6 +2484,7 @@ Exit004:
             NetDatabase.DTBUnload(Request.DbName, True)
 
             Directory.Delete(BEng_DB.pathBASE & "\Database\" & Request.DbName & ".hbmp", True)
+            BEng_DB.MkFolderListDone.Clear()
             BEng_DB.DtbList = Z_Users.DtbListGet()
 
             Return New DataBaseMaintenanceResponse With {.AvailableDatabases = BEng_DB.DtbList}
@@ -2513,6 +2514,7 @@ Exit004:
             NetDatabase.DTBUnload(Request.DbName, True)
 
             Directory.Move(BEng_DB.pathBASE & "\Database\" & Request.DbName & ".hbmp", CombineInFolder(BEng_DB.pathBASE & "\Database\", NewName & ".hbmp"))
+            BEng_DB.MkFolderListDone.Clear()
             BEng_DB.DtbList = Z_Users.DtbListGet()
 
             Return New DataBaseMaintenanceResponse With {.AvailableDatabases = BEng_DB.DtbList}

@@ -62,6 +62,8 @@ Public Class DatabaseTests
         Net_Database.DTB_RenameDataBase(TestEngine.Request("BOld"), "BNew")
         Assert.False(Directory.Exists(DbFolder("BOld")))
         Assert.True(Directory.Exists(DbFolder("BNew")))
+        NewDb("BOld")
+        Assert.True(Directory.Exists(Path.Combine(DbFolder("BOld"), "Vectors")))
         Dim r = Net_Database.DTB_DeleteDataBase(TestEngine.Request("BNew"))
         Assert.False(Directory.Exists(DbFolder("BNew")))
     End Sub
@@ -227,6 +229,137 @@ Public Class DatabaseTests
         r = Net_Database.DTB_CubeCopy(TestEngine.Request("BCubCopy"), src, New Cube With {.Idx = -1, .Extended = "Units copy"}, r.DD.CubeGroups, False, False)
         Dim copy = r.DD.Cubes.Single(Function(x) x.Extended.Trim = "Units copy")
         Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(Path.Combine(DbFolder("BCubCopy"), copy.Name & "0001.bm5")))
+    End Sub
+
+    ' Rules and error paths
+
+    <Fact>
+    Public Sub TimeSetOnAnOpenDatabaseExtendsItsYearsForwardOnly()
+        NewDb("BTimeMod")
+        Net_Database.DTB_TimeSet(TestEngine.Request("BTimeMod"), Years(2019, 2024), False)
+        Assert.Equal(2022, Net_Database.DTB_TimeGet(TestEngine.Request("BTimeMod")).YearTo)
+        Net_Database.DTB_TimeSet(TestEngine.Request("BTimeMod"), Years(2020, 2024), False)
+        Dim t = Net_Database.DTB_TimeGet(TestEngine.Request("BTimeMod"))
+        Assert.Equal(2020, t.YearFrom)
+        Assert.Equal(2024, t.YearTo)
+    End Sub
+
+    <Fact>
+    Public Sub DeletedDatabaseCanBeMadeAgainUnderItsName()
+        NewDb("BAgain")
+        Net_Database.DTB_DeleteDataBase(TestEngine.Request("BAgain"))
+        NewDb("BAgain")
+        Assert.True(File.Exists(Path.Combine(DbFolder("BAgain"), "bm1Hdr.dat")))
+        Assert.True(Directory.Exists(Path.Combine(DbFolder("BAgain"), "Vectors")))
+    End Sub
+
+    <Fact>
+    Public Sub RenameOutsideTheDatabaseFolderIsRefused()
+        NewDb("BEscape")
+        Assert.Throws(Of ArgumentException)(Sub() Net_Database.DTB_RenameDataBase(TestEngine.Request("BEscape"), "..\..\BOut"))
+        Assert.False(Directory.Exists(Path.Combine(TestEngine.BaseFolder, "BOut.hbmp")))
+    End Sub
+
+    <Fact>
+    Public Sub UnloadOfADatabaseNotLoadedAnswersFalse()
+        NewDb("BUnl")
+        Assert.False(Net_Database.DTB_Unload(TestEngine.Request("BNeverMade"), True))
+    End Sub
+
+    <Fact>
+    Public Sub LogPasswordChangeNeedsTheOldPassword()
+        Assert.Throws(Of BoardSecurityException)(Sub() Net_Database.DTB_SetLogPassord(TestEngine.Request(), "new", "not the old one " & Guid.NewGuid.ToString))
+    End Sub
+
+    <Fact>
+    Public Sub EntityWithIdxZeroIsRefusedAndRemovedEntityLeaves()
+        NewDb("BEntRm")
+        Dim idx = AddEntity("BEntRm", "Channel")
+        Dim bad As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        bad.Add(New CoreEntity With {.Idx = 0, .Description = "Bad"}, DBActionEnum.Add)
+        Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request("BEntRm"), Nothing, bad, -1, False)
+        Dim rm As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        rm.Add(New CoreEntity With {.Idx = idx, .Description = "Channel"}, DBActionEnum.Remove)
+        Dim r = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request("BEntRm"), Nothing, rm, -1, False)
+        Assert.DoesNotContain(r.DD.Entities.Values, Function(e) e.CoreEntity.Description.Trim = "Bad" OrElse e.Idx = idx)
+    End Sub
+
+    <Fact>
+    Public Sub InsertingAnExistingCodeAddsNoElementAndEmptyCodesAreSkipped()
+        NewDb("BElmDup")
+        Dim idx = AddEntity("BElmDup", "Brand")
+        SetElements("BElmDup", idx, DBActionEnum.Insert, New Element(0, "B1", "Acme"))
+        Dim r = SetElements("BElmDup", idx, DBActionEnum.Insert, New Element(0, "B1", "Acme again"), New Element(0, "  ", "blank"))
+        Assert.Equal(1, r.DD.GetEntity(idx).ItemNumber)
+    End Sub
+
+    <Fact>
+    Public Sub RelationDefinedWithoutMoreEntitiesDropsTheOldOnes()
+        NewDb("BRelRm")
+        Dim city = AddEntity("BRelRm", "City")
+        Dim state = AddEntity("BRelRm", "State")
+        Net_Database.DTB_RelationDefine(TestEngine.Request("BRelRm"), city, New List(Of Integer) From {state})
+        Net_Database.DTB_RelationDefine(TestEngine.Request("BRelRm"), city, Nothing)
+        Assert.DoesNotContain(Net_Database.DTB_RelationsScan(TestEngine.Request("BRelRm")), Function(p) p.First = city AndAlso p.Second = state)
+    End Sub
+
+    <Fact>
+    Public Sub NormalizationPathsAreSavedAndLoadedBack()
+        NewDb("BNorm")
+        Dim a = AddEntity("BNorm", "Shop")
+        Dim b = AddEntity("BNorm", "Town")
+        Dim c = AddEntity("BNorm", "Nation")
+        Net_Database.DTB_RelationDefine(TestEngine.Request("BNorm"), a, New List(Of Integer) From {b, c})
+        Net_Database.DTB_RelationDefine(TestEngine.Request("BNorm"), b, New List(Of Integer) From {c})
+        Assert.True(Net_Database.DTB_NormalizeSave(TestEngine.Request("BNorm"), New List(Of NormalizationPath) From {New NormalizationPath(a, c, b, True)}))
+        Dim back = Net_Database.DTB_NormalizeLoad(TestEngine.Request("BNorm")).Single()
+        Assert.Equal(a, back.LessEntityIdx)
+        Assert.Equal(c, back.MoreEntityIdx)
+        Assert.Equal(b, back.ImplicitIdx)
+        Assert.True(back.CanExec)
+    End Sub
+
+    <Fact>
+    Public Sub EmptySecurityTableRemovesTheSecurityFile()
+        NewDb("BSecClr")
+        Dim profiles As New GenericSerializableHashtable(Of String, Security.BoardDbProfile)
+        profiles.Add("All", New Security.BoardDbProfile With {.ProfileName = "All", .DbAccessMode = Security.DatabaseAccessMode.GrantWrite})
+        Net_Database.DTB_SecuritySave(TestEngine.Request("BSecClr"), profiles)
+        Net_Database.DTB_SecuritySave(TestEngine.Request("BSecClr"), New GenericSerializableHashtable(Of String, Security.BoardDbProfile))
+        Assert.False(File.Exists(Path.Combine(DbFolder("BSecClr"), "bm1Sct.dat")))
+        Assert.Empty(Net_Database.DTB_SecurityLoad(TestEngine.Request("BSecClr")))
+    End Sub
+
+    <Fact>
+    Public Sub SideConfigurationNamesOutsideTheirFolderAreRefused()
+        NewDb("BSideEsc")
+        Assert.Throws(Of ArgumentException)(Sub() Net_Database.BEAM_PredictiveScenarioSave(TestEngine.Request("BSideEsc"), New BeamScenarioModel, "..\..\..\x"))
+        Net_Database.FTK_FastTrackSave(TestEngine.Request("BSideEsc"), New FastTrack.FastTrackConfiguration, "..\..\BOut")
+        Assert.False(File.Exists(Path.Combine(TestEngine.BoardFolder, "BOut.ftk")))
+        Assert.False(Net_Database.NXL_ConfigurationRemove(TestEngine.Request("BSideEsc"), "..\..\..\x"))
+    End Sub
+
+    <Fact>
+    Public Sub BeamScenarioIsRenamedThenRemoved()
+        NewDb("BBeam")
+        Net_Database.BEAM_PredictiveScenarioSave(TestEngine.Request("BBeam"), New BeamScenarioModel With {.Name = "A"}, "A")
+        Assert.True(Net_Database.BEAM_PredictiveScenarioRename(TestEngine.Request("BBeam"), "A", "B"))
+        Dim folder = Path.Combine(DbFolder("BBeam"), "Beam", "Predictive")
+        Assert.True(File.Exists(Path.Combine(folder, "B.beam")))
+        Assert.True(Net_Database.BEAM_PredictiveScenarioRemove(TestEngine.Request("BBeam"), "B"))
+        Assert.Empty(Directory.GetFiles(folder))
+    End Sub
+
+    <Fact>
+    Public Sub TransportDeleteCommandOutsideTheDatabaseIsLoggedAsFailed()
+        NewDb("BTrpDlt")
+        Dim outside = Path.Combine(TestEngine.BoardFolder, "BKeep.txt")
+        File.WriteAllText(outside, "x")
+        Dim img = Net_Database.TRP_DbImageGet(New DatabaseFileRequest With {.Database = "BTrpDlt", .Files = New List(Of String) From {"bm1Hdr.dat"}})
+        img.MoreActions = New List(Of String) From {"FILE__DLT..\..\BKeep.txt"}
+        Net_Database.TRP_DbImageSet(img)
+        Assert.True(File.Exists(outside))
+        Assert.Contains("FILE__DLT", Net_Database.TRP_DbImageSetGetResult(TestEngine.Request("BTrpDlt")))
     End Sub
 
 End Class
