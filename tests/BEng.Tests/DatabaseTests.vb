@@ -362,4 +362,43 @@ Public Class DatabaseTests
         Assert.Contains("FILE__DLT", Net_Database.TRP_DbImageSetGetResult(TestEngine.Request("BTrpDlt")))
     End Sub
 
+    <Fact>
+    Public Sub UserBelowTheLicenceLevelIsRefusedAndMakesNoDatabase()
+        Dim cookie = TestEngine.Request().MachineCookie
+        NetTask.oUsrList("bviewer") = New COMMON_TYPES_NET.oUsrType With {.UserName = "bviewer", .MachineCookie = "bviewer" & cookie, .IsActive = True, .FirstLogin = Now, .LastActivityTime = Now,
+            .SecProfile = New Security.BoardSecurityProfile With {.License = Security.LicenseType.User}}
+        Try
+            Threading.Thread.CurrentPrincipal = New System.Security.Principal.GenericPrincipal(New BoardIdentity("bviewer"), New String() {})
+            Dim req As New ClientRequestWithFilters With {.DbName = "BDenied", .MachineCookie = "bviewer" & cookie, .TaskID = Guid.NewGuid}
+            Assert.Throws(Of BoardSecurityException)(Sub() Net_Database.DTB_TimeSet(req, Years(), True))
+            Assert.False(Directory.Exists(DbFolder("BDenied")))
+        Finally
+            TestEngine.UseTestPrincipal()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LogModeIsSetAndReadBack()
+        Dim before = TYPES_DB.DB10params.HBMPlogEvents
+        Try
+            Assert.True(Net_Database.DTB_LogModeSet(TestEngine.Request(), New List(Of TypedPair(Of String, Boolean)) From {New TypedPair(Of String, Boolean)("Database Log Events", Not before)}))
+            Assert.Equal(Not before, Net_Database.DTB_LogModeGet(TestEngine.Request()).Single(Function(p) p.First = "Database Log Events").Second)
+        Finally
+            TYPES_DB.DB10params.HBMPlogEvents = before : TYPES_DB.DB10params.Save()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RowFormatIsSavedLoadedAndDeleted()
+        NewDb("BFmt")
+        Dim idx = AddEntity("BFmt", "Line")
+        Dim fmt As New GenericSerializableHashtable(Of Integer, RowFormat)
+        fmt.Add(1, New RowFormat)
+        Net_Database.DTB_EntityRowsFormatSave(TestEngine.Request("BFmt"), idx, "Bold", fmt, True)
+        Assert.True(File.Exists(Path.Combine(DbFolder("BFmt"), "Tools", "EntitiesFormat.dat")))
+        Assert.Single(Net_Database.DTB_EntityRowsFormatLoad(TestEngine.Request("BFmt"), idx, "Bold"))
+        Net_Database.DTB_EntityRowsFormatDelete(TestEngine.Request("BFmt"), idx, "Bold")
+        Assert.Null(Net_Database.DTB_EntityRowsFormatLoad(TestEngine.Request("BFmt"), idx, "Bold"))
+    End Sub
+
 End Class
