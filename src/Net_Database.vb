@@ -1489,8 +1489,8 @@ Step3:
             HERE.Name = ToCube.Name
             HERE.Extended = ToCube.Extended
             HERE.Idx = ToCube.Idx
-            oStm.dummyStr = String.Empty
             DTB_CubeDefine(Request, HERE, 0, DbGroups, BeamCalling, BeamAutoComplete)
+            oStm.dummyStr = HERE.Name
 
             If oStm.dummyStr <> "" Then
                 For XreDDv = 1 To oStm.oDtb.DDvNr
@@ -2357,7 +2357,7 @@ Exit00:
                     oStm.oDtb.ENT(EntIdx).BIdxSeek(oStm, ElementIdx)
 
                     If Not oStm.SessionDTB.oEnt(EntIdx).NoMatch Then
-                        Dim EntIdx2 As Integer = EntIdx + 1
+                        Dim EntIdx2 As Short = EntIdx
 
                         BEng_DB.BEngIdxDelete(oStm, EntIdx2, ElementIdx)        ' ... write idx = -1
 
@@ -2484,6 +2484,7 @@ Exit004:
             NetDatabase.DTBUnload(Request.DbName, True)
 
             Directory.Delete(BEng_DB.pathBASE & "\Database\" & Request.DbName & ".hbmp", True)
+            BEng_DB.MkFolderListDone.Clear()
             BEng_DB.DtbList = Z_Users.DtbListGet()
 
             Return New DataBaseMaintenanceResponse With {.AvailableDatabases = BEng_DB.DtbList}
@@ -2513,6 +2514,7 @@ Exit004:
             NetDatabase.DTBUnload(Request.DbName, True)
 
             Directory.Move(BEng_DB.pathBASE & "\Database\" & Request.DbName & ".hbmp", CombineInFolder(BEng_DB.pathBASE & "\Database\", NewName & ".hbmp"))
+            BEng_DB.MkFolderListDone.Clear()
             BEng_DB.DtbList = Z_Users.DtbListGet()
 
             Return New DataBaseMaintenanceResponse With {.AvailableDatabases = BEng_DB.DtbList}
