@@ -76,7 +76,7 @@ Friend Module TestEngine
     ''' <summary>A request of the signed-in test user on the database DbName.</summary>
     Public Function Request(Optional DbName As String = Nothing) As ClientRequestWithFilters
         Start()
-        Return New ClientRequestWithFilters With {.DbName = DbName, .MachineCookie = cookie, .TaskID = Guid.NewGuid, .ClientFilters = Nothing}
+        Return New ClientRequestWithFilters With {.DbName = DbName, .MachineCookie = cookie, .ServerCacheID = "TestScreen", .TaskID = Guid.NewGuid, .ClientFilters = Nothing}
     End Function
 
 End Module
