@@ -70,11 +70,11 @@ Namespace Global.BoardUtilities
         YearToPreviousPeriod = 4
     End Enum
 
-    ''' <summary>Where a layout entity stands.</summary>
+    ''' <summary>Where a layout entity stands, by the engine's group codes (1 down, 2 across, 3 page); a page entity is a LayoutEntityByPage.</summary>
     Public Enum EntityGroup
-        Row = 0
-        Column = 1
-        Page = 2
+        Row = 1
+        Column = 2
+        Page = 3
         ByPage = 3
     End Enum
 
