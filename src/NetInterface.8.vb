@@ -344,7 +344,7 @@ ERR_RTN:
     Sub CheckFilePath(fileName As String)
         Try
             Dim fi As New System.IO.FileInfo(BEng_DB.pathBASE + "\Dataset\" + fileName)
-            If fi.DirectoryName <> BEng_DB.pathBASE + "\Dataset" Then
+            If fi.DirectoryName <> New System.IO.DirectoryInfo(BEng_DB.pathBASE + "\Dataset").FullName Then
                 Throw New BoardServerException("The path is not valid, files can be uploaded only in the Dataset directory")
             End If
         Catch ex As Exception

@@ -2302,7 +2302,7 @@ NON_DOWNLOADING_SLAVE:
 	Private Shared Function GetDatasetFilePath(ByVal fileName As String) As String
 		Dim basePath As String = IO.Path.GetFullPath(pathBASE & "\Dataset").TrimEnd("\"c)
 		Dim fullPath As String = IO.Path.GetFullPath(IO.Path.Combine(basePath, fileName))
-		If Not fullPath.StartsWith(basePath & "\", StringComparison.OrdinalIgnoreCase) Then
+		If Not fullPath.StartsWith(basePath & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
 			Throw New BoardServerException("Invalid file")
 		End If
 		Return fullPath

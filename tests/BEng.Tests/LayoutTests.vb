@@ -24,6 +24,10 @@ Public Class LayoutTests
         Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), cust, els).DD
     End Function
 
+    Private Shared Sub EmptyDb(Name As String)
+        Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2020}, True)
+    End Sub
+
     Private Shared Function SalesLayout(Db As String, Optional Algorithm As String = Nothing) As CoreLayout
         Dim lay As New CoreLayout With {.Title = "Sales by customer", .DatabaseName = Db}
         Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
@@ -65,6 +69,98 @@ Public Class LayoutTests
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
         Dim g = Grid(r)
         Assert.Contains("1;C1 Cust C1;3" & vbLf & "2;C2 Cust C2;3" & vbLf & "3;C3 Cust C3;3", g)
+    End Sub
+
+    ' Job 3: a block on a cube the database lacks finds no view; the layout answers with code 3001.
+    <Fact>
+    Public Sub LayoutOnAMissingCubeAnswers3001()
+        MakeDb("A2NoCube")
+        Dim lay = SalesLayout("A2NoCube")
+        CType(lay.Blocks.Values(0), InfocubeBlock).CubeName = "V009"
+        Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube", lay).ErrorCode)
+    End Sub
+
+    ' Job 13: a query page turns DATABASE/BYROW/SHOW rows into the same grid.
+    <Fact>
+    Public Sub QueryPageGivesARowPerCustomer()
+        MakeDb("A2Query")
+        Dim r = Net_WebServerPages.NET_GetLayoutResponse(TestEngine.Request("A2Query"), "DATABASE ""A2Query""|BYROW ""Customer""|SHOW ""Sales""", False)
+        Assert.Contains("C2", Grid(r))
+    End Sub
+
+    ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.
+    <Fact>
+    Public Sub AttachmentIsWrittenReadAndRemoved()
+        MakeDb("A2Blob")
+        Dim t As New BLOBType With {.DDv = 10001, .pagf = 7, .f = 2}
+        Dim w As New BLOBFileWriteInfo With {.Request = TestEngine.Request("A2Blob"), .BLOBtoSave = t,
+            .Cell = New SpreadCellChangedClass With {.NewValue = 1}, .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("note"))}
+        Net_Interface.NET_SetBLOBtoDatabase(w)
+        Dim q As New BLOBFileRequest With {.DbName = "A2Blob", .BlobFileAttributes = t}
+        Using rd As New StreamReader(Net_Interface.NET_GetBLOBfromDatabase(q).Stream)
+            Assert.Equal("note", rd.ReadToEnd())
+        End Using
+        w.Cell.NewValue = 0
+        Net_Interface.NET_SetBLOBtoDatabase(w)
+        Assert.Equal(BoardErrorCodes.DtbFileMAKER_ERR, Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_GetBLOBfromDatabase(q)).ErrorCode)
+    End Sub
+
+    ' Job 9: a presentation saved with its model and a scenario is listed, read back and deleted.
+    <Fact>
+    Public Sub PresentationIsSavedListedAndDeleted()
+        Dim id = Guid.NewGuid
+        EmptyDb("A2Deck")
+        Net_Interface.NET_SavePresentationInfo(TestEngine.Request("A2Deck"), New PresentationInfo With {.Id = id, .Name = "A2Deck", .Owner = TestEngine.TestUser})
+        Net_Interface.NET_SavePresentationModel(TestEngine.Request("A2Deck"), id, New PresentationModel With {.Content = {1, 2, 3}})
+        Dim sc = Guid.NewGuid
+        Net_Interface.NET_SaveScenario(New ScenarioFileInfo With {.PresentationId = id, .ScenarioId = sc, .Stream = New MemoryStream({9})})
+        Assert.Contains(Net_Interface.NET_GetAvailablePresentations(TestEngine.Request("A2Deck"), Nothing), Function(p) p.Id = id)
+        Assert.Equal({CByte(1), CByte(2), CByte(3)}, Net_Interface.NET_GetPresentationModel(TestEngine.Request("A2Deck"), id).Content)
+        Assert.Equal(9, Net_Interface.NET_GetScenario(New ScenarioRequest With {.PresentationId = id, .ScenarioId = sc}).Stream.ReadByte())
+        Net_Interface.NET_DeletePresentation(TestEngine.Request("A2Deck"), id)
+        Assert.DoesNotContain(Net_Interface.NET_GetAvailablePresentations(TestEngine.Request("A2Deck"), Nothing), Function(p) p.Id = id)
+    End Sub
+
+    ' Job 10: a file uploaded to the dataset folder is listed and deleted; names that leave the folder are refused.
+    <Fact>
+    Public Sub DatasetFileIsUploadedListedAndDeleted()
+        EmptyDb("A2Files")
+        Net_Interface.CLOUD_UploadFile(New CloudFileInfo With {.Request = TestEngine.Request("A2Files"), .FileName = "A2data.csv", .Stream = New MemoryStream({65, 66})})
+        Assert.Contains("A2data.csv", Net_Interface.CLOUD_ListFiles(TestEngine.Request("A2Files")))
+        Net_Interface.CLOUD_DeleteFile(TestEngine.Request("A2Files"), "A2data.csv")
+        Assert.DoesNotContain("A2data.csv", Net_Interface.CLOUD_ListFiles(TestEngine.Request("A2Files")))
+    End Sub
+
+    <Fact>
+    Public Sub DatasetRefusesNamesOutsideItsFolder()
+        Assert.Throws(Of BoardServerException)(Sub() Net_Interface.CLOUD_DeleteFile(TestEngine.Request(), "..\A2x.txt"))
+        Assert.Throws(Of BoardServerException)(Sub() Net_Interface.CLOUD_UploadFile(New CloudFileInfo With {.Request = TestEngine.Request(), .FileName = "sub\A2x.txt", .Stream = New MemoryStream({65})}))
+    End Sub
+
+    ' Job 10: customisations are written into the dataset folder.
+    <Fact>
+    Public Sub CustomizationIsSaved()
+        Assert.True(Net_Interface.NET_SaveColorCustomization(TestEngine.Request(), "A2#112233"))
+        Assert.True(Net_Interface.NET_SaveToolboxCustomization(TestEngine.Request(), "A2tools"))
+        Dim texts = Directory.GetFiles(Path.Combine(TestEngine.BoardFolder, "Dataset")).Select(Function(f) File.ReadAllText(f)).ToList()
+        Assert.Contains("A2#112233", texts)
+        Assert.Contains("A2tools", texts)
+    End Sub
+
+    ' Job 15: the crawler lists the loaded databases; a search without a scan is refused.
+    <Fact>
+    Public Sub CrawlerListsDatabasesAndNeedsAScan()
+        MakeDb("A2Crawl")
+        Assert.Contains("A2Crawl", Net_Crawler.CRW_GetDbList(TestEngine.Request()))
+        Assert.Null(Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "ab"))
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "Cust"))
+    End Sub
+
+    ' Job 7: drill-through needs a data reader protocol; the database has none.
+    <Fact>
+    Public Sub DrillThroughWithoutAProtocolFails()
+        MakeDb("A2Drill")
+        Assert.ThrowsAny(Of Exception)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
     End Sub
 
 End Class
