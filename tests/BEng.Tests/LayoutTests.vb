@@ -41,11 +41,13 @@ Public Class LayoutTests
         Return lay
     End Function
 
-    Private Shared Function Render(Db As String, lay As CoreLayout, Optional id As Guid = Nothing) As LayoutResponse
+    Private Shared Function Render(Db As String, lay As CoreLayout, Optional id As Guid = Nothing, Optional CacheID As String = Nothing) As LayoutResponse
         If id = Guid.Empty Then id = Guid.NewGuid
         Dim args As New GenericSerializableHashtable(Of Guid, ExecuteLayoutArgument)
         args.Add(id, New ExecuteLayoutArgument With {.DBName = Db, .Layout = lay})
-        Return Net_Interface.NET_LayoutToScreen(TestEngine.Request(Db), args, id)(id)
+        Dim rq = TestEngine.Request(Db)
+        rq.ServerCacheID = CacheID
+        Return Net_Interface.NET_LayoutToScreen(rq, args, id)(id)
     End Function
 
     ''' <summary>The grid as text, a line per row, cells split by ";".</summary>
@@ -153,7 +155,7 @@ Public Class LayoutTests
         MakeDb("A2Crawl")
         Assert.Contains("A2Crawl", Net_Crawler.CRW_GetDbList(TestEngine.Request()))
         Assert.Null(Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "ab"))
-        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "Cust"))
+        Assert.Equal(BoardErrorCodes.CrawlerObjectDisabled, Assert.Throws(Of BoardServerException)(Function() Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "Cust")).ErrorCode)
     End Sub
 
     ' Job 7: drill-through needs a data reader protocol; the database has none.
@@ -161,6 +163,23 @@ Public Class LayoutTests
     Public Sub DrillThroughWithoutAProtocolFails()
         MakeDb("A2Drill")
         Assert.ThrowsAny(Of Exception)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
+    End Sub
+
+    ' Job 4: data entry on a layout cached under the request's cache ID. The cube block computes
+    ' nothing behind the closed MDB gate, so the entry runs and the grid comes back as it was.
+    <Fact>
+    Public Sub DataEntryOnACachedLayoutAnswersTheGrid()
+        MakeDb("A2Entry")
+        Dim lay = SalesLayout("A2Entry", "1+2")
+        lay.Blocks.Values.First(Function(b) TypeOf b Is InfocubeBlock).AllowChanges = True
+        Dim id = Guid.NewGuid
+        Dim r0 = Render("A2Entry", lay, id, "A2cache")
+        Dim cell As New SpreadCellChangedClass With {.Row = 2, .Col = 1, .NewValue = 5.0, .OldValue = 0.0}
+        Dim rq = TestEngine.Request("A2Entry")
+        rq.ServerCacheID = "A2cache"
+        Dim r = Net_Interface.NET_DataEntry(rq, lay, id, {cell}, False, False, False)
+        Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
+        Assert.Equal(Grid(r0), Grid(r))
     End Sub
 
 End Class
