@@ -1,0 +1,185 @@
+Imports BoardSharedStructures
+Imports BoardSharedStructures.DBManagement
+Imports BoardUtilities
+
+Public Class LayoutTests
+
+    ''' <summary>Creates database Name (2020-2022) with an entity Customer of three members and a cube Sales by Month and Customer.</summary>
+    Private Shared Function MakeDb(Name As String) As DataDictionary
+        Dim dd = Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True).DD
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        dd = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False).DD
+        Dim cust = dd.Entities.Values.First(Function(e) e.CoreEntity.Description = "Customer").Idx
+        Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = cust})
+        cube.Version.Add(v)
+        dd = Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False).DD
+        Dim els As New List(Of TypedPair(Of Element, DBActionEnum))
+        For Each c In {"C1", "C2", "C3"}
+            els.Add(New TypedPair(Of Element, DBActionEnum)(New Element(0, c, "Cust " & c), DBActionEnum.Insert))
+        Next
+        Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), cust, els).DD
+    End Function
+
+    Private Shared Sub EmptyDb(Name As String)
+        Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2020}, True)
+    End Sub
+
+    Private Shared Function SalesLayout(Db As String, Optional Algorithm As String = Nothing) As CoreLayout
+        Dim lay As New CoreLayout With {.Title = "Sales by customer", .DatabaseName = Db}
+        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
+        lay.Blocks.Add(b.ID, b)
+        If Algorithm IsNot Nothing Then
+            Dim a As New AlgorithmBlock With {.BlockType = 2, .Position = 1, .Algorithm = Algorithm}
+            lay.Blocks.Add(a.ID, a)
+        End If
+        lay.Entities.Add(New LayoutEntity With {.EntityIdx = 11, .Group = EntityGroup.Row})
+        lay.ByRowIdx.Add(11)
+        Return lay
+    End Function
+
+    Private Shared Function Render(Db As String, lay As CoreLayout, Optional id As Guid = Nothing, Optional CacheID As String = Nothing) As LayoutResponse
+        If id = Guid.Empty Then id = Guid.NewGuid
+        Dim args As New GenericSerializableHashtable(Of Guid, ExecuteLayoutArgument)
+        args.Add(id, New ExecuteLayoutArgument With {.DBName = Db, .Layout = lay})
+        Dim rq = TestEngine.Request(Db)
+        rq.ServerCacheID = CacheID
+        Return Net_Interface.NET_LayoutToScreen(rq, args, id)(id)
+    End Function
+
+    ''' <summary>The grid as text, a line per row, cells split by ";".</summary>
+    Private Shared Function Grid(r As LayoutResponse) As String
+        Dim s = ""
+        For i = 0 To r.Values.GetLength(0) - 1
+            For j = 0 To r.Values.GetLength(1) - 1
+                s &= CStr(r.Values(i, j)) & If(j < r.Values.GetLength(1) - 1, ";", "")
+            Next
+            s &= vbLf
+        Next
+        Return s
+    End Function
+
+    ' Job 3: a layout by customer with a cube block and an algorithm block. With the stand-in key
+    ' MDBenabled is False, so the cube block computes nothing; rows and the algorithm still come.
+    <Fact>
+    Public Sub LayoutToScreenGivesARowPerCustomer()
+        MakeDb("A2Render")
+        Dim r = Render("A2Render", SalesLayout("A2Render", "1+2"))
+        Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
+        Dim g = Grid(r)
+        Assert.Contains("1;C1 Cust C1;3" & vbLf & "2;C2 Cust C2;3" & vbLf & "3;C3 Cust C3;3", g)
+    End Sub
+
+    ' Job 3: a block on a cube the database lacks finds no view; the layout answers with code 3001.
+    <Fact>
+    Public Sub LayoutOnAMissingCubeAnswers3001()
+        MakeDb("A2NoCube")
+        Dim lay = SalesLayout("A2NoCube")
+        CType(lay.Blocks.Values(0), InfocubeBlock).CubeName = "V009"
+        Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube", lay).ErrorCode)
+    End Sub
+
+    ' Job 13: a query page turns DATABASE/BYROW/SHOW rows into the same grid.
+    <Fact>
+    Public Sub QueryPageGivesARowPerCustomer()
+        MakeDb("A2Query")
+        Dim r = Net_WebServerPages.NET_GetLayoutResponse(TestEngine.Request("A2Query"), "DATABASE ""A2Query""|BYROW ""Customer""|SHOW ""Sales""", False)
+        Assert.Contains("C2", Grid(r))
+    End Sub
+
+    ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.
+    <Fact>
+    Public Sub AttachmentIsWrittenReadAndRemoved()
+        MakeDb("A2Blob")
+        Dim t As New BLOBType With {.DDv = 10001, .pagf = 7, .f = 2}
+        Dim w As New BLOBFileWriteInfo With {.Request = TestEngine.Request("A2Blob"), .BLOBtoSave = t,
+            .Cell = New SpreadCellChangedClass With {.NewValue = 1}, .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("note"))}
+        Net_Interface.NET_SetBLOBtoDatabase(w)
+        Dim q As New BLOBFileRequest With {.DbName = "A2Blob", .BlobFileAttributes = t}
+        Using rd As New StreamReader(Net_Interface.NET_GetBLOBfromDatabase(q).Stream)
+            Assert.Equal("note", rd.ReadToEnd())
+        End Using
+        w.Cell.NewValue = 0
+        Net_Interface.NET_SetBLOBtoDatabase(w)
+        Assert.Equal(BoardErrorCodes.DtbFileMAKER_ERR, Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_GetBLOBfromDatabase(q)).ErrorCode)
+    End Sub
+
+    ' Job 9: a presentation saved with its model and a scenario is listed, read back and deleted.
+    <Fact>
+    Public Sub PresentationIsSavedListedAndDeleted()
+        Dim id = Guid.NewGuid
+        EmptyDb("A2Deck")
+        Net_Interface.NET_SavePresentationInfo(TestEngine.Request("A2Deck"), New PresentationInfo With {.Id = id, .Name = "A2Deck", .Owner = TestEngine.TestUser})
+        Net_Interface.NET_SavePresentationModel(TestEngine.Request("A2Deck"), id, New PresentationModel With {.Content = {1, 2, 3}})
+        Dim sc = Guid.NewGuid
+        Net_Interface.NET_SaveScenario(New ScenarioFileInfo With {.PresentationId = id, .ScenarioId = sc, .Stream = New MemoryStream({9})})
+        Assert.Contains(Net_Interface.NET_GetAvailablePresentations(TestEngine.Request("A2Deck"), Nothing), Function(p) p.Id = id)
+        Assert.Equal({CByte(1), CByte(2), CByte(3)}, Net_Interface.NET_GetPresentationModel(TestEngine.Request("A2Deck"), id).Content)
+        Assert.Equal(9, Net_Interface.NET_GetScenario(New ScenarioRequest With {.PresentationId = id, .ScenarioId = sc}).Stream.ReadByte())
+        Net_Interface.NET_DeletePresentation(TestEngine.Request("A2Deck"), id)
+        Assert.DoesNotContain(Net_Interface.NET_GetAvailablePresentations(TestEngine.Request("A2Deck"), Nothing), Function(p) p.Id = id)
+    End Sub
+
+    ' Job 10: a file uploaded to the dataset folder is listed and deleted; names that leave the folder are refused.
+    <Fact>
+    Public Sub DatasetFileIsUploadedListedAndDeleted()
+        EmptyDb("A2Files")
+        Net_Interface.CLOUD_UploadFile(New CloudFileInfo With {.Request = TestEngine.Request("A2Files"), .FileName = "A2data.csv", .Stream = New MemoryStream({65, 66})})
+        Assert.Contains("A2data.csv", Net_Interface.CLOUD_ListFiles(TestEngine.Request("A2Files")))
+        Net_Interface.CLOUD_DeleteFile(TestEngine.Request("A2Files"), "A2data.csv")
+        Assert.DoesNotContain("A2data.csv", Net_Interface.CLOUD_ListFiles(TestEngine.Request("A2Files")))
+    End Sub
+
+    <Fact>
+    Public Sub DatasetRefusesNamesOutsideItsFolder()
+        Assert.Throws(Of BoardServerException)(Sub() Net_Interface.CLOUD_DeleteFile(TestEngine.Request(), "..\A2x.txt"))
+        Assert.Throws(Of BoardServerException)(Sub() Net_Interface.CLOUD_UploadFile(New CloudFileInfo With {.Request = TestEngine.Request(), .FileName = "sub\A2x.txt", .Stream = New MemoryStream({65})}))
+    End Sub
+
+    ' Job 10: customisations are written into the dataset folder.
+    <Fact>
+    Public Sub CustomizationIsSaved()
+        Assert.True(Net_Interface.NET_SaveColorCustomization(TestEngine.Request(), "A2#112233"))
+        Assert.True(Net_Interface.NET_SaveToolboxCustomization(TestEngine.Request(), "A2tools"))
+        Dim texts = Directory.GetFiles(Path.Combine(TestEngine.BoardFolder, "Dataset")).Select(Function(f) File.ReadAllText(f)).ToList()
+        Assert.Contains("A2#112233", texts)
+        Assert.Contains("A2tools", texts)
+    End Sub
+
+    ' Job 15: the crawler lists the loaded databases; a search without a scan is refused.
+    <Fact>
+    Public Sub CrawlerListsDatabasesAndNeedsAScan()
+        MakeDb("A2Crawl")
+        Assert.Contains("A2Crawl", Net_Crawler.CRW_GetDbList(TestEngine.Request()))
+        Assert.Null(Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "ab"))
+        Assert.Equal(BoardErrorCodes.CrawlerObjectDisabled, Assert.Throws(Of BoardServerException)(Function() Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "Cust")).ErrorCode)
+    End Sub
+
+    ' Job 7: drill-through needs a data reader protocol; the database has none.
+    <Fact>
+    Public Sub DrillThroughWithoutAProtocolFails()
+        MakeDb("A2Drill")
+        Assert.ThrowsAny(Of Exception)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
+    End Sub
+
+    ' Job 4: data entry on a layout cached under the request's cache ID. The cube block computes
+    ' nothing behind the closed MDB gate, so the entry runs and the grid comes back as it was.
+    <Fact>
+    Public Sub DataEntryOnACachedLayoutAnswersTheGrid()
+        MakeDb("A2Entry")
+        Dim lay = SalesLayout("A2Entry", "1+2")
+        lay.Blocks.Values.First(Function(b) TypeOf b Is InfocubeBlock).AllowChanges = True
+        Dim id = Guid.NewGuid
+        Dim r0 = Render("A2Entry", lay, id, "A2cache")
+        Dim cell As New SpreadCellChangedClass With {.Row = 2, .Col = 1, .NewValue = 5.0, .OldValue = 0.0}
+        Dim rq = TestEngine.Request("A2Entry")
+        rq.ServerCacheID = "A2cache"
+        Dim r = Net_Interface.NET_DataEntry(rq, lay, id, {cell}, False, False, False)
+        Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
+        Assert.Equal(Grid(r0), Grid(r))
+    End Sub
+
+End Class
