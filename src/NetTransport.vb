@@ -61,6 +61,7 @@ Public Module NetTransport
 
         'OPEN DB
 
+        Try
         OldSavingPolicy = BoardSharedStructures.ServerSettings.Default.SavingPolicy
         BoardSharedStructures.ServerSettings.Default.SavingPolicy = SavingPolicyEnum.ePrevalent
         OldInMemory = BoardSharedStructures.ServerSettings.Default.InMemory
@@ -197,7 +198,6 @@ Public Module NetTransport
         Dim numBytesReceived As Integer
         Dim myClientData As Byte()
 
-        Try
             Using myStream As New FileStream(myZipFile, FileMode.Create)
                 ReDim myClientData(1023)
                 Do

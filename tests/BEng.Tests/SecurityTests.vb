@@ -254,6 +254,83 @@ Public Class SecurityTests
         Assert.False(BEng_DB.DTBs.ContainsKey("D3Alt"))
     End Sub
 
+    ' ---- Folder profiles ----
+
+    <Fact>
+    Public Sub FolderProfilesGiveTheirUsersTheLargerRight()
+        Dim a As New FolderProfile With {.Name = "D4a"}
+        a.FolderRights("Sales") = TSECURITYACCESS.Read
+        Dim b As New FolderProfile With {.Name = "D4b"}
+        b.FolderRights("Sales") = TSECURITYACCESS.Write
+        b.FolderRights("Hr") = TSECURITYACCESS.Read
+        Net_Security.SEC_CreateFolderProfiles(Req, New List(Of FolderProfile) From {a, b})
+        Try
+            Assert.Equal("D4a", Net_Security.SEC_GetFolderProfile(Req, a.Id.ToString).Name)
+            b.FolderRights("Hr") = TSECURITYACCESS.NoAccess
+            Net_Security.SEC_ModifyFolderProfile(Req, b)
+            AsOtherUser("D4u", New BoardSecurityProfile With {.License = LicenseType.Lite, .FolderProfiles = New List(Of Guid) From {a.Id, b.Id}},
+                Sub(r)
+                    Dim rights = Net_Security.SEC_GetFolderRights(r)
+                    Assert.Equal(TSECURITYACCESS.Write, rights("sales"))
+                    Assert.Equal(TSECURITYACCESS.NoAccess, rights("Hr"))
+                End Sub)
+            ' The fixture user has no folder profile.
+            Assert.Empty(Net_Security.SEC_GetFolderRights(Req))
+        Finally
+            Net_Security.SEC_DeleteFolderProfiles(Req, New List(Of String) From {a.Id.ToString, b.Id.ToString})
+        End Try
+        Assert.Null(Net_Security.SEC_GetFolderProfile(Req, a.Id.ToString))
+        Assert.False(Net_Security.SEC_FolderProfilesLoad(Req).ContainsKey(b.Id.ToString))
+    End Sub
+
+    <Fact>
+    Public Sub FolderProfileStatusIsSaved()
+        Try
+            Net_Security.SEC_FolderProfileStatusSave(Req, True)
+            Assert.True(ServerSettings.Default.IsSecurityFolderProfileEnabled)
+        Finally
+            Net_Security.SEC_FolderProfileStatusSave(Req, False)
+        End Try
+    End Sub
+
+    ' ---- Transporter ----
+
+    Private Shared Function Image(db As String, stream As Stream, ParamArray actions() As String) As DatabaseFileInfo
+        Return New DatabaseFileInfo(db, stream, If(stream Is Nothing, 0, stream.Length), actions.ToList)
+    End Function
+
+    <Fact>
+    Public Sub DatabaseImageTakenAndRestoredWithItsActions()
+        Dim folder = NewDatabase("D5Img")
+        Dim got = Net_Database.TRP_DbImageGet(New DatabaseFileRequest With {.Database = "D5Img", .Files = New List(Of String) From {"*.dat"}})
+        Dim packed = New IO.Compression.ZipArchive(got.Stream).Entries.Select(Function(e) e.Name).ToList
+        Assert.Contains("bm1Hdr.dat", packed)
+        got.Stream.Position = 0
+        File.Delete(Path.Combine(folder, "bm1Hdr.dat"))
+        Net_Database.TRP_DbImageSet(Image("D5Img", got.Stream, "DB_BACKUP", "PROCEDUREload"))
+        Assert.True(File.Exists(Path.Combine(folder, "bm1Hdr.dat")))
+        Dim log = Net_Database.TRP_DbImageSetGetResult(New ClientRequest With {.DbName = "D5Img", .MachineCookie = Req.MachineCookie})
+        Assert.Contains("PROCEDURE" & vbTab & "Done" & vbTab & "load", log)
+        Assert.Contains("DB_BACKUP" & vbTab & "Done", log)
+    End Sub
+
+    <Fact>
+    Public Sub ImageOfAMissingDatabaseLeavesTheSettingsAsTheyWere()
+        TestEngine.Start()
+        Dim policy = ServerSettings.Default.SavingPolicy
+        Dim inMemory = ServerSettings.Default.InMemory
+        ServerSettings.Default.SavingPolicy = SavingPolicyEnum.Lazy
+        ServerSettings.Default.InMemory = True
+        Try
+            Assert.ThrowsAny(Of Exception)(Sub() Net_Database.TRP_DbImageSet(Image("D5None", New MemoryStream, "ENTDELETE1")))
+            Assert.Equal(SavingPolicyEnum.Lazy, ServerSettings.Default.SavingPolicy)
+            Assert.True(ServerSettings.Default.InMemory)
+        Finally
+            ServerSettings.Default.SavingPolicy = policy
+            ServerSettings.Default.InMemory = inMemory
+        End Try
+    End Sub
+
     ' ---- Licence information ----
 
     <Fact>
