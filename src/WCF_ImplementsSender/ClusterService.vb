@@ -25,7 +25,7 @@ Namespace WCF_ImplementsSender
 
         Private Function GetClusterFactory() As ChannelFactory(Of IBoardClusterService)
             Dim NetBindinG As NetTcpBinding = BindingFactory.CreateClientBinding(ServiceModel.TransferMode.Streamed, BindingSecurityMode.Default, 10)
-            Dim factory As ChannelFactory(Of IBoardClusterService) = New ChannelFactory(Of IBoardClusterService)()
+            Dim factory As ChannelFactory(Of IBoardClusterService) = New ChannelFactory(Of IBoardClusterService)(NetBindinG, New EndpointAddress("net.tcp://" & _Host & ":" & _Port & "/BoardClusterService"))
             factory.Endpoint.Address = New EndpointAddress("net.tcp://" & _Host & ":" & _Port & "/BoardClusterService")
             factory.Endpoint.Binding = NetBindinG
             factory.Endpoint.Contract.Name = GetType(IBoardClusterService).ToString

@@ -331,6 +331,47 @@ Public Class SecurityTests
         End Try
     End Sub
 
+    ' ---- SAML ----
+
+    <Fact>
+    Public Sub SamlSignInSkipsThePasswordAndStopsAtTheRefusedKey()
+        ' No SAMLSettings.xml stands beside the host program.
+        Assert.Equal("SAML not configured", Assert.Throws(Of BoardServerException)(Sub() Net_Interface.NET_GetSAMLAuthRequest(Req)).Message)
+        Net_Security.SEC_ModifyUser(Req, New BoardUser("D7saml") With {.PasswordEnabled = True, .PasswordHash = BoardAuthenticationObject.ComputePasswordHash("pw")})
+        Try
+            Thread.CurrentPrincipal = New GenericPrincipal(New BoardIdentity("D7saml"), New String() {})
+            Dim wrong = Assert.ThrowsAny(Of Exception)(Sub() Net_Interface.NET_RefreshConnection(New ClientRequest With {.Password = "no", .TaskID = Guid.NewGuid}))
+            Assert.Equal(BoardErrorCodes.WrongPassword, CType(Code(wrong), BoardErrorCodes))
+            Thread.CurrentPrincipal = New GenericPrincipal(New BoardSAMLIdentity("D7saml"), New String() {})
+            Dim refused = Assert.ThrowsAny(Of Exception)(Sub() Net_Interface.NET_RefreshConnection(New ClientRequest With {.Password = "no", .TaskID = Guid.NewGuid}))
+            Assert.Contains("Licence key refused", refused.Message)
+        Finally
+            TestEngine.UseTestPrincipal()
+            NetTask.oUsrList.TryRemove("D7saml", Nothing)
+            Net_Security.SEC_DeleteUser(Req, "D7saml")
+        End Try
+    End Sub
+
+    ' ---- Cluster ----
+
+    <Fact>
+    Public Sub StandaloneEngineUploadsNothingAndServesNoClusterAddress()
+        Dim r = Net_Procedure.FLW_ClusterSlaveUploadToMaster(Req, "D8proc", TestEngine.TestUser)
+        Assert.NotNull(r)
+        ' The contract's receiver answers no address while this engine is not a master.
+        Assert.Null(New WCF_ImplementsReceiver.BoardClusterService().GetServerAddress(New WCF_ServiceObjectTypes.GetServerAddressRequest With {.UserName = "tester"}))
+        ' A sender calls the master's address on the cluster port: nothing listens there.
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim sent = Assert.ThrowsAny(Of Exception)(Function() New WCF_ImplementsSender.RemoteClusterService("127.0.0.1", port).GetServerAddress(New WCF_ServiceObjectTypes.GetServerAddressRequest With {.UserName = "tester"}))
+        While sent.InnerException IsNot Nothing AndAlso Not TypeOf sent Is Net.Sockets.SocketException
+            sent = sent.InnerException
+        End While
+        Assert.IsType(Of Net.Sockets.SocketException)(sent)
+    End Sub
+
     ' ---- Licence information ----
 
     <Fact>
