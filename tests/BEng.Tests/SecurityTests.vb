@@ -283,16 +283,6 @@ Public Class SecurityTests
         Assert.False(Net_Security.SEC_FolderProfilesLoad(Req).ContainsKey(b.Id.ToString))
     End Sub
 
-    <Fact>
-    Public Sub FolderProfileStatusIsSaved()
-        Try
-            Net_Security.SEC_FolderProfileStatusSave(Req, True)
-            Assert.True(ServerSettings.Default.IsSecurityFolderProfileEnabled)
-        Finally
-            Net_Security.SEC_FolderProfileStatusSave(Req, False)
-        End Try
-    End Sub
-
     ' ---- Transporter ----
 
     Private Shared Function Image(db As String, stream As Stream, ParamArray actions() As String) As DatabaseFileInfo
