@@ -59,6 +59,7 @@ Friend Module TestEngine
         ' NET_ServerInitialize after MainEx.
         VISIBLE_CLASSES.ConnFilterType.TryLoad()
         Lay_Nexel.NexelCmdListSet()
+        ImpactAnalysis.InitializeCpsIndexing()
         cookie = Guid.NewGuid.ToString("N")
         Dim oUsr As New COMMON_TYPES_NET.oUsrType
         oUsr.UserName = TestUser
