@@ -1504,7 +1504,7 @@ XMLCubeTableReady:
                         xCMD.Transaction = oStm.SessionDTB.oCon.NTRA
 
                         Dim TargetDataType As Short = CubeRdb.DataType
-                        Dim CubeDimsNr As Short = CubeRdb.Version(CubeVersion).Dimensions.Count
+                        Dim CubeDimsNr As Short = CubeRdb.Version(CubeVersion - 1).Dimensions.Count
                         Dim CubeExtended As String = Trim(CubeRdb.Extended)
                         conMessage = oStm.oDtb.DbNam & "_" & CubeExtended & "_v" & Format(CubeVersion, "000")
                         wConnect = True.ToString
@@ -1568,7 +1568,7 @@ XMLCubeTableReady:
                         cie = "("
                         For i = 1 To CubeDimsNr
                             '   Basedim(6|= Database Dimension Index
-                            nEnt = CubeRdb.Version(CubeVersion).Dimensions.Item(i - 1).EntityIdx
+                            nEnt = CubeRdb.Version(CubeVersion - 1).Dimensions.Item(i - 1).EntityIdx
                             CampoCopy(i) = "CREATE INDEX " & fRdbTabNam & "_" & Format(i, "000") & " ON " & fRdbTabNam
                             '
                             For j = 1 To oStm.oDtb.DDeNr
@@ -1706,7 +1706,7 @@ XMLCubeTableReady:
                 End Select
 
             Catch ex As Exception
-                oStm.SessionDTB.oCon.NTRA.Rollback()
+                oStm.SessionDTB.oCon.NTRA?.Rollback()
                 Throw New BoardServerException(ex)
 
             Finally

@@ -30,6 +30,7 @@ Namespace Global.BoardDBConnection
                     Else
                         Dim Odbc As New OdbcConnection(_ConnectionString)
                         Odbc.ConnectionTimeout = _TimeOut
+                        AddHandler Odbc.StateChange, AddressOf OdbcMetaData.OnStateChange
                         _Connection = Odbc
                     End If
                 End If
