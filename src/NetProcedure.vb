@@ -1319,8 +1319,8 @@ Public NotInheritable Class NetProcedure
                         For iDim As Short = 1 To DDv.Dims.nrd
                             CtrlIron.Add(DDv.Dims.dmh(iDim), New ConcurrentDictionary(Of Integer, Byte))
                         Next
+                        ItemIsCorrectlySelected = DDv.BAR5TEN.SelectCutIron(oStm, EntityIdx, Word, Distance, CtrlIron)
                     End If
-                    ItemIsCorrectlySelected = DDv.BAR5TEN.SelectCutIron(oStm, EntityIdx, Word, Distance, CtrlIron)
 
                     Exit For
                 End If

@@ -77,7 +77,7 @@ Public Module Z_TestUtils
                 ' Words longer than three letters match whole, bounded by spaces or the phrase
                 ' ends, and end the search at once.
                 If wLEN > 3 Then
-                    If phrase.StartsWith(w & " ") OrElse phrase.Contains(" " & w & " ") OrElse phrase.EndsWith(" " & w) Then Return 0
+                    If phrase = w OrElse phrase.StartsWith(w & " ") OrElse phrase.Contains(" " & w & " ") OrElse phrase.EndsWith(" " & w) Then Return 0
                 End If
                 ' With DistanceRequired = 0, words of three letters or fewer never match.
                 If DistanceRequired = 0 Then Continue For 'pass
