@@ -151,6 +151,15 @@ Public Class MaintenanceTests
 
     ' J8 extract, reload, data mart
 
+    ' The cells are read from the cube's file, which the save does not write yet: the header alone is checked.
+    <Fact>
+    Public Sub ExtractCubeWritesItsHeaderInTheDatabaseDatasetFolder()
+        MakeDb("M8Ext")
+        Net_Procedure.FLW_ExtractCube(Req("M8Ext"), "P", "", "V001", 1, "M8cube.txt", True, True, Nothing)
+        Dim lines = File.ReadAllLines(Path.Combine(TestEngine.BoardFolder, "Dataset", "M8Ext", "M8cube.txt"))
+        Assert.Equal("Customer" & vbTab & "Month" & vbTab & "Sales", lines(0))
+    End Sub
+
     <Fact>
     Public Sub DataMartIsMadeForEachMemberOfTheEntity()
         MakeDb("M8Mart")
