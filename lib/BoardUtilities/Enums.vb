@@ -109,10 +109,10 @@ Namespace Global.BoardUtilities
         StmEnd = 7
         DoNotSave = 8
         Never = 9
-        Hourly = 10
+        Hourly = Immediate
         EachHour = 11
         EachIteration = 12
-        MultiChanges = 13
+        MultiChanges = ByNumber
         OnDataEntryFinish = 14
         FaultTolerant = 15
         FullInMemory = 16

@@ -401,4 +401,42 @@ Public Class DatabaseTests
         Assert.Null(Net_Database.DTB_EntityRowsFormatLoad(TestEngine.Request("BFmt"), idx, "Bold"))
     End Sub
 
+    ' Persistence: members and cube values reach disk and come back after an unload.
+
+    <Fact>
+    Public Sub PMembersSurviveAnUnloadAndReopen()
+        NewDb("PEnt")
+        Dim idx = AddEntity("PEnt", "Product")
+        SetElements("PEnt", idx, DBActionEnum.Insert, New Element(0, "P1", "Bike"), New Element(0, "P2", "Car"))
+        Assert.True(Net_Database.DTB_Unload(TestEngine.Request("PEnt"), True))
+        Assert.True(File.Exists(Path.Combine(DbFolder("PEnt"), "Vectors", "E_" & idx.ToString("000000") & ".ent")))
+        Dim r = Net_Database.DTB_OpenByName(TestEngine.Request("PEnt"))
+        Assert.Equal(2, r.DD.GetEntity(idx).ItemNumber)
+        Assert.True(Net_Database.DTB_CodeExists(TestEngine.Request("PEnt"), idx, 0, "P2"))
+    End Sub
+
+    <Fact>
+    Public Sub PCubeValuesReadFromAFileSurviveASaveAndReopen()
+        NewDb("PRead")
+        Dim cust = AddEntity("PRead", "Customer")
+        Dim c As New Cube With {.Idx = -1, .Extended = "Amount", .DataType = DataTypeEnum.Floating}
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {1, cust}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
+        Net_Database.DTB_CubeDefine(TestEngine.Request("PRead"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Dim dir = Path.Combine(TestEngine.BoardFolder, "PReadFiles")
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "s.csv"), "20210115;C01;10" & vbCrLf & "20210220;C02;5" & vbCrLf & "20210220;C01;2" & vbCrLf)
+        Dim p As New AsciiDataReadProtocol With {.Title = "s", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
+        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = 1})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 6, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = cust, .Mode = DBManagerReadTypeEnum.APPEND})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 10, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(TestEngine.Request("PRead"), p, New List(Of DB_Group))
+        Net_Procedure.FLW_DataRead(TestEngine.Request("PRead"), "", "", idx, DataReadProtocolType.Text, "all", False, True, False)
+        Net_Procedure.FLW_SavePendingChanges(TestEngine.Request("PRead"), "", "", False)
+        Assert.True(File.Exists(Path.Combine(DbFolder("PRead"), "V0010001.bm5")))
+        Assert.True(Net_Database.DTB_Unload(TestEngine.Request("PRead"), True))
+        Net_Database.DTB_OpenByName(TestEngine.Request("PRead"))
+        Assert.Equal(17.0, Net_Interface.NET_GetValue(TestEngine.Request("PRead"), "V001", False))
+        Assert.Equal(17.0, CDbl(Net_Procedure.FLW_GetCubeValue(TestEngine.Request("PRead"), "", "", "V001")))
+    End Sub
+
 End Class

@@ -57,7 +57,7 @@ Namespace Global.BoardSharedStructures
         Public Property MultiCoreOnLoadingCubes As Boolean = False
         Public Property SaveAtMidnight As Boolean = False
         Public Property SaveOnBoardIdle As Boolean = False
-        Public Property SavingPolicy As SavingPolicyEnum = SavingPolicyEnum.Threaded
+        Public Property SavingPolicy As SavingPolicyEnum = SavingPolicyEnum.Immediate
         ''' <summary>Booked changes after which the cubes are saved; at least 1.</summary>
         Public Property SavingPolicyChangesNR As Integer = 1
         ''' <summary>Passes of 250 ms a writer waits for a database lock.</summary>
