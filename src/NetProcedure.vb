@@ -354,7 +354,7 @@ Public NotInheritable Class NetProcedure
 
             For Each fs In Directory.GetFiles(basesPathWorking, "*" & fileExtension)
                 If FileLenght(fs) > 0 Then
-                    tmp = Microsoft.VisualBasic.Mid(fs, InStrRev(fs, "\") + 1)
+                    tmp = Path.GetFileName(fs)
                     ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp, 1)
                     If Not IsNothing(ParseFileResponse) Then
                         FilesDoneList.Add(fs)
@@ -409,7 +409,7 @@ Public NotInheritable Class NetProcedure
                 End If
             Next
             For Each fileName In FilesDoneList
-                tmp = Microsoft.VisualBasic.Mid(fileName, InStrRev(fileName, "\") + 1)
+                tmp = Path.GetFileName(fileName)
                 ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp, 1)
                 If Not IsNothing(ParseFileResponse) Then
 
@@ -2207,7 +2207,7 @@ Public NotInheritable Class NetProcedure
     Private Shared Function GetFLWallFileExtension(pathAll As String) As String
         Try
             Dim fileExtension As String = String.Empty
-            For Each fcfg In Directory.GetFiles(pathAll, "*.cfg")
+            For Each fcfg In Directory.GetFiles(pathAll, "*.Cfg")
                 If FileLenght(fcfg) > 0 Then
                     If FileExists(Replace(fcfg, ".Cfg", ".txt")) Then
                         fileExtension = ".txt"

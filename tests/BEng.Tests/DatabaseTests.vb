@@ -439,4 +439,18 @@ Public Class DatabaseTests
         Assert.Equal(17.0, CDbl(Net_Procedure.FLW_GetCubeValue(TestEngine.Request("PRead"), "", "", "V001")))
     End Sub
 
+    <Fact>
+    Public Sub PClearedEntityIsReloadedFromItsExtract()
+        NewDb("PTree")
+        Dim idx = AddEntity("PTree", "Customer")
+        SetElements("PTree", idx, DBActionEnum.Insert, New Element(0, "K1", "Ann"), New Element(0, "K2", "Bob"))
+        Net_Procedure.FLW_AllTreesExtract(TestEngine.Request("PTree"), "", "", "", True)
+        Net_Procedure.FLW_ClearEntity(TestEngine.Request("PTree"), "", "", idx)
+        Assert.False(Net_Database.DTB_CodeExists(TestEngine.Request("PTree"), idx, 0, "K1"))
+        Net_Procedure.FLW_AllTreesReload(TestEngine.Request("PTree"), "", "", "", False, False)
+        Assert.True(Net_Database.DTB_CodeExists(TestEngine.Request("PTree"), idx, 0, "K2"))
+        Assert.True(Net_Database.DTB_Unload(TestEngine.Request("PTree"), True))
+        Assert.Equal(2, Net_Database.DTB_OpenByName(TestEngine.Request("PTree")).DD.GetEntity(idx).ItemNumber)
+    End Sub
+
 End Class
