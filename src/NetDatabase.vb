@@ -1657,6 +1657,7 @@ Fine:
 
                     End Try
 
+                    DTBs(Dtbnam1h).ENT5bookedSaveDTB(True)
                     DTBs(Dtbnam1h).BAR5bookedSaveDTB(True)
 
                     DTBs(Dtbnam1h).ENT = Nothing

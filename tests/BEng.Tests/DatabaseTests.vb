@@ -437,6 +437,7 @@ Public Class DatabaseTests
         Net_Database.DTB_OpenByName(TestEngine.Request("PRead"))
         Assert.Equal(17.0, Net_Interface.NET_GetValue(TestEngine.Request("PRead"), "V001", False))
         Assert.Equal(17.0, CDbl(Net_Procedure.FLW_GetCubeValue(TestEngine.Request("PRead"), "", "", "V001")))
+        Assert.True(Net_Database.DTB_CubesSizeAndPeriods(TestEngine.Request("PRead"))(1).First.Size > 0)
     End Sub
 
     <Fact>
@@ -451,6 +452,28 @@ Public Class DatabaseTests
         Assert.True(Net_Database.DTB_CodeExists(TestEngine.Request("PTree"), idx, 0, "K2"))
         Assert.True(Net_Database.DTB_Unload(TestEngine.Request("PTree"), True))
         Assert.Equal(2, Net_Database.DTB_OpenByName(TestEngine.Request("PTree")).DD.GetEntity(idx).ItemNumber)
+    End Sub
+
+    <Fact>
+    Public Sub PBookedMembersAreWrittenByThePendingSaveAndByTheUnload()
+        Dim policy = ServerSettings.Default.SavingPolicy
+        Try
+            ServerSettings.Default.SavingPolicy = SavingPolicyEnum.ByNumber
+            ServerSettings.Default.SavingPolicyChangesNR = 1000
+            NewDb("PBook")
+            Dim idx = AddEntity("PBook", "Store")
+            Dim ent = Path.Combine(DbFolder("PBook"), "Vectors", "E_" & idx.ToString("000000") & ".ent")
+            SetElements("PBook", idx, DBActionEnum.Insert, New Element(0, "S1", "North"))
+            Assert.False(File.Exists(ent))
+            Net_Procedure.FLW_SavePendingChanges(TestEngine.Request("PBook"), "", "", False)
+            Assert.True(File.Exists(ent))
+            SetElements("PBook", idx, DBActionEnum.Insert, New Element(0, "S2", "South"))
+            Assert.True(Net_Database.DTB_Unload(TestEngine.Request("PBook"), True))
+            Assert.Equal(2, Net_Database.DTB_OpenByName(TestEngine.Request("PBook")).DD.GetEntity(idx).ItemNumber)
+        Finally
+            ServerSettings.Default.SavingPolicy = policy
+            ServerSettings.Default.SavingPolicyChangesNR = 1
+        End Try
     End Sub
 
 End Class
