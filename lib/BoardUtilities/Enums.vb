@@ -114,11 +114,13 @@ Namespace Global.BoardUtilities
         EachIteration = 12
         MultiChanges = 13
         OnDataEntryFinish = 14
-        FaultTolerant = 15
+        ''' <summary>As StmEnd: entities are booked on the session and saved when its read ends.</summary>
+        FaultTolerant = StmEnd
         FullInMemory = 16
         DBsOnDisk = 17
         KLSonRAM = 18
-        DetachFacts = 19
+        ''' <summary>As StmEnd: entities are booked on the session and saved when its read ends; cubes stay in memory.</summary>
+        DetachFacts = StmEnd
         NoData = 20
         ePrevalent = 21
     End Enum

@@ -65,7 +65,8 @@ Namespace Global.ValetSharedStructures
         ''' <summary>
         ''' The time kind a column's name gives it, when its values can be time: a header word
         ''' such as "Year", "Month" or "Order Date", and values that are dates or period codes.
-        ''' Returns 0 otherwise.
+        ''' Returns 0 otherwise. The kinds are those the engine gives period codes by length:
+        ''' ColTypeTimeYEAR for month codes (yyyyMM, the month entity), ColTypeTimeMONTH for years.
         ''' </summary>
         Public Shared Function ColBoardNameIsTime(ByVal ThisValetParams As ValetParamsClass, ByVal Col As Integer) As ColTypeTimeEnum
             EnsureNames()
@@ -77,10 +78,10 @@ Namespace Global.ValetSharedStructures
                 If DateNames.Contains(Word) Then Return ColTypeTimeEnum.ColTypeTimeDATE
             Next
             For Each Word As String In Words
-                If MonthNames.Contains(Word) Then Return ColTypeTimeEnum.ColTypeTimeMONTH
+                If MonthNames.Contains(Word) Then Return ColTypeTimeEnum.ColTypeTimeYEAR
             Next
             For Each Word As String In Words
-                If YearNames.Contains(Word) Then Return ColTypeTimeEnum.ColTypeTimeYEAR
+                If YearNames.Contains(Word) Then Return ColTypeTimeEnum.ColTypeTimeMONTH
             Next
             Return 0
         End Function
