@@ -1475,7 +1475,7 @@ Public NotInheritable Class Net_Procedure
 
             'ValetFilterName ends with .qry means that the procedure is in "eject" mode.
             'In that case, we don't apply any ValetFilterName.
-            If Not ValetFilterName.ToLower.EndsWith(".qry") Then
+            If String.IsNullOrEmpty(ValetFilterName) OrElse Not ValetFilterName.ToLower.EndsWith(".qry") Then
                 If String.IsNullOrEmpty(ValetFilterName) Then
                     NetValetActions.ValetDtbFiltersLoad(oStm)
 

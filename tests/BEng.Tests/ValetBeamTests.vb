@@ -69,4 +69,65 @@ Public Class ValetBeamTests
         Assert.Equal(2, Cells("V1Year", 1))
     End Sub
 
+    <Fact>
+    Public Sub DetectAndBlendTakesNoPresetNameAsTheDatabaseDefaults()
+        NewDb("V1NoName")
+        Share("V1noname.csv", "Month;Customer;Sales" & vbLf & "202101;C1;10" & vbLf & "202102;C2;5" & vbLf)
+        WithValet(Function() Net_Procedure.FLW_ValetDetectAndBlend(Req("V1NoName"), "V1noname.csv", Nothing, True, ""))
+        Assert.Equal("Sales", BEng_DB.DTBs("V1NoName").DDv(1).est.Trim)
+    End Sub
+
+    <Fact>
+    Public Sub DetectAndBlendStopsWithoutValetAnUnknownPresetOrAnUnlistedFile()
+        NewDb("V1Stop")
+        Share("V1stop.csv", "Month;Customer;Sales" & vbLf & "202101;C1;10" & vbLf & "202102;C2;5" & vbLf)
+        Assert.Throws(Of BoardSecurityException)(Function() Net_Procedure.FLW_ValetDetectAndBlend(Req("V1Stop"), "V1stop.csv", "", True, ""))
+        Assert.Null(WithValet(Function() Net_Procedure.FLW_ValetDetectAndBlend(Req("V1Stop"), "V1stop.csv", "V1NoSuchPreset", True, "")))
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() Blend("V1Stop", "V1never.csv"))
+        Assert.Equal(BoardErrorCodes.GeneralETLerror, ex.ErrorCode)
+        Assert.Equal(0, BEng_DB.DTBs("V1Stop").DDvNr)
+    End Sub
+
+    <Fact>
+    Public Sub SqlToCsvWithoutADatabaseServerGivesNothing()
+        Dim p As New ODBCDataReadProtocol With {.Title = "q", .SqlSelect = "select 1"}
+        p.ProtocolConnection.ConName = "V1NoConn"
+        Assert.Null(WithValet(Function() Net_Valet.VLT_SQLtoCSV(Req(""), p, "V1table", False, False)))
+        Assert.False(File.Exists(Shared_("V1table.csv~")))
+    End Sub
+
+    ' J13 predictive scenarios and clustering
+
+    <Fact>
+    Public Sub PredictiveRunWithoutATargetCubeDoesNothing()
+        NewDb("V2NoTarget")
+        Dim r = Net_Procedure.FLW_BeamPredictiveRun(Req("V2NoTarget"), True, New BeamScenarioModel With {.Name = "x", .ClientFilters = New ClientFilters}, False, "P", "")
+        Assert.Null(r.DD)
+        Assert.False(Directory.Exists(Path.Combine(TestEngine.BoardFolder, "Database", "V2NoTarget.hbmp", "Beam")))
+    End Sub
+
+    <Fact>
+    Public Sub PredictiveRunRefusesASparseTargetCube()
+        NewDb("V2Sparse")
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        Net_Database.DTB_EntitiesDefinitionSet(Req("V2Sparse"), New List(Of DB_Group), ents, -1, False)
+        Dim c As New Cube With {.Idx = -1, .Name = "S", .Extended = "S", .DataType = DataTypeEnum.Floating}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Cust, .IsSparse = True})
+        c.Version.Add(v)
+        Net_Database.DTB_CubeDefine(Req("V2Sparse"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Dim s As New BeamScenarioModel With {.Name = "x", .ClientFilters = New ClientFilters, .TargetCubeIdx = 1}
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_BeamPredictiveRun(Req("V2Sparse"), True, s, False, "P", ""))
+        Assert.Contains("Sparsity", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub ClusteringNeedsARelationFromTheSourceToTheTargetEntity()
+        NewDb("V2Clu")
+        Dim c As New BeamClusteringModel With {.Name = "k", .ClientFilters = New ClientFilters, .SourceEntityIdx = 6, .TargetEntityIdx = 1, .NumberOfClusters = 2}
+        Assert.Null(Net_Procedure.FLW_BeamClusteringRun(Req("V2Clu"), True, c, "P", ""))
+    End Sub
+
 End Class
