@@ -176,10 +176,8 @@ Public Module CRW_01
                         Using brDes As New BinaryReader(File.Open(pathVct_entity_desc, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
                             Dim memIdx As Integer = -1
                             brDes.BaseStream.Position = 0
-                            ' The leading string is read and discarded before numbering
-                            ' starts. The next string is member 0, which is skipped below, so
-                            ' indexed members start at 1.
-                            brDes.ReadString()
+                            ' The leading string, written empty before member 1, is member 0
+                            ' and is skipped below, so indexed members start at 1.
                             ' Reads length-prefixed strings until the end of the stream. A
                             ' truncated file throws out of Scan, and the Finally still clears
                             ' CRWscanning.

@@ -164,7 +164,7 @@ Public Class ImpactAnalysis
         Get
             If IsNothing(_DataBasesToAvoid) Then
                 _DataBasesToAvoid = New HashSet(Of String)
-                If IsNothing(ServerSettings.Default.AvoidIndexingDBs) Then Return Nothing
+                If IsNothing(ServerSettings.Default.AvoidIndexingDBs) Then Return _DataBasesToAvoid
                 For Each db In ServerSettings.Default.AvoidIndexingDBs.Replace("; ", ";").Split(";")
                     _DataBasesToAvoid.Add(db)
                 Next
@@ -496,7 +496,7 @@ Public Class ImpactAnalysis
 
             Try
 
-                Dim tmpDbName = file.Replace(pathBASE & "\Database\", String.Empty)
+                Dim tmpDbName = file.Replace(pathBASE & "\Database\", String.Empty).TrimStart(Path.DirectorySeparatorChar)
                 Dim idxOfhbmp = tmpDbName.ToLower.IndexOf(".hbmp")
                 tmpDbName = tmpDbName.Remove(idxOfhbmp, tmpDbName.Length - idxOfhbmp)
                 If DataBasesToAvoid.Contains(tmpDbName) Then Continue For

@@ -65,6 +65,11 @@ Namespace Global.BoardSharedStructures
     Public Class InfocubeBlock
         Inherits Block
 
+        ''' <summary>A block of cube values (T_INFOCUBE).</summary>
+        Public Sub New()
+            BlockType = T_INFOCUBE
+        End Sub
+
         Public Property CubeName As String = String.Empty
         Public Property DatabaseName As String = String.Empty
         Public Property Algorithm As String

@@ -15,8 +15,8 @@ Namespace Global.BoardSharedStructures
         Public Property Blocks As New SortedList(Of Guid, Block)
         Public Property Entities As New List(Of LayoutEntity)
         Public Property EntitiesByPage As New List(Of LayoutEntityByPage)
-        ''' <summary>Entity idxs by row.</summary>
-        Public Property ByRowIdx As New List(Of Integer)
+        ''' <summary>Entity idxs by row; an idx added here is put by row in Entities, the list the engine translates.</summary>
+        Public ReadOnly Property ByRowIdx As New RowEntityIdxs(Me)
         Public Property Selections As New List(Of UserSelection)
         Public Property References As New List(Of UserSelection)
         Public Property Filters As New List(Of LayoutFilter)
@@ -54,6 +54,26 @@ Namespace Global.BoardSharedStructures
         Public Sub RemoveEntityByPage(EntityIdx As Integer)
             EntitiesByPage.RemoveAll(Function(e) e.EntityIdx = EntityIdx)
             Entities.RemoveAll(Function(e) TypeOf e Is LayoutEntityByPage AndAlso e.EntityIdx = EntityIdx)
+        End Sub
+
+    End Class
+
+    ''' <summary>The row entity idxs of a layout, kept in its entity list.</summary>
+    <Serializable()>
+    Public Class RowEntityIdxs
+        Inherits Collections.ObjectModel.Collection(Of Integer)
+
+        Private ReadOnly Layout As CoreLayout
+
+        Public Sub New(ByVal Layout As CoreLayout)
+            Me.Layout = Layout
+        End Sub
+
+        Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As Integer)
+            MyBase.InsertItem(index, item)
+            If Not Layout.Entities.Exists(Function(e) e.EntityIdx = item AndAlso e.Group = EntityGroup.Row) Then
+                Layout.Entities.Add(New LayoutEntity With {.EntityIdx = item, .Group = EntityGroup.Row})
+            End If
         End Sub
 
     End Class
