@@ -157,4 +157,42 @@ Public Class ImpactTests
 
 #End Region
 
+#Region "Nexel"
+
+    ''' <summary>A layout by customer: block 1 the cube Sales (nothing behind the closed cube gate), block 2 the algorithm 1+2, block 3 the Nexel rule Formula.</summary>
+    Private Shared Function NexelLayout(Db As String, Formula As String) As CoreLayout
+        Dim lay As New CoreLayout With {.Title = "I Nexel", .DatabaseName = Db, .RowShowAll = True}
+        Dim c As New InfocubeBlock With {.Position = 0, .CubeName = "V001"}
+        Dim a As New AlgorithmBlock With {.BlockType = T_ALGO, .Position = 1, .Algorithm = "1+2"}
+        Dim n As New AlgorithmBlock With {.BlockType = T_ALGO, .Position = 2, .Algorithm = "5", .PointAndClickMode = PointAndClickMode.RuleByLayoutRowColumn, .PointAndClickFormula = Formula}
+        lay.Blocks.Add(c.ID, c)
+        lay.Blocks.Add(a.ID, a)
+        lay.Blocks.Add(n.ID, n)
+        lay.ByRowIdx.Add(11)
+        Return lay
+    End Function
+
+    <Fact>
+    Public Sub NexelRuleIsComputedInPlace()
+        MakeDb("INexel")
+        Dim r = Net_Interface.NXL_NexelWriteInplace(TestEngine.Request("INexel"), NexelLayout("INexel", "=[2]*10"), Guid.NewGuid)
+        Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
+        Assert.Contains("1;C1 Acme North;3;30;" & vbLf & "2;C2 Acme South;3;30;", Grid(r))
+    End Sub
+
+    <Fact>
+    Public Sub NexelConfigurationIsSavedWrittenBackAndRemoved()
+        MakeDb("INexelCfg")
+        Dim rq = TestEngine.Request("INexelCfg")
+        Net_Database.NXL_ConfigurationSave(rq, New NexelConfiguration With {.CoreLayout = NexelLayout("INexelCfg", "=[2]*10")}, "I1")
+        Assert.Equal("I Nexel", Net_Database.NXL_ConfigurationsLoad(rq).Single.CoreLayout.Title)
+        Dim a = Net_Procedure.FLW_NexelWriteBack(TestEngine.Request("INexelCfg"), "I1 flow", "", "I1", False, False)
+        Assert.NotNull(a)
+        Assert.ThrowsAny(Of Exception)(Function() Net_Procedure.FLW_NexelWriteBack(TestEngine.Request("INexelCfg"), "I2 flow", "", "I2", False, False))
+        Assert.True(Net_Database.NXL_ConfigurationRemove(rq, "I1"))
+        Assert.Empty(Net_Database.NXL_ConfigurationsLoad(rq))
+    End Sub
+
+#End Region
+
 End Class
