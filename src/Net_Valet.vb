@@ -194,6 +194,7 @@ Public NotInheritable Class Net_Valet
 
         Dim STM As oStmType
         Dim InnedMode As InnedModeEnum = InnedModeEnum.NoValue
+        Dim SavingPolicyBackup As SavingPolicyEnum = ServerSettings.Default.SavingPolicy
         Try
 
             '
@@ -228,6 +229,7 @@ Public NotInheritable Class Net_Valet
 
         Finally
 
+            ServerSettings.Default.SavingPolicy = SavingPolicyBackup
             Z_Users.PreStreamOUT(Request, STM, InnedMode)
 
         End Try

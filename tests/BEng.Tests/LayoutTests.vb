@@ -155,7 +155,14 @@ Public Class LayoutTests
         MakeDb("A2Crawl")
         Assert.Contains("A2Crawl", Net_Crawler.CRW_GetDbList(TestEngine.Request()))
         Assert.Null(Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "ab"))
-        Assert.Equal(BoardErrorCodes.CrawlerObjectDisabled, Assert.Throws(Of BoardServerException)(Function() Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "Cust")).ErrorCode)
+        ' A server where no scan has run yet.
+        Dim scanned = BEng_DB.CRW
+        BEng_DB.CRW = Nothing
+        Try
+            Assert.Equal(BoardErrorCodes.CrawlerObjectDisabled, Assert.Throws(Of BoardServerException)(Function() Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "Cust")).ErrorCode)
+        Finally
+            BEng_DB.CRW = scanned
+        End Try
     End Sub
 
     ' Job 7: drill-through needs a data reader protocol; the database has none.
