@@ -294,7 +294,7 @@ Partial Public Module TYPES_DB
             Dim oDDvVerNr As Short = DDtenGetEngineParams_VerNr(oDDvVer1.typ, oDDvVer1.tenMode, oDDvVer1.Dims.nrd)
 
             Select Case oDDvVer1.tenMode
-                Case VarianceModeEnum.DYNAMIC_LOCK
+                Case M.TENmode.FlexDataCube
                     Select Case Me.ver
                         Case 1
                             ' Here the rotating count grows with size: 1 or 2 dims give 1, 3 or 4
@@ -317,7 +317,7 @@ Partial Public Module TYPES_DB
                             Me.Dims.nrd = oDDvVer1.Dims.nrd_H
                             Me.Dims.nrd_J = 0
                     End Select
-                Case VarianceModeEnum.DYNAMIC_ROT
+                Case M.TENmode.BigDataVersioningCube
                     Select Case Me.ver
                         Case 1
                             Me.Dims.nrd = oDDvVer1.Dims.nrd
@@ -330,7 +330,7 @@ Partial Public Module TYPES_DB
                             Me.Dims.nrd_J = 0
                     End Select
 
-                Case VarianceModeEnum.VAC_SHIFT_TIME '"VAC_SHIFT" 'ENGINE_MODE_6
+                Case M.TENmode.BigDataCube '"VAC_SHIFT" 'ENGINE_MODE_6
                     Select Case Me.ver
                         Case 1
                             Me.Dims.nrd = oDDvVer1.Dims.nrd
@@ -358,7 +358,7 @@ Partial Public Module TYPES_DB
                             Me.Dims.nrd_J = 0
                     End Select
 
-                Case VarianceModeEnum.STD_ROT
+                Case M.TENmode.FlexDataVersioningCube
                     ' With 4 versions and source nrd 7, nrd_H is 5 for every version. For ver 3:
                     ' nrd 6, nrd_J 1. With 8 versions and ver 6: nrd 5, nrd_J 1, nrd_H 4.
                     Select Case oDDvVerNr
@@ -399,7 +399,7 @@ Partial Public Module TYPES_DB
                                     Me.Dims.nrd_J = 0
                             End Select
                     End Select
-                Case VarianceModeEnum.FLX_SHIFT ' "FLX_SHIFT" 'ENGINE_MODE_4 'DDENGINE_FLXSHIFT
+                Case M.TENmode.SmartDataCube ' "FLX_SHIFT" 'ENGINE_MODE_4 'DDENGINE_FLXSHIFT
                     Select Case Me.ver
                         Case 1
                             Me.Dims.nrd = oDDvVer1.Dims.nrd
@@ -408,7 +408,7 @@ Partial Public Module TYPES_DB
                             Me.Dims.nrd = oDDvVer1.Dims.nrd - 4
                             Me.Dims.nrd_J = 0
                     End Select
-                Case VarianceModeEnum.FIX_SHIFT ' "FIX_SHIFT" 'ENGINE_MODE_5 'DDENGINE_FIXSHIFT
+                Case M.TENmode.SmartDataVersioningCube ' "FIX_SHIFT" 'ENGINE_MODE_5 'DDENGINE_FIXSHIFT
                     Select Case Me.ver
                         Case 1
                             Me.Dims.nrd = oDDvVer1.Dims.nrd

@@ -19,7 +19,7 @@ Partial Public Module TYPES_DB
 
         ''' <summary>
         ''' Writes one row per stored cell of map iMap0 whose every member passes the current
-        ''' selection. Pages are read in Delta variance mode, and type 4 values are rescaled before
+        ''' selection. Base pages are read (no variance mode), and type 4 values are rescaled before
         ''' formatting.
         ''' </summary>
         Public Sub ExtractAsciiDo_D(ByVal oStm As oStmType, ByVal TW As TextWriter, ByVal FloatingPoint As Boolean, ByVal TabDelimited As Boolean, ByVal AsciiFileName As String)
@@ -69,7 +69,7 @@ Partial Public Module TYPES_DB
 
                 If SelStatusOK Then
 
-                    Dim oPag_D As BAR5TENpageTypeD = oDDv.BAR5TEN.PageGet_D(CType(iMap0, Int16), D(oUI4A), VarianceModeEnum.Delta)
+                    Dim oPag_D As BAR5TENpageTypeD = oDDv.BAR5TEN.PageGet_D(CType(iMap0, Int16), D(oUI4A), VarianceModeEnum.None)
 
                     For Each oPagChapIdx As Int32 In oPag_D.cptr.Keys
                         ' TenSidx counts set bits, because vals holds values only for occupied

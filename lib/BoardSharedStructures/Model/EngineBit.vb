@@ -3,7 +3,8 @@ Namespace Global.BoardSharedStructures
     ''' <summary>
     ''' Storage engine of a cube version, stored with the cube (RecordDDv.EngineBit). 0 is the
     ''' plain database engine, 1 the 64-bit one (Large64, X1), 2 the 128-bit aligned one (HUGE, X2) (JOB_02.19 tests EngineBit = 2 before
-    ''' AlignDo128), and 11 to 14 the one- to four-dimension tensor engines (BEng_FRX4ten reads
+    ''' AlignDo128), 10 the sparse tensor engine (LockStatic, no trailing index) and 11 to 14 the one- to
+    ''' four-dimension tensor engines (singleRot to Locks2vars, JR1 to JR4; T1 to T4, E4 to E7 and DimEng1T1 to DimEng1T4 for joins; BEng_FRX4ten reads
     ''' JAR5T1Ds to JAR5T4Ds for them). The other engines follow from 20.
     ''' </summary>
     Public Enum EngineBit
@@ -44,17 +45,17 @@ Namespace Global.BoardSharedStructures
         Db5128 = 51
         [Decimal] = 52
         DimEng1 = 53
-        DimEng1T1 = 54
-        DimEng1T2 = 55
-        DimEng1T3 = 56
-        DimEng1T4 = 57
+        DimEng1T1 = 11
+        DimEng1T2 = 12
+        DimEng1T3 = 13
+        DimEng1T4 = 14
         DimEng32 = 58
-        DoubleRot = 59
+        DoubleRot = 12
         E128 = 60
-        E4 = 61
-        E5 = 62
-        E6 = 63
-        E7 = 64
+        E4 = 11
+        E5 = 12
+        E6 = 13
+        E7 = 14
         EB1 = 65
         EB2 = 66
         EB3 = 67
@@ -104,10 +105,10 @@ Namespace Global.BoardSharedStructures
         JEngine2 = 107
         JEngine3 = 108
         JEngine4 = 109
-        JR1 = 110
-        JR2 = 111
-        JR3 = 112
-        JR4 = 113
+        JR1 = 11
+        JR2 = 12
+        JR3 = 13
+        JR4 = 14
         JTB1 = 114
         JTB2 = 115
         JTB2_MAIN_VIEW = 116
@@ -117,8 +118,8 @@ Namespace Global.BoardSharedStructures
         KO = 120
         LGP = 121
         Large64 = 1
-        LockStatic = 123
-        Locks2vars = 124
+        LockStatic = 10
+        Locks2vars = 14
         M128 = 125
         M64 = 126
         MAP05TIMEL = 127
@@ -130,7 +131,7 @@ Namespace Global.BoardSharedStructures
         MODULAR_TENMONTHLY = 133
         MODULAR_WEEKLY = 134
         NUMdouble = 135
-        NotApplicable = 136
+        NotApplicable = 0
         OneTwentyEight_bit = 137
         Other = 138
         Quadruple128 = 139
@@ -139,14 +140,14 @@ Namespace Global.BoardSharedStructures
         SIMD64 = 142
         SessionADO = 143
         SessionTSL = 144
-        T1 = 145
+        T1 = 11
         T128 = 146
         T1D = 11
-        T2 = 147
+        T2 = 12
         T2D = 12
-        T3 = 148
+        T3 = 13
         T3D = 13
-        T4 = 149
+        T4 = 14
         T4D = 14
         TEN0 = 150
         TEN012 = 151
@@ -159,7 +160,7 @@ Namespace Global.BoardSharedStructures
         Ten2 = 158
         Ten3 = 159
         Ten4 = 160
-        TripleRot = 161
+        TripleRot = 13
         TwoEngine = 162
         WFP_ACT = 163
         WFP_PLAN = 164
@@ -191,7 +192,7 @@ Namespace Global.BoardSharedStructures
         onekme1_13 = 190
         reg32k = 191
         reg64k = 192
-        singleRot = 193
+        singleRot = 11
     End Enum
 
 End Namespace

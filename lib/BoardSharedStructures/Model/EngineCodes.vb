@@ -4,13 +4,14 @@ Namespace Global.BoardSharedStructures
     ' .time, .tenMode, BLOCKtype.tipo, .UseIt, LayoutType.LancioBreak...). Where the engine shows
     ' the number (0 for a plain cube: tenMode = 0, prot = 0, time = 0), the value is that number.
 
+    ' DDv.typ by the tensor read buffer it fills: S (Single), D (Double, also typ 4), I, T1, G.
     Public Enum ArrayComputationTypeEnum
-        BAR5INT = 1
+        BAR5STR = 1
         BAR5FLT = 2
-        BAR5FRM = 3
-        BAR5STR = 5
+        BAR5INT = 3
+        BAR5FRM = 4
+        BAR5STU = 5
         BAR5DAT = 7
-        BAR5STU = 8
     End Enum
 
     ''' <summary>Row modes of a layout block (LayPropsType.ROWmode).</summary>

@@ -135,13 +135,14 @@ Namespace Global.BoardSharedStructures
         dtm = 6
     End Enum
 
+    ''' <summary>DDv.typ as the tensor maps store it: Single, Double (bool and short too), Integer, text, date.</summary>
     Public Enum BoardTypes
-        nbr = 0
-        int = 1
+        nbr = 1
+        int = 3
         dbl = 2
-        dec = 3
-        bul = 4
-        dat = 5
+        dec = 4
+        bul = 5
+        dat = 7
     End Enum
 
     Public Enum TypeEnum

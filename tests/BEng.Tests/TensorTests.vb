@@ -1,0 +1,78 @@
+Imports BoardSharedStructures
+Imports BoardSharedStructures.DBManagement
+Imports BoardUtilities
+
+''' <summary>Tensor cubes (big-data cubes kept in maps): data read into them, unload and load back,
+''' selections on their cells.</summary>
+Public Class TensorTests
+
+    Private Const Month As Integer = 1
+    Private Const Year As Integer = 6
+    Private Const Cust As Integer = 11
+
+    Private Shared Function Req(db As String) As ClientRequestWithFilters
+        Return TestEngine.Request(db)
+    End Function
+
+    ''' <summary>A database with the tensor cube V001 on the given entities (Customer is made when
+    ''' named), filled from a CSV file of lines "code;code;value" read by FLW_DataRead.</summary>
+    Private Shared Sub MakeDb(db As String, dims As Integer(), csv As String, Optional type As DataTypeEnum = DataTypeEnum.Floating)
+        Net_Database.DTB_TimeSet(Req(db), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True)
+        If dims.Contains(Cust) Then
+            Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+            ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 4, .DescWidth = 10, .MaxItemNumber = 100}, DBActionEnum.Add)
+            Net_Database.DTB_EntitiesDefinitionSet(Req(db), Nothing, ents, -1, False)
+        End If
+        Dim c As New Cube With {.Idx = -1, .Extended = "Tensor", .DataType = type, .BigDataMode = 1}
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1})
+        For Each d In dims
+            c.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = d})
+        Next
+        Net_Database.DTB_CubeDefine(Req(db), c, CubeVersionsCreationMode.None, Nothing, False, False)
+        Dim dir = Path.Combine(TestEngine.BoardFolder, db & "Files")
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "s.csv"), csv.Replace("|", vbCrLf) & vbCrLf)
+        Dim p As New AsciiDataReadProtocol With {.Title = "s", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
+        For i = 0 To 1
+            Dim f As New AsciiDataReadField With {.Start = i + 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = dims(i)}
+            If dims(i) = Cust Then f.Mode = DBManagerReadTypeEnum.APPEND
+            p.Fields.Add(f)
+        Next
+        p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 10, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(Req(db), p, New List(Of DB_Group))
+        Net_Procedure.FLW_DataRead(Req(db), "P", "", idx, DataReadProtocolType.Text, "all", False, False, False)
+    End Sub
+
+    ''' <summary>The cube's cells as FLW_ExtractCube writes them: "code code value", sorted.</summary>
+    Private Shared Function Extract(db As String) As String()
+        Dim file = Path.Combine(TestEngine.BoardFolder, "Dataset", db, db & ".txt")
+        IO.File.Delete(file)
+        Net_Procedure.FLW_ExtractCube(Req(db), "P", "", "V001", 1, db & ".txt", True, True, Nothing)
+        Return IO.File.ReadAllLines(file).Skip(1).Select(Function(l) l.Replace(vbTab, " ")).OrderBy(Function(l) l).ToArray()
+    End Function
+
+    ' C J4: a data read fills the tensor cube; its cells are read back by the cube extract.
+    <Fact>
+    Public Sub DataReadFillsTheTensorCube()
+        MakeDb("T4Read", {Month, Cust}, "202101;C001;10|202102;C002;5|202102;C001;2")
+        Assert.Equal({"202101 C001 10", "202102 C001 2", "202102 C002 5"}, Extract("T4Read"))
+    End Sub
+
+    ' B J7: the database with a tensor cube unloads and loads back with its cells (maps and join).
+    ' Year x Month: entity members are not written on save yet, so the cube's dimensions are time
+    ' entities; Hourly saves a cube as soon as the read books it.
+    <Fact>
+    Public Sub TensorCubeUnloadsAndLoadsBackWithItsCells()
+        Dim policy = ServerSettings.Default.SavingPolicy
+        ServerSettings.Default.SavingPolicy = SavingPolicyEnum.Hourly
+        Try
+            MakeDb("T7Load", {Year, Month}, "2021;202101;10|2021;202102;5|2022;202203;2")
+        Finally
+            ServerSettings.Default.SavingPolicy = policy
+        End Try
+        Assert.True(Net_Database.DTB_Unload(Req("T7Load"), True))
+        Net_Database.DTB_OpenByName(Req("T7Load"))
+        Assert.Equal({"202101 2021 10", "202102 2021 5", "202203 2022 2"}, Extract("T7Load"))
+    End Sub
+
+End Class
