@@ -75,4 +75,13 @@ Public Class TensorTests
         Assert.Equal({"202101 2021 10", "202102 2021 5", "202203 2022 2"}, Extract("T7Load"))
     End Sub
 
+    ' C J7: a cut on a filled text tensor cube selects the members whose text holds the word.
+    <Fact>
+    Public Sub CutIronOnAFilledTensorCubeSelectsTheMembersWhoseTextHoldsTheWord()
+        MakeDb("T7Cut", {Month, Cust}, "202101;C001;red apple|202102;C002;green pear|202102;C003;apple pie", DataTypeEnum.Text)
+        Dim r = Net_Procedure.FLW_SelectCutIronOnCube(Req("T7Cut"), False, "P", "", Cust, "V001", "apple", 0, False)
+        Dim s = r.ClientFilters.Selections("T7Cut").Single(Function(x) x.EntityIdx = Cust)
+        Assert.Equal({1, 3}, s.ElementsList.Select(Function(e) e.ElementIdx).OrderBy(Function(x) x).ToArray())
+    End Sub
+
 End Class
