@@ -58,6 +58,15 @@ Public Class TensorTests
         Assert.Equal({"202101 C001 10", "202102 C001 2", "202102 C002 5"}, Extract("T4Read"))
     End Sub
 
+    ' Rules of the tensor read: rows of one cell add up, wherever they stand in the file; a row whose
+    ' period is no member of the time entity is dropped (the tensor read converts no dates).
+    ' An Integer cube keeps its values in the Single pages.
+    <Fact>
+    Public Sub RowsOfOneCellAddUpAndRowsOfUnknownPeriodsAreDropped()
+        MakeDb("T4Sum", {Month, Cust}, "202101;C001;10|202101;C002;5|202101;C001;2|20210115;C002;7", DataTypeEnum.Integer)
+        Assert.Equal({"202101 C001 12", "202101 C002 5"}, Extract("T4Sum"))
+    End Sub
+
     ' B J7: the database with a tensor cube unloads and loads back with its cells (maps and join).
     ' Year x Month: entity members are not written on save yet, so the cube's dimensions are time
     ' entities; Hourly saves a cube as soon as the read books it.
