@@ -29,7 +29,7 @@ Public Class MaintenanceTests
         c.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = Month})
         c.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = Cust})
         Net_Database.DTB_CubeDefine(Req(db), c, CubeVersionsCreationMode.None, Nothing, False, False)
-        If tensor Then ' V002, a tensor cube; kept in memory: such a database does not load back here
+        If tensor Then ' V002, a tensor cube
             c.Idx = -1 : c.Extended = "Tensor" : c.BigDataMode = 1
             Net_Database.DTB_CubeDefine(Req(db), c, CubeVersionsCreationMode.None, Nothing, False, False)
         End If
