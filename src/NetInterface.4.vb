@@ -127,7 +127,6 @@ Errexit:
                 Next
             Catch ex As Exception
                 BlocksUsed = Nothing
-                Return True
             End Try
             ' Only layouts in the user cache limit the relaunch to the touched blocks. Otherwise
             ' Nothing is passed.
