@@ -95,6 +95,23 @@ Public Class EntryTests
         Assert.Contains("1;C1 Cust C1;3" & vbLf & "2;C2 Cust C2;3" & vbLf & "3;C3 Cust C3;3", g)
     End Sub
 
+    ' A selection in the layout keeps its members only; the pivot takes it the same way.
+    <Fact>
+    Public Sub LayoutSelectionKeepsItsMembers()
+        MakeDb("NSel")
+        Dim l = Lay("NSel")
+        Dim sel As New UserSelection(11, UserSelectionMode.Keep)
+        sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 2})
+        l.Selections = New List(Of UserSelection) From {sel}
+        Dim rq = Req("NSel")
+        rq.ClientFilters = New ClientFilters
+        Dim g = Grid(Net_Interface.NET_LayoutToSpread(rq, l, Guid.NewGuid))
+        Assert.EndsWith(";Sales by customer;1+2" & vbLf & "1;C2 Cust C2;3" & vbLf, g)
+        g = Grid(Net_Interface.NET_LayoutToPivotTable(rq, l, Guid.NewGuid))
+        Assert.EndsWith("1;C2 Cust C2;3;C2 Cust C2" & vbLf, g)
+        Assert.DoesNotContain("C1", g)
+    End Sub
+
     <Fact>
     Public Sub LayoutToScreenSyncAnswersEachLayoutUnderItsGuid()
         MakeDb("NSync")
