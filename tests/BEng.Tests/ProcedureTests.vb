@@ -137,8 +137,15 @@ Public Class ProcedureTests
     <Fact>
     Public Sub ValetPresetSaveNeedsTheUsersFilters()
         MakeDb("C2Pre")
-        Assert.False(WithValet(Function() Net_Valet.VLT_SharedFilterSave(Req("C2Pre"), "C2preset")))
-        Assert.DoesNotContain("C2preset", WithValet(Function() Net_Valet.VLT_SharedFiltersGetProtocolNames(Req("C2Pre"))))
+        Dim user = NetTask.oUsrList(TestEngine.TestUser)
+        Dim kept = user.UserValetFilters
+        user.UserValetFilters = Nothing
+        Try
+            Assert.False(WithValet(Function() Net_Valet.VLT_SharedFilterSave(Req("C2Pre"), "C2preset")))
+            Assert.DoesNotContain("C2preset", WithValet(Function() Net_Valet.VLT_SharedFiltersGetProtocolNames(Req("C2Pre"))))
+        Finally
+            user.UserValetFilters = kept
+        End Try
     End Sub
 
     <Fact>
