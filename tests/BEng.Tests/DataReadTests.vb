@@ -226,4 +226,30 @@ Public Class DataReadTests
         Assert.Equal(0, BEng_DB.DTBs("C1Clear").DDe(BEng_DB.DTBs("C1Clear").EntTbl(Customer)).ItemNr)
     End Sub
 
+    ' Library engine codes: a new sparse structure has EngineBit 0, which SetDDvEngineCNJ must
+    ' take as unset to give it the 64-bit engine; then the read finds its combinations.
+    <Fact>
+    Public Sub DataReadIntoASparseCubeFindsItsCombinations()
+        Dim rq = NewDb("ESparse")
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Product", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        Net_Database.DTB_EntitiesDefinitionSet(rq, New List(Of DB_Group), ents, -1, False)
+        Dim c As New Cube With {.Idx = -1, .Name = "Sold", .Extended = "Sold", .DataType = DataTypeEnum.Floating}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Month})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Customer, .IsSparse = True})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 12, .IsSparse = True})
+        c.Version.Add(v)
+        Net_Database.DTB_CubeDefine(TestEngine.Request("ESparse"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Dim dir = SourceFolder("ESparseFiles", "s.csv", "20210115;C01;10;P1" & vbCrLf & "20210220;C02;5;P2" & vbCrLf)
+        Dim p = CsvProtocol(dir, True)
+        p.Fields(2).HyperCubeIdx = 2
+        p.Fields.Add(New AsciiDataReadField With {.Start = 4, .Width = 6, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = 12, .Mode = DBManagerReadTypeEnum.APPEND})
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(TestEngine.Request("ESparse"), p, New List(Of DB_Group))
+        Net_Procedure.FLW_DataRead(TestEngine.Request("ESparse"), "", "", idx, DataReadProtocolType.Text, "all", False, True, False)
+        Dim db = BEng_DB.DTBs("ESparse")
+        Assert.Equal(2, db.DDj(db.DDv(2).CNJ).IdxMax)
+        Assert.Equal(0, Net_DataRead.RED_GetProtocols(TestEngine.Request("ESparse"), False).Protocols.Single().DiscRec)
+    End Sub
+
 End Class
