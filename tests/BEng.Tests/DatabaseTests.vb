@@ -476,4 +476,19 @@ Public Class DatabaseTests
         End Try
     End Sub
 
+    ' Library sparsity and versioning levels: a big-data cube defined again as the engine gives it
+    ' back (Partial sparsity, no versioning) keeps its tenMode instead of turning into a plain cube.
+    <Fact>
+    Public Sub BigDataCubeDefinedAgainAsReadBackStaysBigData()
+        NewDb("EBig")
+        Dim c As New Cube With {.Idx = -1, .Extended = "Big", .DataType = DataTypeEnum.Floating, .BigDataMode = 1,
+                                .SparsityLevel = CubeSparsityLevel.TopBottom, .VersioningLevel = CubeVersioningLevel.VarOff}
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {1, AddEntity("EBig", "Customer"), AddEntity("EBig", "Product")}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
+        Dim back = Net_Database.DTB_CubeDefine(TestEngine.Request("EBig"), c, CType(0, CubeVersionsCreationMode), New List(Of DB_Group), False, False).DD.Cubes.Single()
+        Assert.Equal(CubeSparsityLevel.Partial, back.SparsityLevel)
+        back = Net_Database.DTB_CubeDefine(TestEngine.Request("EBig"), back, CType(0, CubeVersionsCreationMode), New List(Of DB_Group), False, False).DD.Cubes.Single()
+        Assert.Equal(1, back.BigDataMode)
+        Assert.Equal(1S, BEng_DB.DTBs("EBig").DDv(1).tenMode)
+    End Sub
+
 End Class

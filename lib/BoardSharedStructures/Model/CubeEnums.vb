@@ -2,25 +2,33 @@ Namespace Global.BoardSharedStructures
 
     ''' <summary>
     ''' Sparsity of a cube. The levels rise with sparsity: the engine caps a cube of up to four
-    ''' dimensions at 1 (TopBottom) with Math.Min(1, level).
+    ''' dimensions at 1 (TopBottom) with Math.Min(1, level). The names the engine reads back from
+    ''' a big-data cube's tenMode (COMMON_TYPES_D: Complete, Partial, High) stand for the levels
+    ''' Net_Database.DTB_CubeDefine turns into that tenMode (None, TopBottom, MegaSparse); Valet's
+    ''' WholeCube is defined with tenMode 1 or 3, TopBottom's.
     ''' </summary>
     Public Enum CubeSparsityLevel
         None = 0
         TopBottom = 1
         MegaSparse = 2
-        WholeCube = 3
-        Complete = 4
-        [Partial] = 5
-        High = 6
+        WholeCube = TopBottom
+        Complete = None
+        [Partial] = TopBottom
+        High = MegaSparse
     End Enum
 
+    ''' <summary>
+    ''' Versioning of a big-data cube. COMMON_TYPES_D reads None and Complete back for the tenModes
+    ''' that DTB_CubeDefine makes of VarOff and VarOnD; Valet defines Cube with tenMode 1 (VarOff)
+    ''' and Dimensional with tenMode 3 (VarOnD).
+    ''' </summary>
     Public Enum CubeVersioningLevel
         None = 0
-        VarOff = 1
+        VarOff = None
         VarOnD = 2
-        Complete = 3
-        Cube = 4
-        Dimensional = 5
+        Complete = VarOnD
+        Cube = VarOff
+        Dimensional = VarOnD
     End Enum
 
     ''' <summary>
@@ -42,22 +50,25 @@ Namespace Global.BoardSharedStructures
 
     ''' <summary>
     ''' Data type of a cube. The value is the engine's type code, stored as is in the database
-    ''' definition (BEng_DB.BDB_VrbDfn writes CByte(DataType)): 1 integer, 2 floating, 3 long,
-    ''' 4 currency amounts (scaled by 10000), 5 text, 7 date, 8 attachment (BLOB).
+    ''' definition (BEng_DB.BDB_VrbDfn writes CByte(DataType)): 1 single, 2 floating, 3 integer,
+    ''' 4 currency amounts (scaled by 10000), 5 text, 7 date, 8 attachment (BLOB). ClusterModule
+    ''' switches DDv.typ on these names: Alfanumeric the Single pages (1), Floating and Percent the
+    ''' Double pages (2, 4), Integer the Integer pages (3), Time the text pages (5), Datetime the
+    ''' date pages (7).
     ''' </summary>
     Public Enum DataTypeEnum
         BinaryBoolean = 0
-        [Integer] = 1
+        [Integer] = 3 ' ClusterModule: BAR5TENpageTypeI
         Floating = 2
         Num = 3
         Amount = 4
         Text = 5
-        Alfanumeric = 6
+        Alfanumeric = 1 ' ClusterModule: BAR5TENpageTypeS
         [Date] = 7
         Attachment = 8
-        Percent = 9
-        Datetime = 11
-        Time = 12
+        Percent = 4 ' ClusterModule: BAR5TENpageTypeD, as Floating
+        Datetime = 7 ' ClusterModule: BAR5TENpageTypeG
+        Time = 5 ' ClusterModule: BAR5TENpageTypeT1
     End Enum
 
     ''' <summary>

@@ -42,7 +42,7 @@ Namespace Global.BoardSharedStructures
     ''' 1 sum, 2 average, 3 standard deviation, 4 max, 5 min); the analytical kinds follow.
     ''' </summary>
     Public Enum BlockFunctionEnum
-        Statistical = 10
+        Statistical = 100 ' Lay_Rga2.9, Lay_Rga2.11 and Lay_Rga5ten.7 test BlockFunction = 100
         Trend = 11
     End Enum
 
@@ -135,22 +135,24 @@ Namespace Global.BoardSharedStructures
         dtm = 6
     End Enum
 
+    ' DDv.typ as TYPES_DB.2 (BAR5TENtypeMAP) switches on it: nbr 1 Single, dbl 2, int 3, dec 4 (Double store), bul 5 text, dat 7 date.
     Public Enum BoardTypes
-        nbr = 0
-        int = 1
+        nbr = 1
+        int = 3
         dbl = 2
-        dec = 3
-        bul = 4
-        dat = 5
+        dec = 4
+        bul = 5
+        dat = 7
     End Enum
 
+    ' DDv.typ as Lay_Rga5ten.3 switches on it: STR tenVals_S (1), DBL and S64 tenVals_D (2, 4), INT tenVals_I (3), T1 (5), BIT tenVals_G (7).
     Public Enum TypeEnum
-        INT = 1
+        INT = 3
         DBL = 2
-        S64 = 3
-        STR = 5
-        T1 = 7
-        BIT = 9
+        S64 = 4
+        STR = 1
+        T1 = 5
+        BIT = 7
     End Enum
 
     Public Enum VarValTypeENUM
