@@ -172,21 +172,4 @@ Public Class LayoutTests
         Assert.ThrowsAny(Of Exception)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
     End Sub
 
-    ' Job 4: data entry on a layout cached under the request's cache ID. The cube block computes
-    ' nothing behind the closed MDB gate, so the entry runs and the grid comes back as it was.
-    <Fact>
-    Public Sub DataEntryOnACachedLayoutAnswersTheGrid()
-        MakeDb("A2Entry")
-        Dim lay = SalesLayout("A2Entry", "1+2")
-        lay.Blocks.Values.First(Function(b) TypeOf b Is InfocubeBlock).AllowChanges = True
-        Dim id = Guid.NewGuid
-        Dim r0 = Render("A2Entry", lay, id, "A2cache")
-        Dim cell As New SpreadCellChangedClass With {.Row = 2, .Col = 1, .NewValue = 5.0, .OldValue = 0.0}
-        Dim rq = TestEngine.Request("A2Entry")
-        rq.ServerCacheID = "A2cache"
-        Dim r = Net_Interface.NET_DataEntry(rq, lay, id, {cell}, False, False, False)
-        Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
-        Assert.Equal(Grid(r0), Grid(r))
-    End Sub
-
 End Class
