@@ -169,7 +169,8 @@ Public Class LayoutTests
     <Fact>
     Public Sub DrillThroughWithoutAProtocolFails()
         MakeDb("A2Drill")
-        Assert.ThrowsAny(Of Exception)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
+        Assert.NotEqual(BoardErrorCodes.NoError, ex.ErrorCode)
     End Sub
 
 End Class
