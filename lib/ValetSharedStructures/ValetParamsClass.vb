@@ -61,7 +61,7 @@ Namespace Global.ValetSharedStructures.TYPES_VLT
                 Dim CodeCol As Integer = ColBySourceName(Parts(1))
                 Dim DescCol As Integer = ColBySourceName(Parts(2))
                 If CodeCol < 0 OrElse DescCol < 0 OrElse CodeCol = DescCol Then Continue For
-                Result.Add(NewPair(CodeCol, DescCol))
+                Result.Add(New TypedPairFast(Of Integer, Integer)(CodeCol, DescCol))
             Next
             Return Result
         End Function
@@ -74,10 +74,10 @@ Namespace Global.ValetSharedStructures.TYPES_VLT
             Dim Result As New Dictionary(Of TypedPairFast(Of Integer, Integer), Boolean)
             If IsNothing(Filters) Then Return Result
             For Each kvp As KeyValuePair(Of TypedPairFast(Of String, String), Boolean) In Filters.Relationships
-                Dim FromCol As Integer = ColBySourceName(CStr(PairFirst(kvp.Key)))
-                Dim ToCol As Integer = ColBySourceName(CStr(PairSecond(kvp.Key)))
+                Dim FromCol As Integer = ColBySourceName(kvp.Key.First)
+                Dim ToCol As Integer = ColBySourceName(kvp.Key.Second)
                 If FromCol < 0 OrElse ToCol < 0 OrElse FromCol = ToCol Then Continue For
-                Result(NewPair(FromCol, ToCol)) = kvp.Value
+                Result(New TypedPairFast(Of Integer, Integer)(FromCol, ToCol)) = kvp.Value
             Next
             Return Result
         End Function
