@@ -20,7 +20,7 @@ Namespace Global.BeamCommon
     ''' </summary>
     Public NotInheritable Class LabelingTS
 
-        Private Shared ReadOnly Labels As New ConditionalWeakTable(Of SimpleSeries, Object)
+        Private Shared ReadOnly Labels As New ConditionalWeakTable(Of SimpleSeries, StrongBox(Of TsLabel))
 
         Private Sub New()
         End Sub
@@ -30,23 +30,23 @@ Namespace Global.BeamCommon
         ''' </summary>
         Public Shared Sub Label(ByVal Series As SimpleSeries, ByVal Relabel As Boolean)
             If IsNothing(Series) Then Exit Sub
-            Dim Existing As Object = Nothing
+            Dim Existing As StrongBox(Of TsLabel) = Nothing
             If Labels.TryGetValue(Series, Existing) Then
                 If Not Relabel Then Exit Sub
                 Labels.Remove(Series)
             End If
-            Labels.Add(Series, Compute(Series))
+            Labels.Add(Series, New StrongBox(Of TsLabel)(Compute(Series)))
         End Sub
 
         ''' <summary>The series' label, labeling it first when needed.</summary>
         Friend Shared Function GetLabel(ByVal Series As SimpleSeries) As TsLabel
-            Dim Existing As Object = Nothing
+            Dim Existing As StrongBox(Of TsLabel) = Nothing
             If IsNothing(Series) Then Return TsLabel.TooShort
             If Not Labels.TryGetValue(Series, Existing) Then
                 Label(Series, False)
                 Labels.TryGetValue(Series, Existing)
             End If
-            Return CType(Existing, TsLabel)
+            Return Existing.Value
         End Function
 
         Private Shared Function Compute(ByVal Series As SimpleSeries) As TsLabel

@@ -43,13 +43,7 @@ Namespace Global.BeamForecasting2
                     If Values(i) < 0 Then Values(i) = 0
                 Next
             End If
-            Dim Result As Object = New ForecastSeries()
-            Try
-                Result.Forecasted = Values
-            Catch ex As InvalidCastException
-                Result.Forecasted = New List(Of Double)(Values)
-            End Try
-            Return CType(Result, ForecastSeries)
+            Return New ForecastSeries With {.Forecasted = New List(Of Double)(Values)}
         End Function
     End Class
 

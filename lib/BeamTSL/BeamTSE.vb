@@ -70,7 +70,7 @@ Namespace Global.BeamTSL.BtsLearning
                 Catch ex As Exception
                     Succeeded = False
                 End Try
-                CObj(Response).Succeeded = Succeeded
+                Response.Succeeded = Succeeded
                 Return Response
             End Function
 
@@ -108,7 +108,7 @@ Namespace Global.BeamTSL.BtsLearning
                 Ts.MASEoverall = If(Mase.Length > 0, Mase.Where(Function(v) Not Double.IsNaN(v)).DefaultIfEmpty(Double.NaN).Average(), Double.NaN)
                 Ts.Outliers = New List(Of OutlierType)
                 For Each Run As List(Of Integer) In Model.OutlierRuns(OutlierSigmas)
-                    Ts.Outliers.Add(NewOutlier(Run))
+                    Ts.Outliers.Add(New OutlierType With {.EventPeriodIDs = Run})
                 Next
                 Select Case Model.Kind
                     Case HoltWintersKind.Seasonal : Ts.TStype = TsTypeEnum.SeasonalVariation
@@ -123,17 +123,6 @@ Namespace Global.BeamTSL.BtsLearning
                                     New XAttribute("Alpha", Model.Alpha.ToString("R", System.Globalization.CultureInfo.InvariantCulture)),
                                     New XAttribute("Beta", Model.Beta.ToString("R", System.Globalization.CultureInfo.InvariantCulture)),
                                     New XAttribute("Gamma", Model.Gamma.ToString("R", System.Globalization.CultureInfo.InvariantCulture)))
-            End Function
-
-            ''' <summary>An outlier event made of the periods (indexes of the observed values) given.</summary>
-            Private Shared Function NewOutlier(ByVal Periods As List(Of Integer)) As OutlierType
-                Dim Outlier As Object = New OutlierType()
-                Try
-                    Outlier.EventPeriodIDs = Periods
-                Catch ex As InvalidCastException
-                    Outlier.EventPeriodIDs = Periods.ToArray()
-                End Try
-                Return CType(Outlier, OutlierType)
             End Function
 
             Private Shared Function XmlDbl(ByVal Text As String) As Double
