@@ -30,9 +30,8 @@ Namespace Global.BoardCapsuleManager
         ''' <summary>Refuses a profile that denies procedure editing (admins excepted).</summary>
         Private Shared Sub CheckProcedureEditing(ByVal SecProfile As BoardSecurityProfile)
             If SecProfile Is Nothing Then Exit Sub
-            Dim sp As Object = SecProfile
-            If CBool(sp.IsAdmin) Then Exit Sub
-            If CBool(sp.DenyProcedureEditing) Then Throw New UnauthorizedAccessException("The profile does not allow editing procedures.")
+            If SecProfile.IsAdmin Then Exit Sub
+            If SecProfile.DenyProcedureEditing Then Throw New UnauthorizedAccessException("The profile does not allow editing procedures.")
         End Sub
 
         Private Shared Function ToStream(ByVal Text As String) As Stream

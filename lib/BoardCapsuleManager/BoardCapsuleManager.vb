@@ -98,13 +98,12 @@ Namespace Global.BoardCapsuleManager
         ''' </summary>
         Friend Shared Sub CheckFolder(ByVal Folder As String, ByVal SecProfile As BoardSecurityProfile)
             If SecProfile Is Nothing Then Exit Sub
-            Dim sp As Object = SecProfile
-            If CBool(sp.IsAdmin) Then Exit Sub
+            If SecProfile.IsAdmin Then Exit Sub
             If Folder = String.Empty Then
-                If Not CBool(sp.AllowCapsulesMainFolder) Then Throw Denied(Folder)
+                If Not SecProfile.AllowCapsulesMainFolder Then Throw Denied(Folder)
                 Exit Sub
             End If
-            Dim folders As Object = sp.CapsulesFolders
+            Dim folders As List(Of String) = SecProfile.CapsulesFolders
             If folders Is Nothing OrElse folders.Count = 0 Then Exit Sub
             Dim found As Boolean = False
             For Each name As String In folders
@@ -113,9 +112,9 @@ Namespace Global.BoardCapsuleManager
                     Exit For
                 End If
             Next
-            If sp.AllowCapsulesFolders = Global.BoardSharedStructures.CapsulesAccessMode.Allow Then
+            If SecProfile.AllowCapsulesFolders = Global.BoardSharedStructures.CapsulesAccessMode.Allow Then
                 If Not found Then Throw Denied(Folder)
-            ElseIf sp.AllowCapsulesFolders = Global.BoardSharedStructures.CapsulesAccessMode.Deny Then
+            ElseIf SecProfile.AllowCapsulesFolders = Global.BoardSharedStructures.CapsulesAccessMode.Deny Then
                 If found Then Throw Denied(Folder)
             End If
         End Sub
@@ -184,7 +183,7 @@ Namespace Global.BoardCapsuleManager
         End Function
 
         ''' <summary>Cuts a tree node down to capsules and the profile's folders; False when nothing of it is left to show.</summary>
-        Private Shared Function Prune(ByVal Node As Object, ByVal Folder As String, ByVal SecProfile As BoardSecurityProfile) As Boolean
+        Private Shared Function Prune(ByVal Node As Global.BoardUtilities.FullSelectableDirectory, ByVal Folder As String, ByVal SecProfile As BoardSecurityProfile) As Boolean
             Dim files As List(Of String) = Node.Files
             If files IsNot Nothing Then files.RemoveAll(Function(f) Not f.EndsWith(".cpsx", StringComparison.OrdinalIgnoreCase))
             Dim reached As Boolean = Reaches(Folder, SecProfile)
@@ -192,11 +191,11 @@ Namespace Global.BoardCapsuleManager
                 Node.IsSelectable = False
                 If files IsNot Nothing Then files.Clear()
             End If
-            Dim children As IList = Node.Directories
+            Dim children As List(Of Global.BoardUtilities.FullSelectableDirectory) = Node.Directories
             If children IsNot Nothing Then
                 For i As Integer = children.Count - 1 To 0 Step -1
-                    Dim child As Object = children(i)
-                    Dim childFolder As String = If(Folder = String.Empty, CStr(child.Name), Folder & "\" & CStr(child.Name))
+                    Dim child As Global.BoardUtilities.FullSelectableDirectory = children(i)
+                    Dim childFolder As String = If(Folder = String.Empty, child.Name, Folder & "\" & child.Name)
                     If Not Prune(child, childFolder, SecProfile) Then children.RemoveAt(i)
                 Next
             End If
@@ -327,8 +326,7 @@ Namespace Global.BoardCapsuleManager
 
         ''' <summary>Reads a stream to its end and drops it: the network benchmark.</summary>
         Public Shared Sub ConsumeStream(ByVal capsuleFile As Global.BoardSharedStructures.DummyStreamInfo)
-            Dim info As Object = capsuleFile
-            Dim source As Stream = info.Stream
+            Dim source As Stream = capsuleFile.Stream
             If source Is Nothing Then Exit Sub
             Dim buffer(65535) As Byte
             Do While source.Read(buffer, 0, buffer.Length) > 0
@@ -346,23 +344,20 @@ Namespace Global.BoardCapsuleManager
 
         ''' <summary>A screen of the capsule (its &lt;guid&gt;.bscr entry).</summary>
         Public Shared Function GetScreen(ByVal fileRequest As Global.BoardSharedStructures.ScreenFileRequest, ByVal SecProfile As BoardSecurityProfile) As Global.BoardSharedStructures.ScreenFileInfo
-            Dim req As Object = fileRequest
-            Dim capsulePath As String = req.CapsulePath
-            Dim screenGuid As Guid = req.ScreenGuid
+            Dim capsulePath As String = fileRequest.CapsulePath
+            Dim screenGuid As Guid = fileRequest.ScreenGuid
             Dim full As String = ExistingCapsuleFile(capsulePath, SecProfile)
             Dim result As New Global.BoardSharedStructures.ScreenFileInfo
-            Dim info As Object = result
-            info.CapsulePath = capsulePath
-            info.ScreenGuid = screenGuid
-            info.Stream = Zipper.ReadFromZip(full, ScreenEntry(screenGuid))
+            result.CapsulePath = capsulePath
+            result.ScreenGuid = screenGuid
+            result.Stream = Zipper.ReadFromZip(full, ScreenEntry(screenGuid))
             Return result
         End Function
 
         Public Shared Sub SaveScreen(ByVal screenFile As Global.BoardSharedStructures.ScreenFileInfo, ByVal SecProfile As BoardSecurityProfile)
-            Dim info As Object = screenFile
-            Dim screenGuid As Guid = info.ScreenGuid
-            Dim full As String = ExistingCapsuleFile(CStr(info.CapsulePath), SecProfile)
-            Zipper.WriteInZip(ToMemory(CType(info.Stream, Stream)), full, ScreenEntry(screenGuid), True)
+            Dim screenGuid As Guid = screenFile.ScreenGuid
+            Dim full As String = ExistingCapsuleFile(screenFile.CapsulePath, SecProfile)
+            Zipper.WriteInZip(ToMemory(screenFile.Stream), full, ScreenEntry(screenGuid), True)
         End Sub
 
         ''' <summary>Removes the screen's entry; the capsule definition is the client's to update.</summary>
@@ -404,28 +399,25 @@ Namespace Global.BoardCapsuleManager
         End Function
 
         Public Shared Function GetMedia(ByVal mediaRequest As Global.BoardSharedStructures.MediaFileRequest, ByVal SecProfile As BoardSecurityProfile) As Global.BoardSharedStructures.MediaFileInfo
-            Dim req As Object = mediaRequest
-            Dim capsulePath As String = req.CapsulePath
-            Dim mediaGuid As Guid = req.MediaGuid
+            Dim capsulePath As String = mediaRequest.CapsulePath
+            Dim mediaGuid As Guid = mediaRequest.MediaGuid
             Dim full As String = ExistingCapsuleFile(capsulePath, SecProfile)
             Dim entry As String = MediaEntry(full, mediaGuid)
             If entry Is Nothing Then Throw New EntryNotFoundException(full, MediaFolder(mediaGuid))
             Dim result As New Global.BoardSharedStructures.MediaFileInfo
-            Dim info As Object = result
-            info.CapsulePath = capsulePath
-            info.MediaGuid = mediaGuid
-            info.FileName = entry.Substring(MediaFolder(mediaGuid).Length)
-            info.Stream = Zipper.ReadFromZip(full, entry)
+            result.CapsulePath = capsulePath
+            result.MediaGuid = mediaGuid
+            result.FileName = entry.Substring(MediaFolder(mediaGuid).Length)
+            result.Stream = Zipper.ReadFromZip(full, entry)
             Return result
         End Function
 
         ''' <summary>Stores the media in the capsule, replacing any media of the same Guid.</summary>
         Public Shared Sub AddMedia(ByVal mediaInfo As Global.BoardSharedStructures.MediaFileInfo, ByVal SecProfile As BoardSecurityProfile)
-            Dim info As Object = mediaInfo
-            Dim mediaGuid As Guid = info.MediaGuid
-            Dim fileName As String = info.FileName
-            Dim full As String = ExistingCapsuleFile(CStr(info.CapsulePath), SecProfile)
-            Dim content As Stream = ToMemory(CType(info.Stream, Stream))
+            Dim mediaGuid As Guid = mediaInfo.MediaGuid
+            Dim fileName As String = mediaInfo.FileName
+            Dim full As String = ExistingCapsuleFile(mediaInfo.CapsulePath, SecProfile)
+            Dim content As Stream = ToMemory(mediaInfo.Stream)
             If fileName IsNot Nothing Then fileName = fileName.Substring(fileName.LastIndexOfAny({"\"c, "/"c}) + 1)
             Dim entryName As String = MediaFolder(mediaGuid) & If(String.IsNullOrEmpty(fileName), "media", SafeFileName(fileName))
             RemoveMedia(full, mediaGuid)

@@ -66,7 +66,7 @@ Namespace Global.BoardCapsuleManager
                     doc = New XDocument(New XElement("Dictionary", New XAttribute("Language", language)))
                 End If
                 If wordsList IsNot Nothing Then
-                    For Each pair As Object In wordsList
+                    For Each pair As Global.BoardUtilities.TypedPair(Of String, String) In wordsList
                         If pair Is Nothing Then Continue For
                         Dim key As String = pair.First
                         If String.IsNullOrEmpty(key) Then Continue For
@@ -91,19 +91,18 @@ Namespace Global.BoardCapsuleManager
         Public Shared Function GetGlobalizationDictionary(ByVal Language As String, ByVal LastUpdateDateTime As DateTime, ByVal LocalizationPath As String) As Global.BoardSharedStructures.Globalization.GlobalizationDictionaryFileInfo
             Dim file As String = DictionaryFile(Language, LocalizationPath)
             Dim result As New Global.BoardSharedStructures.Globalization.GlobalizationDictionaryFileInfo
-            Dim info As Object = result
-            info.Language = Language
+            result.Language = Language
             SyncLock FilesLock
                 If Not IO.File.Exists(file) Then
-                    info.LastUpdateDateTime = DateTime.MinValue
-                    info.Stream = New MemoryStream
+                    result.LastUpdateDateTime = DateTime.MinValue
+                    result.Stream = New MemoryStream
                 Else
                     Dim modified As DateTime = IO.File.GetLastWriteTime(file)
-                    info.LastUpdateDateTime = modified
+                    result.LastUpdateDateTime = modified
                     If Seconds(modified) > Seconds(LastUpdateDateTime) Then
-                        info.Stream = New MemoryStream(IO.File.ReadAllBytes(file))
+                        result.Stream = New MemoryStream(IO.File.ReadAllBytes(file))
                     Else
-                        info.Stream = New MemoryStream
+                        result.Stream = New MemoryStream
                     End If
                 End If
             End SyncLock
