@@ -119,11 +119,9 @@ Namespace Global.BoardUtilities
             End Using
             If bytes.Length = 0 Then Throw New SerializationException("Empty capsule definition")
             If LooksLikeXml(bytes) Then
-                Dim capsuleType As Type = FindCapsuleType()
-                If capsuleType Is Nothing Then Throw New SerializationException("No capsule type")
                 Using ms As New MemoryStream(bytes)
                     Using xr As XmlDictionaryReader = XmlDictionaryReader.CreateTextReader(ms, XmlDictionaryReaderQuotas.Max)
-                        Dim dcs As New DataContractSerializer(capsuleType)
+                        Dim dcs As New DataContractSerializer(GetType(Global.BoardSharedStructures.Capsule))
                         Return dcs.ReadObject(xr, False)
                     End Using
                 End Using
@@ -141,15 +139,6 @@ Namespace Global.BoardUtilities
                 i += 1
             End While
             Return i < bytes.Length AndAlso bytes(i) = AscW("<"c)
-        End Function
-
-        Private Shared Function FindCapsuleType() As Type
-            Dim asm As Reflection.Assembly = GetType(SerializationHelper).Assembly
-            For Each name As String In {"BoardSharedStructures.Capsule", "BoardCapsuleManager.Capsule"}
-                Dim t As Type = asm.GetType(name, False)
-                If t IsNot Nothing Then Return t
-            Next
-            Return Nothing
         End Function
 
 #End Region

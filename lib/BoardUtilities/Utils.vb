@@ -88,8 +88,7 @@ Namespace Global.BoardUtilities
         ''' </summary>
         Public Shared Function SetConnectResponse(ByVal userName As String, ByVal profile As BoardSecurityProfile, ByVal response As ConnectResponse) As ConnectResponse
             If response Is Nothing Then Return Nothing
-            Dim r As Object = response
-            If String.IsNullOrEmpty(CStr(r.AuthenticatedUserName)) Then r.AuthenticatedUserName = userName
+            If String.IsNullOrEmpty(response.AuthenticatedUserName) Then response.AuthenticatedUserName = userName
             Return response
         End Function
 

@@ -51,12 +51,8 @@ Namespace Global.BoardSharedStructures.Security
             Get
                 Dim ret As New List(Of TypedPair(Of String, String))
                 If DatabaseProfiles Is Nothing Then Return ret
-                Dim table As Object = DatabaseProfiles
-                For Each key As String In table.Keys
-                    Dim pair As Object = New TypedPair(Of String, String)
-                    pair.First = key
-                    pair.Second = CStr(table(key))
-                    ret.Add(DirectCast(pair, TypedPair(Of String, String)))
+                For Each key As String In DatabaseProfiles.Keys
+                    ret.Add(New TypedPair(Of String, String)(key, DatabaseProfiles(key)))
                 Next
                 Return ret
             End Get
@@ -119,9 +115,8 @@ Namespace Global.BoardSharedStructures.Security
 
         Public Shared Function Load() As GenericSerializableHashtableFast(Of String, FolderProfile)
             Dim ret As New GenericSerializableHashtableFast(Of String, FolderProfile)
-            Dim table As Object = ret
             For Each p In LoadList()
-                table.Add(p.Id.ToString, p)
+                ret.Add(p.Id.ToString, p)
             Next
             Return ret
         End Function
@@ -129,8 +124,7 @@ Namespace Global.BoardSharedStructures.Security
         Public Shared Sub Save(ByVal Profiles As GenericSerializableHashtableFast(Of String, FolderProfile))
             Dim list As New List(Of FolderProfile)
             If Profiles IsNot Nothing Then
-                Dim table As Object = Profiles
-                For Each p As FolderProfile In table.Values
+                For Each p As FolderProfile In Profiles.Values
                     If p IsNot Nothing Then list.Add(p)
                 Next
             End If
