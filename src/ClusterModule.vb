@@ -2178,6 +2178,22 @@ Public Module ClusterModule
 
 #End Region
 
+#Region "ServiceHost"
+    ''' <summary>
+    ''' The cluster contract this server serves, master and slave alike, at BasePort + 5: the
+    ''' master takes the slaves' calls there, a slave the master's pushes.
+    ''' </summary>
+    Public KLX_ServiceHost As ServiceModel.ServiceHost
+
+    Public Sub KLX_ServiceHostOpen()
+        KLX_ServiceHost = New ServiceModel.ServiceHost(GetType(WCF_ImplementsReceiver.BoardClusterService))
+        KLX_ServiceHost.AddServiceEndpoint(GetType(WCF_ServiceInterface.IBoardClusterService), BindingFactory.CreateClientBinding(ServiceModel.TransferMode.Streamed, Security.BindingSecurityMode.Default, 10),
+                                           "net.tcp://localhost:" & (ServerSettings.Default.BasePort + 5) & "/BoardClusterService")
+        KLX_ServiceHost.Description.Behaviors.Add(New WcfExceptionManagement.ExceptionMarshallingBehavior())
+        KLX_ServiceHost.Open()
+    End Sub
+#End Region
+
 #Region "KLS_HereIam"
     ''' <summary>
     ''' Sends this worker's settings and clustered databases to the master. A new proxy is built for

@@ -246,7 +246,7 @@ Public Module CLST_VISIBLE_CommonTypes
       ' and download counter are read from its local .hbmp folder.
       If _IamSlaveAny AndAlso Not IamMaster AndAlso String.IsNullOrEmpty(oSlave.SlavesData(0).DbSharedStoragePath) Then
         For Each akey As String In oSlave.ClusteredDBs.Keys
-          TypesMaster.KLMverGetFromThisPath(BoardSharedStructures.ServerSettings.Default.BoardPath & "Board\Database\" & akey & ".hbmp\", oSlave.ClusteredDBs(akey).TodayNr, oSlave.ClusteredDBs(akey).DLCounter)
+          TypesMaster.KLMverGetFromThisPath(BoardPathExtendedGet(BoardSharedStructures.ServerSettings.Default.BoardPath) & "\Database\" & akey & ".hbmp\", oSlave.ClusteredDBs(akey).TodayNr, oSlave.ClusteredDBs(akey).DLCounter)
         Next
       Else
         ' In every other case the counters are set to -1.

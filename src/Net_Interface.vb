@@ -456,6 +456,7 @@ NON_DOWNLOADING_SLAVE:
 		End If
 		If CLST_VISIBLE_CommonTypes.IamSlaveAny OrElse CLST_VISIBLE_CommonTypes.IamMaster Then
 			KLS_ErrLog = New KLS_ErrLogType
+			KLX_ServiceHostOpen()
 		End If
 
 		NexelCmdListSet()

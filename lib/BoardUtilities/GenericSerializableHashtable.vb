@@ -10,6 +10,7 @@ Namespace Global.BoardUtilities
     <Serializable()>
     Public Class GenericSerializableHashtable(Of TKey, TValue)
         Inherits Dictionary(Of TKey, TValue)
+        Implements Xml.Serialization.IXmlSerializable
 
         Public Sub New()
             MyBase.New()
@@ -53,6 +54,43 @@ Namespace Global.BoardUtilities
 
         Public Sub AddOrReplace(ByVal key As TKey, ByVal value As TValue)
             MyBase.Item(key) = value
+        End Sub
+
+        Public Function GetSchema() As Xml.Schema.XmlSchema Implements Xml.Serialization.IXmlSerializable.GetSchema
+            Return Nothing
+        End Function
+
+        ''' <summary>XML settings files (XmlSerializer): an item element per entry, holding key and value.</summary>
+        Public Sub ReadXml(ByVal reader As Xml.XmlReader) Implements Xml.Serialization.IXmlSerializable.ReadXml
+            Dim keys As New Xml.Serialization.XmlSerializer(GetType(TKey)), values As New Xml.Serialization.XmlSerializer(GetType(TValue))
+            Dim isEmpty As Boolean = reader.IsEmptyElement
+            reader.ReadStartElement()
+            If isEmpty Then Return
+            While reader.MoveToContent() = Xml.XmlNodeType.Element
+                reader.ReadStartElement("item")
+                reader.ReadStartElement("key")
+                Dim key As TKey = CType(keys.Deserialize(reader), TKey)
+                reader.ReadEndElement()
+                reader.ReadStartElement("value")
+                MyBase.Item(key) = CType(values.Deserialize(reader), TValue)
+                reader.ReadEndElement()
+                reader.ReadEndElement()
+            End While
+            reader.ReadEndElement()
+        End Sub
+
+        Public Sub WriteXml(ByVal writer As Xml.XmlWriter) Implements Xml.Serialization.IXmlSerializable.WriteXml
+            Dim keys As New Xml.Serialization.XmlSerializer(GetType(TKey)), values As New Xml.Serialization.XmlSerializer(GetType(TValue))
+            For Each kv As KeyValuePair(Of TKey, TValue) In Me
+                writer.WriteStartElement("item")
+                writer.WriteStartElement("key")
+                keys.Serialize(writer, kv.Key)
+                writer.WriteEndElement()
+                writer.WriteStartElement("value")
+                values.Serialize(writer, kv.Value)
+                writer.WriteEndElement()
+                writer.WriteEndElement()
+            Next
         End Sub
 
     End Class
