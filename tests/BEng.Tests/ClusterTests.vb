@@ -178,4 +178,73 @@ Public Class ClusterTests
                   End Sub)
     End Sub
 
+    <Fact>
+    Public Sub MasterBooksAnEntityForTheReadingSlaveAlone()
+        InCluster(Sub()
+                      ' A master that is a slave of its own cluster: its clustered databases take bookings.
+                      CLST.IamMaster = True : CLST.IamSlaveAny = True
+                      CLST.SlaveParams = New CLST.SlaveParamsType With {.ClusteredDBs = New GenericSerializableHashtable(Of String, ClusteredDBtype)(False)}
+                      CLST.SlaveParams.ClusteredDBs.Add("K4Sales", New ClusteredDBtype(""))
+                      Dim db = MakeDb("K4Sales")
+                      Try
+                          Assert.True(db.iSlave)
+                          Master.KLS_HereIam(New KLS_HereIamRequest With {.SlaveData = Slave("K4a")})
+                          Master.KLS_HereIam(New KLS_HereIamRequest With {.SlaveData = Slave("K4b")})
+                          ' A data reader's new member books the entity for its slave, which goes on.
+                          Assert.Equal(4, NewSidx(db, "R1", "K4a", True))
+                          Assert.Equal(5, NewSidx(db, "R2", "K4a", True))
+                          Assert.Equal("K4a", db.ENT(db.EntTbl(11)).KLM_BookedBySlaveName)
+                          ' Another slave's new member waits out the booking, then is refused.
+                          Assert.Equal(-1, NewSidx(db, "E1", "K4b"))
+                          Assert.False(db.ENT(db.EntTbl(11)).XCDR.dicCX_ContainsKey("E1"))
+                          ' A known member needs no booking.
+                          Assert.Equal(4, NewSidx(db, "R1", "K4b"))
+                          ' The booking of a slave that dropped out is released; a writer books nothing.
+                          ClusterModule.KLMslavesStatus("K4a").Disconnected = True
+                          Assert.Equal(6, NewSidx(db, "E1", "K4b"))
+                          Assert.False(db.ENT(db.EntTbl(11)).KLM_Booked)
+                      Finally
+                          db.iSlave = False
+                      End Try
+                  End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MasterBooksTheSparsityForOneSlaveUntilItSendsItsCombinations()
+        InCluster(Sub()
+                      ' The master opens its databases with the deltas it sends on.
+                      CLST.IamMaster = True
+                      MakeDb("K6Sales")
+                      Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+                      ents.Add(New CoreEntity With {.Idx = -1, .Description = "Product", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+                      Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request("K6Sales"), Nothing, ents, -1, False)
+                      Dim c As New Cube With {.Idx = -1, .Name = "Sold", .Extended = "Sold", .DataType = DataTypeEnum.Floating}
+                      c.Version.Add(New CubeVersion With {.VersionNumber = 1})
+                      For Each e In {1, 11, 12}
+                          c.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = e, .IsSparse = e > 1})
+                      Next
+                      Net_Database.DTB_CubeDefine(TestEngine.Request("K6Sales"), c, CubeVersionsCreationMode.None, Nothing, False, False)
+                      Dim db = BEng_DB.DTBs("K6Sales")
+                      Dim j = db.DDj(db.DDv(1).CNJ)
+                      Dim ask = Function(h As ULong) Master.KLS_GetNewJarrIdx(New KLS_GetNewJarrIdxRequest With {.DbNam = "K6Sales", .iDDj = j.iDDj, .HshJ_ULong = h}).IdxMax
+                      ' A new combination gets the next index and books the sparsity for its slave.
+                      Assert.Equal(1, ask(77))
+                      Assert.True(j.KLS_Booked)
+                      ' A known one answers its index; a new one is refused while the booking holds.
+                      ' (The sender asks again on the same channel while refused, which Mono's
+                      ' net.tcp cannot carry: the master's answer is read here.)
+                      Assert.Equal(1, ask(77))
+                      Assert.Equal(-1, WCF_ImplementsReceiver.BoardClusterServiceImplementation.KLS_GetNewJarrIdx(New KLS_GetNewJarrIdxRequest With {.DbNam = "K6Sales", .iDDj = j.iDDj, .HshJ_ULong = 78}).IdxMax)
+                      ' The slave sends the combinations it numbered and its count: the booking ends,
+                      ' and they go on to the other slaves.
+                      Dim sent = Master.KLS_SetNewJarrIdx(New KLS_SetNewJarrIdxRequest With {.DbNam = "K6Sales", .SlaveName = "K6a", .iDDj = j.iDDj, .IdxMax = 2,
+                          .Jarr064 = New Dictionary(Of Double, Integer) From {{79, 2}}, .JarrTEN = New Dictionary(Of ULong, Integer)(db.MAPSnr0) {}})
+                      Assert.True(sent.Succeded)
+                      Assert.False(j.KLS_Booked)
+                      Assert.Equal(2, db.KLMdeltaJarrs.Jarr064(j.iDDj)(79))
+                      Assert.Equal(2, ask(79))
+                      Assert.Equal(3, ask(78))
+                  End Sub)
+    End Sub
+
 End Class
