@@ -130,4 +130,94 @@ Public Class ValetBeamTests
         Assert.Null(Net_Procedure.FLW_BeamClusteringRun(Req("V2Clu"), True, c, "P", ""))
     End Sub
 
+    ' J12 shared files, upload, renew and blend (W)
+
+    Private Shared Function Xlsx(file As String, ParamArray rows As Object()()) As String
+        Dim wb As New NPOI.XSSF.UserModel.XSSFWorkbook
+        Dim sh = wb.CreateSheet("S")
+        For r = 0 To rows.Length - 1
+            Dim row = sh.CreateRow(r)
+            For c = 0 To rows(r).Length - 1
+                If TypeOf rows(r)(c) Is String Then row.CreateCell(c).SetCellValue(CStr(rows(r)(c))) Else row.CreateCell(c).SetCellValue(CDbl(rows(r)(c)))
+            Next
+        Next
+        Using fs = IO.File.Create(file)
+            wb.Write(fs)
+        End Using
+        Return file
+    End Function
+
+    Private Shared Function Manage(db As String, file As String) As ValetClass
+        Return WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req(db), file, False, False, False, False, ""))
+    End Function
+
+    <Fact>
+    Public Sub AnXlsxSharedFileIsReadAndItsColumnsDetected()
+        NewDb("WXlsx")
+        Xlsx(Shared_("Wsales.xlsx"), {"Month", "Customer", "Sales"}, {202101, "C1", 10.5}, {202102, "C2", 5}, {202102, "C1", 2})
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Dim v = Manage("WXlsx", "Wsales.xlsx")
+        Assert.Equal(2, v.Params.Cmax)
+        Assert.Equal(ColTypeEnum.ColCube, v.Params.ColsParams(0).ColType)
+        Assert.Equal(ColTypeEnum.ColEnt, v.Params.ColsParams(1).ColType)
+        Assert.Equal(ColTypeEnum.ColSet, v.Params.ColsParams(2).ColType)
+        Assert.EndsWith("Wsales.csv~", v.FinalFileName)
+    End Sub
+
+    <Fact>
+    Public Sub APackagedWorkbookIsReadThroughTheWorkbookItHolds()
+        NewDb("WTwbx")
+        Dim inner = Xlsx(Path.Combine(TestEngine.BaseFolder, "Wdata.xlsx"), {"Month", "Region", "Units"}, {202101, "N", 1}, {202102, "S", 2})
+        Dim pkg = Shared_("Wbook.twbx")
+        Using z = IO.Compression.ZipFile.Open(pkg, IO.Compression.ZipArchiveMode.Create)
+            IO.Compression.ZipFileExtensions.CreateEntryFromFile(z, inner, "Data/Extracts/Wdata.xlsx")
+        End Using
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Dim v = Manage("WTwbx", "Wbook.twbx")
+        Assert.Equal("Region", v.Params.ColsParams(1).BoardName)
+        Assert.Equal(ColTypeEnum.ColSet, v.Params.ColsParams(2).ColType)
+        Assert.Null(Manage("WTwbx", "Wnothing.twbx"))
+    End Sub
+
+    <Fact>
+    Public Sub BlendOfTheManagedFileLoadsItIntoNewCubes()
+        NewDb("WBlend")
+        Share("Wblend.csv", "Month;Customer;Sales" & vbLf & "202101;C1;10" & vbLf & "202102;C2;5" & vbLf & "202102;C1;2" & vbLf)
+        Dim v = Manage("WBlend", "Wblend.csv")
+        Dim r = WithValet(Function() Net_Valet.VLT_DtbBlend(Req("WBlend"), v.Params, True))
+        Assert.Equal(2, r.DD.Entities(Cust).ItemNumber)
+        Assert.Equal("Sales", BEng_DB.DTBs("WBlend").DDv(1).est.Trim)
+        Assert.Equal(2, Cells("WBlend", 1))
+    End Sub
+
+    <Fact>
+    Public Sub AnUploadedValetIsDetectedWithoutAFile()
+        NewDb("WUpload")
+        Dim p As New ValetParamsClass("", "Wup", "", False) With {.Cmax = 1, .Rmax = 2}
+        p.ColsParams(0) = New ValetColsParamsClass("Customer")
+        p.ColsParams(1) = New ValetColsParamsClass("Sales") With {.ColSeemsNumeric = True}
+        Dim v As New ValetClass("", "Wup", "", True) With {.Params = p}
+        v.Values = New Dictionary(Of Integer, String()) From {{0, {"C1", "C2", "C3"}}, {1, {"1", "2", "3"}}}
+        Dim r = WithValet(Function() Net_Valet.VLT_UploadAndDetect(Req("WUpload"), v))
+        Assert.Equal(ColTypeEnum.ColEnt, r.ColsParams(0).ColType)
+        Assert.Equal(ColTypeEnum.ColSet, r.ColsParams(1).ColType)
+        Assert.False(NetTask.oUsrList(TestEngine.TestUser).UserValet.IsSharedSource)
+    End Sub
+
+    <Fact>
+    Public Sub RenewWithTwoTimeColumnsHandsBackWarningsAndBlendRefusesThem()
+        NewDb("WWarn")
+        Share("Wwarn.csv", "Month;Period;Customer;Sales" & vbLf & "202101;202101;C1;10" & vbLf & "202102;202103;C2;5" & vbLf)
+        Dim v = Manage("WWarn", "Wwarn.csv")
+        Dim edit = Cloner.Clone(v.Params)
+        edit.ColsParams(1).ColType = ColTypeEnum.ColCube
+        Dim r = WithValet(Function() Net_Valet.VLT_DetectRenew(Req("WWarn"), edit))
+        Assert.Same(edit, r)
+        Assert.Contains(r.Warnings, Function(w) w.Contains("multiple time dimensions"))
+        Assert.NotEqual(ColTypeEnum.ColCube, NetTask.oUsrList(TestEngine.TestUser).UserValet.Params.ColsParams(1).ColType)
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() WithValet(Function() Net_Valet.VLT_DtbBlend(Req("WWarn"), edit, True)))
+        Assert.Equal(BoardErrorCodes.GenericError, ex.ErrorCode)
+        Assert.Equal(0, BEng_DB.DTBs("WWarn").DDvNr)
+    End Sub
+
 End Class
