@@ -740,13 +740,13 @@ Public Module NetBeam
                 Case 2
                     OBStimeType = TsSamplingEnum.Quarter
                 Case 3
-                    OBStimeType = TsSamplingEnum.Semester
+                    OBStimeType = TsSamplingEnum.Quarter
                 Case 6
-                    OBStimeType = TsSamplingEnum.Trimester
-                Case 7
-                    OBStimeType = TsSamplingEnum.Week
-                Case 8
                     OBStimeType = TsSamplingEnum.Year
+                Case 7
+                    OBStimeType = TsSamplingEnum.NotDefined
+                Case 8
+                    OBStimeType = TsSamplingEnum.Week
                 Case Else
                     OBStimeType = TsSamplingEnum.NotDefined
             End Select

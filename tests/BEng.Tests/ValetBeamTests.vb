@@ -220,4 +220,77 @@ Public Class ValetBeamTests
         Assert.Equal(0, BEng_DB.DTBs("WWarn").DDvNr)
     End Sub
 
+    ' J13 on a time cube filled by a data read (W)
+
+    ''' <summary>A database whose cube V001 (Customer x Month) is read from a shared file: 2 customers over 2021.</summary>
+    Private Shared Function SalesDb(db As String) As CoreLayout
+        NewDb(db)
+        Dim t As New Text.StringBuilder("Month;Customer;Sales" & vbLf)
+        For m = 1 To 12
+            t.Append("2021" & m.ToString("00") & ";C1;" & (10 + m) & vbLf & "2021" & m.ToString("00") & ";C2;" & (20 + m) & vbLf)
+        Next
+        Share(db & ".csv", t.ToString)
+        Blend(db, db & ".csv")
+        Dim lay As New CoreLayout With {.Title = db, .DatabaseName = db}
+        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
+        lay.Blocks.Add(b.ID, b)
+        lay.Entities.Add(New LayoutEntity With {.EntityIdx = Cust, .Group = EntityGroup.Row})
+        lay.ByRowIdx.Add(Cust)
+        Return lay
+    End Function
+
+    Private Shared Function Role(lay As CoreLayout, type As BeamBlockType) As BeamBlock
+        Return New BeamBlock With {.BlockId = lay.Blocks.Keys.Single, .BlockType = type}
+    End Function
+
+    <Fact>
+    Public Sub PredictiveRunOnAReadCubeGetsPastTheHistoryAndLearnsNoSeriesBehindTheClosedCubeGate()
+        Dim lay = SalesDb("WBeam")
+        Dim c As New Cube With {.Idx = -1, .Name = "WFcst", .Extended = "WFcst", .DataType = DataTypeEnum.Floating}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Cust})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        c.Version.Add(v)
+        Net_Database.DTB_CubeDefine(Req("WBeam"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Dim d = BEng_DB.DTBs("WBeam")
+        Assert.Equal(13, d.HDDVLoadedPeriods(1).FirstLoadedPeriod) ' 2021-01 on a calendar from 2020
+        Assert.Equal(24, d.HDDVLoadedPeriods(1).LastLoadedPeriod)
+        Dim s As New BeamScenarioModel With {.Name = "Wf", .ClientFilters = New ClientFilters, .TargetCubeIdx = 2, .Horizon = 3, .CoreLayout = lay}
+        s.Blocks.Add(Role(lay, BeamBlockType.Response))
+        Dim r = Net_Procedure.FLW_BeamPredictiveRun(Req("WBeam"), True, s, False, "P", "")
+        Assert.NotNull(r.DD)
+        Dim models = XDocument.Load(Path.Combine(d.pathDTB, "Beam", "Predictive", "Wf.xml"))
+        Assert.Empty(models.Root.Elements) ' the cube block computes nothing: no series
+        Assert.Equal(12, Cells("WBeam", 1))
+        Assert.Equal(0, Cells("WBeam", 2))
+    End Sub
+
+    Private Shared Function Clustering(db As String, filters As ClientFilters) As Integer()
+        Dim lay = SalesDb(db)
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = "WGroup", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        Dim grp = Net_Database.DTB_EntitiesDefinitionSet(Req(db), Nothing, ents, -1, False).DD.Entities.Values.First(Function(e) e.CoreEntity.Description.Trim = "WGroup").Idx
+        Net_Database.DTB_RelationDefine(Req(db), Cust, New List(Of Integer) From {grp})
+        Dim k As New BeamClusteringModel With {.Name = "Wk", .GroupName = "G#", .ClientFilters = filters, .CoreLayout = lay, .SourceEntityIdx = Cust, .TargetEntityIdx = grp, .NumberOfClusters = 2}
+        k.Blocks.Add(Role(lay, BeamBlockType.Labeling))
+        Assert.NotNull(Net_Procedure.FLW_BeamClusteringRun(Req(db), True, k, "P", "").DD)
+        Dim d = BEng_DB.DTBs(db)
+        Dim groups = d.DDe(d.EntTbl(grp)).ItemNr
+        Return {groups}.Concat(Net_Database.DTB_RelationElementsGetIdx(Req(db), Cust, grp).Skip(1)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ClusteringMakesTheGroupsAndBehindTheClosedCubeGatePutsEveryMemberInOne()
+        Assert.Equal({2, 1, 1}, Clustering("WClu", New ClientFilters)) ' 2 groups; no feature values, C1 and C2 in group 1
+    End Sub
+
+    <Fact>
+    Public Sub ClusteringOfASelectionLinksTheUnselectedMembersToAnExtraGroup()
+        Dim f As New ClientFilters
+        Dim sel As New UserSelection(Cust, UserSelectionMode.Keep)
+        sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 1})
+        f.Selections("WCluNA") = New List(Of UserSelection) From {sel}
+        Assert.Equal({3, 1, 3}, Clustering("WCluNA", f)) ' C2 is not selected: the NA group
+    End Sub
+
 End Class
