@@ -220,6 +220,69 @@ Public Class ValetBeamTests
         Assert.Equal(0, BEng_DB.DTBs("WWarn").DDvNr)
     End Sub
 
+    <Fact>
+    Public Sub DateCellsOfAWorkbookLandOnTheDayEntity()
+        Net_Database.DTB_TimeSet(Req("WDate"), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022, .ActiveDay = True}, True)
+        Dim wb As New NPOI.XSSF.UserModel.XSSFWorkbook
+        Dim sh = wb.CreateSheet("S")
+        Dim st = wb.CreateCellStyle()
+        st.DataFormat = wb.CreateDataFormat().GetFormat("dd/mm/yyyy")
+        Dim h = sh.CreateRow(0)
+        h.CreateCell(0).SetCellValue("Date") : h.CreateCell(1).SetCellValue("Customer") : h.CreateCell(2).SetCellValue("Sales")
+        For r = 1 To 3
+            Dim row = sh.CreateRow(r)
+            row.CreateCell(0).SetCellValue(New Date(2021, 3, r))
+            row.GetCell(0).CellStyle = st
+            row.CreateCell(1).SetCellValue("C" & r) : row.CreateCell(2).SetCellValue(r)
+        Next
+        Using fs = IO.File.Create(Shared_("Wdate.xlsx"))
+            wb.Write(fs)
+        End Using
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Blend("WDate", "Wdate.xlsx")
+        Dim d = BEng_DB.DTBs("WDate")
+        Assert.Equal(7, d.DDv(1).time)
+        Assert.Equal(3, Cells("WDate", 1))
+        Assert.Equal(426, d.HDDVLoadedPeriods(1).FirstLoadedPeriod) ' 2021-03-01 on a calendar from 2020
+    End Sub
+
+    <Fact>
+    Public Sub AFlatModeFileGetsARecordIdAndKeepsItsConstantCounter()
+        NewDb("WFlat")
+        Share("Wflat.csv", "Customer,Sales" & vbLf & "C1,1" & vbLf & "C1,2" & vbLf)
+        Dim v = WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req("WFlat"), "Wflat.csv", False, True, False, False, ""))
+        Assert.Equal({"REC_ID", "Customer", "Sales", "ID_Counter"}, v.Params.ColsParams.Values.Select(Function(c) c.BoardName))
+        Assert.False(v.Params.ColsParams(3).ColIgnore) ' constant, but flat mode keeps it
+    End Sub
+
+    <Fact>
+    Public Sub ASharedFileIsReadInTheEncodingNamed()
+        NewDb("WEnc")
+        IO.File.WriteAllText(Shared_("Wenc.txt"), "Kunde;Umsatz" & vbLf & "Müller;1" & vbLf & "Weiß;2" & vbLf, Text.Encoding.GetEncoding(1252))
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Dim v = WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req("WEnc"), "Wenc.txt", False, False, False, False, "1252"))
+        Assert.Equal({"Müller", "Weiß"}, v.Values(0))
+    End Sub
+
+    <Fact>
+    Public Sub RenewKeepsARenamedAndRetypedColumnAndTheBlendUsesIt()
+        NewDb("WRenew")
+        Share("Wrenew.csv", "Month;Customer;Code;Sales" & vbLf & "202101;C1;7;10" & vbLf & "202102;C2;8;5" & vbLf)
+        Dim v = Manage("WRenew", "Wrenew.csv")
+        Assert.Equal(ColTypeEnum.ColSet, v.Params.ColsParams(2).ColType)
+        Dim edit = Cloner.Clone(v.Params)
+        edit.ColsParams(1).BoardName = "Client"
+        edit.ColsParams(2).ColType = ColTypeEnum.ColEnt
+        Dim r = WithValet(Function() Net_Valet.VLT_DetectRenew(Req("WRenew"), edit))
+        Assert.Empty(r.Warnings)
+        Assert.Equal("Client", r.ColsParams(1).BoardName)
+        Assert.Equal(ColTypeEnum.ColEnt, r.ColsParams(2).ColType)
+        WithValet(Function() Net_Valet.VLT_DtbBlend(Req("WRenew"), r, True))
+        Dim d = BEng_DB.DTBs("WRenew")
+        Assert.Equal({"Client", "Code"}, {d.DDe(11).est.Trim, d.DDe(12).est.Trim})
+        Assert.Equal(2, CInt(d.DDv(1).Dims.nrd)) ' a numeric entity with no link is no dimension
+    End Sub
+
     ' J13 on a time cube filled by a data read (W)
 
     ''' <summary>A database whose cube V001 (Customer x Month) is read from a shared file: 2 customers over 2021.</summary>
