@@ -198,6 +198,7 @@ Public Class ValetBeamTests
         p.ColsParams(1) = New ValetColsParamsClass("Sales") With {.ColSeemsNumeric = True}
         Dim v As New ValetClass("", "Wup", "", True) With {.Params = p}
         v.Values = New Dictionary(Of Integer, String()) From {{0, {"C1", "C2", "C3"}}, {1, {"1", "2", "3"}}}
+        Assert.Throws(Of BoardSecurityException)(Function() Net_Valet.VLT_UploadAndDetect(Req("WUpload"), v))
         Dim r = WithValet(Function() Net_Valet.VLT_UploadAndDetect(Req("WUpload"), v))
         Assert.Equal(ColTypeEnum.ColEnt, r.ColsParams(0).ColType)
         Assert.Equal(ColTypeEnum.ColSet, r.ColsParams(1).ColType)
