@@ -130,4 +130,231 @@ Public Class ValetBeamTests
         Assert.Null(Net_Procedure.FLW_BeamClusteringRun(Req("V2Clu"), True, c, "P", ""))
     End Sub
 
+    ' J12 shared files, upload, renew and blend (W)
+
+    Private Shared Function Xlsx(file As String, ParamArray rows As Object()()) As String
+        Dim wb As New NPOI.XSSF.UserModel.XSSFWorkbook
+        Dim sh = wb.CreateSheet("S")
+        For r = 0 To rows.Length - 1
+            Dim row = sh.CreateRow(r)
+            For c = 0 To rows(r).Length - 1
+                If TypeOf rows(r)(c) Is String Then row.CreateCell(c).SetCellValue(CStr(rows(r)(c))) Else row.CreateCell(c).SetCellValue(CDbl(rows(r)(c)))
+            Next
+        Next
+        Using fs = IO.File.Create(file)
+            wb.Write(fs)
+        End Using
+        Return file
+    End Function
+
+    Private Shared Function Manage(db As String, file As String) As ValetClass
+        Return WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req(db), file, False, False, False, False, ""))
+    End Function
+
+    <Fact>
+    Public Sub AnXlsxSharedFileIsReadAndItsColumnsDetected()
+        NewDb("WXlsx")
+        Xlsx(Shared_("Wsales.xlsx"), {"Month", "Customer", "Sales"}, {202101, "C1", 10.5}, {202102, "C2", 5}, {202102, "C1", 2})
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Dim v = Manage("WXlsx", "Wsales.xlsx")
+        Assert.Equal(2, v.Params.Cmax)
+        Assert.Equal(ColTypeEnum.ColCube, v.Params.ColsParams(0).ColType)
+        Assert.Equal(ColTypeEnum.ColEnt, v.Params.ColsParams(1).ColType)
+        Assert.Equal(ColTypeEnum.ColSet, v.Params.ColsParams(2).ColType)
+        Assert.EndsWith("Wsales.csv~", v.FinalFileName)
+    End Sub
+
+    <Fact>
+    Public Sub APackagedWorkbookIsReadThroughTheWorkbookItHolds()
+        NewDb("WTwbx")
+        Dim inner = Xlsx(Path.Combine(TestEngine.BaseFolder, "Wdata.xlsx"), {"Month", "Region", "Units"}, {202101, "N", 1}, {202102, "S", 2})
+        Dim pkg = Shared_("Wbook.twbx")
+        Using z = IO.Compression.ZipFile.Open(pkg, IO.Compression.ZipArchiveMode.Create)
+            IO.Compression.ZipFileExtensions.CreateEntryFromFile(z, inner, "Data/Extracts/Wdata.xlsx")
+        End Using
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Dim v = Manage("WTwbx", "Wbook.twbx")
+        Assert.Equal("Region", v.Params.ColsParams(1).BoardName)
+        Assert.Equal(ColTypeEnum.ColSet, v.Params.ColsParams(2).ColType)
+        Assert.Null(Manage("WTwbx", "Wnothing.twbx"))
+    End Sub
+
+    <Fact>
+    Public Sub BlendOfTheManagedFileLoadsItIntoNewCubes()
+        NewDb("WBlend")
+        Share("Wblend.csv", "Month;Customer;Sales" & vbLf & "202101;C1;10" & vbLf & "202102;C2;5" & vbLf & "202102;C1;2" & vbLf)
+        Dim v = Manage("WBlend", "Wblend.csv")
+        Dim r = WithValet(Function() Net_Valet.VLT_DtbBlend(Req("WBlend"), v.Params, True))
+        Assert.Equal(2, r.DD.Entities(Cust).ItemNumber)
+        Assert.Equal("Sales", BEng_DB.DTBs("WBlend").DDv(1).est.Trim)
+        Assert.Equal(2, Cells("WBlend", 1))
+    End Sub
+
+    <Fact>
+    Public Sub AnUploadedValetIsDetectedWithoutAFile()
+        NewDb("WUpload")
+        Dim p As New ValetParamsClass("", "Wup", "", False) With {.Cmax = 1, .Rmax = 2}
+        p.ColsParams(0) = New ValetColsParamsClass("Customer")
+        p.ColsParams(1) = New ValetColsParamsClass("Sales") With {.ColSeemsNumeric = True}
+        Dim v As New ValetClass("", "Wup", "", True) With {.Params = p}
+        v.Values = New Dictionary(Of Integer, String()) From {{0, {"C1", "C2", "C3"}}, {1, {"1", "2", "3"}}}
+        Assert.Throws(Of BoardSecurityException)(Function() Net_Valet.VLT_UploadAndDetect(Req("WUpload"), v))
+        Dim r = WithValet(Function() Net_Valet.VLT_UploadAndDetect(Req("WUpload"), v))
+        Assert.Equal(ColTypeEnum.ColEnt, r.ColsParams(0).ColType)
+        Assert.Equal(ColTypeEnum.ColSet, r.ColsParams(1).ColType)
+        Assert.False(NetTask.oUsrList(TestEngine.TestUser).UserValet.IsSharedSource)
+    End Sub
+
+    <Fact>
+    Public Sub RenewWithTwoTimeColumnsHandsBackWarningsAndBlendRefusesThem()
+        NewDb("WWarn")
+        Share("Wwarn.csv", "Month;Period;Customer;Sales" & vbLf & "202101;202101;C1;10" & vbLf & "202102;202103;C2;5" & vbLf)
+        Dim v = Manage("WWarn", "Wwarn.csv")
+        Dim edit = Cloner.Clone(v.Params)
+        edit.ColsParams(1).ColType = ColTypeEnum.ColCube
+        Dim r = WithValet(Function() Net_Valet.VLT_DetectRenew(Req("WWarn"), edit))
+        Assert.Same(edit, r)
+        Assert.Contains(r.Warnings, Function(w) w.Contains("multiple time dimensions"))
+        Assert.NotEqual(ColTypeEnum.ColCube, NetTask.oUsrList(TestEngine.TestUser).UserValet.Params.ColsParams(1).ColType)
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() WithValet(Function() Net_Valet.VLT_DtbBlend(Req("WWarn"), edit, True)))
+        Assert.Equal(BoardErrorCodes.GenericError, ex.ErrorCode)
+        Assert.Equal(0, BEng_DB.DTBs("WWarn").DDvNr)
+    End Sub
+
+    <Fact>
+    Public Sub DateCellsOfAWorkbookLandOnTheDayEntity()
+        Net_Database.DTB_TimeSet(Req("WDate"), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022, .ActiveDay = True}, True)
+        Dim wb As New NPOI.XSSF.UserModel.XSSFWorkbook
+        Dim sh = wb.CreateSheet("S")
+        Dim st = wb.CreateCellStyle()
+        st.DataFormat = wb.CreateDataFormat().GetFormat("dd/mm/yyyy")
+        Dim h = sh.CreateRow(0)
+        h.CreateCell(0).SetCellValue("Date") : h.CreateCell(1).SetCellValue("Customer") : h.CreateCell(2).SetCellValue("Sales")
+        For r = 1 To 3
+            Dim row = sh.CreateRow(r)
+            row.CreateCell(0).SetCellValue(New Date(2021, 3, r))
+            row.GetCell(0).CellStyle = st
+            row.CreateCell(1).SetCellValue("C" & r) : row.CreateCell(2).SetCellValue(r)
+        Next
+        Using fs = IO.File.Create(Shared_("Wdate.xlsx"))
+            wb.Write(fs)
+        End Using
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Blend("WDate", "Wdate.xlsx")
+        Dim d = BEng_DB.DTBs("WDate")
+        Assert.Equal(7, d.DDv(1).time)
+        Assert.Equal(3, Cells("WDate", 1))
+        Assert.Equal(426, d.HDDVLoadedPeriods(1).FirstLoadedPeriod) ' 2021-03-01 on a calendar from 2020
+    End Sub
+
+    <Fact>
+    Public Sub AFlatModeFileGetsARecordIdAndKeepsItsConstantCounter()
+        NewDb("WFlat")
+        Share("Wflat.csv", "Customer,Sales" & vbLf & "C1,1" & vbLf & "C1,2" & vbLf)
+        Dim v = WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req("WFlat"), "Wflat.csv", False, True, False, False, ""))
+        Assert.Equal({"REC_ID", "Customer", "Sales", "ID_Counter"}, v.Params.ColsParams.Values.Select(Function(c) c.BoardName))
+        Assert.False(v.Params.ColsParams(3).ColIgnore) ' constant, but flat mode keeps it
+    End Sub
+
+    <Fact>
+    Public Sub ASharedFileIsReadInTheEncodingNamed()
+        NewDb("WEnc")
+        IO.File.WriteAllText(Shared_("Wenc.txt"), "Kunde;Umsatz" & vbLf & "Müller;1" & vbLf & "Weiß;2" & vbLf, Text.Encoding.GetEncoding(1252))
+        Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
+        Dim v = WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req("WEnc"), "Wenc.txt", False, False, False, False, "1252"))
+        Assert.Equal({"Müller", "Weiß"}, v.Values(0))
+    End Sub
+
+    <Fact>
+    Public Sub RenewKeepsARenamedAndRetypedColumnAndTheBlendUsesIt()
+        NewDb("WRenew")
+        Share("Wrenew.csv", "Month;Customer;Code;Sales" & vbLf & "202101;C1;7;10" & vbLf & "202102;C2;8;5" & vbLf)
+        Dim v = Manage("WRenew", "Wrenew.csv")
+        Assert.Equal(ColTypeEnum.ColSet, v.Params.ColsParams(2).ColType)
+        Dim edit = Cloner.Clone(v.Params)
+        edit.ColsParams(1).BoardName = "Client"
+        edit.ColsParams(2).ColType = ColTypeEnum.ColEnt
+        Dim r = WithValet(Function() Net_Valet.VLT_DetectRenew(Req("WRenew"), edit))
+        Assert.Empty(r.Warnings)
+        Assert.Equal("Client", r.ColsParams(1).BoardName)
+        Assert.Equal(ColTypeEnum.ColEnt, r.ColsParams(2).ColType)
+        WithValet(Function() Net_Valet.VLT_DtbBlend(Req("WRenew"), r, True))
+        Dim d = BEng_DB.DTBs("WRenew")
+        Assert.Equal({"Client", "Code"}, {d.DDe(11).est.Trim, d.DDe(12).est.Trim})
+        Assert.Equal(2, CInt(d.DDv(1).Dims.nrd)) ' a numeric entity with no link is no dimension
+    End Sub
+
+    ' J13 on a time cube filled by a data read (W)
+
+    ''' <summary>A database whose cube V001 (Customer x Month) is read from a shared file: 2 customers over 2021.</summary>
+    Private Shared Function SalesDb(db As String) As CoreLayout
+        NewDb(db)
+        Dim t As New Text.StringBuilder("Month;Customer;Sales" & vbLf)
+        For m = 1 To 12
+            t.Append("2021" & m.ToString("00") & ";C1;" & (10 + m) & vbLf & "2021" & m.ToString("00") & ";C2;" & (20 + m) & vbLf)
+        Next
+        Share(db & ".csv", t.ToString)
+        Blend(db, db & ".csv")
+        Dim lay As New CoreLayout With {.Title = db, .DatabaseName = db}
+        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
+        lay.Blocks.Add(b.ID, b)
+        lay.Entities.Add(New LayoutEntity With {.EntityIdx = Cust, .Group = EntityGroup.Row})
+        lay.ByRowIdx.Add(Cust)
+        Return lay
+    End Function
+
+    Private Shared Function Role(lay As CoreLayout, type As BeamBlockType) As BeamBlock
+        Return New BeamBlock With {.BlockId = lay.Blocks.Keys.Single, .BlockType = type}
+    End Function
+
+    <Fact>
+    Public Sub PredictiveRunOnAReadCubeGetsPastTheHistoryAndLearnsNoSeriesBehindTheClosedCubeGate()
+        Dim lay = SalesDb("WBeam")
+        Dim c As New Cube With {.Idx = -1, .Name = "WFcst", .Extended = "WFcst", .DataType = DataTypeEnum.Floating}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Cust})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        c.Version.Add(v)
+        Net_Database.DTB_CubeDefine(Req("WBeam"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Dim d = BEng_DB.DTBs("WBeam")
+        Assert.Equal(13, d.HDDVLoadedPeriods(1).FirstLoadedPeriod) ' 2021-01 on a calendar from 2020
+        Assert.Equal(24, d.HDDVLoadedPeriods(1).LastLoadedPeriod)
+        Dim s As New BeamScenarioModel With {.Name = "Wf", .ClientFilters = New ClientFilters, .TargetCubeIdx = 2, .Horizon = 3, .CoreLayout = lay}
+        s.Blocks.Add(Role(lay, BeamBlockType.Response))
+        Dim r = Net_Procedure.FLW_BeamPredictiveRun(Req("WBeam"), True, s, False, "P", "")
+        Assert.NotNull(r.DD)
+        Dim models = XDocument.Load(Path.Combine(d.pathDTB, "Beam", "Predictive", "Wf.xml"))
+        Assert.Empty(models.Root.Elements) ' the cube block computes nothing: no series
+        Assert.Equal(12, Cells("WBeam", 1))
+        Assert.Equal(0, Cells("WBeam", 2))
+    End Sub
+
+    Private Shared Function Clustering(db As String, filters As ClientFilters) As Integer()
+        Dim lay = SalesDb(db)
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = "WGroup", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        Dim grp = Net_Database.DTB_EntitiesDefinitionSet(Req(db), Nothing, ents, -1, False).DD.Entities.Values.First(Function(e) e.CoreEntity.Description.Trim = "WGroup").Idx
+        Net_Database.DTB_RelationDefine(Req(db), Cust, New List(Of Integer) From {grp})
+        Dim k As New BeamClusteringModel With {.Name = "Wk", .GroupName = "G#", .ClientFilters = filters, .CoreLayout = lay, .SourceEntityIdx = Cust, .TargetEntityIdx = grp, .NumberOfClusters = 2}
+        k.Blocks.Add(Role(lay, BeamBlockType.Labeling))
+        Assert.NotNull(Net_Procedure.FLW_BeamClusteringRun(Req(db), True, k, "P", "").DD)
+        Dim d = BEng_DB.DTBs(db)
+        Dim groups = d.DDe(d.EntTbl(grp)).ItemNr
+        Return {groups}.Concat(Net_Database.DTB_RelationElementsGetIdx(Req(db), Cust, grp).Skip(1)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ClusteringMakesTheGroupsAndBehindTheClosedCubeGatePutsEveryMemberInOne()
+        Assert.Equal({2, 1, 1}, Clustering("WClu", New ClientFilters)) ' 2 groups; no feature values, C1 and C2 in group 1
+    End Sub
+
+    <Fact>
+    Public Sub ClusteringOfASelectionLinksTheUnselectedMembersToAnExtraGroup()
+        Dim f As New ClientFilters
+        Dim sel As New UserSelection(Cust, UserSelectionMode.Keep)
+        sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 1})
+        f.Selections("WCluNA") = New List(Of UserSelection) From {sel}
+        Assert.Equal({3, 1, 3}, Clustering("WCluNA", f)) ' C2 is not selected: the NA group
+    End Sub
+
 End Class
