@@ -1,0 +1,197 @@
+Imports System.Security.Principal
+Imports System.Threading
+Imports BoardSharedStructures
+Imports BoardSharedStructures.DBManagement
+Imports BoardSharedStructures.Security
+Imports BoardUtilities
+
+Public Class QueryTests
+
+    ''' <summary>Creates database Name (2020-2022) with an entity Customer of three members and a cube Sales by Month and Customer.</summary>
+
+    Private Shared Function MakeDb(Name As String) As DataDictionary
+        Dim dd = Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True).DD
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        dd = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False).DD
+        Dim cust = dd.Entities.Values.First(Function(e) e.CoreEntity.Description = "Customer").Idx
+        Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = cust})
+        cube.Version.Add(v)
+        dd = Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False).DD
+        Dim els As New List(Of TypedPair(Of Element, DBActionEnum))
+        For Each c In {"C1", "C2", "C3"}
+            els.Add(New TypedPair(Of Element, DBActionEnum)(New Element(0, c, "Cust " & c), DBActionEnum.Insert))
+        Next
+        Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), cust, els).DD
+    End Function
+
+    ''' <summary>The grid as text, a line per row, cells split by ";".</summary>
+    Private Shared Function Grid(r As LayoutResponse) As String
+        Dim s = ""
+        For i = 0 To r.Values.GetLength(0) - 1
+            For j = 0 To r.Values.GetLength(1) - 1
+                s &= CStr(r.Values(i, j)) & If(j < r.Values.GetLength(1) - 1, ";", "")
+            Next
+            s &= vbLf
+        Next
+        Return s
+    End Function
+
+    Private Shared Function Query(Db As String, Text As String, Optional Pivot As Boolean = False) As LayoutResponse
+        Return Net_WebServerPages.NET_GetLayoutResponse(TestEngine.Request(Db), Text, Pivot)
+    End Function
+
+    ''' <summary>
+    ''' Runs Text as the fixture user through the query reader behind the pages, with the query count
+    ''' on or off, and gives the layout that the reader built.
+    ''' </summary>
+    Private Shared Function Direct(Db As String, Text As String, Optional Unlimited As Boolean = True, Optional ByRef Layout As TYPES_Layout.LayoutType = Nothing) As LayoutResponse
+        Dim was = NetWebServerPages.QueryUnlimited
+        Dim rq = TestEngine.Request(Db)
+        Dim oStm As COMMON_TYPES_NET.oStmType = Nothing
+        Dim rc = PreStreamIN(oStm, rq)
+        Try
+            NetWebServerPages.QueryUnlimited = Unlimited
+            Direct = NetWebServerPages.WSPgetLayoutResponse(oStm, Text, New FPSpreadParams(FPSpreadParams.OutputTypeEnum.LayoutResponse), False, rq)
+            Layout = oStm.oLay
+        Finally
+            NetWebServerPages.QueryUnlimited = was
+            PreStreamOUT(rq, oStm, rc)
+        End Try
+    End Function
+
+    ' ---- Job 13: the pages that sign in with a user name and password ----
+
+    ' They sign in as the thread's principal with no cookie, so the full sign-in runs: a wrong
+    ' password is refused, and a right one reaches the key check, which the stand-in key closes.
+    <Fact>
+    Public Sub WebPagesSignInIsRefusedByTheKey()
+        MakeDb("QWeb")
+        Dim u As New BoardUser("QWebUser") With {.PasswordEnabled = True, .PasswordHash = BoardAuthenticationObject.ComputePasswordHash("pw")}
+        MasterAuthenticationObjects.Add(u.Name, u)
+        Thread.CurrentPrincipal = New GenericPrincipal(New BoardIdentity(u.Name), New String() {})
+        Try
+            Dim q = "DATABASE ""QWeb""|BYROW ""Customer""|SHOW ""Sales"""
+            Dim db As String = Nothing
+            Dim calls As New List(Of Func(Of Object)) From {
+                Function() Net_WebServerPages.WSP_GetArray(q, u.Name, "pw", False),
+                Function() Net_WebServerPages.WSP_ExecuteQuery(q, u.Name, "pw", False, db),
+                Function() Net_WebServerPages.WSP_GetDD("QWeb", u.Name, "pw"),
+                Function() Net_WebServerPages.WSP_GetEntityElements("QWeb", "Customer", u.Name, "pw"),
+                Function() Net_WebServerPages.WSP_GetEntityElements("QWeb", 11, u.Name, "pw")}
+            For Each c In calls
+                Dim ex = Assert.Throws(Of BoardServerException)(Function() c())
+                Assert.Equal(KeyCtr.GetKeyErrorMessage, ex.InnerException.Message)
+            Next
+            Dim wrong = Assert.Throws(Of BoardServerException)(Function() Net_WebServerPages.WSP_GetDD("QWeb", u.Name, "nope"))
+            Assert.Equal(BoardErrorCodes.WrongPassword, wrong.ErrorCode)
+            Assert.False(NetTask.oUsrList.ContainsKey(u.Name))
+        Finally
+            MasterAuthenticationObjects.Remove(u.Name)
+            TestEngine.UseTestPrincipal()
+        End Try
+    End Sub
+
+    ' ---- The query reader (NET_GetLayoutResponse runs it as the signed-in user) ----
+
+    ' Keywords in any case, rows split at "|", a table title, an entity block with its options;
+    ' NOTOTALS drops the total row and END TABLE ends the reading.
+    <Fact>
+    Public Sub QueryRowsBuildTheGrid()
+        MakeDb("QRows")
+        Dim r = Query("QRows", "database ""QRows""|TABLE ""Q title""|byrow ""Customer"" nototals|show ""Sales""|" &
+                      "Show ""Customer"" DisplayCode heading ""Code""|END TABLE|SHOW ""Count""")
+        Assert.Equal(";;b" & vbLf & ";Q title;Code" & vbLf & "1;Cust C1;C1" & vbLf & "2;Cust C2;C2" & vbLf & "3;Cust C3;C3" & vbLf, Grid(r))
+    End Sub
+
+    ' A SELECT row keeps the elements it names, by name or by {index}.
+    <Fact>
+    Public Sub SelectRowsKeepTheNamedOrIndexedElements()
+        MakeDb("QSel")
+        Dim rest = "END SELECT|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2"""
+        Dim g = Grid(Query("QSel", "DATABASE ""QSel""|SELECT|""Customer"" ""C2""|" & rest))
+        Assert.Contains("Cust C2", g)
+        Assert.DoesNotContain("Cust C1", g)
+        g = Grid(Query("QSel", "DATABASE ""QSel""|SELECT|""Customer"" {3}|" & rest))
+        Assert.Contains("Cust C3", g)
+        Assert.DoesNotContain("Cust C2", g)
+    End Sub
+
+    ' A function name becomes its block (Count: a counter), SORT orders the rows by the block,
+    ' and BYCOLUMN spreads the years across.
+    <Fact>
+    Public Sub FunctionsSortAndColumnsShapeTheGrid()
+        MakeDb("QFun")
+        Dim g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""Count"" SORT"))
+        Assert.Contains(";;Counter" & vbLf & "1;Cust C3;1" & vbLf & "2;Cust C2;2" & vbLf & "3;Cust C1;3", g)
+        g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Customer""|BYCOLUMN ""Year""|SHOW ""Sales""|SHOW ""1+2"""))
+        Assert.Contains("2021", g)
+        Assert.Contains("1;Cust C1;;;;;3", g)
+    End Sub
+
+    ' Options of a SHOW row: REFERTO gives each entity the element after it (by name or {index}),
+    ' TOTALBY and DETAILBY name entities, FILTER [a;b] is the range a to b, and KEEPTOP counts only
+    ' after a SORT on an earlier row.
+    <Fact>
+    Public Sub ShowRowOptionsAreReadIntoTheBlock()
+        MakeDb("QOpt")
+        Dim lay As TYPES_Layout.LayoutType = Nothing
+        Direct("QOpt", "DATABASE ""QOpt""|BYROW ""Customer""|SHOW ""Sales"" REFERTO [""Year"":{2} ""Customer"":""C3""] " &
+               "TOTALBY [""Customer"" ""Year""] DETAILBY [""Year""] FILTER [100;500] KEEPTOP 2", Layout:=lay)
+        Dim b = lay.Block(1)
+        Assert.Equal({"6:2", "11:3"}, b.ReferTo.Select(Function(s) s.EntityIdx & ":" & s.ElementsList(0).ElementIdx).ToArray())
+        Assert.Equal("00000110000006", b.TotalByLst)
+        Assert.Equal(6S, b.AcrDDe)
+        Assert.Equal({100.0, 500.0}, {lay.Cnd(0).MinValue, lay.Cnd(0).MaxValue})
+        Assert.Equal(0, lay.KeepTop)
+        Direct("QOpt", "DATABASE ""QOpt""|BYROW ""Customer""|SHOW ""Sales"" SORT|SHOW ""1+2"" KEEPTOP 2", Layout:=lay)
+        Assert.Equal(2, lay.KeepTop)
+    End Sub
+
+    ' ---- Error paths: the pages swallow every error and answer Nothing ----
+
+    <Fact>
+    Public Sub FailedQueriesAnswerNothing()
+        MakeDb("QErr")
+        Assert.Null(Query("QErr", "DATABASE ""QErrMissing""|BYROW ""Customer""|SHOW ""Sales"""))
+        ' no cube block: no view to compute the rows on
+        Assert.Null(Query("QErr", "DATABASE ""QErr""|BYROW ""Customer""|SHOW ""1+2"""))
+        ' a pivot table needs an entity by row; with one it adds the row entity as a column
+        Assert.Null(Query("QErr", "DATABASE ""QErr""|SHOW ""Sales""|SHOW ""1+2""", True))
+        Assert.Contains("1;Cust C1;3;Cust C1", Grid(Query("QErr", "DATABASE ""QErr""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2""", True)))
+    End Sub
+
+    ' Without a key that frees them, pages have 10 queries a process; NET_GetLayoutResponse is
+    ' unlimited.
+    <Fact>
+    Public Sub QueryCountLimitHoldsWithoutAKey()
+        MakeDb("QLim")
+        Dim q = "DATABASE ""QLim""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2"""
+        Dim last As LayoutResponse = Nothing
+        For i = 1 To 11
+            last = Direct("QLim", q, Unlimited:=False)
+        Next
+        Assert.Null(last)
+        Assert.NotNull(Query("QLim", q))
+    End Sub
+
+    ' The array page gives the grid from index 1, a row an array.
+    <Fact>
+    Public Sub ArrayPageIsTheGridFromIndexOne()
+        MakeDb("QArr")
+        Dim rq = TestEngine.Request("QArr")
+        Dim oStm As COMMON_TYPES_NET.oStmType = Nothing
+        Dim rc = PreStreamIN(oStm, rq)
+        Try
+            Dim a = NetWebServerPages.WSPgetArray(oStm, "DATABASE ""QArr""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2""", New FPSpreadParams(FPSpreadParams.OutputTypeEnum.AsArray), False, rq)
+            Assert.Null(a(0))
+            Assert.Equal({Nothing, "Cust C2", "3"}, a(3).Select(Function(x) If(x Is Nothing, Nothing, CStr(x))).ToArray())
+        Finally
+            PreStreamOUT(rq, oStm, rc)
+        End Try
+    End Sub
+
+End Class
