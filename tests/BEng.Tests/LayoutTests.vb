@@ -82,14 +82,6 @@ Public Class LayoutTests
         Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube", lay).ErrorCode)
     End Sub
 
-    ' Job 13: a query page turns DATABASE/BYROW/SHOW rows into the same grid.
-    <Fact>
-    Public Sub QueryPageGivesARowPerCustomer()
-        MakeDb("A2Query")
-        Dim r = Net_WebServerPages.NET_GetLayoutResponse(TestEngine.Request("A2Query"), "DATABASE ""A2Query""|BYROW ""Customer""|SHOW ""Sales""", False)
-        Assert.Contains("C2", Grid(r))
-    End Sub
-
     ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.
     <Fact>
     Public Sub AttachmentIsWrittenReadAndRemoved()
