@@ -512,7 +512,7 @@ Public NotInheritable Class NetProcedure
 
             Dim fileExtension As String = GetFLWallFileExtension(basesPathWorking)
             Dim ParseFileResponse As ParseFileResponse
-            For Each filepath In Directory.GetFiles(basesPathWorking, "*.cfg")
+            For Each filepath In Directory.GetFiles(basesPathWorking, "*.Cfg")
                 If FileLenght(filepath) > 0 Then
                     For iCub = 1 To oStm.oDtb.DDvNr
                         If MigratingToTEN Then
@@ -546,7 +546,7 @@ Public NotInheritable Class NetProcedure
             For Each item As BoardUtilities.TypedPairFast(Of String, Short) In FilesDoneList
 
                 Dim tmp As String
-                tmp = Mid(item.First, InStrRev(item.First, "\") + 1)
+                tmp = Path.GetFileName(item.First)
                 Dim isVersionsExcessive As Boolean = False
                 ParseFileResponse = BEng_DB.BDB_FileParse_ASC(oStm, basesPathWorking, tmp, 1)
                 If Not IsNothing(ParseFileResponse) Then
