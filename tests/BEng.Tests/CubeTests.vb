@@ -15,10 +15,6 @@ Public Class CubeTests
         Return TestEngine.Request(db)
     End Function
 
-    Private Shared Function DbFolder(db As String) As String
-        Return Path.Combine(TestEngine.BoardFolder, "Database", db & ".hbmp")
-    End Function
-
     ''' <summary>A database with Customer (11) under Region (12) and the cube V001 "Sales" (Month x
     ''' Customer), filled from a CSV file of lines "yyyyMMdd;customer;amount".</summary>
     Private Shared Sub MakeDb(db As String, Optional csv As String = "20210115;C001;10|20210220;C002;5|20210220;C001;2", Optional bigData As Short = 0, Optional dims As Integer() = Nothing)
@@ -54,14 +50,6 @@ Public Class CubeTests
         Return Net_Database.DTB_OpenByName(Req(db)).DD.Cubes.Single(Function(x) x.Name.Trim = "V001")
     End Function
 
-    ''' <summary>The cells of V001 as FLW_ExtractCube writes them: "code code value", sorted.</summary>
-    Private Shared Function Extract(db As String) As String()
-        Dim file = Path.Combine(TestEngine.BoardFolder, "Dataset", db, db & ".txt")
-        IO.File.Delete(file)
-        Net_Procedure.FLW_ExtractCube(Req(db), "P", "", "V001", 1, db & ".txt", True, True, Nothing)
-        Return IO.File.ReadAllLines(file).Skip(1).Select(Function(l) l.Replace(vbTab, " ")).OrderBy(Function(l) l).ToArray()
-    End Function
-
     ' J8 expressions
 
     Private Shared Function ExpressionLayout(db As String, label As String, ByRef id As Guid) As CoreLayout
@@ -79,7 +67,7 @@ Public Class CubeTests
         MakeDb("UExp")
         Dim id As Guid
         Net_Database.DTB_ExpressionSave(Req("UExp"), ExpressionLayout("UExp", "Double", id), id)
-        Assert.True(File.Exists(Path.Combine(DbFolder("UExp"), "Tools", "Expressions.dat")))
+        Assert.True(File.Exists(Path.Combine(TestEngine.BoardFolder, "Database", "UExp.hbmp", "Tools", "Expressions.dat")))
         Assert.True(Net_Database.DTB_Unload(Req("UExp"), True))
         Net_Database.DTB_OpenByName(Req("UExp"))
         Dim e = BEng_DB.DTBs("UExp").ExpressionsList("E001")
@@ -160,7 +148,9 @@ Public Class CubeTests
         MakeDb("UMig")
         Dim r = Net_Database.DTB_CubesMigrate(Req("UMig"), True)
         Assert.NotEqual(0, r.DD.Cubes.Single().BigDataMode)
-        Assert.Equal({"202101 C001 10", "202102 C001 2", "202102 C002 5"}, Extract("UMig"))
+        Net_Procedure.FLW_ExtractCube(Req("UMig"), "P", "", "V001", 1, "UMig.txt", True, True, Nothing)
+        Dim lines = File.ReadAllLines(Path.Combine(TestEngine.BoardFolder, "Dataset", "UMig", "UMig.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, " "))
+        Assert.Equal({"202101 C001 10", "202102 C001 2", "202102 C002 5"}, lines.OrderBy(Function(l) l).ToArray())
     End Sub
 
     ' Without an extract there is nothing to read back: the folder error.
@@ -169,6 +159,19 @@ Public Class CubeTests
         MakeDb("UMigNo", "")
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Database.DTB_CubesMigrate(Req("UMigNo"), False))
         Assert.Equal(BoardErrorCodes.Class_oStmType_Folder_does_not_exists, ex.ErrorCode)
+    End Sub
+
+    ' A text cube has no total, and a migrate leaves it a plain cube.
+    <Fact>
+    Public Sub TextCubeIsNeitherTotalledNorMigrated()
+        MakeDb("UTxt")
+        Dim c As New Cube With {.Idx = -1, .Extended = "Note", .DataType = DataTypeEnum.Text}
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = New List(Of Dimension) From {New Dimension With {.EntityIdx = Cust}}})
+        Dim note = Net_Database.DTB_CubeDefine(Req("UTxt"), c, CubeVersionsCreationMode.None, Nothing, False, False).DD.Cubes.Single(Function(x) x.Extended.Trim = "Note")
+        Assert.Null(Net_Database.DTB_CubeVerify(Req("UTxt"), note))
+        Dim r = Net_Database.DTB_CubesMigrate(Req("UTxt"), True)
+        Assert.Equal(0, r.DD.Cubes.Single(Function(x) x.Extended.Trim = "Note").BigDataMode)
+        Assert.NotEqual(0, r.DD.Cubes.Single(Function(x) x.Name.Trim = "V001").BigDataMode)
     End Sub
 
     <Fact>
@@ -279,6 +282,7 @@ Public Class CubeTests
         Assert.True(Net_Database.DTB_CodeExists(Req("UAto"), Region, 0, "R1"))
         Dim more = Net_Database.ATO_RelationsMoreAggregateGetIdxs(Req("UAto"), Cust, 1)
         Assert.Equal(1, more(Region))
+        Assert.Empty(Net_Database.ATO_RelationsMoreAggregateGetIdxs(Req("UAto"), Cust, 9))
     End Sub
 
     ' An incremental member takes the next number as its code; a new member with a code already
