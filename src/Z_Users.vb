@@ -1154,15 +1154,15 @@ Module Z_Users
 #Region "File management"
 
     ''' <summary>
-    ''' Zero-length files count as missing and are deleted on the way. An empty name or any IO error
-    ''' gives False.
-    ''' </summary>
-    ''' <summary>
     ''' Debug level of the folder-and-pattern file helpers below; their Debug.Assert requires 2 or
     ''' more.
     ''' </summary>
     Public Const PlevDEBUG As Short = 2
 
+    ''' <summary>
+    ''' Zero-length files count as missing and are deleted on the way. An empty name or any IO error
+    ''' gives False.
+    ''' </summary>
     Public Function FileExists(ByVal FName As String) As Boolean
         FileExists = False
 
