@@ -841,6 +841,7 @@ Public Module NetSecurity
     ' rather than stale.
     DTBsSecurity = Nothing
     DTBsLanguage = Nothing
+    DTBsDisabled = Nothing
     DTBsFolderProfiles = Nothing
 
     If IsNothing(DtbList) OrElse DtbList.Count = 0 Then Exit Sub
