@@ -87,10 +87,11 @@ Public Class SecurityMapTests
     End Sub
 
     ' The start turns the map on when ~Security exists; a profile saved reloads it: users, profiles
-    ' and languages are merged in, members no longer listed get "(*) " once; a data read into
-    ' ~Security reloads it again, and behind the closed cube gate the maps it builds are empty.
+    ' and languages are merged in, members no longer listed get "(*) " once; the maps are built
+    ' only once all three lists have members (here by the reload of a profile deleted), and are
+    ' empty, as the layout over the map's cubes computes no cell.
     <Fact>
-    Public Sub SecurityDatabaseIsMergedAndReloadedButItsGatedCubesGiveEmptyMaps()
+    Public Sub SecurityDatabaseIsMergedAndReloadedIntoEmptyMaps()
         WithMap({"~Security"}, {"YMapAnn"}, {"YMapProf"},
             Sub()
                 MakeSecurityDb({"Users", "Profiles", "Languages", "Folder Profile List"})
@@ -103,14 +104,7 @@ Public Class SecurityMapTests
                 Assert.Contains("YMapProf", Members("~Security", 12))
                 Assert.Contains("English", Members("~Security", 13, True))
                 Assert.Null(BEng_DB.DTBsSecurity)
-                Dim dir = Path.Combine(TestEngine.BoardFolder, "YMapFiles")
-                Directory.CreateDirectory(dir)
-                File.WriteAllText(Path.Combine(dir, "d.csv"), "YMapAnn;1" & vbCrLf)
-                Dim p As New AsciiDataReadProtocol With {.Title = "d", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
-                p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 20, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = 11})
-                p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 5, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 3})
-                Dim idx = Net_DataRead.RED_SetAsciiProtocol(Req("~Security"), p, New List(Of DB_Group))
-                Net_Procedure.FLW_DataRead(Req("~Security"), "P", "", idx, DataReadProtocolType.Text, "all", False, False, False)
+                Net_Security.SEC_DeleteUserProfile(Req, "YMapProf")
                 Assert.Empty(BEng_DB.DTBsDisabled)
                 Assert.Empty(BEng_DB.DTBsSecurity)
                 Dim descs = Members("~Security", 11, True)
