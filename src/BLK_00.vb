@@ -1409,7 +1409,8 @@ Module BLK_00
       ' SpreadRatLng.
       LancioCatRat(oStm, TotRedo, False)
 
-      ' Without filters or sorting, the spread built here is already final.
+      ' Without filters or sorting, the spread built here is final, unless formula blocks
+      ' follow: Lancio builds it again once they have values.
       If Not .CndOn And .SortBlk = 0 And .SortCol = 0 Then
         CatRatDone = True
       Else
@@ -4094,7 +4095,7 @@ Module BLK_00
       End If
 
       ' ### CATRAT CHECKPOINT
-      If Not CatRatDone Then LancioCatRat(oStm, LTotRedo, True)
+      If Not CatRatDone Or Formule Then LancioCatRat(oStm, LTotRedo, True)
       ' A plain sort without filters or cumulative blocks redoes totals only when KeepTotals is
       ' set.
       If oStm.oLay.SortCol > 0 And Not oStm.oLay.CndOn And Not CUMUnonRIF Then
