@@ -1683,7 +1683,7 @@ Public Module ClusterModule
                                     If Not oDtb.KLMdeltaCubesDaily.IsEmpty(oDtb.MAPSnr0) OrElse Not oDtb.KLMdeltaJarrsDaily.IsEmpty(oDtb.MAPSnr0) OrElse Not oDtb.KLMdeltaEntsDaily.IsEmpty Then
                                         ' The daily folder gets the same day number and counter as
                                         ' the database.
-                                        KLMverSetToThisPath(oDtb.KLMdailyFilePath, CInt(Today.ToOADate), KLM_DLCounter)
+                                        KLMverSetToThisPath(oDtb.KLMdailyFilePath & "\", CInt(Today.ToOADate), KLM_DLCounter)
                                         IO.Path.Combine(oDtb.KLMdailyFilePath, Today.ToOADate.ToString & ".dat")
                                         Dim HistoryDaily As New KLM_DLRequest(oDtb, CInt(Today.ToOADate), KLM_DLCounter, oDtb.KLMdeltaEntsDaily, oDtb.KLMdeltaJarrsDaily, oDtb.KLMdeltaCubesDaily)
                                         If WEDaily Then

@@ -996,7 +996,7 @@ Public NotInheritable Class clsENT
         XCDR.XRELS_Set(Sidx, offs - 4, moreSidx)
 
         '20150908 - Knowledge Link  delta-moreSidx.
-        If CLST_VISIBLE_CommonTypes.IamMaster Then
+        If CLST_VISIBLE_CommonTypes.IamMaster AndAlso Not IsNothing(oStm.oDtb.KLMdeltaEnts) Then
             oStm.oDtb.KLMdeltaEnts.MergeRels(iDDe, Sidx, offs, moreSidx)
         Else
             If oStm.oDtb.iSlave Then oStm.oDtb.KLSdeltaEnts.MergeRels(iDDe, Sidx, offs, moreSidx)
@@ -1453,7 +1453,7 @@ Public NotInheritable Class clsENT
 
                     '20150908 - Knowledge Link  delta-ent
                     If Not KLMcalling Then
-                        If CLST_VISIBLE_CommonTypes.IamMaster Then
+                        If CLST_VISIBLE_CommonTypes.IamMaster AndAlso Not IsNothing(oDtb.KLMdeltaEnts) Then
                             oDtb.KLMdeltaEnts.MergeElement(iDDe, Sidx, Cod, Des)
                         ElseIf oStm.oDtb.iSlave Then
                             oDtb.KLSdeltaEnts.MergeElement(iDDe, Sidx, Cod, Des)

@@ -117,8 +117,9 @@ Namespace Global.BoardSharedStructures
         oVar = 1
     End Enum
 
+    ''' <summary>KLMmergeDeltas targets: KLS_DLA, this server's own pending cube deltas (KLSdeltaCubes).</summary>
     Public Enum KeyLightMonster
-        KLS_DLA = 1
+        KLS_DLA = 3
     End Enum
 
     Public Enum LayoutTypeEnum
