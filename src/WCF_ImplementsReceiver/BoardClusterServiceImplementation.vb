@@ -110,11 +110,11 @@ Public NotInheritable Class BoardClusterServiceImplementation
             Next
 
 
+            KLMsetCubesExpand(oDtb, Request.KLMdeltaCubes)
+
             KLMupdateCubesPreMergeLocalDeltas(oDtb, Request.KLMdeltaCubes)
 
             Dim fUpdateVersion As Boolean = Not oDtb.KLSsharedStorage
-
-            KLMsetCubesExpand(oDtb, Request.KLMdeltaCubes)
 
             Try
                 CommitLock.EnterWriteLock()

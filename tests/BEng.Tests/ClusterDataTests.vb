@@ -19,7 +19,7 @@ Public Class ClusterDataTests
     End Function
 
     ''' <summary>Runs Body in the cluster, then puts the settings and the cluster state back.</summary>
-    Private Shared Sub InCluster(db As String, body As Action(Of COMMON_TYPES_D.oDtbType))
+    Private Shared Sub InCluster(db As String, body As Action(Of COMMON_TYPES_D.oDtbType), Optional privateNet As Boolean = False)
         TestEngine.Start()
         Dim basePort = ServerSettings.Default.BasePort
         Dim master = CLST.MasterParams, slaves = CLST.SlaveParams, iData = CLST.iSlaveData, iMaster = CLST.IamMaster, iSlave = CLST.IamSlaveAny
@@ -32,7 +32,7 @@ Public Class ClusterDataTests
         Try
             ' The master and slave settings and what the start makes of them.
             CLST.MasterParams = New CLST.MasterParamsType With {.IamMaster = True, .DailyHistoryLenght = 7, .FaultTolerance = True, .DownloadInterval_min = 0.002F}
-            CLST.SlaveParams = New CLST.SlaveParamsType With {.IamSlave = True, .SlavesData = New List(Of SlaveDataType) From {Slave("K2a")},
+            CLST.SlaveParams = New CLST.SlaveParamsType With {.IamSlave = True, .SlavesData = New List(Of SlaveDataType) From {Slave("K2a", privateNet)},
                 .ClusteredDBs = New GenericSerializableHashtable(Of String, ClusteredDBtype)(False)}
             CLST.SlaveParams.ClusteredDBs.Add(db, New ClusteredDBtype(""))
             CLST.iSlaveData = CLST.SlaveParams.SlavesData(0)
@@ -48,6 +48,8 @@ Public Class ClusterDataTests
             If made IsNot Nothing Then made.iSlave = False
             ClusterModule.KLX_ServiceHost.Close()
             ClusterModule.KLM_DownLoader.Stop()
+            If ClusterModule.KLE_DownLoader IsNot Nothing Then ClusterModule.KLE_DownLoader.Stop()
+            ClusterModule.KLE_DownLoader = Nothing
             ClusterModule.KLM_DownLoader = Nothing
             CLST.IamMaster = iMaster : CLST.IamSlaveAny = iSlave
             CLST.MasterParams = master : CLST.SlaveParams = slaves : CLST.iSlaveData = iData
@@ -99,6 +101,22 @@ Public Class ClusterDataTests
         Assert.Equal(0.0, Total(db.DbNam))
     End Sub
 
+    ''' <summary>The master at localhost, on this server's BasePort + 5, as a slave reaches it.</summary>
+    Private Shared Function Master() As WCF_ImplementsSender.RemoteClusterService
+        Return New WCF_ImplementsSender.RemoteClusterService(CLST.MasterAddressLocalhost, ServerSettings.Default.BasePort + 5)
+    End Function
+
+    ''' <summary>Slave Name says it is here, at Address:Port - 5, with the version it has of Db.</summary>
+    Private Shared Function HereIam(name As String, db As String, Optional dayNr As Integer = -1, Optional counter As Long = -1,
+                                    Optional address As String = CLST.MasterAddressLocalhost, Optional port As Integer = 0) As KLS_HereIamRequest
+        Dim s = Slave(name)
+        s.SlaveAddress = address
+        If port > 0 Then s.BasePort = port - 5
+        Dim r As New KLS_HereIamRequest With {.SlaveData = s, .ClusteredDBs = New GenericSerializableHashtable(Of String, ClusteredDBtype)(False)}
+        r.ClusteredDBs.Add(db, New ClusteredDBtype("") With {.TodayNr = dayNr, .DLCounter = counter})
+        Return r
+    End Function
+
     ''' <summary>The sum of the values a cube delta carries for V001.</summary>
     Private Shared Function Sum(d As KLSdeltaCubesType) As Double
         Return d.iDDv064(1).Values.SelectMany(Function(v) v.wrecX).Where(Function(x) x IsNot Nothing).Sum(Function(x) CDbl(x))
@@ -143,7 +161,101 @@ Public Class ClusterDataTests
                               Assert.True(TypesMaster.KLMverGetFromThisPath(db.KLMdailyFilePath & "\", dayNr, counter))
                               Assert.Equal(CInt(Today.ToOADate), dayNr)
                               Assert.Equal(db.KLMDLCounter, counter)
+                              ' A slave that comes back behind that version gets the day's changes; one up to date, none.
+                              ' (The master's answer is read here: over net.tcp the slave's version does not travel.)
+                              Dim history = Function(d As Integer, n As Long) WCF_ImplementsReceiver.BoardClusterServiceImplementation.KLS_HereIam(HereIam("K2a", "K2Up", d, n)).ClusteredDBsHistory
+                              Assert.Equal(15.0, Sum(history(CInt(Today.ToOADate) - 1, 0)("K2Up").KLMdeltaCubes))
+                              Assert.Empty(history(CInt(Today.ToOADate), db.KLMDLCounter))
                           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MasterPushesItsChangesToEachConsumingSlave()
+        InCluster("K2Push", Sub(db)
+                                ' The master, a slave of its own cluster, reads data; its cycle sends them on.
+                                ReadRows("K2Push", "20210115;C1;10" & vbCrLf & "20210220;C2;5" & vbCrLf)
+                                Assert.True(Master.KLS_HereIam(HereIam("K2b", "K2Push")).Success)
+                                ' K2d is at a port where nothing answers.
+                                Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                                l.Start() : Dim deadPort = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+                                Master.KLS_HereIam(HereIam("K2d", "K2Push", address:=Environment.MachineName, port:=deadPort))
+                                ' K2b (this server) lacks the values until the push (KLM_DL) brings them.
+                                ClearCopy(db)
+                                ClusterModule.KLM_DownLoader.Start()
+                                WaitFor(Function() Total("K2Push") = 15.0)
+                                ClusterModule.KLM_DownLoader.Stop()
+                                Assert.Equal(15.0, Sum(db.KLMdeltaCubesPrevious))
+                                Assert.False(ClusterModule.KLMslavesStatus("K2b").Disconnected)
+                                ' The slave that does not answer is marked disconnected, its error logged.
+                                WaitFor(Function() ClusterModule.KLMslavesStatus("K2d").Disconnected)
+                                Assert.Equal(ClusterModule.KLS_ErrLogType.EventType.MasterDownload, ClusterModule.KLS_ErrLog.LastErrEvent)
+                                BoardAsyncLogger.FlushLog("")
+                                Assert.Contains("K2Push", File.ReadAllText(Path.Combine(TestEngine.BoardFolder, "Dataset", "Log", "ClusterError_" & Format(Now, "yyyyMM") & "_K2d.log")))
+                            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SlavesOwnUnsentEditsWinOverTheMastersPush()
+        InCluster("K2Local", Sub(db)
+                                 ReadRows("K2Local", "20210115;C1;10" & vbCrLf)
+                                 ' The master pushes C1: January 99, which the slave changed and has not sent, and February 7.
+                                 Dim mine = db.KLSdeltaCubes.iDDv064(1).First(Function(p) p.Key.First <> -1)
+                                 Dim jan = Enumerable.Range(0, mine.Value.Bits.Count).First(Function(i) mine.Value.Bits(i))
+                                 Dim page As New DeltaCubeBitsAndValuesType(db.DDv(1).h_FLD_UB, True)
+                                 page.Bits(jan) = True : page.wrecX(jan) = 99.0
+                                 page.Bits(jan + 1) = True : page.wrecX(jan + 1) = 7.0
+                                 Dim push As New KLSdeltaCubesType(db.MAPSnr0)
+                                 push.iDDv064.Add(1, New Dictionary(Of TypedPairFast(Of Integer, Double), DeltaCubeBitsAndValuesType) From {{mine.Key, page}})
+                                 CLST.IamMaster = False
+                                 Master.KLM_DL(New KLM_DLRequest With {.DbNam = "K2Local", .TodayNR = 45000, .DLCounter = 3, .KLMdeltaCubes = ClusterModule.KLMgetCubesCompact(db, push),
+                                               .KLMdeltaEnts = New KLSdeltaEntsType, .KLMdeltaJarrs = New KLSdeltaJarrsType(db.MAPSnr0)}, CLST.MasterAddressLocalhost)
+                                 Assert.Equal(17.0, Total("K2Local"))
+                                 Assert.Equal(45000, db.KLMTodayNr)
+                                 Assert.Equal(3L, db.KLMDLCounter)
+                             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SlaveOnThePrivateNetworkPullsTheMastersLastCycle()
+        InCluster("K2Pull", Sub(db)
+                                ReadRows("K2Pull", "20210115;C1;10" & vbCrLf & "20210220;C2;5" & vbCrLf)
+                                ' With no address of its own the slave is among those that pull (KLE).
+                                Assert.True(ClusterModule.KLS_HereIam().Success)
+                                Assert.True(ClusterModule.KLEslavesStatus.ContainsKey("K2a"))
+                                CLST.IamMaster = False
+                                Net_Procedure.FLW_ClusterSlaveUploadToMaster(TestEngine.Request("K2Pull"), "", "")
+                                CLST.IamMaster = True
+                                WaitFor(Function() db.KLMTodayNr <> 0)
+                                ClusterModule.KLM_DownLoader.Stop()
+                                ' The slave's copy lacks the values until it pulls the master's last cycle (KLE_DL).
+                                ClearCopy(db)
+                                ClusterModule.KLE_DownLoadInterval_ms = 50
+                                ClusterModule.KLE_DownLoader = New Timers.Timer(50) With {.AutoReset = True}
+                                ClusterModule.KLE_DownLoader.Start()
+                                WaitFor(Function() Total("K2Pull") = 15.0)
+                                ClusterModule.KLE_DownLoader.Stop()
+                                Assert.Equal(Today, ClusterModule.KLEslavesStatus("K2a").LastDownloadTime.Date)
+                                ' The next pull waits for the master's next cycle.
+                                Assert.NotEqual(50.0, ClusterModule.KLE_DownLoader.Interval)
+                            End Sub, privateNet:=True)
+    End Sub
+
+    <Fact>
+    Public Sub UploadAndPullOfASlaveTheMasterDoesNotKnowAreRefusedAndLogged()
+        InCluster("K2Stray", Sub(db)
+                                 ReadRows("K2Stray", "20210115;C1;10" & vbCrLf)
+                                 CLST.IamMaster = False
+                                 Net_Procedure.FLW_ClusterSlaveUploadToMaster(TestEngine.Request("K2Stray"), "", "")
+                                 Assert.Equal(ClusterModule.KLS_ErrLogType.EventType.SlaveUpload, ClusterModule.KLS_ErrLog.LastErrEvent)
+                                 Assert.True(db.KLMdeltaCubes.IsEmpty(db.MAPSnr0))
+                                 Assert.Null(Master.KLE_DL(New KLE_DLRequest With {.DbNam = "K2Stray", .SlaveName = "K2a"}))
+                                 Assert.Equal(ClusterModule.KLS_ErrLogType.EventType.AntDownload, ClusterModule.KLS_ErrLog.LastErrEvent)
+                                 Assert.Equal(2L, ClusterModule.KLS_ErrLog.ErrorsNr)
+                                 BoardAsyncLogger.FlushLog("")
+                                 Dim log = File.ReadAllText(Path.Combine(TestEngine.BoardFolder, "Dataset", "Log", "ClusterError_" & Format(Now, "yyyyMM") & "_K2a.log"))
+                                 Assert.Contains("SlaveUpload", log)
+                                 Assert.Contains("AntDownload", log)
+                             End Sub)
     End Sub
 
 End Class
