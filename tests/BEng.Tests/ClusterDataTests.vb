@@ -190,7 +190,7 @@ Public Class ClusterDataTests
                                 WaitFor(Function() ClusterModule.KLMslavesStatus("K2d").Disconnected)
                                 Assert.Equal(ClusterModule.KLS_ErrLogType.EventType.MasterDownload, ClusterModule.KLS_ErrLog.LastErrEvent)
                                 BoardAsyncLogger.FlushLog("")
-                                Assert.Contains("K2Push", File.ReadAllText(Path.Combine(TestEngine.BoardFolder, "Dataset", "Log", "ClusterError_" & Format(Now, "yyyyMM") & "_K2d.log")))
+                                Assert.Contains("SlaveName:" & vbTab & "K2d", File.ReadAllText(Path.Combine(TestEngine.BoardFolder, "Dataset", "Log", "ClusterError_" & Format(Now, "yyyyMM") & "_K2d.log")))
                             End Sub)
     End Sub
 

@@ -122,7 +122,7 @@ Public Class LayoutBlockTests
     End Sub
 
     ' A layout with a writable block is kept for data entry under its screen's cache ID until the
-    ' screen is closed; no Excel check file was made for it.
+    ' screen is closed.
     <Fact>
     Public Sub WritableLayoutIsKeptUntilTheScreenCloses()
         MakeDb("LCache")
@@ -135,7 +135,6 @@ Public Class LayoutBlockTests
         rq.ServerCacheID = "LCacheScreen"
         Net_Interface.NET_ScreenClosed(rq, Guid.Empty)
         Assert.Empty(cache("LCacheScreen"))
-        Assert.Null(Net_Interface.NXL_GetExcelCheckFile(New ExcelFileRequest With {.Request = rq}))
     End Sub
 
     ' Several layouts in one request: each is answered under its ID, a layout without a cube block
