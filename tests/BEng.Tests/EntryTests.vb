@@ -92,7 +92,7 @@ Public Class EntryTests
         MakeDb("NSpread")
         Dim g = Grid(Spread("NSpread", Guid.NewGuid))
         Assert.StartsWith(";;b" & vbLf & ";Sales by customer;1+2" & vbLf, g)
-        Assert.Contains("1;C1 Cust C1;3" & vbLf & "2;C2 Cust C2;3" & vbLf & "3;C3 Cust C3;3", g)
+        Assert.Contains("1;Cust C1;3" & vbLf & "2;Cust C2;3" & vbLf & "3;Cust C3;3", g)
     End Sub
 
     ' A selection in the layout keeps its members only; the pivot takes it the same way.
@@ -106,9 +106,9 @@ Public Class EntryTests
         Dim rq = Req("NSel")
         rq.ClientFilters = New ClientFilters
         Dim g = Grid(Net_Interface.NET_LayoutToSpread(rq, l, Guid.NewGuid))
-        Assert.EndsWith(";Sales by customer;1+2" & vbLf & "1;C2 Cust C2;3" & vbLf, g)
+        Assert.EndsWith(";Sales by customer;1+2" & vbLf & "1;Cust C2;3" & vbLf, g)
         g = Grid(Net_Interface.NET_LayoutToPivotTable(rq, l, Guid.NewGuid))
-        Assert.EndsWith("1;C2 Cust C2;3;C2 Cust C2" & vbLf, g)
+        Assert.EndsWith("1;Cust C2;3;Cust C2" & vbLf, g)
         Assert.DoesNotContain("C1", g)
     End Sub
 
@@ -121,8 +121,8 @@ Public Class EntryTests
         list.Add(g2, Lay("NSync", "2*3"))
         Dim r = Net_Interface.NET_LayoutToScreenSync(Req("NSync"), list, g2)
         Assert.Equal(2, r.Count)
-        Assert.Contains("2;C2 Cust C2;3", Grid(r(g1)))
-        Assert.Contains("2;C2 Cust C2;6", Grid(r(g2)))
+        Assert.Contains("2;Cust C2;3", Grid(r(g1)))
+        Assert.Contains("2;Cust C2;6", Grid(r(g2)))
     End Sub
 
     ' The pivot repeats the row entity as a column of its own.
@@ -130,7 +130,7 @@ Public Class EntryTests
     Public Sub LayoutToPivotTableAddsTheRowEntityColumn()
         MakeDb("NPivot")
         Dim r = Net_Interface.NET_LayoutToPivotTable(Req("NPivot"), Lay("NPivot"), Guid.NewGuid)
-        Assert.Contains("2;C2 Cust C2;3;C2 Cust C2", Grid(r))
+        Assert.Contains("2;Cust C2;3;Cust C2", Grid(r))
     End Sub
 
     ' A Nexel layout rendered for the designer leaves an Excel check file that NXL_GetExcelCheckFile hands back.
@@ -142,7 +142,7 @@ Public Class EntryTests
         l.Blocks.Add(n.ID, n)
         Dim rq = Req("NCheck")
         rq.IsNexelDesigner = True
-        Assert.Contains("2;C2 Cust C2;3;30", Grid(Net_Interface.NET_LayoutToSpread(rq, l, Guid.NewGuid)))
+        Assert.Contains("2;Cust C2;3;30", Grid(Net_Interface.NET_LayoutToSpread(rq, l, Guid.NewGuid)))
         Dim f = Net_Interface.NXL_GetExcelCheckFile(New ExcelFileRequest)
         Dim head(3) As Byte
         f.Stream.Read(head, 0, 4)
@@ -173,7 +173,7 @@ Public Class EntryTests
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_DataEntryCommitChanges(Req("NCommit"), Lay("NCommit"), id, Nothing, False))
         Assert.Equal(BoardErrorCodes.CubeWriteDENY, ex.ErrorCode)
         Net_Interface.NET_DataEntry(Req("NCommit"), Lay("NCommit"), id, Cell(2, 5.0), False, False, True)
-        Assert.Contains("2;C2 Cust C2;3", Grid(Net_Interface.NET_DataEntryCommitChanges(Req("NCommit"), Lay("NCommit"), id, Nothing, False)))
+        Assert.Contains("2;Cust C2;3", Grid(Net_Interface.NET_DataEntryCommitChanges(Req("NCommit"), Lay("NCommit"), id, Nothing, False)))
     End Sub
 
     ' The straight entry finds the layout by cache ID and GUID: another cache ID, or another GUID, finds none.
@@ -192,7 +192,7 @@ Public Class EntryTests
     Public Sub DataEntryWithoutACachedLayoutBuildsIt()
         MakeDb("NFresh")
         Dim r = Net_Interface.NET_DataEntry(Req("NFresh", "NFreshCache"), Lay("NFresh"), Guid.NewGuid, Cell(2, 5.0), False, False, False)
-        Assert.Contains("2;C2 Cust C2;3", Grid(r))
+        Assert.Contains("2;Cust C2;3", Grid(r))
     End Sub
 
     ' Inserting a row writes the cube values at the given members; the call answers False.

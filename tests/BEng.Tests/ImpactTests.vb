@@ -136,8 +136,8 @@ Public Class ImpactTests
         args.Add(id, New ExecuteLayoutArgument With {.DBName = "I15Db", .Layout = lay})
         Dim r = Net_Interface.NET_LayoutToScreen(TestEngine.Request("I15Db"), args, id)(id)
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
-        Assert.Contains("C1 Acme North", Grid(r))
-        Assert.Contains("C2 Acme South", Grid(r))
+        Assert.Contains("Acme North", Grid(r))
+        Assert.Contains("Acme South", Grid(r))
     End Sub
 
     ' Cubes and entities of the current database are found by prefix and by contained text;
@@ -177,7 +177,7 @@ Public Class ImpactTests
         MakeDb("INexel")
         Dim r = Net_Interface.NXL_NexelWriteInplace(TestEngine.Request("INexel"), NexelLayout("INexel", "=[2]*10"), Guid.NewGuid)
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
-        Assert.Contains("1;C1 Acme North;3;30;" & vbLf & "2;C2 Acme South;3;30;", Grid(r))
+        Assert.Contains("1;Acme North;3;30;" & vbLf & "2;Acme South;3;30;", Grid(r))
     End Sub
 
     <Fact>

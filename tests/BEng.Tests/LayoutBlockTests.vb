@@ -68,7 +68,7 @@ Public Class LayoutBlockTests
         Return s
     End Function
 
-    Private Const Rows As String = "1;C1 Cust C1;Cust C1;25" & vbLf & "2;C2 Cust C2;Cust C2;25" & vbLf & "3;C3 Cust C3;Cust C3;25" & vbLf
+    Private Const Rows As String = "1;Cust C1;Cust C1;25" & vbLf & "2;Cust C2;Cust C2;25" & vbLf & "3;Cust C3;Cust C3;25" & vbLf
 
     ' ---- Job 3: render layouts, through each entry point ----
 
@@ -83,7 +83,7 @@ Public Class LayoutBlockTests
         Assert.Equal(";;b;c" & vbLf & ";L title;Customer;5*5" & vbLf & Rows, Grid(r))
         Dim l = Lay("LScreen", Cube(), Ent(), Alg("5*5"))
         l.ColShowAll = True
-        Assert.Contains(";L title;Sales;Customer;5*5" & vbLf & "1;C1 Cust C1;;Cust C1;25", Grid(Render("LScreen", l)))
+        Assert.Contains(";L title;Sales;Customer;5*5" & vbLf & "1;Cust C1;;Cust C1;25", Grid(Render("LScreen", l)))
     End Sub
 
     ' The query page builds the same blocks from its rows; a share of the formula block, worked out
@@ -114,7 +114,7 @@ Public Class LayoutBlockTests
     Public Sub PivotTableNeedsARowEntity()
         MakeDb("LPivot")
         Dim r = Net_Interface.NET_LayoutToPivotTable(TestEngine.Request("LPivot"), Lay("LPivot", Cube(), Ent(), Alg("5*5")), Guid.NewGuid)
-        Assert.Contains(";L title;Customer;5*5;Customer" & vbLf & "1;C1 Cust C1;Cust C1;25;C1 Cust C1", Grid(r))
+        Assert.Contains(";L title;Customer;5*5;Customer" & vbLf & "1;Cust C1;Cust C1;25;Cust C1", Grid(r))
         Dim l = Lay("LPivot", Cube(), Alg("5*5"))
         l.Entities.Clear()
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_LayoutToPivotTable(TestEngine.Request("LPivot"), l, Guid.NewGuid))
@@ -149,10 +149,10 @@ Public Class LayoutBlockTests
         args.Add(b, New ExecuteLayoutArgument With {.DBName = "LMultiA", .Layout = Lay("LMultiA", Ent(), Alg("2*2"))})
         args.Add(a, New ExecuteLayoutArgument With {.DBName = "LMultiA", .Layout = Lay("LMultiA", Cube(), Alg("1*1"))})
         Dim res = Net_Interface.NET_LayoutToScreen(TestEngine.Request("LMultiA"), args, a)
-        Assert.Contains("1;C1 Cust C1;1", Grid(res(a)))
+        Assert.Contains("1;Cust C1;1", Grid(res(a)))
         Assert.Null(res(a).DD)
         Assert.Equal(CType(3001, BoardErrorCodes), res(b).ErrorCode)
-        Assert.Contains("1;C1 Cust C1;9", Grid(res(c)))
+        Assert.Contains("1;Cust C1;9", Grid(res(c)))
         Assert.NotNull(res(c).DD)
     End Sub
 
@@ -164,7 +164,19 @@ Public Class LayoutBlockTests
     Public Sub EntityBlocksShowCodeOrDescription()
         MakeDb("LShow")
         Dim l = Lay("LShow", Cube(), Ent(11, 2), Ent(11, 3), Ent(11, 4), Ent(6), Alg("5*5"))
-        Assert.Contains("1;C1 Cust C1;C1;Cust C1;C1 Cust C1;3;25" & vbLf, Grid(Render("LShow", l)))
+        Assert.Contains("1;Cust C1;C1;Cust C1;C1 Cust C1;3;25" & vbLf, Grid(Render("LShow", l)))
+    End Sub
+
+    ' Row headers follow the layout's code/description setting, in the engine's display codes.
+    <Fact>
+    Public Sub RowHeadersFollowTheCodeDescriptionSetting()
+        MakeDb("LRowShow")
+        Dim l = Lay("LRowShow", Cube(), Alg("5*5"))
+        Assert.Contains("1;Cust C1;25", Grid(Render("LRowShow", l)))
+        l.RowShowCodeDesc = BoardUtilities.CodeDesc.Code
+        Assert.Contains("1;C1;25", Grid(Render("LRowShow", l)))
+        l.RowShowCodeDesc = BoardUtilities.CodeDesc.Both
+        Assert.Contains("1;C1 Cust C1;25", Grid(Render("LRowShow", l)))
     End Sub
 
     ' A formula names blocks by letter, across an entity block; a hidden block's column is left out
@@ -176,8 +188,8 @@ Public Class LayoutBlockTests
         l.GetBlockByPos(4).Hidden = True
         l.ColShowAll = True
         l.DownTotal = True
-        Assert.Equal(";;a;b;c;d" & vbLf & ";L title;Sales;5*5;Customer;b*2" & vbLf & "1;C1 Cust C1;;25;Cust C1;50" & vbLf &
-                     "2;C2 Cust C2;;25;Cust C2;50" & vbLf & "3;C3 Cust C3;;25;Cust C3;50" & vbLf & ";TOTAL;;75;3;150" & vbLf, Grid(Render("LFormula", l)))
+        Assert.Equal(";;a;b;c;d" & vbLf & ";L title;Sales;5*5;Customer;b*2" & vbLf & "1;Cust C1;;25;Cust C1;50" & vbLf &
+                     "2;Cust C2;;25;Cust C2;50" & vbLf & "3;Cust C3;;25;Cust C3;50" & vbLf & ";TOTAL;;75;3;150" & vbLf, Grid(Render("LFormula", l)))
     End Sub
 
     ' A filter on a formula block keeps the rows whose value lies within its bounds.
@@ -188,7 +200,7 @@ Public Class LayoutBlockTests
             Dim l = Lay("LFilter", Cube(), Ent(), Alg("5*5"))
             l.Filters.Add(New LayoutFilter With {.ChosenBlock = l.GetBlockByPos(2).ID, .MinValue = bounds(0), .MaxValue = bounds(1)})
             Dim g = Grid(Render("LFilter", l))
-            Assert.Equal(bounds(0) = 20, g.Contains("3;C3 Cust C3;Cust C3;25"))
+            Assert.Equal(bounds(0) = 20, g.Contains("3;Cust C3;Cust C3;25"))
         Next
     End Sub
 

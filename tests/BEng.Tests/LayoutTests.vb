@@ -70,7 +70,7 @@ Public Class LayoutTests
         Dim r = Render("A2Render", SalesLayout("A2Render", "1+2"))
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
         Dim g = Grid(r)
-        Assert.Contains("1;C1 Cust C1;3" & vbLf & "2;C2 Cust C2;3" & vbLf & "3;C3 Cust C3;3", g)
+        Assert.Contains("1;Cust C1;3" & vbLf & "2;Cust C2;3" & vbLf & "3;Cust C3;3", g)
     End Sub
 
     ' Job 3: a block on a cube the database lacks finds no view; the layout answers with code 3001.

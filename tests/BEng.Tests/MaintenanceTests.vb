@@ -142,6 +142,7 @@ Public Class MaintenanceTests
         Assert.Equal(BoardErrorCodes.PvtLayoutNoVertItems, ex.ErrorCode)
         lay.Entities.Add(New LayoutEntity With {.EntityIdx = Cust, .Group = EntityGroup.Row})
         lay.ByRowIdx.Add(Cust)
+        lay.RowShowCodeDesc = BoardUtilities.CodeDesc.Code
         Dim r = Net_Procedure.FLW_LayoutToPivotTable(Req("M7Pivot"), lay, "P", "")
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
         Dim cells = String.Join(";", r.Values.Cast(Of Object).Select(Function(v) CStr(v)))

@@ -1,10 +1,11 @@
 Namespace Global.BoardSharedStructures
 
+    ' The display codes of RGB_00.NE0DisplayRC: 1 description, 2 code and description, 3 code.
     Public Enum EntityDisplay
         [Nothing] = 0
-        CodeOnly = 1
-        TextOnly = 2
-        CodeAndText = 3
+        CodeOnly = 3
+        TextOnly = 1
+        CodeAndText = 2
     End Enum
 
     Public Enum PointAndClickMode
