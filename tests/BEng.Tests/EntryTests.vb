@@ -10,25 +10,6 @@ Imports BoardUtilities
 ''' so entries go to algorithm-block cells, and a cube write ends at that gate.</summary>
 Public Class EntryTests
 
-    ''' <summary>Database Name (2020-2022): entity Customer (11) with C1..C3, cube V001 Sales by Month and Customer.</summary>
-    Private Shared Sub MakeDb(Name As String)
-        Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True)
-        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
-        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
-        Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False)
-        Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
-        Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 11})
-        cube.Version.Add(v)
-        Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False)
-        Dim els As New List(Of TypedPair(Of Element, DBActionEnum))
-        For Each c In {"C1", "C2", "C3"}
-            els.Add(New TypedPair(Of Element, DBActionEnum)(New Element(0, c, "Cust " & c), DBActionEnum.Insert))
-        Next
-        Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), 11, els)
-    End Sub
-
     ''' <summary>A layout by customer: block 1 the writable cube Sales, block 2 the algorithm.</summary>
     Private Shared Function Lay(Db As String, Optional Algorithm As String = "1+2") As CoreLayout
         Dim l As New CoreLayout With {.Title = "Sales by customer", .DatabaseName = Db}
@@ -89,7 +70,7 @@ Public Class EntryTests
     ' the cube block gets no column behind the closed cube gate.
     <Fact>
     Public Sub LayoutToSpreadGivesARowPerCustomer()
-        MakeDb("NSpread")
+        TestEngine.SalesDatabase("NSpread")
         Dim g = Grid(Spread("NSpread", Guid.NewGuid))
         Assert.StartsWith(";;b" & vbLf & ";Sales by customer;1+2" & vbLf, g)
         Assert.Contains("1;Cust C1;3" & vbLf & "2;Cust C2;3" & vbLf & "3;Cust C3;3", g)
@@ -98,7 +79,7 @@ Public Class EntryTests
     ' A selection in the layout keeps its members only; the pivot takes it the same way.
     <Fact>
     Public Sub LayoutSelectionKeepsItsMembers()
-        MakeDb("NSel")
+        TestEngine.SalesDatabase("NSel")
         Dim l = Lay("NSel")
         Dim sel As New UserSelection(11, UserSelectionMode.Keep)
         sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 2})
@@ -114,7 +95,7 @@ Public Class EntryTests
 
     <Fact>
     Public Sub LayoutToScreenSyncAnswersEachLayoutUnderItsGuid()
-        MakeDb("NSync")
+        TestEngine.SalesDatabase("NSync")
         Dim g1 = Guid.NewGuid, g2 = Guid.NewGuid
         Dim list As New GenericSerializableHashtable(Of Guid, CoreLayout)
         list.Add(g1, Lay("NSync"))
@@ -128,7 +109,7 @@ Public Class EntryTests
     ' The pivot repeats the row entity as a column of its own.
     <Fact>
     Public Sub LayoutToPivotTableAddsTheRowEntityColumn()
-        MakeDb("NPivot")
+        TestEngine.SalesDatabase("NPivot")
         Dim r = Net_Interface.NET_LayoutToPivotTable(Req("NPivot"), Lay("NPivot"), Guid.NewGuid)
         Assert.Contains("2;Cust C2;3;Cust C2", Grid(r))
     End Sub
@@ -136,7 +117,7 @@ Public Class EntryTests
     ' A Nexel layout rendered for the designer leaves an Excel check file that NXL_GetExcelCheckFile hands back.
     <Fact>
     Public Sub ExcelCheckFileComesFromADesignerRender()
-        MakeDb("NCheck")
+        TestEngine.SalesDatabase("NCheck")
         Dim l = Lay("NCheck")
         Dim n As New AlgorithmBlock With {.BlockType = T_ALGO, .Position = 2, .Algorithm = "5", .PointAndClickMode = PointAndClickMode.RuleByLayoutRowColumn, .PointAndClickFormula = "=[2]*10"}
         l.Blocks.Add(n.ID, n)
@@ -157,7 +138,7 @@ Public Class EntryTests
     ' the algorithm cell written is computed again.
     <Fact>
     Public Sub DataEntryOnACachedLayoutAnswersTheGrid()
-        MakeDb("NEntry")
+        TestEngine.SalesDatabase("NEntry")
         Dim id = Guid.NewGuid
         Dim before = Grid(Spread("NEntry", id))
         Dim r = Net_Interface.NET_DataEntry(Req("NEntry"), Lay("NEntry"), id, Cell(2, 5.0), False, False, False)
@@ -167,7 +148,7 @@ Public Class EntryTests
     ' Changes kept with AvoidSaving wait for the commit; with none kept the commit is refused.
     <Fact>
     Public Sub CommitWritesTheKeptChangesAndNeedsSome()
-        MakeDb("NCommit")
+        TestEngine.SalesDatabase("NCommit")
         Dim id = Guid.NewGuid
         Spread("NCommit", id)
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_DataEntryCommitChanges(Req("NCommit"), Lay("NCommit"), id, Nothing, False))
@@ -179,7 +160,7 @@ Public Class EntryTests
     ' The straight entry finds the layout by cache ID and GUID: another cache ID, or another GUID, finds none.
     <Fact>
     Public Sub StraightEntryNeedsTheCachedLayout()
-        MakeDb("NStraight")
+        TestEngine.SalesDatabase("NStraight")
         Dim id = Guid.NewGuid
         Spread("NStraight", id, "NCacheA")
         Assert.False(Net_Interface.NET_DataEntryStraight(Req("NStraight", "NCacheB"), id, Cell(2, 5.0), False))
@@ -190,7 +171,7 @@ Public Class EntryTests
     ' Without a cached layout the entry builds it from the client's layout.
     <Fact>
     Public Sub DataEntryWithoutACachedLayoutBuildsIt()
-        MakeDb("NFresh")
+        TestEngine.SalesDatabase("NFresh")
         Dim r = Net_Interface.NET_DataEntry(Req("NFresh", "NFreshCache"), Lay("NFresh"), Guid.NewGuid, Cell(2, 5.0), False, False, False)
         Assert.Contains("2;Cust C2;3", Grid(r))
     End Sub
@@ -198,7 +179,7 @@ Public Class EntryTests
     ' Inserting a row writes the cube values at the given members; the call answers False.
     <Fact>
     Public Sub InsertRowsRuns()
-        MakeDb("NInsert")
+        TestEngine.SalesDatabase("NInsert")
         Dim rq = Req("NInsert")
         rq.ClientFilters = New ClientFilters
         Dim axis As New GenericSerializableHashtable(Of Integer, Integer) From {{11, 2}}
@@ -209,7 +190,7 @@ Public Class EntryTests
     ' A Spreadsheet licence may not insert rows nor enter straight; a licence 4 (Mobile) may not enter.
     <Fact>
     Public Sub LicencesThatMayNotWriteAreRefused()
-        MakeDb("NLic")
+        TestEngine.SalesDatabase("NLic")
         AsUser("nsheet", LicenseType.Spreadsheet,
             Sub(rq)
                 rq.DbName = "NLic" : rq.ClientFilters = New ClientFilters
@@ -232,7 +213,7 @@ Public Class EntryTests
     ' XLS_BCube with a new value writes one cell of a cube; behind the closed cube gate the value read back is empty.
     <Fact>
     Public Sub BCubeNewValueEndsAtTheCubeGate()
-        MakeDb("NBCube")
+        TestEngine.SalesDatabase("NBCube")
         Dim r = Net_Interface.XLS_BCube(Req("NBCube"), "Sales", {"C2"}, "", 7.0)
         Assert.Equal("Saved <Sales>=", r.ObjectResponse)
         Assert.Contains("Customer=C2", r.MessageResponse)
@@ -242,7 +223,7 @@ Public Class EntryTests
     ' An unknown cube answers N.A.; a read function that names nothing is refused, a write ignores it.
     <Fact>
     Public Sub BCubeNamesAndFunctions()
-        MakeDb("NBCubeFn")
+        TestEngine.SalesDatabase("NBCubeFn")
         Dim r = Net_Interface.XLS_BCube(Req("NBCubeFn"), "Nope", {"C2"}, "", 7.0)
         Assert.Equal("N.A.", r.ObjectResponse)
         Assert.Equal("Cube <Nope> Not Found", r.MessageResponse)

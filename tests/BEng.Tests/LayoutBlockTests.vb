@@ -4,26 +4,6 @@ Imports BoardUtilities
 
 Public Class LayoutBlockTests
 
-    ''' <summary>Creates database Name (2020-2022) with an entity Customer of three members and a cube Sales by Month and Customer.</summary>
-    Private Shared Function MakeDb(Name As String) As DataDictionary
-        Dim dd = Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True).DD
-        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
-        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
-        dd = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False).DD
-        Dim cust = dd.Entities.Values.First(Function(e) e.CoreEntity.Description = "Customer").Idx
-        Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
-        Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
-        v.Dimensions.Add(New Dimension With {.EntityIdx = cust})
-        cube.Version.Add(v)
-        dd = Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False).DD
-        Dim els As New List(Of TypedPair(Of Element, DBActionEnum))
-        For Each c In {"C1", "C2", "C3"}
-            els.Add(New TypedPair(Of Element, DBActionEnum)(New Element(0, c, "Cust " & c), DBActionEnum.Insert))
-        Next
-        Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), cust, els).DD
-    End Function
-
     ''' <summary>A layout by Customer (idx 11) showing every row, with the blocks in this order.</summary>
     Private Shared Function Lay(Db As String, ParamArray blocks As Block()) As CoreLayout
         Dim l As New CoreLayout With {.Title = "L title", .DatabaseName = Db, .RowShowAll = True}
@@ -77,7 +57,7 @@ Public Class LayoutBlockTests
     ' empty when every column is shown. The formula column stays beside the entity block's.
     <Fact>
     Public Sub LayoutToScreenShowsEntityAndFormulaColumns()
-        MakeDb("LScreen")
+        TestEngine.SalesDatabase("LScreen")
         Dim r = Render("LScreen", Lay("LScreen", Cube(), Ent(), Alg("5*5")))
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
         Assert.Equal(";;b;c" & vbLf & ";L title;Customer;5*5" & vbLf & Rows, Grid(r))
@@ -90,7 +70,7 @@ Public Class LayoutBlockTests
     ' when the rows are laid out, sees the formula's values.
     <Fact>
     Public Sub QueryPageShowsEntityFormulaAndShareColumns()
-        MakeDb("LQuery")
+        TestEngine.SalesDatabase("LQuery")
         Dim r = Net_WebServerPages.NET_GetLayoutResponse(TestEngine.Request("LQuery"),
             "DATABASE ""LQuery""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""Customer""|SHOW ""5*5""|SHOW ""Vert%""", False)
         Assert.Equal(";;b;c;d" & vbLf & ";;Customer;5*5;Vertical %" & vbLf & "1;Cust C1;Cust C1;25;33.3333333333333" & vbLf &
@@ -100,7 +80,7 @@ Public Class LayoutBlockTests
     ' The sync screen, the spread and the in-place write run the same layout to the same grid.
     <Fact>
     Public Sub SyncSpreadAndInplaceGiveTheSameGrid()
-        MakeDb("LPaths")
+        TestEngine.SalesDatabase("LPaths")
         Dim id = Guid.NewGuid
         Dim expected = ";;b;c" & vbLf & ";L title;Customer;5*5" & vbLf & Rows
         Dim sync = Net_Interface.NET_LayoutToScreenSync(TestEngine.Request("LPaths"), New GenericSerializableHashtable(Of Guid, CoreLayout) From {{id, Lay("LPaths", Cube(), Ent(), Alg("5*5"))}}, id)
@@ -112,7 +92,7 @@ Public Class LayoutBlockTests
     ' A pivot table repeats the row entity as a last column; a layout without one is refused.
     <Fact>
     Public Sub PivotTableNeedsARowEntity()
-        MakeDb("LPivot")
+        TestEngine.SalesDatabase("LPivot")
         Dim r = Net_Interface.NET_LayoutToPivotTable(TestEngine.Request("LPivot"), Lay("LPivot", Cube(), Ent(), Alg("5*5")), Guid.NewGuid)
         Assert.Contains(";L title;Customer;5*5;Customer" & vbLf & "1;Cust C1;Cust C1;25;Cust C1", Grid(r))
         Dim l = Lay("LPivot", Cube(), Alg("5*5"))
@@ -125,7 +105,7 @@ Public Class LayoutBlockTests
     ' screen is closed.
     <Fact>
     Public Sub WritableLayoutIsKeptUntilTheScreenCloses()
-        MakeDb("LCache")
+        TestEngine.SalesDatabase("LCache")
         Dim l = Lay("LCache", Cube(), Ent(), Alg("5*5"))
         l.GetBlockByPos(0).AllowChanges = True
         Render("LCache", l, "LCacheScreen")
@@ -141,8 +121,8 @@ Public Class LayoutBlockTests
     ' fails alone with 3001, and one on another database brings that database's dictionary.
     <Fact>
     Public Sub SeveralLayoutsAreAnsweredEach()
-        MakeDb("LMultiA")
-        MakeDb("LMultiB")
+        TestEngine.SalesDatabase("LMultiA")
+        TestEngine.SalesDatabase("LMultiB")
         Dim args As New GenericSerializableHashtable(Of Guid, ExecuteLayoutArgument)
         Dim a = Guid.NewGuid, b = Guid.NewGuid, c = Guid.NewGuid
         args.Add(c, New ExecuteLayoutArgument With {.DBName = "LMultiB", .Layout = Lay("LMultiB", Cube(), Alg("3*3"))})
@@ -162,7 +142,7 @@ Public Class LayoutBlockTests
     ' count of its selected members.
     <Fact>
     Public Sub EntityBlocksShowCodeOrDescription()
-        MakeDb("LShow")
+        TestEngine.SalesDatabase("LShow")
         Dim l = Lay("LShow", Cube(), Ent(11, 2), Ent(11, 3), Ent(11, 4), Ent(6), Alg("5*5"))
         Assert.Contains("1;Cust C1;C1;Cust C1;C1 Cust C1;3;25" & vbLf, Grid(Render("LShow", l)))
     End Sub
@@ -170,7 +150,7 @@ Public Class LayoutBlockTests
     ' Row headers follow the layout's code/description setting, in the engine's display codes.
     <Fact>
     Public Sub RowHeadersFollowTheCodeDescriptionSetting()
-        MakeDb("LRowShow")
+        TestEngine.SalesDatabase("LRowShow")
         Dim l = Lay("LRowShow", Cube(), Alg("5*5"))
         Assert.Contains("1;Cust C1;25", Grid(Render("LRowShow", l)))
         l.RowShowCodeDesc = BoardUtilities.CodeDesc.Code
@@ -183,7 +163,7 @@ Public Class LayoutBlockTests
     ' even when every column is shown; the total row sums formulas and counts the entity's members.
     <Fact>
     Public Sub FormulasReferToBlocksHideAndTotal()
-        MakeDb("LFormula")
+        TestEngine.SalesDatabase("LFormula")
         Dim l = Lay("LFormula", Cube(), Alg("5*5"), Ent(), Alg("b*2"), Alg("7"))
         l.GetBlockByPos(4).Hidden = True
         l.ColShowAll = True
@@ -195,7 +175,7 @@ Public Class LayoutBlockTests
     ' A filter on a formula block keeps the rows whose value lies within its bounds.
     <Fact>
     Public Sub FilterOnAFormulaKeepsRowsWithinBounds()
-        MakeDb("LFilter")
+        TestEngine.SalesDatabase("LFilter")
         For Each bounds In {New Double() {20, 25}, New Double() {26, 40}}
             Dim l = Lay("LFilter", Cube(), Ent(), Alg("5*5"))
             l.Filters.Add(New LayoutFilter With {.ChosenBlock = l.GetBlockByPos(2).ID, .MinValue = bounds(0), .MaxValue = bounds(1)})

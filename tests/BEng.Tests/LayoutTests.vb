@@ -4,26 +4,6 @@ Imports BoardUtilities
 
 Public Class LayoutTests
 
-    ''' <summary>Creates database Name (2020-2022) with an entity Customer of three members and a cube Sales by Month and Customer.</summary>
-    Private Shared Function MakeDb(Name As String) As DataDictionary
-        Dim dd = Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True).DD
-        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
-        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
-        dd = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False).DD
-        Dim cust = dd.Entities.Values.First(Function(e) e.CoreEntity.Description = "Customer").Idx
-        Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
-        Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
-        v.Dimensions.Add(New Dimension With {.EntityIdx = cust})
-        cube.Version.Add(v)
-        dd = Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False).DD
-        Dim els As New List(Of TypedPair(Of Element, DBActionEnum))
-        For Each c In {"C1", "C2", "C3"}
-            els.Add(New TypedPair(Of Element, DBActionEnum)(New Element(0, c, "Cust " & c), DBActionEnum.Insert))
-        Next
-        Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), cust, els).DD
-    End Function
-
     Private Shared Sub EmptyDb(Name As String)
         Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2020}, True)
     End Sub
@@ -66,7 +46,7 @@ Public Class LayoutTests
     ' MDBenabled is False, so the cube block computes nothing; rows and the algorithm still come.
     <Fact>
     Public Sub LayoutToScreenGivesARowPerCustomer()
-        MakeDb("A2Render")
+        TestEngine.SalesDatabase("A2Render")
         Dim r = Render("A2Render", SalesLayout("A2Render", "1+2"))
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
         Dim g = Grid(r)
@@ -76,7 +56,7 @@ Public Class LayoutTests
     ' Job 3: a block on a cube the database lacks finds no view; the layout answers with code 3001.
     <Fact>
     Public Sub LayoutOnAMissingCubeAnswers3001()
-        MakeDb("A2NoCube")
+        TestEngine.SalesDatabase("A2NoCube")
         Dim lay = SalesLayout("A2NoCube")
         CType(lay.Blocks.Values(0), InfocubeBlock).CubeName = "V009"
         Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube", lay).ErrorCode)
@@ -85,7 +65,7 @@ Public Class LayoutTests
     ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.
     <Fact>
     Public Sub AttachmentIsWrittenReadAndRemoved()
-        MakeDb("A2Blob")
+        TestEngine.SalesDatabase("A2Blob")
         Dim t As New BLOBType With {.DDv = 10001, .pagf = 7, .f = 2}
         Dim w As New BLOBFileWriteInfo With {.Request = TestEngine.Request("A2Blob"), .BLOBtoSave = t,
             .Cell = New SpreadCellChangedClass With {.NewValue = 1}, .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("note"))}
@@ -144,7 +124,7 @@ Public Class LayoutTests
     ' Job 15: the crawler lists the loaded databases; a search without a scan is refused.
     <Fact>
     Public Sub CrawlerListsDatabasesAndNeedsAScan()
-        MakeDb("A2Crawl")
+        TestEngine.SalesDatabase("A2Crawl")
         Assert.Contains("A2Crawl", Net_Crawler.CRW_GetDbList(TestEngine.Request()))
         Assert.Null(Net_Crawler.CRW_Find(TestEngine.Request("A2Crawl"), "ab"))
         ' A server where no scan has run yet.
@@ -160,7 +140,7 @@ Public Class LayoutTests
     ' Job 7: drill-through needs a data reader protocol; the database has none.
     <Fact>
     Public Sub DrillThroughWithoutAProtocolFails()
-        MakeDb("A2Drill")
+        TestEngine.SalesDatabase("A2Drill")
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
         Assert.NotEqual(BoardErrorCodes.NoError, ex.ErrorCode)
     End Sub

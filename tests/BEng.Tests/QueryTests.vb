@@ -7,27 +7,6 @@ Imports BoardUtilities
 
 Public Class QueryTests
 
-    ''' <summary>Creates database Name (2020-2022) with an entity Customer of three members and a cube Sales by Month and Customer.</summary>
-
-    Private Shared Function MakeDb(Name As String) As DataDictionary
-        Dim dd = Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True).DD
-        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
-        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
-        dd = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False).DD
-        Dim cust = dd.Entities.Values.First(Function(e) e.CoreEntity.Description = "Customer").Idx
-        Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
-        Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
-        v.Dimensions.Add(New Dimension With {.EntityIdx = cust})
-        cube.Version.Add(v)
-        dd = Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False).DD
-        Dim els As New List(Of TypedPair(Of Element, DBActionEnum))
-        For Each c In {"C1", "C2", "C3"}
-            els.Add(New TypedPair(Of Element, DBActionEnum)(New Element(0, c, "Cust " & c), DBActionEnum.Insert))
-        Next
-        Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), cust, els).DD
-    End Function
-
     ''' <summary>The grid as text, a line per row, cells split by ";".</summary>
     Private Shared Function Grid(r As LayoutResponse) As String
         Dim s = ""
@@ -69,7 +48,7 @@ Public Class QueryTests
     ' password is refused, and a right one reaches the key check, which the stand-in key closes.
     <Fact>
     Public Sub WebPagesSignInIsRefusedByTheKey()
-        MakeDb("QWeb")
+        TestEngine.SalesDatabase("QWeb")
         Dim u As New BoardUser("QWebUser") With {.PasswordEnabled = True, .PasswordHash = BoardAuthenticationObject.ComputePasswordHash("pw")}
         MasterAuthenticationObjects.Add(u.Name, u)
         Thread.CurrentPrincipal = New GenericPrincipal(New BoardIdentity(u.Name), New String() {})
@@ -101,7 +80,7 @@ Public Class QueryTests
     ' NOTOTALS drops the total row and END TABLE ends the reading.
     <Fact>
     Public Sub QueryRowsBuildTheGrid()
-        MakeDb("QRows")
+        TestEngine.SalesDatabase("QRows")
         Dim r = Query("QRows", "database ""QRows""|TABLE ""Q title""|byrow ""Customer"" nototals|show ""Sales""|" &
                       "Show ""Customer"" DisplayCode heading ""Code""|END TABLE|SHOW ""Count""")
         Assert.Equal(";;b" & vbLf & ";Q title;Code" & vbLf & "1;Cust C1;C1" & vbLf & "2;Cust C2;C2" & vbLf & "3;Cust C3;C3" & vbLf, Grid(r))
@@ -110,7 +89,7 @@ Public Class QueryTests
     ' A SELECT row keeps the elements it names, by name or by {index}.
     <Fact>
     Public Sub SelectRowsKeepTheNamedOrIndexedElements()
-        MakeDb("QSel")
+        TestEngine.SalesDatabase("QSel")
         Dim rest = "END SELECT|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2"""
         Dim g = Grid(Query("QSel", "DATABASE ""QSel""|SELECT|""Customer"" ""C2""|" & rest))
         Assert.Contains("Cust C2", g)
@@ -124,7 +103,7 @@ Public Class QueryTests
     ' and BYCOLUMN spreads the years across.
     <Fact>
     Public Sub FunctionsSortAndColumnsShapeTheGrid()
-        MakeDb("QFun")
+        TestEngine.SalesDatabase("QFun")
         Dim g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""Count"" SORT"))
         Assert.Contains(";;Counter" & vbLf & "1;Cust C3;1" & vbLf & "2;Cust C2;2" & vbLf & "3;Cust C1;3", g)
         g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Customer""|BYCOLUMN ""Year""|SHOW ""Sales""|SHOW ""1+2"""))
@@ -137,7 +116,7 @@ Public Class QueryTests
     ' after a SORT on an earlier row.
     <Fact>
     Public Sub ShowRowOptionsAreReadIntoTheBlock()
-        MakeDb("QOpt")
+        TestEngine.SalesDatabase("QOpt")
         Dim lay As TYPES_Layout.LayoutType = Nothing
         Direct("QOpt", "DATABASE ""QOpt""|BYROW ""Customer""|SHOW ""Sales"" REFERTO [""Year"":{2} ""Customer"":""C3""] " &
                "TOTALBY [""Customer"" ""Year""] DETAILBY [""Year""] FILTER [100;500] KEEPTOP 2", Layout:=lay)
@@ -155,7 +134,7 @@ Public Class QueryTests
 
     <Fact>
     Public Sub FailedQueriesAnswerNothing()
-        MakeDb("QErr")
+        TestEngine.SalesDatabase("QErr")
         Assert.Null(Query("QErr", "DATABASE ""QErrMissing""|BYROW ""Customer""|SHOW ""Sales"""))
         ' no cube block: no view to compute the rows on
         Assert.Null(Query("QErr", "DATABASE ""QErr""|BYROW ""Customer""|SHOW ""1+2"""))
@@ -168,7 +147,7 @@ Public Class QueryTests
     ' unlimited.
     <Fact>
     Public Sub QueryCountLimitHoldsWithoutAKey()
-        MakeDb("QLim")
+        TestEngine.SalesDatabase("QLim")
         Dim q = "DATABASE ""QLim""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2"""
         Dim last As LayoutResponse = Nothing
         For i = 1 To 11
@@ -181,7 +160,7 @@ Public Class QueryTests
     ' The array page gives the grid from index 1, a row an array.
     <Fact>
     Public Sub ArrayPageIsTheGridFromIndexOne()
-        MakeDb("QArr")
+        TestEngine.SalesDatabase("QArr")
         Dim rq = TestEngine.Request("QArr")
         Dim oStm As COMMON_TYPES_NET.oStmType = Nothing
         Dim rc = PreStreamIN(oStm, rq)

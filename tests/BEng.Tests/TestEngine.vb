@@ -2,6 +2,8 @@ Imports System.Security.Principal
 Imports System.Threading
 Imports BoardSharedStructures
 Imports BoardSharedStructures.Security
+Imports BoardSharedStructures.DBManagement
+Imports BoardUtilities
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -78,6 +80,26 @@ Friend Module TestEngine
     Public Function Request(Optional DbName As String = Nothing) As ClientRequestWithFilters
         Start()
         Return New ClientRequestWithFilters With {.DbName = DbName, .MachineCookie = cookie, .ServerCacheID = "TestScreen", .TaskID = Guid.NewGuid, .ClientFilters = Nothing}
+    End Function
+
+    ''' <summary>Creates database Name (2020-2022) with an entity Customer of three members and a cube Sales by Month and Customer.</summary>
+    Public Function SalesDatabase(Name As String) As DataDictionary
+        Dim dd = Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2022}, True).DD
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(New CoreEntity With {.Idx = -1, .Description = "Customer", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
+        dd = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False).DD
+        Dim cust = dd.Entities.Values.First(Function(e) e.CoreEntity.Description = "Customer").Idx
+        Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = cust})
+        cube.Version.Add(v)
+        dd = Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False).DD
+        Dim els As New List(Of TypedPair(Of Element, DBActionEnum))
+        For Each c In {"C1", "C2", "C3"}
+            els.Add(New TypedPair(Of Element, DBActionEnum)(New Element(0, c, "Cust " & c), DBActionEnum.Insert))
+        Next
+        Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), cust, els).DD
     End Function
 
 End Module
