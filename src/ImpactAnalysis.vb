@@ -536,7 +536,7 @@ Public Class ImpactAnalysis
         Try
             ' Pinboard capsules are skipped, as is any path containing "\_", meaning folders or
             ' files whose name starts with an underscore.
-            If String.IsNullOrEmpty(capsulePath) OrElse capsulePath.ToLower.StartsWith(pathBASE.ToLower & "\Capsules\pinboard") OrElse capsulePath.ToLower.Contains("\_") Then
+            If String.IsNullOrEmpty(capsulePath) OrElse capsulePath.ToLower.StartsWith(pathBASE.ToLower & "\capsules\pinboard") OrElse capsulePath.ToLower.Contains("\_") Then
                 Exit Sub
             End If
 
@@ -591,7 +591,7 @@ Public Class ImpactAnalysis
                             dsScreen.Clear()
                             dsScreen.ReadXml(st)
 
-                            AnalyzeScreen(dsScreen, capsulePath.ToLower.Replace(pathBASE.ToLower & "\Capsules\", String.Empty), result)
+                            AnalyzeScreen(dsScreen, capsulePath.ToLower.Replace(pathBASE.ToLower & "\capsules\", String.Empty), result)
                         End Using
 
                         searchedScreens += 1

@@ -13,20 +13,6 @@ Partial Friend Module NetInterface
     ''' </summary>
     Private Const K_MAX_STATUS_LIST As Integer = 10
 
-    ''' <summary>
-    ''' First index of the layout's SpreadRatLng(,), one slot per spread row attribute.
-    ''' </summary>
-    Public Enum oSpreadlng As Integer
-        AcrossEidx = 1
-        AcrossDDeidx = 2
-        Type = 3
-        EpoB = 4
-        EpoA = 5
-        BreakVert = 6
-        ValueRowRef = 7
-        RowInValues = 8
-    End Enum
-
 #Region "Spread"
 
 #Region " SpreadAttrRowGetVert "

@@ -40,7 +40,7 @@ Friend Module TypesSlave
         '
     End Function
     ''' <summary>
-    ''' Only a worker with a slave database rewrites paths. The part from the first "\Dataset"
+    ''' Only a worker with a slave database rewrites paths. The part from the first "\dataset"
     ''' (matched in any case, original case kept) is appended to pathBASE, so
     ''' "D:\x\Dataset\Db1\a.dat" becomes pathBASE &amp; "\Dataset\Db1\a.dat". A path without that
     ''' part is returned unchanged.
@@ -56,7 +56,7 @@ Friend Module TypesSlave
 
         Else
             ' cambia radice del path in modo da preservarne solo database + file + estensione 
-            posizione = CType(path.ToLower.IndexOf("\Dataset"), Short)
+            posizione = CType(path.ToLower.IndexOf("\dataset"), Short)
 
             If posizione = -1 Then
                 Return path
