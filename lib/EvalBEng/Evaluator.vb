@@ -14,14 +14,10 @@ Namespace Global.EvalBEng
     ''' <summary>A named variable of an evaluator, numeric.</summary>
     Public Class EvalVariable
         Public ReadOnly Property Name As String
-        Public Property Description As String
-        Public Property VariableType As Type
         Friend Number As Double
 
         Public Sub New(ByVal name As String, ByVal value As Object, ByVal description As String, ByVal variableType As Type)
             Me.Name = name
-            Me.Description = description
-            Me.VariableType = If(variableType, GetType(Double))
             Me.Value = value
         End Sub
 
@@ -61,12 +57,6 @@ Namespace Global.EvalBEng
         End Property
 
         Friend MustOverride Function Eval() As Double
-
-        Friend Overridable ReadOnly Property IsConstant As Boolean
-            Get
-                Return False
-            End Get
-        End Property
     End Class
 
     ''' <summary>
@@ -76,14 +66,8 @@ Namespace Global.EvalBEng
     Public Class Evaluator
 
         Private ReadOnly _variables As Dictionary(Of String, EvalVariable)
-        Public ReadOnly Property Syntax As eParserSyntax
-        Public ReadOnly Property CaseSensitive As Boolean
-        ''' <summary>Why the last Parse gave Nothing; empty after a successful one.</summary>
-        Public Property LastError As String = String.Empty
 
         Public Sub New(ByVal syntax As eParserSyntax, ByVal caseSensitive As Boolean)
-            Me.Syntax = syntax
-            Me.CaseSensitive = caseSensitive
             _variables = New Dictionary(Of String, EvalVariable)(If(caseSensitive, StringComparer.Ordinal, StringComparer.OrdinalIgnoreCase))
         End Sub
 
@@ -101,23 +85,14 @@ Namespace Global.EvalBEng
             End If
         End Sub
 
-        Public Function GetVariable(ByVal name As String) As EvalVariable
-            Dim v As EvalVariable = Nothing
-            _variables.TryGetValue(name, v)
-            Return v
-        End Function
-
         ''' <summary>
-        ''' Parses the expression; Nothing (with LastError set) when it is not well formed or uses
-        ''' an unknown name. With foldConstants, parts without variables are computed once here.
+        ''' Parses the expression; Nothing when it is not well formed or uses an unknown name. With foldConstants, parts without variables are computed once here.
         ''' </summary>
         Public Function Parse(ByVal expression As String, Optional ByVal foldConstants As Boolean = True) As opCode
-            LastError = String.Empty
             Try
                 Dim p As New Parser(expression, _variables, foldConstants)
                 Return p.ParseAll()
             Catch ex As EvalSyntaxException
-                LastError = ex.Message
                 Return Nothing
             End Try
         End Function

@@ -9,23 +9,16 @@ Namespace Global.EvalBEng
             Return If(b, 1.0#, 0.0#)
         End Function
 
+        ''' <summary>Whether every operand of a composite node is a constant.</summary>
         Friend Function AllConstant(ByVal n As opCode) As Boolean
-            Dim kids As opCode() = Children(n)
-            If kids Is Nothing Then Return n.IsConstant
-            For Each k As opCode In kids
-                If Not k.IsConstant Then Return False
-            Next
-            Return True
+            Return Children(n).All(Function(k) TypeOf k Is ConstNode)
         End Function
 
         Private Function Children(ByVal n As opCode) As opCode()
             If TypeOf n Is BinNode Then Return {DirectCast(n, BinNode).Left, DirectCast(n, BinNode).Right}
-            If TypeOf n Is NegNode Then Return {DirectCast(n, NegNode).Operand}
-            If TypeOf n Is NotNode Then Return {DirectCast(n, NotNode).Operand}
-            If TypeOf n Is AbsNode Then Return {DirectCast(n, AbsNode).Operand}
+            If TypeOf n Is UnaryNode Then Return {DirectCast(n, UnaryNode).Operand}
             If TypeOf n Is IfNode Then Return {DirectCast(n, IfNode).Test, DirectCast(n, IfNode).WhenTrue, DirectCast(n, IfNode).WhenFalse}
-            If TypeOf n Is LogicNode Then Return DirectCast(n, LogicNode).Items
-            Return Nothing
+            Return DirectCast(n, LogicNode).Items
         End Function
     End Module
 
@@ -38,11 +31,6 @@ Namespace Global.EvalBEng
         Friend Overrides Function Eval() As Double
             Return _v
         End Function
-        Friend Overrides ReadOnly Property IsConstant As Boolean
-            Get
-                Return True
-            End Get
-        End Property
     End Class
 
     Friend NotInheritable Class VarNode
@@ -56,36 +44,21 @@ Namespace Global.EvalBEng
         End Function
     End Class
 
-    Friend NotInheritable Class NegNode
+    ''' <summary>A one-operand operator: "-" negates, "not" and "abs" as named.</summary>
+    Friend NotInheritable Class UnaryNode
         Inherits opCode
+        Public ReadOnly Op As String
         Public ReadOnly Operand As opCode
-        Public Sub New(ByVal operand As opCode)
-            Me.Operand = operand
+        Public Sub New(ByVal op As String, ByVal operand As opCode)
+            Me.Op = op : Me.Operand = operand
         End Sub
         Friend Overrides Function Eval() As Double
-            Return -Operand.Eval()
-        End Function
-    End Class
-
-    Friend NotInheritable Class NotNode
-        Inherits opCode
-        Public ReadOnly Operand As opCode
-        Public Sub New(ByVal operand As opCode)
-            Me.Operand = operand
-        End Sub
-        Friend Overrides Function Eval() As Double
-            Return Bool(Not Truth(Operand.Eval()))
-        End Function
-    End Class
-
-    Friend NotInheritable Class AbsNode
-        Inherits opCode
-        Public ReadOnly Operand As opCode
-        Public Sub New(ByVal operand As opCode)
-            Me.Operand = operand
-        End Sub
-        Friend Overrides Function Eval() As Double
-            Return Math.Abs(Operand.Eval())
+            Dim a As Double = Operand.Eval()
+            Select Case Op
+                Case "-" : Return -a
+                Case "not" : Return Bool(Not Truth(a))
+            End Select
+            Return Math.Abs(a)
         End Function
     End Class
 

@@ -114,7 +114,7 @@ Namespace Global.EvalBEng
         End Function
 
         Private Function Make(ByVal n As opCode) As opCode
-            If _fold AndAlso Not n.IsConstant AndAlso Nodes.AllConstant(n) Then Return New ConstNode(n.Eval())
+            If _fold AndAlso Nodes.AllConstant(n) Then Return New ConstNode(n.Eval())
             Return n
         End Function
 
@@ -142,63 +142,44 @@ Namespace Global.EvalBEng
         Private Function NotExpr() As opCode
             If IsWord("Not") Then
                 _i += 1
-                Return Make(New NotNode(NotExpr()))
+                Return Make(New UnaryNode("not", NotExpr()))
             End If
-            Return Comparison()
+            Return Binary(0)
         End Function
 
-        Private Function Comparison() As opCode
-            Dim left As opCode = Additive()
-            While Cur.Kind = TokKind.Op AndAlso (Cur.Text = "=" OrElse Cur.Text = "<>" OrElse Cur.Text = "<" OrElse Cur.Text = ">" OrElse Cur.Text = "<=" OrElse Cur.Text = ">=")
-                Dim op As String = Cur.Text
+        ''' <summary>The binary operators below Not, one level a row, from the loosest binding on.</summary>
+        Private Shared ReadOnly Levels As String()() = {
+            New String() {"=", "<>", "<", ">", "<=", ">="},
+            New String() {"+", "-"},
+            New String() {"Mod"},
+            New String() {"\"},
+            New String() {"*", "/"}}
+
+        Private Function Binary(ByVal level As Integer) As opCode
+            If level = Levels.Length Then Return Unary()
+            Dim left As opCode = Binary(level + 1)
+            Dim op As String = LevelOp(level)
+            While op IsNot Nothing
                 _i += 1
-                left = Make(New BinNode(op, left, Additive()))
+                left = Make(New BinNode(op, left, Binary(level + 1)))
+                op = LevelOp(level)
             End While
             Return left
         End Function
 
-        Private Function Additive() As opCode
-            Dim left As opCode = Modulus()
-            While IsOp("+") OrElse IsOp("-")
-                Dim op As String = Cur.Text
-                _i += 1
-                left = Make(New BinNode(op, left, Modulus()))
-            End While
-            Return left
-        End Function
-
-        Private Function Modulus() As opCode
-            Dim left As opCode = IntDivision()
-            While IsWord("Mod")
-                _i += 1
-                left = Make(New BinNode("mod", left, IntDivision()))
-            End While
-            Return left
-        End Function
-
-        Private Function IntDivision() As opCode
-            Dim left As opCode = Multiplicative()
-            While IsOp("\")
-                _i += 1
-                left = Make(New BinNode("\", left, Multiplicative()))
-            End While
-            Return left
-        End Function
-
-        Private Function Multiplicative() As opCode
-            Dim left As opCode = Unary()
-            While IsOp("*") OrElse IsOp("/")
-                Dim op As String = Cur.Text
-                _i += 1
-                left = Make(New BinNode(op, left, Unary()))
-            End While
-            Return left
+        ''' <summary>The operator of the level at the current token (a word in lower case), or Nothing.</summary>
+        Private Function LevelOp(ByVal level As Integer) As String
+            For Each op As String In Levels(level)
+                If IsOp(op) Then Return op
+                If IsWord(op) Then Return op.ToLowerInvariant()
+            Next
+            Return Nothing
         End Function
 
         Private Function Unary() As opCode
             If IsOp("-") Then
                 _i += 1
-                Return Make(New NegNode(Unary()))
+                Return Make(New UnaryNode("-", Unary()))
             End If
             If IsOp("+") Then
                 _i += 1
@@ -268,10 +249,10 @@ Namespace Global.EvalBEng
                     Return Make(New LogicNode(False, args.ToArray()))
                 Case "NOT"
                     If args.Count <> 1 Then Throw ArgCount(name)
-                    Return Make(New NotNode(args(0)))
+                    Return Make(New UnaryNode("not", args(0)))
                 Case "ABS"
                     If args.Count <> 1 Then Throw ArgCount(name)
-                    Return Make(New AbsNode(args(0)))
+                    Return Make(New UnaryNode("abs", args(0)))
             End Select
             Throw New EvalSyntaxException("Unknown function '" & name.Text & "' at " & (name.Pos + 1).ToString())
         End Function
