@@ -51,25 +51,20 @@ Namespace Global.BoardCapsuleManager
         ''' this throw an IOException.
         ''' </summary>
         Public Shared Sub WriteInZip(ByVal Content As Stream, ByVal ZipFile As String, ByVal Name As String, ByVal Overwrite As Boolean)
-            Dim dir As String = Path.GetDirectoryName(ZipFile)
-            If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
-            SyncLock WriteLock
-                Using fs As FileStream = File.Open(ZipFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
-                    Using zip As New ZipArchive(fs, ZipArchiveMode.Update)
-                        Dim existing As ZipArchiveEntry = FindEntry(zip, Name, False)
-                        Do While existing IsNot Nothing
-                            If Not Overwrite Then Throw New IOException("Entry '" & Name & "' already exists in '" & ZipFile & "'.")
-                            existing.Delete()
-                            existing = FindEntry(zip, Name, False)
-                        Loop
-                        Dim entry As ZipArchiveEntry = zip.CreateEntry(EntryName(Name), CompressionLevel.Optimal)
-                        entry.LastWriteTime = DateTimeOffset.Now
-                        Using es As Stream = entry.Open()
-                            Content.CopyTo(es)
-                        End Using
-                    End Using
-                End Using
-            End SyncLock
+            Update(ZipFile,
+                   Sub(zip)
+                       Dim existing As ZipArchiveEntry = FindEntry(zip, Name, False)
+                       Do While existing IsNot Nothing
+                           If Not Overwrite Then Throw New IOException("Entry '" & Name & "' already exists in '" & ZipFile & "'.")
+                           existing.Delete()
+                           existing = FindEntry(zip, Name, False)
+                       Loop
+                       Dim entry As ZipArchiveEntry = zip.CreateEntry(EntryName(Name), CompressionLevel.Optimal)
+                       entry.LastWriteTime = DateTimeOffset.Now
+                       Using es As Stream = entry.Open()
+                           Content.CopyTo(es)
+                       End Using
+                   End Sub)
         End Sub
 
         ''' <summary>Runs Change on the archive opened for update, creating the archive if it is missing.</summary>
