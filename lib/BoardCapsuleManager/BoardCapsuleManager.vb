@@ -225,8 +225,7 @@ Namespace Global.BoardCapsuleManager
             Dim target As String = FolderPath(newPath, SecProfile)
             If Not Directory.Exists(source) Then Throw New DirectoryNotFoundException("Capsule folder not found: " & oldPath)
             If Directory.Exists(target) OrElse File.Exists(target) Then Throw New IOException("A capsule folder or file already has the name: " & newPath)
-            Dim parent As String = Path.GetDirectoryName(target)
-            If Not Directory.Exists(parent) Then Directory.CreateDirectory(parent)
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
             Directory.Move(source, target)
             Return Tree()
         End Function

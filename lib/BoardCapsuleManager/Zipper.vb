@@ -69,8 +69,7 @@ Namespace Global.BoardCapsuleManager
 
         ''' <summary>Runs Change on the archive opened for update, creating the archive if it is missing.</summary>
         Friend Shared Sub Update(ByVal ZipFile As String, ByVal Change As Action(Of ZipArchive))
-            Dim dir As String = Path.GetDirectoryName(ZipFile)
-            If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
+            Global.BoardUtilities.FileUtil.EnsureFolder(ZipFile)
             SyncLock WriteLock
                 Using fs As FileStream = File.Open(ZipFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
                     Using zip As New ZipArchive(fs, ZipArchiveMode.Update)
