@@ -21,7 +21,7 @@ Namespace Global.BoardAdapters.Utils
         End Sub
 
         ''' <summary>The encoding of a name such as "utf-8" or "windows-1252"; UTF-8 when blank.</summary>
-        Public Shared Function GetEncoding(ByVal EncodingName As String) As Encoding
+        Private Shared Function GetEncoding(ByVal EncodingName As String) As Encoding
             If String.IsNullOrWhiteSpace(EncodingName) Then Return New UTF8Encoding(False)
             Return Encoding.GetEncoding(Trim(EncodingName))
         End Function

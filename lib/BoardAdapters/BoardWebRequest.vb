@@ -11,7 +11,7 @@ Namespace Global.BoardAdapters.Utils
     ''' ftp, file) is fetched as it is.
     ''' </summary>
     Public Class BoardWebRequest
-        Public Const ConnectorHost As String = "BoardConnector"
+        Private Const ConnectorHost As String = "BoardConnector"
 
         Private ReadOnly _Address As String
         Private ReadOnly _DbName As String

@@ -184,22 +184,14 @@ Namespace Global.BoardCapsuleManager
 
         ''' <summary>Cuts a tree node down to capsules and the profile's folders; False when nothing of it is left to show.</summary>
         Private Shared Function Prune(ByVal Node As Global.BoardUtilities.FullSelectableDirectory, ByVal Folder As String, ByVal SecProfile As BoardSecurityProfile) As Boolean
-            Dim files As List(Of String) = Node.Files
-            If files IsNot Nothing Then files.RemoveAll(Function(f) Not f.EndsWith(".cpsx", StringComparison.OrdinalIgnoreCase))
+            Node.Files.RemoveAll(Function(f) Not f.EndsWith(".cpsx", StringComparison.OrdinalIgnoreCase))
             Dim reached As Boolean = Reaches(Folder, SecProfile)
             If Not reached Then
                 Node.IsSelectable = False
-                If files IsNot Nothing Then files.Clear()
+                Node.Files.Clear()
             End If
-            Dim children As List(Of Global.BoardUtilities.FullSelectableDirectory) = Node.Directories
-            If children IsNot Nothing Then
-                For i As Integer = children.Count - 1 To 0 Step -1
-                    Dim child As Global.BoardUtilities.FullSelectableDirectory = children(i)
-                    Dim childFolder As String = If(Folder = String.Empty, child.Name, Folder & "\" & child.Name)
-                    If Not Prune(child, childFolder, SecProfile) Then children.RemoveAt(i)
-                Next
-            End If
-            Return reached OrElse (children IsNot Nothing AndAlso children.Count > 0)
+            Node.Directories.RemoveAll(Function(child) Not Prune(child, If(Folder = String.Empty, child.Name, Folder & "\" & child.Name), SecProfile))
+            Return reached OrElse Node.Directories.Count > 0
         End Function
 
         Private Shared Function Tree() As Global.BoardUtilities.FullSelectableDirectory
