@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.Serialization.Formatters.Binary
 
 Namespace Global.BoardSharedStructures
 
@@ -16,23 +15,11 @@ Namespace Global.BoardSharedStructures
             Return p
         End Function
 
-        Friend Function ReadObject(Of T)(ByVal fileName As String) As T
+        ''' <summary>The object kept in the file, or Nothing when there is no such file.</summary>
+        Friend Function ReadObject(Of T As Class)(ByVal fileName As String) As T
             If Not File.Exists(fileName) Then Return Nothing
-            Using fs As New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Return DirectCast(New BinaryFormatter().Deserialize(fs), T)
-            End Using
+            Return ModelFiles.Load(Of T)(fileName)
         End Function
-
-        ''' <summary>Writes to a temporary file first, then replaces the old one.</summary>
-        Friend Sub WriteObject(ByVal fileName As String, ByVal value As Object)
-            Dim tmp As String = fileName & ".tmp"
-            Using fs As New FileStream(tmp, FileMode.Create, FileAccess.Write)
-                Dim formatter As New BinaryFormatter
-                formatter.Serialize(fs, value)
-            End Using
-            If File.Exists(fileName) Then File.Delete(fileName)
-            File.Move(tmp, fileName)
-        End Sub
 
     End Module
 

@@ -30,7 +30,7 @@ Namespace Global.BoardSharedStructures
         Public Shared Sub SaveDefinitions(ByVal Definitions As GenericSerializableHashtable(Of Guid, FileUploadGroupDefinition))
             If Definitions Is Nothing Then Definitions = New GenericSerializableHashtable(Of Guid, FileUploadGroupDefinition)
             SyncLock _lock
-                DataFiles.WriteObject(FileName(), Definitions)
+                ModelFiles.Save(Definitions, FileName())
             End SyncLock
         End Sub
     End Class

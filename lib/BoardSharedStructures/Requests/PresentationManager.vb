@@ -114,24 +114,21 @@ Namespace Global.BoardSharedStructures
                     Info.Owner = old.Owner
                 End If
                 Info.LastModified = Date.Now
-                Directory.CreateDirectory(Folder(Info.Id))
-                DataFiles.WriteObject(FileIn(Info.Id, "Info.dat"), Info)
+                ModelFiles.Save(Info, FileIn(Info.Id, "Info.dat"))
             End SyncLock
         End Sub
 
         Public Shared Sub SavePresentationSecurityRoles(ByVal UserName As String, ByVal PresentationId As Guid, ByVal Roles As List(Of PresentationSecurityRole))
             SyncLock _lock
                 Demand(PresentationId, UserName, True)
-                Directory.CreateDirectory(Folder(PresentationId))
-                DataFiles.WriteObject(FileIn(PresentationId, "Roles.dat"), If(Roles, New List(Of PresentationSecurityRole)))
+                ModelFiles.Save(If(Roles, New List(Of PresentationSecurityRole)), FileIn(PresentationId, "Roles.dat"))
             End SyncLock
         End Sub
 
         Public Shared Sub SavePresentationModel(ByVal UserName As String, ByVal PresentationId As Guid, ByVal Model As PresentationModel)
             SyncLock _lock
                 Demand(PresentationId, UserName, True)
-                Directory.CreateDirectory(Folder(PresentationId))
-                DataFiles.WriteObject(FileIn(PresentationId, "Model.dat"), If(Model, New PresentationModel))
+                ModelFiles.Save(If(Model, New PresentationModel), FileIn(PresentationId, "Model.dat"))
             End SyncLock
         End Sub
 

@@ -129,7 +129,7 @@ Namespace Global.BoardSharedStructures.Security
                 Next
             End If
             SyncLock _lock
-                DataFiles.WriteObject(FileName(), list)
+                ModelFiles.Save(list, FileName())
             End SyncLock
         End Sub
     End Class
