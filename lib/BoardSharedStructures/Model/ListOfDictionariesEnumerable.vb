@@ -1,23 +1,17 @@
 Namespace Global.BoardSharedStructures
 
-    ''' <summary>The keys of a list of dictionaries, dictionary by dictionary, read lazily.</summary>
-    Public Class ListOfDictionariesKeysEnumerable(Of TKey, TValue)
-        Implements IEnumerable(Of TKey)
+    ''' <summary>The items (keys or values) of a list of dictionaries, dictionary by dictionary, read lazily.</summary>
+    Public MustInherit Class ListOfDictionariesEnumerable(Of TKey, TValue, TItem)
+        Implements IEnumerable(Of TItem)
 
-        Private ReadOnly _dics As IEnumerable(Of Dictionary(Of TKey, TValue))
+        Private ReadOnly _items As IEnumerable(Of TItem)
 
-        Public Sub New(Dictionaries As IEnumerable(Of Dictionary(Of TKey, TValue)))
-            _dics = Dictionaries
+        Protected Sub New(Dictionaries As IEnumerable(Of Dictionary(Of TKey, TValue)), Items As Func(Of Dictionary(Of TKey, TValue), IEnumerable(Of TItem)))
+            _items = If(Dictionaries, Enumerable.Empty(Of Dictionary(Of TKey, TValue))).Where(Function(d) d IsNot Nothing).SelectMany(Items)
         End Sub
 
-        Public Iterator Function GetEnumerator() As IEnumerator(Of TKey) Implements IEnumerable(Of TKey).GetEnumerator
-            If _dics Is Nothing Then Return
-            For Each d As Dictionary(Of TKey, TValue) In _dics
-                If d Is Nothing Then Continue For
-                For Each k As TKey In d.Keys
-                    Yield k
-                Next
-            Next
+        Public Function GetEnumerator() As IEnumerator(Of TItem) Implements IEnumerable(Of TItem).GetEnumerator
+            Return _items.GetEnumerator()
         End Function
 
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
@@ -26,29 +20,21 @@ Namespace Global.BoardSharedStructures
 
     End Class
 
-    ''' <summary>The values of a list of dictionaries, dictionary by dictionary, read lazily.</summary>
-    Public Class ListOfDictionariesValuesEnumerable(Of TKey, TValue)
-        Implements IEnumerable(Of TValue)
-
-        Private ReadOnly _dics As IEnumerable(Of Dictionary(Of TKey, TValue))
+    Public Class ListOfDictionariesKeysEnumerable(Of TKey, TValue)
+        Inherits ListOfDictionariesEnumerable(Of TKey, TValue, TKey)
 
         Public Sub New(Dictionaries As IEnumerable(Of Dictionary(Of TKey, TValue)))
-            _dics = Dictionaries
+            MyBase.New(Dictionaries, Function(d) d.Keys)
         End Sub
 
-        Public Iterator Function GetEnumerator() As IEnumerator(Of TValue) Implements IEnumerable(Of TValue).GetEnumerator
-            If _dics Is Nothing Then Return
-            For Each d As Dictionary(Of TKey, TValue) In _dics
-                If d Is Nothing Then Continue For
-                For Each v As TValue In d.Values
-                    Yield v
-                Next
-            Next
-        End Function
+    End Class
 
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return GetEnumerator()
-        End Function
+    Public Class ListOfDictionariesValuesEnumerable(Of TKey, TValue)
+        Inherits ListOfDictionariesEnumerable(Of TKey, TValue, TValue)
+
+        Public Sub New(Dictionaries As IEnumerable(Of Dictionary(Of TKey, TValue)))
+            MyBase.New(Dictionaries, Function(d) d.Values)
+        End Sub
 
     End Class
 
