@@ -108,6 +108,12 @@ Namespace Global.BoardSharedStructures
     Public Class Credentials
         Public Username As String
         Public Password As String
+
+        ''' <summary>The credentials of a message, or Nothing when it carries none.</summary>
+        Friend Shared Function FromPair(ByVal Username As String, ByVal Password As String) As Credentials
+            If Username Is Nothing AndAlso Password Is Nothing Then Return Nothing
+            Return New Credentials With {.Username = Username, .Password = Password}
+        End Function
     End Class
 
 End Namespace

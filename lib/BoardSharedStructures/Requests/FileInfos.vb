@@ -87,8 +87,7 @@ Namespace Global.BoardSharedStructures
         ''' <summary>The credentials sent with the image, or Nothing when none were sent.</summary>
         Public ReadOnly Property GetCredentials As Credentials
             Get
-                If Username Is Nothing AndAlso Password Is Nothing Then Return Nothing
-                Return New Credentials With {.Username = Username, .Password = Password}
+                Return Credentials.FromPair(Username, Password)
             End Get
         End Property
     End Class
@@ -103,8 +102,7 @@ Namespace Global.BoardSharedStructures
 
         Public ReadOnly Property GetCredentials As Credentials
             Get
-                If Username Is Nothing AndAlso Password Is Nothing Then Return Nothing
-                Return New Credentials With {.Username = Username, .Password = Password}
+                Return Credentials.FromPair(Username, Password)
             End Get
         End Property
     End Class
