@@ -4,9 +4,7 @@ Namespace Global.BoardSharedStructures.MailboxMessagesBoard
     <Serializable()>
     Public Class MailboxMessage
         Public Id As Guid = Guid.NewGuid()
-        Public Sender As String
         Public Text As String
-        Public SentTime As Date = Date.Now
     End Class
 
 End Namespace
