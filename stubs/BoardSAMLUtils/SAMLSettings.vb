@@ -14,12 +14,6 @@ Namespace Global.BoardSAMLUtils
         Public Property Issuer As String
         ''' <summary>The address to which the identity provider posts its response.</summary>
         Public Property AssertionConsumerServiceUrl As String
-        ''' <summary>The identity provider's certificate (Base64), used to check its responses.</summary>
-        Public Property IdentityProviderCertificate As String
-        ''' <summary>The name of the response attribute that lists the user's groups.</summary>
-        Public Property GroupAttributeName As String
-        ''' <summary>The groups allowed to sign in.</summary>
-        Public Property EnabledGroups As List(Of String) = New List(Of String)
     End Class
 
     Public NotInheritable Class SAMLSettingsUtils
