@@ -11,12 +11,7 @@ Namespace Global.KeyFileController
 
         Private Const RefusalMessage As String = "Licence key refused: this build has no licence key support."
 
-        Private ReadOnly _Application As BoardApplicationEnum
-        Private ReadOnly _KeyFilePath As String
-
         Public Sub New(ByVal Application As BoardApplicationEnum, ByVal KeyFilePath As String)
-            _Application = Application
-            _KeyFilePath = KeyFilePath
         End Sub
 
         ''' <summary>The refusal message; never empty.</summary>
