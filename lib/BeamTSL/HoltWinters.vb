@@ -235,7 +235,7 @@ Namespace Global.BeamTSL
         Public Function IntervalOffsets(ByVal Horizon As Integer, ByVal ConfidencePct As Double) As Double()
             Dim Result(Math.Max(Horizon, 0) - 1) As Double
             Dim Pct As Double = If(ConfidencePct > 0 AndAlso ConfidencePct < 100, ConfidencePct, 95)
-            Dim z As Double = NormalQuantile(1 - (1 - Pct / 100) / 2)
+            Dim z As Double = MathNet.Numerics.Distributions.Normal.InvCDF(0, 1, 1 - (1 - Pct / 100) / 2)
             Dim Variance As Double = 1
             For h As Integer = 1 To Horizon
                 If h > 1 Then
@@ -308,43 +308,6 @@ Namespace Global.BeamTSL
                 End If
             Next
             Return Runs
-        End Function
-
-        ''' <summary>
-        ''' Quantile of the standard normal distribution (rational approximation refined by one Halley
-        ''' step).
-        ''' </summary>
-        Public Shared Function NormalQuantile(ByVal p As Double) As Double
-            If p <= 0 Then Return Double.NegativeInfinity
-            If p >= 1 Then Return Double.PositiveInfinity
-            Dim a() As Double = {-39.696830286653757, 220.9460984245205, -275.92851044696869, 138.357751867269, -30.66479806614716, 2.5066282774592392}
-            Dim b() As Double = {-54.476098798224058, 161.58583685804089, -155.69897985988661, 66.80131188771972, -13.280681552885721}
-            Dim c() As Double = {-0.0077848940024302926, -0.32239645804113648, -2.4007582771618381, -2.5497325393437338, 4.3746641414649678, 2.9381639826987831}
-            Dim d() As Double = {0.0077846957090414622, 0.32246712907003983, 2.445134137142996, 3.7544086619074162}
-            Dim x As Double
-            If p < 0.02425 Then
-                Dim q As Double = Math.Sqrt(-2 * Math.Log(p))
-                x = (((((c(0) * q + c(1)) * q + c(2)) * q + c(3)) * q + c(4)) * q + c(5)) / ((((d(0) * q + d(1)) * q + d(2)) * q + d(3)) * q + 1)
-            ElseIf p > 1 - 0.02425 Then
-                Dim q As Double = Math.Sqrt(-2 * Math.Log(1 - p))
-                x = -(((((c(0) * q + c(1)) * q + c(2)) * q + c(3)) * q + c(4)) * q + c(5)) / ((((d(0) * q + d(1)) * q + d(2)) * q + d(3)) * q + 1)
-            Else
-                Dim q As Double = p - 0.5
-                Dim r As Double = q * q
-                x = (((((a(0) * r + a(1)) * r + a(2)) * r + a(3)) * r + a(4)) * r + a(5)) * q / (((((b(0) * r + b(1)) * r + b(2)) * r + b(3)) * r + b(4)) * r + 1)
-            End If
-            ' One Halley step on the normal distribution function.
-            Dim e As Double = 0.5 * Erfc(-x / Math.Sqrt(2)) - p
-            Dim u As Double = e * Math.Sqrt(2 * Math.PI) * Math.Exp(x * x / 2)
-            Return x - u / (1 + x * u / 2)
-        End Function
-
-        ''' <summary>Complementary error function (Chebyshev fit, relative error below 1.2E-7).</summary>
-        Private Shared Function Erfc(ByVal x As Double) As Double
-            Dim z As Double = Math.Abs(x)
-            Dim t As Double = 1 / (1 + 0.5 * z)
-            Dim r As Double = t * Math.Exp(-z * z - 1.26551223 + t * (1.00002368 + t * (0.37409196 + t * (0.09678418 + t * (-0.18628806 + t * (0.27886807 + t * (-1.13520398 + t * (1.48851587 + t * (-0.82215223 + t * 0.17087277)))))))))
-            Return If(x >= 0, r, 2 - r)
         End Function
 
         ''' <summary>Periods per year of a sampling, the season length (1 for none).</summary>
