@@ -86,14 +86,7 @@ Namespace Global.Extreme.Statistics
                     sse += y(i) * y(i)
                 Next
             Else
-                Dim beta As Double() = SolveNormalEquations(columns, y)
-                For i = 0 To n - 1
-                    Dim r As Double = y(i)
-                    For j = 0 To p - 1
-                        r -= beta(j) * columns(j)(i)
-                    Next
-                    sse += r * r
-                Next
+                sse = ResidualSumOfSquares(columns, y)
             End If
 
             ' Total sum of squares about the mean with a constant term, about zero without one.
@@ -132,59 +125,19 @@ Namespace Global.Extreme.Statistics
         End Property
 
         ''' <summary>
-        ''' Least squares coefficients from (X'X) b = X'y, by Gaussian elimination with partial
-        ''' pivoting. Collinear columns throw.
+        ''' The residual sum of squares of the least squares fit, solved by QR. Collinear columns throw.
         ''' </summary>
-        Private Shared Function SolveNormalEquations(ByVal columns As List(Of Double()), ByVal y As Double()) As Double()
+        Private Shared Function ResidualSumOfSquares(ByVal columns As List(Of Double()), ByVal y As Double()) As Double
             Dim p As Integer = columns.Count
             Dim n As Integer = y.Length
             If n < p Then Throw New InvalidOperationException("Too few observations (" & n & ") for " & p & " coefficients.")
-            Dim a(p - 1, p) As Double
-            For r = 0 To p - 1
-                For c = 0 To p - 1
-                    Dim s As Double = 0.0
-                    For i = 0 To n - 1
-                        s += columns(r)(i) * columns(c)(i)
-                    Next
-                    a(r, c) = s
-                Next
-                Dim sy As Double = 0.0
-                For i = 0 To n - 1
-                    sy += columns(r)(i) * y(i)
-                Next
-                a(r, p) = sy
-            Next
-            Dim scale As Double = 0.0
-            For r = 0 To p - 1
-                scale = Math.Max(scale, Math.Abs(a(r, r)))
-            Next
-            For k = 0 To p - 1
-                Dim pivot As Integer = k
-                For r = k + 1 To p - 1
-                    If Math.Abs(a(r, k)) > Math.Abs(a(pivot, k)) Then pivot = r
-                Next
-                If Math.Abs(a(pivot, k)) <= scale * 0.000000000001 Then Throw New InvalidOperationException("The independent variables are collinear.")
-                If pivot <> k Then
-                    For c = k To p
-                        Dim t As Double = a(k, c) : a(k, c) = a(pivot, c) : a(pivot, c) = t
-                    Next
-                End If
-                For r = k + 1 To p - 1
-                    Dim f As Double = a(r, k) / a(k, k)
-                    For c = k To p
-                        a(r, c) -= f * a(k, c)
-                    Next
-                Next
-            Next
-            Dim b(p - 1) As Double
-            For r = p - 1 To 0 Step -1
-                Dim s As Double = a(r, p)
-                For c = r + 1 To p - 1
-                    s -= a(r, c) * b(c)
-                Next
-                b(r) = s / a(r, r)
-            Next
-            Return b
+            Dim x = MathNet.Numerics.LinearAlgebra.Matrix(Of Double).Build.DenseOfColumnArrays(columns)
+            Dim yv = MathNet.Numerics.LinearAlgebra.Vector(Of Double).Build.DenseOfArray(y)
+            Dim qr = x.QR()
+            Dim diagonal = qr.R.Diagonal().PointwiseAbs()
+            If diagonal.Minimum() <= diagonal.Maximum() * 0.000001 Then Throw New InvalidOperationException("The independent variables are collinear.")
+            Dim residuals = yv - x * qr.Solve(yv)
+            Return residuals.DotProduct(residuals)
         End Function
 
         Private Sub EnsureComputed()
