@@ -8,15 +8,12 @@ Namespace Global.FarPoint.Win.Spread
     <Serializable()>
     Public Class SpreadChart
 
-        Private _model As New ChartModel()
+        Private ReadOnly _model As New ChartModel()
 
-        Public Property Model As ChartModel
+        Public ReadOnly Property Model As ChartModel
             Get
                 Return _model
             End Get
-            Set(value As ChartModel)
-                _model = If(value, New ChartModel())
-            End Set
         End Property
 
         ''' <summary>Pixels.</summary>
