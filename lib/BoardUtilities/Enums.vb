@@ -32,7 +32,8 @@ Namespace Global.BoardUtilities
         DrillThrough = 3
         Sap = 4
         SAPconnector = 5
-        File = 6
+        ''' <summary>A drill-through from a file: NET_DrillThrough passes it and GetProtocolIdxServerSide (src/BEng_V_DB.vb) maps it in the drill-through numbering.</summary>
+        File = DrillThrough
         DataImport = 7
         Beam = 8
         Entities = 9
@@ -116,7 +117,8 @@ Namespace Global.BoardUtilities
         OnDataEntryFinish = 14
         ''' <summary>As StmEnd: entities are booked on the session and saved when its read ends.</summary>
         FaultTolerant = StmEnd
-        FullInMemory = 16
+        ''' <summary>As Hourly: FLWdataMartCreateDo (src/NetProcedure.vb) reloads a mart under it, and BAR5saveBook (src/TYPES_DB.14.vb) keeps the data only in the save-at-once branch.</summary>
+        FullInMemory = Immediate
         DBsOnDisk = 17
         KLSonRAM = 18
         ''' <summary>As StmEnd: entities are booked on the session and saved when its read ends; cubes stay in memory.</summary>

@@ -8,8 +8,8 @@ Namespace Global.ValetSharedStructures.TYPES_VLT
     ''' code/description pairs, renames and relationships.
     ''' </summary>
     <Serializable()> Public Class ValetFiltersClass
-        ''' <summary>These are the database's default filters.</summary>
-        Public IsDefault As Boolean
+        ''' <summary>These are the database's default filters: a new object is the default (ValetDtbFiltersLoad, src/NetValetActions.vb); copies are marked False.</summary>
+        Public IsDefault As Boolean = True
         Public ValetDtbStandardParams As New ValetDtbStandardParamsClass
         ''' <summary>Source name to ignored flag.</summary>
         Public Ignore As New Dictionary(Of String, Boolean)(StringComparer.InvariantCultureIgnoreCase)

@@ -81,7 +81,8 @@ Namespace Global.BoardSharedStructures
         normal = 0
         Delta = 1
         Previous = 2
-        BaseLine = 3
+        ''' <summary>The cube's main store: the plain mode of a block (DDvType.IsEmpty and GetNrRec, src/TYPES_DB.13.vb, read the main store only for BaseLine).</summary>
+        BaseLine = 0
         RealBase = 4
         MasterBase = 5
         aBASE = 6

@@ -67,15 +67,16 @@ Namespace Global.BoardSharedStructures
         PD_TypeC = 3
     End Enum
 
+    ''' <summary>DDv.typ by the list it fills: 1 S, 2 D, 3 I, 4 C, 5 T1, 7 G, 8 T3, 10 Bit (src/TYPES_DB.13.vb, THREADS.vb).</summary>
     Public Enum DDvBAR
-        TS = 0
-        TD = 1
-        TI = 2
-        TC = 3
-        T1 = 4
-        T3 = 5
-        G = 6
-        Bits = 7
+        TS = 1
+        TD = 2
+        TI = 3
+        TC = 4
+        T1 = 5
+        T3 = 8
+        G = 7
+        Bits = 10
     End Enum
 
     Public Enum DdvsS
@@ -95,12 +96,13 @@ Namespace Global.BoardSharedStructures
         PeriodoSuFact = 7
     End Enum
 
+    ''' <summary>DDv.typ as NBuffer_1aWrite (src/Lay_Rga2.5.vb) switches it: DB_Simple, DB_Double, DB_Integer, DB_Coeffs100, DB_datetime.</summary>
     Public Enum FFsT
-        alfa = 0
-        Number = 1
-        [Integer] = 2
-        valuta = 3
-        [Date] = 4
+        alfa = 1
+        Number = 2
+        [Integer] = 3
+        valuta = 4
+        [Date] = 7
     End Enum
 
     ''' <summary>DDv.prot: 0 for values entered by hand, not read by a protocol.</summary>
