@@ -194,7 +194,8 @@ Public Class DataReadTests
     <Fact>
     Public Sub DataReadOfAnUnknownKindIsRefused()
         Dim rq = NewDb("C1Kind")
-        Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_DataRead(rq, "", "", 1, DataReadProtocolType.File, "all", False, False, False))
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_DataRead(rq, "", "", 1, CType(99, DataReadProtocolType), "all", False, False, False))
+        Assert.Equal(BoardErrorCodes.UnknownDataProtocol, ex.ErrorCode)
     End Sub
 
     ' J5 SAP and connector sources: the SAP licence gate is closed, no connector server

@@ -4,7 +4,7 @@ Imports BoardUtilities
 
 Public Class LayoutBlockTests
 
-    ''' <summary>A layout by Customer (idx 11) showing every row, with the blocks in this order.</summary>
+    ''' <summary>A layout by Customer or Store (idx 11) showing every row, with the blocks in this order.</summary>
     Private Shared Function Lay(Db As String, ParamArray blocks As Block()) As CoreLayout
         Dim l As New CoreLayout With {.Title = "L title", .DatabaseName = Db, .RowShowAll = True}
         For i = 0 To blocks.Length - 1
@@ -48,22 +48,30 @@ Public Class LayoutBlockTests
         Return s
     End Function
 
-    Private Const Rows As String = "1;Cust C1;Cust C1;25" & vbLf & "2;Cust C2;Cust C2;25" & vbLf & "3;Cust C3;Cust C3;25" & vbLf
+    ''' <summary>A layout by store on TestEngine.RevenueDatabase: the cube, the entity, a formula and a Nexel rule twice the cube, with totals.</summary>
+    Private Shared Function RevenueLay(Db As String) As CoreLayout
+        Dim n = Alg("5")
+        n.PointAndClickMode = PointAndClickMode.RuleByLayoutRowColumn
+        n.PointAndClickFormula = "=[1]*2"
+        Dim l = Lay(Db, Cube(), Ent(), Alg("5*5"), n)
+        l.DownTotal = True
+        Return l
+    End Function
+
+    ''' <summary>The grid of RevenueLay: each store's sum over the months, 0 where it has none.</summary>
+    Private Const Rows As String = ";;a;b;c;d" & vbLf & ";L title;Revenue;Store;5*5;5" & vbLf & "1;Store ROM;150;Store ROM;25;300" & vbLf & "2;Store MIL;45.5;Store MIL;25;91" & vbLf &
+        "3;Store TUR;8;Store TUR;25;16" & vbLf & "4;Store NAP;0;Store NAP;25;0" & vbLf & ";TOTAL;203.5;4;100;407" & vbLf
 
     ' ---- Job 3: render layouts, through each entry point ----
 
-    ' A layout by customer with a cube, an entity and a formula block. The stand-in key leaves
-    ' MDBenabled False, so the cube block computes nothing: its empty column is dropped, and stands
-    ' empty when every column is shown. The formula column stays beside the entity block's.
+    ' A layout by store with a cube, an entity, a formula and a Nexel rule column: the cube column
+    ' holds each store's sum over the months, the rule doubles it, the total row sums them.
     <Fact>
     Public Sub LayoutToScreenShowsEntityAndFormulaColumns()
-        TestEngine.SalesDatabase("LScreen")
-        Dim r = Render("LScreen", Lay("LScreen", Cube(), Ent(), Alg("5*5")))
+        TestEngine.RevenueDatabase("LScreen")
+        Dim r = Render("LScreen", RevenueLay("LScreen"))
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
-        Assert.Equal(";;b;c" & vbLf & ";L title;Customer;5*5" & vbLf & Rows, Grid(r))
-        Dim l = Lay("LScreen", Cube(), Ent(), Alg("5*5"))
-        l.ColShowAll = True
-        Assert.Contains(";L title;Sales;Customer;5*5" & vbLf & "1;Cust C1;;Cust C1;25", Grid(Render("LScreen", l)))
+        Assert.Equal(Rows, Grid(r))
     End Sub
 
     ' The query page builds the same blocks from its rows; a share of the formula block, worked out
@@ -77,25 +85,33 @@ Public Class LayoutBlockTests
                      "2;Cust C2;Cust C2;25;33.3333333333333" & vbLf & "3;Cust C3;Cust C3;25;33.3333333333333" & vbLf & ";TOTAL;;75;100" & vbLf, Grid(r))
     End Sub
 
-    ' The sync screen, the spread and the in-place write run the same layout to the same grid.
+    ' The sync screen, the spread and the in-place write run the same layout to the same grid; the
+    ' designer's spread leaves the cube and rule columns in its Excel check file.
     <Fact>
     Public Sub SyncSpreadAndInplaceGiveTheSameGrid()
-        TestEngine.SalesDatabase("LPaths")
+        TestEngine.RevenueDatabase("LPaths")
         Dim id = Guid.NewGuid
-        Dim expected = ";;b;c" & vbLf & ";L title;Customer;5*5" & vbLf & Rows
-        Dim sync = Net_Interface.NET_LayoutToScreenSync(TestEngine.Request("LPaths"), New GenericSerializableHashtable(Of Guid, CoreLayout) From {{id, Lay("LPaths", Cube(), Ent(), Alg("5*5"))}}, id)
-        Assert.Equal(expected, Grid(sync(id)))
-        Assert.Equal(expected, Grid(Net_Interface.NET_LayoutToSpread(TestEngine.Request("LPaths"), Lay("LPaths", Cube(), Ent(), Alg("5*5")), id)))
-        Assert.Equal(expected, Grid(Net_Interface.NXL_NexelWriteInplace(TestEngine.Request("LPaths"), Lay("LPaths", Cube(), Ent(), Alg("5*5")), id)))
+        Dim sync = Net_Interface.NET_LayoutToScreenSync(TestEngine.Request("LPaths"), New GenericSerializableHashtable(Of Guid, CoreLayout) From {{id, RevenueLay("LPaths")}}, id)
+        Assert.Equal(Rows, Grid(sync(id)))
+        Assert.Equal(Rows, Grid(Net_Interface.NXL_NexelWriteInplace(TestEngine.Request("LPaths"), RevenueLay("LPaths"), id)))
+        Dim rq = TestEngine.Request("LPaths")
+        rq.IsNexelDesigner = True
+        Assert.Equal(Rows, Grid(Net_Interface.NET_LayoutToSpread(rq, RevenueLay("LPaths"), id)))
+        Dim sheet = NPOI.SS.UserModel.WorkbookFactory.Create(Net_Interface.NXL_GetExcelCheckFile(New ExcelFileRequest).Stream).GetSheetAt(0)
+        Assert.Equal({"150", "45.5", "8", "0", "203.5", "300", "91", "16", "0", "407"}, {2, 5}.SelectMany(Function(c) Enumerable.Range(2, 5).Select(Function(r) sheet.GetRow(r).GetCell(c).ToString)))
     End Sub
 
-    ' A pivot table repeats the row entity as a last column; a layout without one is refused.
+    ' A pivot table of the layout's selected rows repeats the row entity as a last column; a layout
+    ' without one is refused.
     <Fact>
     Public Sub PivotTableNeedsARowEntity()
-        TestEngine.SalesDatabase("LPivot")
-        Dim r = Net_Interface.NET_LayoutToPivotTable(TestEngine.Request("LPivot"), Lay("LPivot", Cube(), Ent(), Alg("5*5")), Guid.NewGuid)
-        Assert.Contains(";L title;Customer;5*5;Customer" & vbLf & "1;Cust C1;Cust C1;25;Cust C1", Grid(r))
+        TestEngine.RevenueDatabase("LPivot")
         Dim l = Lay("LPivot", Cube(), Alg("5*5"))
+        l.DownTotal = True
+        l.Selections = New List(Of UserSelection) From {New UserSelection With {.EntityIdx = 11, .ElementsList = New List(Of UserSelectionElement) From {New UserSelectionElement(1), New UserSelectionElement(3)}}}
+        Assert.Equal(";;a;b;Store" & vbLf & ";L title;Revenue;5*5;Store" & vbLf & "1;Store ROM;150;25;Store ROM" & vbLf & "2;Store TUR;8;25;Store TUR" & vbLf & ";TOTAL;158;50;" & vbLf,
+                     Grid(Net_Interface.NET_LayoutToPivotTable(TestEngine.Request("LPivot"), l, Guid.NewGuid)))
+        l = Lay("LPivot", Cube(), Alg("5*5"))
         l.Entities.Clear()
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_LayoutToPivotTable(TestEngine.Request("LPivot"), l, Guid.NewGuid))
         Assert.Equal(BoardErrorCodes.PvtLayoutNoVertItems, ex.ErrorCode)
@@ -121,18 +137,18 @@ Public Class LayoutBlockTests
     ' fails alone with 3001, and one on another database brings that database's dictionary.
     <Fact>
     Public Sub SeveralLayoutsAreAnsweredEach()
-        TestEngine.SalesDatabase("LMultiA")
-        TestEngine.SalesDatabase("LMultiB")
+        TestEngine.RevenueDatabase("LMultiA")
+        TestEngine.RevenueDatabase("LMultiB")
         Dim args As New GenericSerializableHashtable(Of Guid, ExecuteLayoutArgument)
         Dim a = Guid.NewGuid, b = Guid.NewGuid, c = Guid.NewGuid
         args.Add(c, New ExecuteLayoutArgument With {.DBName = "LMultiB", .Layout = Lay("LMultiB", Cube(), Alg("3*3"))})
         args.Add(b, New ExecuteLayoutArgument With {.DBName = "LMultiA", .Layout = Lay("LMultiA", Ent(), Alg("2*2"))})
         args.Add(a, New ExecuteLayoutArgument With {.DBName = "LMultiA", .Layout = Lay("LMultiA", Cube(), Alg("1*1"))})
         Dim res = Net_Interface.NET_LayoutToScreen(TestEngine.Request("LMultiA"), args, a)
-        Assert.Contains("1;Cust C1;1", Grid(res(a)))
+        Assert.Contains("1;Store ROM;150;1", Grid(res(a)))
         Assert.Null(res(a).DD)
         Assert.Equal(CType(3001, BoardErrorCodes), res(b).ErrorCode)
-        Assert.Contains("1;Cust C1;9", Grid(res(c)))
+        Assert.Contains("1;Store ROM;150;9", Grid(res(c)))
         Assert.NotNull(res(c).DD)
     End Sub
 
@@ -142,45 +158,45 @@ Public Class LayoutBlockTests
     ' count of its selected members.
     <Fact>
     Public Sub EntityBlocksShowCodeOrDescription()
-        TestEngine.SalesDatabase("LShow")
+        TestEngine.RevenueDatabase("LShow")
         Dim l = Lay("LShow", Cube(), Ent(11, 2), Ent(11, 3), Ent(11, 4), Ent(6), Alg("5*5"))
-        Assert.Contains("1;Cust C1;C1;Cust C1;C1 Cust C1;3;25" & vbLf, Grid(Render("LShow", l)))
+        Assert.Contains("1;Store ROM;150;ROM;Store ROM;ROM Store ROM;3;25" & vbLf, Grid(Render("LShow", l)))
     End Sub
 
     ' Row headers follow the layout's code/description setting, in the engine's display codes.
     <Fact>
     Public Sub RowHeadersFollowTheCodeDescriptionSetting()
-        TestEngine.SalesDatabase("LRowShow")
+        TestEngine.RevenueDatabase("LRowShow")
         Dim l = Lay("LRowShow", Cube(), Alg("5*5"))
-        Assert.Contains("1;Cust C1;25", Grid(Render("LRowShow", l)))
+        Assert.Contains("1;Store ROM;150;25", Grid(Render("LRowShow", l)))
         l.RowShowCodeDesc = BoardUtilities.CodeDesc.Code
-        Assert.Contains("1;C1;25", Grid(Render("LRowShow", l)))
+        Assert.Contains("1;ROM;150;25", Grid(Render("LRowShow", l)))
         l.RowShowCodeDesc = BoardUtilities.CodeDesc.Both
-        Assert.Contains("1;C1 Cust C1;25", Grid(Render("LRowShow", l)))
+        Assert.Contains("1;ROM Store ROM;150;25", Grid(Render("LRowShow", l)))
     End Sub
 
     ' A formula names blocks by letter, across an entity block; a hidden block's column is left out
     ' even when every column is shown; the total row sums formulas and counts the entity's members.
     <Fact>
     Public Sub FormulasReferToBlocksHideAndTotal()
-        TestEngine.SalesDatabase("LFormula")
-        Dim l = Lay("LFormula", Cube(), Alg("5*5"), Ent(), Alg("b*2"), Alg("7"))
+        TestEngine.RevenueDatabase("LFormula")
+        Dim l = Lay("LFormula", Cube(), Alg("5*5"), Ent(), Alg("a+b"), Alg("7"))
         l.GetBlockByPos(4).Hidden = True
         l.ColShowAll = True
         l.DownTotal = True
-        Assert.Equal(";;a;b;c;d" & vbLf & ";L title;Sales;5*5;Customer;b*2" & vbLf & "1;Cust C1;;25;Cust C1;50" & vbLf &
-                     "2;Cust C2;;25;Cust C2;50" & vbLf & "3;Cust C3;;25;Cust C3;50" & vbLf & ";TOTAL;;75;3;150" & vbLf, Grid(Render("LFormula", l)))
+        Assert.Equal(";;a;b;c;d" & vbLf & ";L title;Revenue;5*5;Store;a+b" & vbLf & "1;Store ROM;150;25;Store ROM;175" & vbLf & "2;Store MIL;45.5;25;Store MIL;70.5" & vbLf &
+                     "3;Store TUR;8;25;Store TUR;33" & vbLf & "4;Store NAP;0;25;Store NAP;25" & vbLf & ";TOTAL;203.5;100;4;303.5" & vbLf, Grid(Render("LFormula", l)))
     End Sub
 
     ' A filter on a formula block keeps the rows whose value lies within its bounds.
     <Fact>
     Public Sub FilterOnAFormulaKeepsRowsWithinBounds()
-        TestEngine.SalesDatabase("LFilter")
+        TestEngine.RevenueDatabase("LFilter")
         For Each bounds In {New Double() {20, 25}, New Double() {26, 40}}
             Dim l = Lay("LFilter", Cube(), Ent(), Alg("5*5"))
             l.Filters.Add(New LayoutFilter With {.ChosenBlock = l.GetBlockByPos(2).ID, .MinValue = bounds(0), .MaxValue = bounds(1)})
             Dim g = Grid(Render("LFilter", l))
-            Assert.Equal(bounds(0) = 20, g.Contains("3;Cust C3;Cust C3;25"))
+            Assert.Equal(bounds(0) = 20, g.Contains("3;Store TUR;8;Store TUR;25"))
         Next
     End Sub
 

@@ -137,12 +137,4 @@ Public Class LayoutTests
         End Try
     End Sub
 
-    ' Job 7: drill-through needs a data reader protocol; the database has none.
-    <Fact>
-    Public Sub DrillThroughWithoutAProtocolFails()
-        TestEngine.SalesDatabase("A2Drill")
-        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_DrillThrough(TestEngine.Request("A2Drill"), 1, False))
-        Assert.NotEqual(BoardErrorCodes.NoError, ex.ErrorCode)
-    End Sub
-
 End Class

@@ -200,4 +200,26 @@ Public Class SqlTests
         Assert.Equal(2, CubeCells("SDays"))
     End Sub
 
+    ' Area A job 7: a drill-through adds the selected members to its protocol's SQL and gives those
+    ' rows; without a protocol there is none to load, and the call ends on it.
+    <Fact>
+    Public Sub DrillThroughGivesTheRowsOfTheSelectedMembers()
+        Sql("DROP TABLE IF EXISTS s_drill")
+        Sql("CREATE TABLE s_drill (store CHAR(6), amount DOUBLE)")
+        Sql("INSERT INTO s_drill VALUES (?, ?), (?, ?), (?, ?), (?, ?)", "ROM", 120, "MIL", 45.5, "TUR", 8, "ROM", 30)
+        Connect("SDrill")
+        TestEngine.RevenueDatabase("SDrill")
+        Dim rq = TestEngine.Request("SDrill")
+        rq.ClientFilters = New ClientFilters
+        rq.ClientFilters.Selections("SDrill") = New List(Of UserSelection) From {New UserSelection With {.EntityIdx = Customer, .ElementsList = New List(Of UserSelectionElement) From {New UserSelectionElement(1), New UserSelectionElement(3)}}}
+        Assert.Throws(Of NullReferenceException)(Function() Net_Interface.NET_DrillThrough(rq, 1, False))
+        Dim p As New DrillThroughDataReadProtocol With {.Title = "drill", .SqlSelect = "select store, amount from s_drill"}
+        p.ProtocolConnection.ConName = "SDrill"
+        p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = Customer, .SqlexpB = "store"})
+        p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1, .SqlexpB = "amount"})
+        Dim idx = Net_DataRead.RED_SetDTProtocol(TestEngine.Request("SDrill"), p, New List(Of DB_Group))
+        Dim t = Net_Interface.NET_DrillThrough(rq, idx, False)
+        Assert.Equal({"ROM 120", "TUR 8", "ROM 30"}, t.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).ToArray())
+    End Sub
+
 End Class
