@@ -78,11 +78,11 @@ Public Class LayoutBlockTests
     ' when the rows are laid out, sees the formula's values.
     <Fact>
     Public Sub QueryPageShowsEntityFormulaAndShareColumns()
-        TestEngine.SalesDatabase("LQuery")
+        TestEngine.RevenueDatabase("LQuery")
         Dim r = Net_WebServerPages.NET_GetLayoutResponse(TestEngine.Request("LQuery"),
-            "DATABASE ""LQuery""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""Customer""|SHOW ""5*5""|SHOW ""Vert%""", False)
-        Assert.Equal(";;b;c;d" & vbLf & ";;Customer;5*5;Vertical %" & vbLf & "1;Cust C1;Cust C1;25;33.3333333333333" & vbLf &
-                     "2;Cust C2;Cust C2;25;33.3333333333333" & vbLf & "3;Cust C3;Cust C3;25;33.3333333333333" & vbLf & ";TOTAL;;75;100" & vbLf, Grid(r))
+            "DATABASE ""LQuery""|BYROW ""Store""|SHOW ""Revenue""|SHOW ""Store""|SHOW ""5*5""|SHOW ""Vert%""", False)
+        Assert.Equal(";;a;b;c;d" & vbLf & ";;Revenue;Store;5*5;Vertical %" & vbLf & "1;Store ROM;150;Store ROM;25;25" & vbLf & "2;Store MIL;45.5;Store MIL;25;25" & vbLf &
+                     "3;Store TUR;8;Store TUR;25;25" & vbLf & "4;Store NAP;;Store NAP;25;25" & vbLf & ";TOTAL;203.5;;100;100" & vbLf, Grid(r))
     End Sub
 
     ' The sync screen, the spread and the in-place write run the same layout to the same grid; the

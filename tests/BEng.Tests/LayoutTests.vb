@@ -42,15 +42,15 @@ Public Class LayoutTests
         Return s
     End Function
 
-    ' Job 3: a layout by customer with a cube block and an algorithm block. With the stand-in key
-    ' MDBenabled is False, so the cube block computes nothing; rows and the algorithm still come.
+    ' Job 3: a layout by store with a cube block and an algorithm block: a row per store with its
+    ' cube value and the algorithm.
     <Fact>
     Public Sub LayoutToScreenGivesARowPerCustomer()
-        TestEngine.SalesDatabase("A2Render")
+        TestEngine.RevenueDatabase("A2Render")
         Dim r = Render("A2Render", SalesLayout("A2Render", "1+2"))
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
         Dim g = Grid(r)
-        Assert.Contains("1;Cust C1;3" & vbLf & "2;Cust C2;3" & vbLf & "3;Cust C3;3", g)
+        Assert.Contains("1;Store ROM;150;3" & vbLf & "2;Store MIL;45.5;3" & vbLf & "3;Store TUR;8;3" & vbLf & "4;Store NAP;0;3", g)
     End Sub
 
     ' Job 3: a block on a cube the database lacks finds no view; the layout answers with code 3001.
@@ -60,6 +60,24 @@ Public Class LayoutTests
         Dim lay = SalesLayout("A2NoCube")
         CType(lay.Blocks.Values(0), InfocubeBlock).CubeName = "V009"
         Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube", lay).ErrorCode)
+    End Sub
+
+    ' Job 5: a selection based on a cube keeps the members that have data in it.
+    <Fact>
+    Public Sub SelectionBasedOnACubeKeepsTheMembersWithData()
+        TestEngine.RevenueDatabase("A2Based")
+        Dim s = Net_Interface.NET_GetElementsBasedOn(TestEngine.Request("A2Based"), 11, "V001", False)
+        Assert.Equal({1, 2, 3}, s.ElementsList.Select(Function(e) CInt(e.ElementIdx)))
+        Dim rq = Net_Interface.NET_GetRequestBasedOn(TestEngine.Request("A2Based"), 11, "V001", False)
+        Assert.Equal({1, 2, 3}, rq.ClientFilters.Selections("A2Based").Single(Function(x) x.EntityIdx = 11).ElementsList.Select(Function(e) CInt(e.ElementIdx)))
+    End Sub
+
+    ' Job 6: XLS_BCube reads a cube's value for a member named by its code, summed over the months.
+    <Fact>
+    Public Sub BCubeReadsTheValueOfAMember()
+        TestEngine.RevenueDatabase("A2BCube")
+        Assert.Equal(150.0, Net_Interface.XLS_BCube(TestEngine.Request("A2BCube"), "Revenue", {"ROM"}, "").ObjectResponse)
+        Assert.Equal(45.5, Net_Interface.XLS_BCube(TestEngine.Request("A2BCube"), "Revenue", {"MIL"}, "").ObjectResponse)
     End Sub
 
     ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.

@@ -80,10 +80,10 @@ Public Class QueryTests
     ' NOTOTALS drops the total row and END TABLE ends the reading.
     <Fact>
     Public Sub QueryRowsBuildTheGrid()
-        TestEngine.SalesDatabase("QRows")
-        Dim r = Query("QRows", "database ""QRows""|TABLE ""Q title""|byrow ""Customer"" nototals|show ""Sales""|" &
-                      "Show ""Customer"" DisplayCode heading ""Code""|END TABLE|SHOW ""Count""")
-        Assert.Equal(";;b" & vbLf & ";Q title;Code" & vbLf & "1;Cust C1;C1" & vbLf & "2;Cust C2;C2" & vbLf & "3;Cust C3;C3" & vbLf, Grid(r))
+        TestEngine.RevenueDatabase("QRows")
+        Dim r = Query("QRows", "database ""QRows""|TABLE ""Q title""|byrow ""Store"" nototals|show ""Revenue""|" &
+                      "Show ""Store"" DisplayCode heading ""Code""|END TABLE|SHOW ""Count""")
+        Assert.Equal(";;a;b" & vbLf & ";Q title;Revenue;Code" & vbLf & "1;Store ROM;150;ROM" & vbLf & "2;Store MIL;45.5;MIL" & vbLf & "3;Store TUR;8;TUR" & vbLf & "4;Store NAP;;NAP" & vbLf, Grid(r))
     End Sub
 
     ' A SELECT row keeps the elements it names, by name or by {index}.
@@ -103,12 +103,12 @@ Public Class QueryTests
     ' and BYCOLUMN spreads the years across.
     <Fact>
     Public Sub FunctionsSortAndColumnsShapeTheGrid()
-        TestEngine.SalesDatabase("QFun")
-        Dim g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""Count"" SORT"))
-        Assert.Contains(";;Counter" & vbLf & "1;Cust C3;1" & vbLf & "2;Cust C2;2" & vbLf & "3;Cust C1;3", g)
-        g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Customer""|BYCOLUMN ""Year""|SHOW ""Sales""|SHOW ""1+2"""))
-        Assert.Contains("2021", g)
-        Assert.Contains("1;Cust C1;;;;;3", g)
+        TestEngine.RevenueDatabase("QFun")
+        Dim g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Store""|SHOW ""Revenue""|SHOW ""Count"" SORT"))
+        Assert.Contains(";;Revenue;Counter" & vbLf & "1;Store NAP;;1" & vbLf & "2;Store TUR;8;2" & vbLf & "3;Store MIL;45.5;3" & vbLf & "4;Store ROM;150;4" & vbLf & ";TOTAL;203.5;4", g)
+        g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Store""|BYCOLUMN ""Year""|SHOW ""Revenue""|SHOW ""1+2"""))
+        Assert.Contains("Revenue" & vbLf & "2021", g)
+        Assert.Contains("1;Store ROM;;150;;150;3" & vbLf & "2;Store MIL;;45.5;;45.5;3" & vbLf & "3;Store TUR;;8;;8;3" & vbLf & "4;Store NAP;;;;;3" & vbLf & ";TOTAL;;203.5;;203.5;12", g)
     End Sub
 
     ' Options of a SHOW row: REFERTO gives each entity the element after it (by name or {index}),
@@ -134,13 +134,13 @@ Public Class QueryTests
 
     <Fact>
     Public Sub FailedQueriesAnswerNothing()
-        TestEngine.SalesDatabase("QErr")
-        Assert.Null(Query("QErr", "DATABASE ""QErrMissing""|BYROW ""Customer""|SHOW ""Sales"""))
+        TestEngine.RevenueDatabase("QErr")
+        Assert.Null(Query("QErr", "DATABASE ""QErrMissing""|BYROW ""Store""|SHOW ""Revenue"""))
         ' no cube block: no view to compute the rows on
-        Assert.Null(Query("QErr", "DATABASE ""QErr""|BYROW ""Customer""|SHOW ""1+2"""))
+        Assert.Null(Query("QErr", "DATABASE ""QErr""|BYROW ""Store""|SHOW ""1+2"""))
         ' a pivot table needs an entity by row; with one it adds the row entity as a column
-        Assert.Null(Query("QErr", "DATABASE ""QErr""|SHOW ""Sales""|SHOW ""1+2""", True))
-        Assert.Contains("1;Cust C1;3;Cust C1", Grid(Query("QErr", "DATABASE ""QErr""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2""", True)))
+        Assert.Null(Query("QErr", "DATABASE ""QErr""|SHOW ""Revenue""|SHOW ""1+2""", True))
+        Assert.Contains("1;Store ROM;150;3;Store ROM", Grid(Query("QErr", "DATABASE ""QErr""|BYROW ""Store""|SHOW ""Revenue""|SHOW ""1+2""", True)))
     End Sub
 
     ' Without a key that frees them, pages have 10 queries a process; NET_GetLayoutResponse is
@@ -157,17 +157,21 @@ Public Class QueryTests
         Assert.NotNull(Query("QLim", q))
     End Sub
 
-    ' The array page gives the grid from index 1, a row an array.
+    ' The array page gives the grid from index 1, a row an array; the query page's body (as
+    ' WSP_ExecuteQuery runs it) gives the cube's values and totals.
     <Fact>
     Public Sub ArrayPageIsTheGridFromIndexOne()
-        TestEngine.SalesDatabase("QArr")
+        TestEngine.RevenueDatabase("QArr")
         Dim rq = TestEngine.Request("QArr")
         Dim oStm As COMMON_TYPES_NET.oStmType = Nothing
         Dim rc = PreStreamIN(oStm, rq)
         Try
-            Dim a = NetWebServerPages.WSPgetArray(oStm, "DATABASE ""QArr""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2""", New FPSpreadParams(FPSpreadParams.OutputTypeEnum.AsArray), False, rq)
+            Dim q = "DATABASE ""QArr""|BYROW ""Store""|SHOW ""Revenue""|SHOW ""1+2"""
+            Dim a = NetWebServerPages.WSPgetArray(oStm, q, New FPSpreadParams(FPSpreadParams.OutputTypeEnum.AsArray), False, rq)
             Assert.Null(a(0))
-            Assert.Equal({Nothing, "Cust C2", "3"}, a(3).Select(Function(x) If(x Is Nothing, Nothing, CStr(x))).ToArray())
+            Assert.Equal({Nothing, "Store MIL", "45.5", "3"}, a(3).Select(Function(x) If(x Is Nothing, Nothing, CStr(x))).ToArray())
+            Assert.EndsWith("1;Store ROM;150;3" & vbLf & "2;Store MIL;45.5;3" & vbLf & "3;Store TUR;8;3" & vbLf & "4;Store NAP;;3" & vbLf & ";TOTAL;203.5;12" & vbLf,
+                            Grid(NetWebServerPages.WSPgetLayoutResponse(oStm, q, New FPSpreadParams(FPSpreadParams.OutputTypeEnum.AsArray), False, rq)))
         Finally
             PreStreamOUT(rq, oStm, rc)
         End Try
