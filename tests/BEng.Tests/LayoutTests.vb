@@ -45,7 +45,7 @@ Public Class LayoutTests
     ' Job 3: a layout by store with a cube block and an algorithm block: a row per store with its
     ' cube value and the algorithm.
     <Fact>
-    Public Sub LayoutToScreenGivesARowPerCustomer()
+    Public Sub LayoutToScreenGivesARowPerStore()
         TestEngine.RevenueDatabase("A2Render")
         Dim r = Render("A2Render", SalesLayout("A2Render", "1+2"))
         Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)

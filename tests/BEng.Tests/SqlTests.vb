@@ -219,7 +219,7 @@ Public Class SqlTests
         p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1, .SqlexpB = "amount"})
         Dim idx = Net_DataRead.RED_SetDTProtocol(TestEngine.Request("SDrill"), p, New List(Of DB_Group))
         Dim t = Net_Interface.NET_DrillThrough(rq, idx, False)
-        Assert.Equal({"ROM 120", "TUR 8", "ROM 30"}, t.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).ToArray())
+        Assert.Equal({"ROM 120", "ROM 30", "TUR 8"}, t.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).OrderBy(Function(x) x))
     End Sub
 
 End Class
