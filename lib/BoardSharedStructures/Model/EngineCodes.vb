@@ -60,11 +60,12 @@ Namespace Global.BoardSharedStructures
         JOLLY4 = 14
     End Enum
 
+    ''' <summary>DDv.typ by the list it fills: DBL_Save128 and DBL_Save064 (src/JOB_02.23.vb) switch it on BAR5lstS, D, I, C (1 to 4).</summary>
     Public Enum DDC_TypeS
-        PD_TypeS = 0
-        PD_TypeD = 1
-        PD_TypeI = 2
-        PD_TypeC = 3
+        PD_TypeS = 1
+        PD_TypeD = 2
+        PD_TypeI = 3
+        PD_TypeC = 4
     End Enum
 
     ''' <summary>DDv.typ by the list it fills: 1 S, 2 D, 3 I, 4 C, 5 T1, 7 G, 8 T3, 10 Bit (src/TYPES_DB.13.vb, THREADS.vb).</summary>
@@ -83,11 +84,12 @@ Namespace Global.BoardSharedStructures
         never = 0
     End Enum
 
+    ''' <summary>DDv.typ by the tensor pages AlignDoTENiMap (src/JOB_02_Align.vb) reads: S pages for 1, D pages for 2 and 4, I pages for 3 (ALF_float, ALF_bool, ALF_short, ALF_int in src/TYPES.vb, TYPES_DB.9.vb).</summary>
     Public Enum DIMtype
-        MANY_DVT2 = 2
-        MANY_DVT4 = 4
-        MANY_JOB = 5
-        MANY_STS = 6
+        MANY_DVT2 = 1
+        MANY_DVT4 = 2
+        MANY_JOB = 4
+        MANY_STS = 3
     End Enum
 
     ''' <summary>BLOCKtype.BlockFunction values of the period functions.</summary>
@@ -150,17 +152,18 @@ Namespace Global.BoardSharedStructures
         RecursionCase = -1
     End Enum
 
+    ''' <summary>DDv.typ by the list GetMembersBasedOn and MxDyn (src/JOB_02.17.vb) read: S 1, D 2, I 3, C 4, T1 5 and 6, G 7, T3 8, Bit 10 (src/TYPES_DB.13.vb); i_HI, not allowed there, takes no list's code.</summary>
     Public Enum TipBD
-        i_BIT = 0
-        i_INT = 1
+        i_BIT = 1
+        i_INT = 3
         i_DBL = 2
-        i_BIG = 3
-        i_SNG = 4
-        i_CHR = 5
-        i_T1 = 6
-        i_T3 = 7
-        i_HI = 8
-        i_OBJ = 9
+        i_BIG = 10
+        i_SNG = 6
+        i_CHR = 4
+        i_T1 = 5
+        i_T3 = 8
+        i_HI = 9
+        i_OBJ = 7
     End Enum
 
     Public Enum TYPE_
