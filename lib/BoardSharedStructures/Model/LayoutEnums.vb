@@ -44,7 +44,9 @@ Namespace Global.BoardSharedStructures
     ''' </summary>
     Public Enum BlockFunctionEnum
         Statistical = 100 ' Lay_Rga2.9, Lay_Rga2.11 and Lay_Rga5ten.7 test BlockFunction = 100
-        Trend = 11
+        ' The time-series IDs (15000 to 15300) are forecast by Frcst_Do_IdsiARX, which runs only for
+        ' BlockFunction 200 (src/Lay_Fct.vb:213, 1349; BLK_00.vb:3921).
+        Trend = 200
     End Enum
 
     Public Enum BlockStatisticalFunctionEnum
@@ -126,14 +128,15 @@ Namespace Global.BoardSharedStructures
         ByMovingAverage = 2
     End Enum
 
+    ' DDv.typ as NBuffer_3for (src/Lay_Rga2.8.vb) switches on it: bool the S list (1), dec D (2), int I (3), dbl C (4), str T1 (5), dtm G (7), lng T3 (8).
     Public Enum BasicType
-        str = 0
-        int = 1
-        lng = 2
-        dbl = 3
-        dec = 4
-        bool = 5
-        dtm = 6
+        str = 5
+        int = 3
+        lng = 8
+        dbl = 4
+        dec = 2
+        bool = 1
+        dtm = 7
     End Enum
 
     ' DDv.typ as TYPES_DB.2 (BAR5TENtypeMAP) switches on it: nbr 1 Single, dbl 2, int 3, dec 4 (Double store), bul 5 text, dat 7 date.
