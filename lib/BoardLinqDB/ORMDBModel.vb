@@ -1,8 +1,8 @@
 Namespace Global.BoardLinqDB.ORMDBModel
 
-    ''' <summary>State of a join row group in a layout read (JarrMod): -1 is decoded with hits, the groups the read takes (InstatJ and the JarrMod tests of src/Lay_Rga2.10.vb).</summary>
+    ''' <summary>State of a join row in a layout read (JarrMod); 1 is changed, the mark the jobs write (src/JOB_02.7.vb, RGA_01.2.vb).</summary>
     Public Enum enuMod As Short
-        Changed = -1
+        Changed = 1
     End Enum
 
     ''' <summary>
