@@ -26,7 +26,7 @@ Public Class ImpactAnalysis
     ''' <summary>
     ''' Upper-cased because the watcher handler compares it with upper-cased event paths.
     ''' </summary>
-    Private _pimboardPath As String = (pathBASE & "\Capsules\Pinboard").ToUpper
+    Private _pimboardPath As String = NativePath(pathBASE & "\Capsules\Pinboard").ToUpper
 
     Private _newScreensList As New Concurrent.ConcurrentQueue(Of String)
     Private _newProcsList As New Concurrent.ConcurrentQueue(Of String)
@@ -54,12 +54,12 @@ Public Class ImpactAnalysis
     ''' </summary>
     Private Sub InternalInitializeIndexing()
 
-        _CpsFileSystemWatcher = New FileSystemWatcher(pathBASE & "\Capsules\", "*.cpsx")
+        _CpsFileSystemWatcher = New FileSystemWatcher(NativePath(pathBASE & "\Capsules\"), "*.cpsx")
         _CpsFileSystemWatcher.IncludeSubdirectories = True
         _CpsFileSystemWatcher.EnableRaisingEvents = True
         GC.KeepAlive(_CpsFileSystemWatcher)
 
-        _ProcFileSystemWatcher = New FileSystemWatcher(pathBASE & "\Database\", "bm1Procedures.dat")
+        _ProcFileSystemWatcher = New FileSystemWatcher(NativePath(pathBASE & "\Database\"), "bm1Procedures.dat")
         _ProcFileSystemWatcher.IncludeSubdirectories = True
         _ProcFileSystemWatcher.EnableRaisingEvents = True
 
@@ -202,6 +202,19 @@ Public Class ImpactAnalysis
         End If
 
     End Sub
+    ''' <summary>The path in this system's own separator, the form the watchers report.</summary>
+    Private Shared Function NativePath(FullPath As String) As String
+        Return FullPath.Replace("\"c, Path.DirectorySeparatorChar)
+    End Function
+
+    ''' <summary>
+    ''' A capsule's path relative to the Capsules folder, in lower case: the name the index keeps
+    ''' for its screens and procedures, whether the path came from the start-up scan or a watcher.
+    ''' </summary>
+    Private Shared Function CapsuleName(FullPath As String) As String
+        Return NativePath(FullPath.ToLower).Replace(NativePath(pathBASE.ToLower & "\capsules\"), String.Empty).TrimStart(Path.DirectorySeparatorChar)
+    End Function
+
     Private Sub CpsFileSystemEventRised(sender As Object, e As FileSystemEventArgs) Handles _CpsFileSystemWatcher.Created,
      _CpsFileSystemWatcher.Changed, _CpsFileSystemWatcher.Deleted, _CpsFileSystemWatcher.Renamed, _ProcFileSystemWatcher.Created,
      _ProcFileSystemWatcher.Changed, _ProcFileSystemWatcher.Deleted, _ProcFileSystemWatcher.Renamed
@@ -215,12 +228,12 @@ Public Class ImpactAnalysis
                 ' ScreenEntry.CapsulePath. For example, with pathBASE "C:\B", the path
                 ' "C:\B\Capsules\Sales\Q1.cpsx" becomes "sales\q1.cpsx". RemoveCapsuleFromResult
                 ' compares ordinally, so both sides must keep this form.
-                Dim cpsName As String = e.FullPath.Replace(pathBASE & "\Capsules\", String.Empty).ToLower
+                Dim cpsName As String = CapsuleName(e.FullPath)
                 If e.ChangeType = WatcherChangeTypes.Renamed Then
                     Dim renEvtArgs = CType(e, RenamedEventArgs)
                     ' On a rename, entries are stored under the old name, so those are removed.
                     ' The new path is queued below.
-                    RemoveCapsuleFromResult(renEvtArgs.OldFullPath.Replace(pathBASE & "\Capsules\", String.Empty).ToLower)
+                    RemoveCapsuleFromResult(CapsuleName(renEvtArgs.OldFullPath))
                 Else
                     RemoveCapsuleFromResult(cpsName)
                 End If
@@ -240,7 +253,7 @@ Public Class ImpactAnalysis
 
             If sender.GetHashCode = _ProcFileSystemWatcher.GetHashCode AndAlso e.FullPath.EndsWith(".dat") Then
                 'Rimuove dal database il link al procedimento cancellato
-                Dim tmpDbProcFile = Path.GetDirectoryName(e.FullPath).Split("\").Last
+                Dim tmpDbProcFile = Path.GetDirectoryName(e.FullPath).Split(Path.DirectorySeparatorChar).Last
                 ' The database name comes from the folder that holds the file. For example,
                 ' "...\Database\Sales.hbmp\bm1Procedures.dat" gives "Sales.hbmp", then "Sales". A
                 ' folder name shorter than ".hbmp" throws, and the outer Catch drops the event.
@@ -474,7 +487,7 @@ Public Class ImpactAnalysis
                                     Function(procName As String, procDescription As String, tmpDetails As String) New CapsuleProcedureEntry With {
                                              .ProcedureDescription = procDescription,
                                              .ProcedureName = procName,
-                                             .CapsulePath = tmpCapsulePath,
+                                             .CapsulePath = CapsuleName(tmpCapsulePath),
                                              .Details = tmpDetails
                                          })
 
@@ -496,7 +509,7 @@ Public Class ImpactAnalysis
 
             Try
 
-                Dim tmpDbName = file.Replace(pathBASE & "\Database\", String.Empty).TrimStart(Path.DirectorySeparatorChar)
+                Dim tmpDbName = NativePath(file).Replace(NativePath(pathBASE & "\Database\"), String.Empty).TrimStart(Path.DirectorySeparatorChar)
                 Dim idxOfhbmp = tmpDbName.ToLower.IndexOf(".hbmp")
                 tmpDbName = tmpDbName.Remove(idxOfhbmp, tmpDbName.Length - idxOfhbmp)
                 If DataBasesToAvoid.Contains(tmpDbName) Then Continue For
@@ -591,7 +604,7 @@ Public Class ImpactAnalysis
                             dsScreen.Clear()
                             dsScreen.ReadXml(st)
 
-                            AnalyzeScreen(dsScreen, capsulePath.ToLower.Replace(pathBASE.ToLower & "\capsules\", String.Empty), result)
+                            AnalyzeScreen(dsScreen, CapsuleName(capsulePath), result)
                         End Using
 
                         searchedScreens += 1
