@@ -395,12 +395,8 @@ Public Module CRW_01
                         If Not String.IsNullOrEmpty(annotation) Then
                             annotationPresent = True
                             Try
-                                ' The annotation is XAML. It is parsed with DTDs prohibited
-                                ' and no resolver, then reduced to plain text. Text that fails
-                                ' to parse counts as no annotation.
-                                Dim annotationReader As New System.Xml.XmlTextReader(New StringReader(annotation)) With {.DtdProcessing = System.Xml.DtdProcessing.Prohibit, .XmlResolver = Nothing}
-                                Dim doc As New System.Windows.Documents.FlowDocument(CType(System.Windows.Markup.XamlReader.Load(annotationReader), System.Windows.Documents.Block))
-                                annotation = New System.Windows.Documents.TextRange(doc.ContentStart, doc.ContentEnd).Text
+                                ' Text that fails to parse counts as no annotation.
+                                annotation = AnnotationText(annotation)
                             Catch ex As Exception
                                 annotationPresent = False
                                 annotation = String.Empty
@@ -612,6 +608,17 @@ Public Module CRW_01
             End If
 
         End Sub
+
+        ''' <summary>
+        ''' The plain text of a XAML annotation, parsed with DTDs prohibited and no resolver. It has
+        ''' a method of its own, so that a screen without an annotation is indexed where the XAML
+        ''' readers can't be loaded.
+        ''' </summary>
+        Private Shared Function AnnotationText(ByVal annotation As String) As String
+            Dim annotationReader As New System.Xml.XmlTextReader(New StringReader(annotation)) With {.DtdProcessing = System.Xml.DtdProcessing.Prohibit, .XmlResolver = Nothing}
+            Dim doc As New System.Windows.Documents.FlowDocument(CType(System.Windows.Markup.XamlReader.Load(annotationReader), System.Windows.Documents.Block))
+            Return New System.Windows.Documents.TextRange(doc.ContentStart, doc.ContentEnd).Text
+        End Function
 
         ''' <summary>
         ''' Indexes Txt under its whole text and, when it holds spaces, under each

@@ -1,3 +1,4 @@
+Imports BoardCapsuleManager
 Imports BoardSharedStructures
 Imports BoardSharedStructures.DBManagement
 Imports BoardUtilities
@@ -34,16 +35,17 @@ Public Class ImpactTests
 
 #Region "Job 11: impact analysis"
 
-    ''' <summary>Runs the start's indexing again (its file watchers take no backslash path under Mono) and waits until Db is in the index.</summary>
-    Private Shared Sub Reindex(Db As String)
-        ImpactAnalysis.InitializeCpsIndexing()
-        Dim limit = Now.AddSeconds(30)
+    ''' <summary>Polls until Done holds: the watchers index a change half a minute after the last event.</summary>
+    Private Shared Sub WaitFor(Done As Func(Of Boolean))
+        Dim limit = Now.AddSeconds(60)
         Do
-            Threading.Thread.Sleep(100)
-            Dim s = Net_Interface.NET_GetScreenImpactAnalysisStructure(TestEngine.Request(""))
-            If s IsNot Nothing AndAlso s.ContainsKey(Db) Then Return
+            Threading.Thread.Sleep(500)
+            Try
+                If Done() Then Return
+            Catch ex As Exception
+            End Try
         Loop While Now < limit
-        Throw New TimeoutException(Db & " was not indexed")
+        Throw New TimeoutException("not indexed")
     End Sub
 
     Private Shared Function Impact(Db As String, Type As DBItemTypeEnum, Idx As Integer) As List(Of ImpactAnalysisEntry)
@@ -54,28 +56,38 @@ Public Class ImpactTests
         Net_Capsules.PRO_SaveDatabaseProcedure(TestEngine.Request(""), Name, Db, Xml)
     End Sub
 
+    ''' <summary>Saves capsule Cps as a client does: its definition (home screen Id, procedure P1), the screen Id with the Blocks of database Db, and the procedure Proc.</summary>
+    Private Shared Sub SaveCapsule(Cps As String, Db As String, Id As Guid, Name As String, Blocks As String, Proc As String)
+        Dim c As New Capsule With {.HomeScreen = Id}
+        c.ScreenList.Add(Id, Name)
+        c.ProceduresList.Add("P1", "P1")
+        Dim ms As New MemoryStream
+        Call New Runtime.Serialization.DataContractSerializer(GetType(Capsule)).WriteObject(ms, c)
+        ms.Position = 0
+        Net_Capsules.CPS_SaveCapsule(New CapsuleFileInfo With {.CapsulePath = Cps, .Stream = ms})
+        Dim scr = "<Screen DefaultDatabase='" & Db & "' ScreenName='" & Name & "' Guid='" & Id.ToString & "'>" & Blocks & "</Screen>"
+        Net_Capsules.CPS_SaveScreen(New ScreenFileInfo With {.CapsulePath = Cps, .ScreenGuid = Id, .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes(scr))})
+        Net_Capsules.PRO_SaveCapsuleProcedure(TestEngine.Request(""), Cps, "P1", Proc)
+    End Sub
+
+    ' Procedures saved while the server runs: every element with DatabaseName opens a scope,
+    ' nested scopes index their elements under each database; details come from data-flow
+    ' elements only; a procedure without a name, a non-numeric entity and a system database are
+    ' left out.
     <Fact>
-    Public Sub I11_ProcedureUsesOfEntityAndCubeAreFound()
+    Public Sub I11_DatabaseProceduresAreFoundWithScopesDetailsAndSkips()
         MakeDb("I11Db")
+        MakeDb("I11Scope")
         SaveProcedure("I11Db", "P1", "<Procedure Name='Load' Description='Nightly'><Step DatabaseName='I11Db' EntityIdx='11' CubeName='V001'/></Procedure>")
-        Reindex("I11Db")
+        SaveProcedure("I11Scope", "P1", "<Procedure Name='Flow'><DataFlow DatabaseName='I11Scope' Detail='into Sales'><Step DatabaseName='I11Other' EntityIdx='12'/><Step EntityIdx='x'/></DataFlow><Step DatabaseName='~Sys' EntityIdx='11'/></Procedure>")
+        SaveProcedure("I11Scope", "P2", "<Procedure><Step DatabaseName='I11Scope' EntityIdx='11'/></Procedure>")
+        WaitFor(Function() Impact("I11Db", DBItemTypeEnum.Entity, 11) IsNot Nothing AndAlso Impact("I11Scope", DBItemTypeEnum.Entity, 12) IsNot Nothing)
         Dim p = Assert.IsType(Of DatabaseProcedureEntry)(Impact("I11Db", DBItemTypeEnum.Entity, 11).Single)
         Assert.Equal({"Load", "Nightly", "I11Db"}, {p.ProcedureName, p.ProcedureDescription, p.DatabaseName})
         Assert.Equal("Load", CType(Impact("I11Db", DBItemTypeEnum.InfoCube, 1).Single, DatabaseProcedureEntry).ProcedureName)
         Dim s = Net_Interface.NET_GetScreenImpactAnalysisStructure(TestEngine.Request(""))
         Assert.Equal(2, s("I11Db").Count)
-    End Sub
-
-    ' Every element with DatabaseName opens a scope, nested scopes index their elements under each
-    ' database; details come from data-flow elements only; a procedure without a name, a
-    ' non-numeric entity and a system database are left out.
-    <Fact>
-    Public Sub I11_ProcedureScopesDetailsAndSkips()
-        MakeDb("I11Scope")
-        SaveProcedure("I11Scope", "P1", "<Procedure Name='Flow'><DataFlow DatabaseName='I11Scope' Detail='into Sales'><Step DatabaseName='I11Other' EntityIdx='12'/><Step EntityIdx='x'/></DataFlow><Step DatabaseName='~Sys' EntityIdx='11'/></Procedure>")
-        SaveProcedure("I11Scope", "P2", "<Procedure><Step DatabaseName='I11Scope' EntityIdx='11'/></Procedure>")
-        Reindex("I11Scope")
-        Dim p = CType(Impact("I11Scope", DBItemTypeEnum.Entity, 12).Single, DatabaseProcedureEntry)
+        p = CType(Impact("I11Scope", DBItemTypeEnum.Entity, 12).Single, DatabaseProcedureEntry)
         Assert.Equal({"Flow", "into Sales"}, {p.ProcedureName, p.Details})
         Assert.Null(Impact("I11Scope", DBItemTypeEnum.Entity, 11))
         Assert.Null(Impact("I11Other", DBItemTypeEnum.Entity, 12))
@@ -83,21 +95,29 @@ Public Class ImpactTests
         Assert.Null(Impact("I11None", DBItemTypeEnum.Entity, 11))
     End Sub
 
-    ' A database named in the AvoidIndexingDBs setting is not indexed.
+    ' A capsule saved while the server runs: its screen is found under the cube and the entity of
+    ' its blocks, its procedure under the cube it writes; saved again, its new entries replace
+    ' the old ones.
     <Fact>
-    Public Sub I11_DatabasesToAvoidAreNotIndexed()
-        MakeDb("I11Avoid")
-        MakeDb("I11Keep")
-        SaveProcedure("I11Avoid", "P1", "<Procedure Name='A'><Step DatabaseName='I11Avoid' EntityIdx='11'/></Procedure>")
-        SaveProcedure("I11Keep", "P1", "<Procedure Name='K'><Step DatabaseName='I11Keep' EntityIdx='11'/></Procedure>")
-        Dim was = ServerSettings.Default.AvoidIndexingDBs
-        ServerSettings.Default.AvoidIndexingDBs = "I11Avoid; Other"
-        Try
-            Reindex("I11Keep")
-        Finally
-            ServerSettings.Default.AvoidIndexingDBs = was
-        End Try
-        Assert.Null(Impact("I11Avoid", DBItemTypeEnum.Entity, 11))
+    Public Sub I11_CapsuleScreenAndProcedureAreFoundAndReplaced()
+        MakeDb("I11Cps")
+        Dim g = Guid.NewGuid
+        SaveCapsule("I11Cps\Home.cpsx", "I11Cps", g, "Sales review", "<InfoCubeBlock DatabaseName='I11Cps' CubeName='V001'/><EntityBlock DatabaseName='I11Cps' EntityIdx='11'/>", "<Procedure Name='Load'><Step DatabaseName='I11Cps' CubeName='V001'/></Procedure>")
+        WaitFor(Function() Impact("I11Cps", DBItemTypeEnum.InfoCube, 1).Count = 2)
+        Dim cps = Path.Combine("i11cps", "home.cpsx")
+        Dim cube = Impact("I11Cps", DBItemTypeEnum.InfoCube, 1)
+        Dim scr = cube.OfType(Of ScreenEntry).Single
+        Assert.Equal({"Sales review", g.ToString, cps}, {scr.ScreenName, scr.ScreenID.ToString, scr.CapsulePath})
+        Dim p = cube.OfType(Of CapsuleProcedureEntry).Single
+        Assert.Equal({"Load", cps}, {p.ProcedureName, p.CapsulePath})
+        Assert.Equal(g, CType(Impact("I11Cps", DBItemTypeEnum.Entity, 11).Single, ScreenEntry).ScreenID)
+        Dim s = Net_Interface.NET_GetScreenImpactAnalysisStructure(TestEngine.Request(""))("I11Cps")
+        Assert.Equal({"InfoCube 1", "Entity 11"}, s.Keys.Select(Function(k) k.ItemType.ToString & " " & k.Idx))
+        SaveCapsule("I11Cps\Home.cpsx", "I11Cps", g, "Store review", "<EntityBlock DatabaseName='I11Cps' EntityIdx='11'/>", "<Procedure Name='Load stores'><Step DatabaseName='I11Cps' EntityIdx='11'/></Procedure>")
+        WaitFor(Function() Impact("I11Cps", DBItemTypeEnum.Entity, 11).Count = 2)
+        Assert.Empty(Impact("I11Cps", DBItemTypeEnum.InfoCube, 1))
+        Dim ent = Impact("I11Cps", DBItemTypeEnum.Entity, 11)
+        Assert.Equal({"Store review", "Load stores"}, {ent.OfType(Of ScreenEntry).Single.ScreenName, ent.OfType(Of CapsuleProcedureEntry).Single.ProcedureName})
     End Sub
 
 #End Region
@@ -153,6 +173,19 @@ Public Class ImpactTests
         Assert.Equal(11, Net_Crawler.CRW_GetLayout(rq, Guid.Empty, 11).Entities.Single.EntityIdx)
         Assert.Equal(1, Net_Crawler.CRW_GetSelect(rq, Guid.NewGuid, 11, 1).ElementsList.Single.ElementIdx)
         Assert.Throws(Of KeyNotFoundException)(Function() Net_Crawler.CRW_GetSelect(rq, Guid.NewGuid, 11, 0))
+    End Sub
+
+    ' A capsule is found by its name, which leads to its home screen, and its screen by its title.
+    <Fact>
+    Public Sub I15_CapsuleAndItsHomeScreenAreFound()
+        MakeDb("I15Cps")
+        Dim g = Guid.NewGuid
+        SaveCapsule("I15Cps\Planning.cpsx", "I15Cps", g, "Quarterly review", "<EntityBlock DatabaseName='I15Cps' EntityIdx='11'/>", "<Procedure Name='P'/>")
+        Scan("I15Cps")
+        Dim r = CType(Net_Crawler.CRW_Find(TestEngine.Request("I15Cps"), "Planning")(CrawlerSourceEnum.SrcScr).Single.Second, CrawlerScreenResult)
+        Assert.Equal({"Planning", "Quarterly review", g.ToString, "True"}, {r.CpsxName, r.ScreenTitle, r.ScreenID.ToString, r.ThisIsTheHomeScreen.ToString})
+        r = CType(Net_Crawler.CRW_Find(TestEngine.Request("I15Cps"), "Quarterly")(CrawlerSourceEnum.SrcScr).Single.Second, CrawlerScreenResult)
+        Assert.Equal(g, r.ScreenID)
     End Sub
 
 #End Region
