@@ -357,4 +357,25 @@ Public Class ValetBeamTests
         Assert.Equal({3, 1, 3}, Clustering("WCluNA", f)) ' C2 is not selected: the NA group
     End Sub
 
+    ' The predictive run writes its results workbook from the embedded template beside the text:
+    ' the scenario summary, then a sheet per node; the workbook is served.
+    <Fact>
+    Public Sub PredictiveRunWritesTheResultsWorkbook()
+        Dim lay = SalesDb("WBook")
+        Dim c As New Cube With {.Idx = -1, .Name = "WBookF", .Extended = "WBookF", .DataType = DataTypeEnum.Floating}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Cust})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        c.Version.Add(v)
+        Net_Database.DTB_CubeDefine(Req("WBook"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Dim s As New BeamScenarioModel With {.Name = "Wb", .ClientFilters = New ClientFilters, .TargetCubeIdx = 2, .Horizon = 3, .CoreLayout = lay}
+        s.Blocks.Add(Role(lay, BeamBlockType.Response))
+        Net_Procedure.FLW_BeamPredictiveRun(Req("WBook"), True, s, False, "P", "")
+        Assert.Contains("Scenario Name:", File.ReadAllText(Path.Combine(BEng_DB.DTBs("WBook").pathDTB, "Beam", "Predictive", "Wb.results")))
+        Dim xls = Net_Database.BEAM_PredictiveGetFile(New BeamFileRequest With {.DbName = "WBook", .ScenarioName = "Wb", .FileType = BeamFileType.Spreadsheet}).Stream
+        Dim book As New NPOI.HSSF.UserModel.HSSFWorkbook(xls)
+        Dim sheets = Enumerable.Range(0, book.NumberOfSheets).Select(Function(n) book.GetSheetName(n) & "|" & book.GetSheetAt(n).GetRow(0).GetCell(0).ToString & "|" & book.GetSheetAt(n).GetRow(0).GetCell(1).ToString)
+        Assert.Equal({"Sheet1|Scenario|Wb", "Customer|Node Name|Customer"}, sheets)
+    End Sub
+
 End Class
