@@ -1,7 +1,9 @@
-' Stand-in for the FarPoint Spread sheet: a named sheet model (values and formulas, computed through NPOI), cell number formats and charts; it reads a sheet from a workbook file and writes itself into one.
+' Stand-in for the FarPoint Spread sheet: a named sheet model (values and formulas, computed through NPOI), cell number formats and charts; it reads a sheet (with its charts, as an empty plot area and a title) from a workbook file and writes itself into one.
 Imports System.Collections.ObjectModel
 Imports System.IO
+Imports FarPoint.Win.Chart
 Imports FarPoint.Win.Spread.Model
+Imports NPOI.HSSF.UserModel
 Imports NPOI.SS.UserModel
 Imports NpoiCellType = NPOI.SS.UserModel.CellType
 
@@ -72,7 +74,8 @@ Namespace Global.FarPoint.Win.Spread
         ''' <summary>
         ''' Replaces the content of this sheet with the sheet at sheetIndex (zero-based) of an
         ''' .xls or .xlsx file: its name, values and formulas. A formula that cannot be taken over
-        ''' (one naming another sheet) keeps the value the file holds for it.
+        ''' (one naming another sheet) keeps the value the file holds for it. Each chart of an .xls
+        ''' sheet comes in as a chart with one plot area and one label area holding its title.
         ''' </summary>
         Public Function OpenExcel(ByVal fileName As String, ByVal sheetIndex As Integer) As Boolean
             Dim book As IWorkbook
@@ -103,6 +106,14 @@ Namespace Global.FarPoint.Win.Spread
                     _data.SetValue(r, cell.ColumnIndex, ReadValue(cell, If(cell.CellType = NpoiCellType.Formula, cell.CachedFormulaResultType, cell.CellType)))
                 Next
             Next
+            If TypeOf src Is HSSFSheet Then
+                For Each c In HSSFChart.GetSheetCharts(CType(src, HSSFSheet))
+                    Dim chart As New SpreadChart()
+                    chart.Model.PlotAreas.Add(New XYPlotArea())
+                    chart.Model.LabelAreas.Add(New LabelArea With {.Text = If(c.ChartTitle, String.Empty)})
+                    _charts.Add(chart)
+                Next
+            End If
             _data.RowCount = Math.Max(rows, _data.RowCount)
             _data.ColumnCount = Math.Max(columns, _data.ColumnCount)
             _data.RecalculateAll()
