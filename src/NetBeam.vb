@@ -207,7 +207,7 @@ Public Module NetBeam
 
                 ResultsPredictiveSetChartCreateMain(Exc, BtsL, NodesRadius, BubbleSizeRif)
                 Dim ImageFull As Image = CType(Exc.Sheets(0).Charts(0), SpreadChart).RenderImage()
-                ImageFull.Save(BtsL.ResultFileName & ".bmp")
+                ImageFull.Save((BtsL.ResultFileName & ".bmp").Replace("\"c, Path.DirectorySeparatorChar))
 
             Catch ex As Exception
 
