@@ -376,6 +376,8 @@ Public Class ValetBeamTests
         Dim book As New NPOI.HSSF.UserModel.HSSFWorkbook(xls)
         Dim sheets = Enumerable.Range(0, book.NumberOfSheets).Select(Function(n) book.GetSheetName(n) & "|" & book.GetSheetAt(n).GetRow(0).GetCell(0).ToString & "|" & book.GetSheetAt(n).GetRow(0).GetCell(1).ToString)
         Assert.Equal({"Sheet1|Scenario|Wb", "Customer|Node Name|Customer"}, sheets)
+        Dim bmp As New System.Drawing.Bitmap(Net_Database.BEAM_PredictiveGetFile(New BeamFileRequest With {.DbName = "WBook", .ScenarioName = "Wb", .FileType = BeamFileType.Chart}).Stream)
+        Assert.Equal(New System.Drawing.Size(621, 446), bmp.Size)
     End Sub
 
 End Class
