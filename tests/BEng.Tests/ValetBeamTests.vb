@@ -286,14 +286,10 @@ Public Class ValetBeamTests
 
     ' J13 on a time cube filled by a data read (W)
 
-    ''' <summary>A database whose cube V001 (Customer x Month) is read from a shared file: 2 customers over 2021.</summary>
-    Private Shared Function SalesDb(db As String) As CoreLayout
+    ''' <summary>A database whose cube V001 (Customer x Month) is read from a shared file of lines "yyyyMM;customer;sales".</summary>
+    Private Shared Function SalesDb(db As String, rows As IEnumerable(Of String)) As CoreLayout
         NewDb(db)
-        Dim t As New Text.StringBuilder("Month;Customer;Sales" & vbLf)
-        For m = 1 To 12
-            t.Append("2021" & m.ToString("00") & ";C1;" & (10 + m) & vbLf & "2021" & m.ToString("00") & ";C2;" & (20 + m) & vbLf)
-        Next
-        Share(db & ".csv", t.ToString)
+        Share(db & ".csv", "Month;Customer;Sales" & vbLf & String.Join(vbLf, rows) & vbLf)
         Blend(db, db & ".csv")
         Dim lay As New CoreLayout With {.Title = db, .DatabaseName = db}
         Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
@@ -308,29 +304,25 @@ Public Class ValetBeamTests
     End Function
 
     <Fact>
-    Public Sub PredictiveRunOnAReadCubeGetsPastTheHistoryAndLearnsNoSeriesBehindTheClosedCubeGate()
-        Dim lay = SalesDb("WBeam")
+    Public Sub PredictiveRunForecastsTwoLinearSeriesIntoTheTargetCube()
+        ' 2020-01 .. 2021-12: C1 = 100 + 10m, C2 = 400 - 5m (m = 1 .. 24)
+        Dim lay = SalesDb("WBeam", Enumerable.Range(1, 24).SelectMany(Function(m) {New Date(2019, 12, 1).AddMonths(m).ToString("yyyyMM;") & "C1;" & (100 + 10 * m), New Date(2019, 12, 1).AddMonths(m).ToString("yyyyMM;") & "C2;" & (400 - 5 * m)}))
         Dim c As New Cube With {.Idx = -1, .Name = "WFcst", .Extended = "WFcst", .DataType = DataTypeEnum.Floating}
         Dim v As New CubeVersion With {.VersionNumber = 1}
         v.Dimensions.Add(New Dimension With {.EntityIdx = Cust})
         v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
         c.Version.Add(v)
         Net_Database.DTB_CubeDefine(Req("WBeam"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
-        Dim d = BEng_DB.DTBs("WBeam")
-        Assert.Equal(13, d.HDDVLoadedPeriods(1).FirstLoadedPeriod) ' 2021-01 on a calendar from 2020
-        Assert.Equal(24, d.HDDVLoadedPeriods(1).LastLoadedPeriod)
         Dim s As New BeamScenarioModel With {.Name = "Wf", .ClientFilters = New ClientFilters, .TargetCubeIdx = 2, .Horizon = 3, .CoreLayout = lay}
         s.Blocks.Add(Role(lay, BeamBlockType.Response))
-        Dim r = Net_Procedure.FLW_BeamPredictiveRun(Req("WBeam"), True, s, False, "P", "")
-        Assert.NotNull(r.DD)
-        Dim models = XDocument.Load(Path.Combine(d.pathDTB, "Beam", "Predictive", "Wf.xml"))
-        Assert.Empty(models.Root.Elements) ' the cube block computes nothing: no series
-        Assert.Equal(12, Cells("WBeam", 1))
-        Assert.Equal(0, Cells("WBeam", 2))
+        Assert.NotNull(Net_Procedure.FLW_BeamPredictiveRun(Req("WBeam"), True, s, False, "P", "").DD)
+        Dim f = Function(cu As String, m As String) CDbl(Net_Interface.XLS_BCube(Req("WBeam"), "WFcst", {cu, "Month=" & m}, "").ObjectResponse)
+        Assert.Equal({350.0, 360, 370, 275, 270, 265}, {f("C1", "202201"), f("C1", "202202"), f("C1", "202203"), f("C2", "202201"), f("C2", "202202"), f("C2", "202203")})
     End Sub
 
     Private Shared Function Clustering(db As String, filters As ClientFilters) As Integer()
-        Dim lay = SalesDb(db)
+        ' S1..S3 near 1000, S4..S6 near 10, over two months
+        Dim lay = SalesDb(db, {"202101;S1;1000", "202102;S2;1010", "202101;S3;990", "202102;S4;10", "202101;S5;12", "202102;S6;8"})
         Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
         ents.Add(New CoreEntity With {.Idx = -1, .Description = "WGroup", .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 100}, DBActionEnum.Add)
         Dim grp = Net_Database.DTB_EntitiesDefinitionSet(Req(db), Nothing, ents, -1, False).DD.Entities.Values.First(Function(e) e.CoreEntity.Description.Trim = "WGroup").Idx
@@ -344,8 +336,8 @@ Public Class ValetBeamTests
     End Function
 
     <Fact>
-    Public Sub ClusteringMakesTheGroupsAndBehindTheClosedCubeGatePutsEveryMemberInOne()
-        Assert.Equal({2, 1, 1}, Clustering("WClu", New ClientFilters)) ' 2 groups; no feature values, C1 and C2 in group 1
+    Public Sub ClusteringPutsTheStoresNear1000AndTheStoresNear10InTwoGroups()
+        Assert.Equal({2, 1, 1, 1, 2, 2, 2}, Clustering("WClu", New ClientFilters)) ' 2 groups; the higher one first
     End Sub
 
     <Fact>
@@ -354,7 +346,7 @@ Public Class ValetBeamTests
         Dim sel As New UserSelection(Cust, UserSelectionMode.Keep)
         sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 1})
         f.Selections("WCluNA") = New List(Of UserSelection) From {sel}
-        Assert.Equal({3, 1, 3}, Clustering("WCluNA", f)) ' C2 is not selected: the NA group
+        Assert.Equal({3, 1, 3, 3, 3, 3, 3}, Clustering("WCluNA", f)) ' S2..S6 are not selected: the NA group
     End Sub
 
 End Class
