@@ -127,11 +127,18 @@ Public Class ProcedureTests
         End Try
     End Function
 
+    ' A blend in flat mode keeps the mode as the database default, read back from its file once the memory copy is gone.
     <Fact>
-    Public Sub ValetRefusesAProfileWithoutValet()
+    Public Sub ValetFlatModeBlendIsKeptAsTheDatabaseDefault()
         MakeDb("C2Vlt")
         Assert.Null(Net_Valet.VLT_GetDtbStandardParams(Req("C2Vlt")))
-        Assert.NotNull(WithValet(Function() Net_Valet.VLT_GetDtbStandardParams(Req("C2Vlt"))))
+        File.WriteAllText(Path.Combine(TestEngine.BoardFolder, "Dataset", "FastTrack", "C2flat.csv"), "Customer;Sales" & vbLf & "C1;1" & vbLf & "C2;2" & vbLf)
+        Net_Valet.VLT_GetValetFilesAtConnect(Req("C2Vlt"))
+        Dim v = WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req("C2Vlt"), "C2flat.csv", False, True, False, False, ""))
+        WithValet(Function() Net_Valet.VLT_DtbBlend(Req("C2Vlt"), v.Params, True))
+        Assert.True(File.Exists(Path.Combine(TestEngine.BoardFolder, "Database", "C2Vlt.hbmp", "FastTrackFilters.dat")))
+        Net_Database.DTB_Unload(Req("C2Vlt"), True)
+        Assert.True(WithValet(Function() Net_Valet.VLT_GetDtbStandardParams(Req("C2Vlt"))).FlatMode)
     End Sub
 
     <Fact>
