@@ -42,14 +42,14 @@ Public Class ProcedureTests
     End Sub
 
     <Fact>
-    Public Sub DataFlowOnACubeComputesNothingWhileTheCubeDatabaseIsNotLicensed()
-        MakeDb("C2Flow")
+    Public Sub DataFlowComputesItsAlgorithmOnTheCubeCells()
+        TestEngine.RevenueDatabase("C2Flow")
         Dim lay As New CoreLayout With {.DatabaseName = "C2Flow"}
         lay.ByRowIdx.Add(Cust)
-        Dim b As New InfocubeBlock With {.BlockType = EngineConstants.T_INFOCUBE, .CubeName = "V001", .DatabaseName = "C2Flow", .Algorithm = "=5"}
+        Dim b As New InfocubeBlock With {.BlockType = EngineConstants.T_INFOCUBE, .CubeName = "V001", .DatabaseName = "C2Flow", .Algorithm = "a*2"}
         lay.Blocks.Add(b.ID, b)
         Net_Procedure.FLW_DataFlow(Req("C2Flow"), "P", "", lay, False, False, False)
-        Assert.Equal(0.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("C2Flow"), "P", "", "V001")))
+        Assert.Equal(407.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("C2Flow"), "P", "", "V001"))) ' (150 + 45.5 + 8) * 2
     End Sub
 
     <Fact>
