@@ -118,13 +118,11 @@ Public Class MaintenanceTests
         Next
     End Sub
 
-    ' Cube blocks compute nothing while MDBenabled is False: the selection comes back whole.
-    ' An entity without members has nothing to select: the selection error.
+    ' The selection keeps the members with data in the cube; an entity without members has nothing to select.
     <Fact>
-    Public Sub SelectBasedOnCubeBehindTheLicenceGate()
-        MakeDb("M7Based")
-        Dim s = Net_Procedure.FLW_SelectBasedOnCube(Req("M7Based"), False, "P", "", Cust, "V001", False).ClientFilters.Selections("M7Based").Single()
-        Assert.Equal(UserSelectionMode.All, s.Mode)
+    Public Sub SelectBasedOnCubeKeepsTheMembersWithData()
+        MakeDb("M7Based", "20210115;C001;1|20210115;C002;0|20210115;C003;4")
+        Assert.Equal({1, 3}, Codes(Net_Procedure.FLW_SelectBasedOnCube(Req("M7Based"), False, "P", "", Cust, "V001", False), "M7Based"))
         MakeDb("M7Bare", "")
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_SelectBasedOnCube(Req("M7Bare"), False, "P", "", Cust, "V001", False))
         Assert.Equal(BoardErrorCodes.TEN_INVALID_SELECTION_ON_ELEMENTS, ex.ErrorCode)
