@@ -71,6 +71,21 @@ Public Class MaintenanceTests
     End Sub
 
     <Fact>
+    Public Sub AFilteredClearStaysClearedAfterSaveAndReopen()
+        MakeDb("M6Clear")
+        Dim rq = Req("M6Clear")
+        rq.ClientFilters = New ClientFilters
+        Dim sel As New UserSelection(Cust, UserSelectionMode.Keep)
+        sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 1})
+        rq.ClientFilters.Selections("M6Clear") = New List(Of UserSelection) From {sel}
+        Net_Procedure.FLW_ClearCube(rq, "P", "", "V001", True)
+        Net_Procedure.FLW_SavePendingChanges(Req("M6Clear"), "P", "", False)
+        Net_Database.DTB_Unload(Req("M6Clear"), True)
+        Net_Database.DTB_OpenByName(Req("M6Clear"))
+        Assert.Equal(5.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M6Clear"), "P", "", "V001"))) ' C001's 12 cleared, C002's 5 kept
+    End Sub
+
+    <Fact>
     Public Sub AlignCubeKeepsItsCells()
         MakeDb("M6Align")
         Net_Procedure.FLW_AlignCube(Req("M6Align"), "P", "", "V001", 0, RamBoosterLevel.WithoutRamboosting, False)
