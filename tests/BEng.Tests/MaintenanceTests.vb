@@ -175,12 +175,11 @@ Public Class MaintenanceTests
     End Sub
 
     <Fact>
-    Public Sub DataMartIsMadeForEachMemberOfTheEntity()
+    Public Sub DataMartIsMadeForEachMemberOfTheEntityWithItsValues()
         MakeDb("M8Mart")
         Net_Procedure.FLW_DataMartCreate(Req("M8Mart"), "P", "", "", Cust, Nothing, "", 2020, 2022, True, False)
-        For Each m In {"C001", "C002"}
-            Assert.True(File.Exists(Path.Combine(TestEngine.BoardFolder, "Database", "M8Mart " & m & ".hbmp", "bm1Hdr.dat")))
-        Next
+        Assert.Equal(12.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M8Mart C001"), "P", "", "V001")))
+        Assert.Equal(5.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M8Mart C002"), "P", "", "V001")))
     End Sub
 
     ' J9 restore
