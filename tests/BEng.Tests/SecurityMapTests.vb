@@ -6,9 +6,8 @@ Imports BoardSharedStructures.Security
 Imports BoardUtilities
 
 ''' <summary>Area D, the security map: the ~Security database (users, profiles, languages, disabled
-''' users, folder profiles) and the ~X companion of a database X (entities and cubes per user). With
-''' the stand-in key COMMON_GEN.MDBenabled is False, so the layouts that read the map's cubes compute
-''' nothing: the maps come out empty, and sign-in refuses a new user at the key before it reads them.</summary>
+''' users, folder profiles) and the ~X companion of a database X (entities and cubes per user). The
+''' layouts over the map's cubes fill the maps; sign-in refuses a new user at the key before it reads them.</summary>
 Public Class SecurityMapTests
 
     Private Shared Function Req(Optional db As String = "") As ClientRequestWithFilters
@@ -40,7 +39,7 @@ Public Class SecurityMapTests
     ''' <summary>~Security as the reload reads it: Users 11, Profiles 12, Languages 13, Folder Profile List 14.</summary>
     Private Shared Sub MakeSecurityDb(entities As String())
         MakeDb("~Security", entities,
-               Cb("Users Profile", DataTypeEnum.Alfanumeric, 11), Cb("Users Language", DataTypeEnum.Alfanumeric, 11),
+               Cb("Users Profile", DataTypeEnum.Text, 11), Cb("Users Language", DataTypeEnum.Alfanumeric, 11),
                Cb("Users Disabled", DataTypeEnum.Num, 11), Cb("Assigned Folders Profiles", DataTypeEnum.BinaryBoolean, 11, 14))
     End Sub
 
@@ -86,17 +85,31 @@ Public Class SecurityMapTests
         End Try
     End Sub
 
+    ''' <summary>Reads lines "user;profile;disabled" into Users Profile (1) and Users Disabled (3) of ~Security.</summary>
+    Private Shared Sub ReadUsers(csv As String)
+        Dim dir = Path.Combine(TestEngine.BoardFolder, "YMapFiles")
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "users.csv"), csv.Replace("|", vbCrLf) & vbCrLf)
+        Dim p As New AsciiDataReadProtocol With {.Title = "users", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
+        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 20, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = 11})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 20, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 4, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 3})
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(Req("~Security"), p, New List(Of DB_Group))
+        Net_Procedure.FLW_DataRead(Req("~Security"), "P", "", idx, DataReadProtocolType.Text, "all", False, False, False)
+    End Sub
+
     ' The start turns the map on when ~Security exists; a profile saved reloads it: users, profiles
     ' and languages are merged in, members no longer listed get "(*) " once; the maps are built
-    ' only once all three lists have members (here by the reload of a profile deleted), and are
-    ' empty, as the layout over the map's cubes computes no cell.
+    ' only once all three lists have members, here by the reload after a data read into the map's
+    ' cubes: a user's profile from Users Profile, the disabled users from the nonzero cells of Users Disabled.
     <Fact>
-    Public Sub SecurityDatabaseIsMergedAndReloadedIntoEmptyMaps()
-        WithMap({"~Security"}, {"YMapAnn"}, {"YMapProf"},
+    Public Sub SecurityDatabaseIsMergedAndADataReadFillsItsMaps()
+        WithMap({"~Security"}, {"YMapAnn", "YMapBob"}, {"YMapProf"},
             Sub()
                 MakeSecurityDb({"Users", "Profiles", "Languages", "Folder Profile List"})
                 AddMember("~Security", 11, "YMapGone")
                 Net_Security.SEC_ModifyUser(Req, New BoardUser("YMapAnn"))
+                Net_Security.SEC_ModifyUser(Req, New BoardUser("YMapBob"))
                 Z_Users.DtbListLoad()
                 Assert.True(BEng_DB.DTBsSecurityActive)
                 Net_Security.SEC_CreateUserProfile(Req, New BoardSecurityProfile With {.ProfileName = "YMapProf"})
@@ -104,9 +117,11 @@ Public Class SecurityMapTests
                 Assert.Contains("YMapProf", Members("~Security", 12))
                 Assert.Contains("English", Members("~Security", 13, True))
                 Assert.Null(BEng_DB.DTBsSecurity)
+                ReadUsers("YMapAnn;YMapProf;0|YMapBob;;1")
+                Assert.Equal("YMapProf", BEng_DB.DTBsSecurity("YMapAnn"))
+                Assert.False(BEng_DB.DTBsSecurity.ContainsKey("YMapBob"))
+                Assert.Equal({"YMapBob"}, BEng_DB.DTBsDisabled.Keys)
                 Net_Security.SEC_DeleteUserProfile(Req, "YMapProf")
-                Assert.Empty(BEng_DB.DTBsDisabled)
-                Assert.Empty(BEng_DB.DTBsSecurity)
                 Dim descs = Members("~Security", 11, True)
                 Assert.Contains("(*) YMapGone", descs)
                 Assert.DoesNotContain("(*) (*) YMapGone", descs)
