@@ -172,13 +172,14 @@ Public Class SecurityMapTests
 
     ' The companion ~YMapDb of YMapDb: a cube defined in YMapDb reloads it, its Entities and Cubes
     ' list YMapDb's entities and cubes, a deleted cube is marked "(*) ", and the per-user maps are
-    ' built only once all three lists have members: a row per user, a cell per entity.
+    ' built once all three lists have members: a row per user, a cell per entity (the member script
+    ' read into Entity Members) and the codes of the read-only cubes in lowercase.
     <Fact>
-    Public Sub CompanionDatabaseListsTheEntitiesAndCubesOfItsDatabase()
+    Public Sub CompanionDatabaseListsTheEntitiesAndCubesOfItsDatabaseAndMapsItsCells()
         WithMap({"YMapDb", "~YMapDb"}, {}, {},
             Sub()
                 MakeDb("YMapDb", {"Customer"}, Cb("Sales", DataTypeEnum.Num, 11))
-                MakeDb("~YMapDb", {"Users", "Entities", "Cubes"}, Cb("Entity Members", DataTypeEnum.Alfanumeric, 11, 12),
+                MakeDb("~YMapDb", {"Users", "Entities", "Cubes"}, Cb("Entity Members", DataTypeEnum.Text, 11, 12),
                        Cb("Cubes Readonly", DataTypeEnum.Num, 11, 13), Cb("Cubes Exclude", DataTypeEnum.Num, 11, 13))
                 AddMember("~YMapDb", 11, "YMapGone")
                 Z_Users.DtbListLoad()
@@ -191,10 +192,19 @@ Public Class SecurityMapTests
                 Net_Database.DTB_CubeDelete(Req("YMapDb"), dd.Cubes.Single(Function(x) x.Extended.Trim = "Cost").Name, dd.CubeGroups)
                 Assert.Equal({"Sales", "(*) Cost"}, Members("~YMapDb", 13, True))
                 Assert.Contains("(*) YMapGone", Members("~YMapDb", 11, True))
+                ' user; entity D011; its member script; cube V001 read-only
+                Dim dir = Path.Combine(TestEngine.BoardFolder, "YMapDbFiles")
+                Directory.CreateDirectory(dir)
+                File.WriteAllText(Path.Combine(dir, "x.csv"), "YMapGone;D011;C1;V001;1" & vbCrLf)
+                Dim p As New AsciiDataReadProtocol With {.Title = "x", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
+                For Each f In {Tuple.Create(1, 11, 0), Tuple.Create(2, 12, 0), Tuple.Create(3, 0, 1), Tuple.Create(4, 13, 0), Tuple.Create(5, 0, 2)}
+                    p.Fields.Add(New AsciiDataReadField With {.Start = f.Item1, .Width = 20, .Type = If(f.Item2 > 0, DBManagerDataReaderFieldTypeEnum.BRDCD, DBManagerDataReaderFieldTypeEnum.BRDHY), .EntityIdx = f.Item2, .HyperCubeIdx = f.Item3})
+                Next
+                Net_Procedure.FLW_DataRead(Req("~YMapDb"), "P", "", Net_DataRead.RED_SetAsciiProtocol(Req("~YMapDb"), p, New List(Of DB_Group)), DataReadProtocolType.Text, "all", False, False, False)
                 Dim cells = BEng_DB.DTBs("YMapDb").SctUsrEntsDic("(*) YMapGone")
                 Assert.Equal("Customer", cells.Single().First)
-                Assert.Equal("", cells.Single().Second)
-                Assert.Equal("", BEng_DB.DTBs("YMapDb").SctUsrCubesDic("(*) YMapGone"))
+                Assert.Equal("C1", cells.Single().Second)
+                Assert.Equal("v001", BEng_DB.DTBs("YMapDb").SctUsrCubesDic("(*) YMapGone")) ' read-only: the code in lowercase, as the cube write check looks it up
             End Sub)
     End Sub
 
