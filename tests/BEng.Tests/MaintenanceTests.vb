@@ -71,6 +71,21 @@ Public Class MaintenanceTests
     End Sub
 
     <Fact>
+    Public Sub AFilteredClearStaysClearedAfterSaveAndReopen()
+        MakeDb("M6Clear")
+        Dim rq = Req("M6Clear")
+        rq.ClientFilters = New ClientFilters
+        Dim sel As New UserSelection(Cust, UserSelectionMode.Keep)
+        sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 1})
+        rq.ClientFilters.Selections("M6Clear") = New List(Of UserSelection) From {sel}
+        Net_Procedure.FLW_ClearCube(rq, "P", "", "V001", True)
+        Net_Procedure.FLW_SavePendingChanges(Req("M6Clear"), "P", "", False)
+        Net_Database.DTB_Unload(Req("M6Clear"), True)
+        Net_Database.DTB_OpenByName(Req("M6Clear"))
+        Assert.Equal(5.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M6Clear"), "P", "", "V001"))) ' C001's 12 cleared, C002's 5 kept
+    End Sub
+
+    <Fact>
     Public Sub AlignCubeKeepsItsCells()
         MakeDb("M6Align")
         Net_Procedure.FLW_AlignCube(Req("M6Align"), "P", "", "V001", 0, RamBoosterLevel.WithoutRamboosting, False)
@@ -118,13 +133,11 @@ Public Class MaintenanceTests
         Next
     End Sub
 
-    ' Cube blocks compute nothing while MDBenabled is False: the selection comes back whole.
-    ' An entity without members has nothing to select: the selection error.
+    ' The selection keeps the members with data in the cube; an entity without members has nothing to select.
     <Fact>
-    Public Sub SelectBasedOnCubeBehindTheLicenceGate()
-        MakeDb("M7Based")
-        Dim s = Net_Procedure.FLW_SelectBasedOnCube(Req("M7Based"), False, "P", "", Cust, "V001", False).ClientFilters.Selections("M7Based").Single()
-        Assert.Equal(UserSelectionMode.All, s.Mode)
+    Public Sub SelectBasedOnCubeKeepsTheMembersWithData()
+        MakeDb("M7Based", "20210115;C001;1|20210115;C002;0|20210115;C003;4")
+        Assert.Equal({1, 3}, Codes(Net_Procedure.FLW_SelectBasedOnCube(Req("M7Based"), False, "P", "", Cust, "V001", False), "M7Based"))
         MakeDb("M7Bare", "")
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_SelectBasedOnCube(Req("M7Bare"), False, "P", "", Cust, "V001", False))
         Assert.Equal(BoardErrorCodes.TEN_INVALID_SELECTION_ON_ELEMENTS, ex.ErrorCode)
@@ -162,12 +175,11 @@ Public Class MaintenanceTests
     End Sub
 
     <Fact>
-    Public Sub DataMartIsMadeForEachMemberOfTheEntity()
+    Public Sub DataMartIsMadeForEachMemberOfTheEntityWithItsValues()
         MakeDb("M8Mart")
         Net_Procedure.FLW_DataMartCreate(Req("M8Mart"), "P", "", "", Cust, Nothing, "", 2020, 2022, True, False)
-        For Each m In {"C001", "C002"}
-            Assert.True(File.Exists(Path.Combine(TestEngine.BoardFolder, "Database", "M8Mart " & m & ".hbmp", "bm1Hdr.dat")))
-        Next
+        Assert.Equal(12.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M8Mart C001"), "P", "", "V001")))
+        Assert.Equal(5.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M8Mart C002"), "P", "", "V001")))
     End Sub
 
     ' J9 restore
