@@ -303,8 +303,10 @@ Public Class ValetBeamTests
         Return New BeamBlock With {.BlockId = lay.Blocks.Keys.Single, .BlockType = type}
     End Function
 
+    ' The run also writes its results beside the text, from the embedded template: the workbook
+    ' (the scenario summary, then a sheet per node) and its chart, and serves both.
     <Fact>
-    Public Sub PredictiveRunForecastsTwoLinearSeriesIntoTheTargetCube()
+    Public Sub PredictiveRunForecastsTwoLinearSeriesAndWritesItsResults()
         ' 2020-01 .. 2021-12: C1 = 100 + 10m, C2 = 400 - 5m (m = 1 .. 24)
         Dim lay = SalesDb("WBeam", Enumerable.Range(1, 24).SelectMany(Function(m) {New Date(2019, 12, 1).AddMonths(m).ToString("yyyyMM;") & "C1;" & (100 + 10 * m), New Date(2019, 12, 1).AddMonths(m).ToString("yyyyMM;") & "C2;" & (400 - 5 * m)}))
         Dim c As New Cube With {.Idx = -1, .Name = "WFcst", .Extended = "WFcst", .DataType = DataTypeEnum.Floating}
@@ -318,6 +320,13 @@ Public Class ValetBeamTests
         Assert.NotNull(Net_Procedure.FLW_BeamPredictiveRun(Req("WBeam"), True, s, False, "P", "").DD)
         Dim f = Function(cu As String, m As String) CDbl(Net_Interface.XLS_BCube(Req("WBeam"), "WFcst", {cu, "Month=" & m}, "").ObjectResponse)
         Assert.Equal({350.0, 360, 370, 275, 270, 265}, {f("C1", "202201"), f("C1", "202202"), f("C1", "202203"), f("C2", "202201"), f("C2", "202202"), f("C2", "202203")})
+        Assert.Contains("Scenario Name:", File.ReadAllText(Path.Combine(BEng_DB.DTBs("WBeam").pathDTB, "Beam", "Predictive", "Wf.results")))
+        Dim xls = Net_Database.BEAM_PredictiveGetFile(New BeamFileRequest With {.DbName = "WBeam", .ScenarioName = "Wf", .FileType = BeamFileType.Spreadsheet}).Stream
+        Dim book As New NPOI.HSSF.UserModel.HSSFWorkbook(xls)
+        Dim sheets = Enumerable.Range(0, book.NumberOfSheets).Select(Function(n) book.GetSheetName(n) & "|" & book.GetSheetAt(n).GetRow(0).GetCell(0).ToString & "|" & book.GetSheetAt(n).GetRow(0).GetCell(1).ToString)
+        Assert.Equal({"Sheet1|Scenario|Wf", "Customer|Node Name|Customer"}, sheets)
+        Dim bmp As New System.Drawing.Bitmap(Net_Database.BEAM_PredictiveGetFile(New BeamFileRequest With {.DbName = "WBeam", .ScenarioName = "Wf", .FileType = BeamFileType.Chart}).Stream)
+        Assert.Equal(New System.Drawing.Size(621, 446), bmp.Size)
     End Sub
 
     Private Shared Function Clustering(db As String, filters As ClientFilters) As Integer()
@@ -347,29 +356,6 @@ Public Class ValetBeamTests
         sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = 1})
         f.Selections("WCluNA") = New List(Of UserSelection) From {sel}
         Assert.Equal({3, 1, 3, 3, 3, 3, 3}, Clustering("WCluNA", f)) ' S2..S6 are not selected: the NA group
-    End Sub
-
-    ' The predictive run writes its results workbook from the embedded template beside the text:
-    ' the scenario summary, then a sheet per node; the workbook is served.
-    <Fact>
-    Public Sub PredictiveRunWritesTheResultsWorkbook()
-        Dim lay = SalesDb("WBook")
-        Dim c As New Cube With {.Idx = -1, .Name = "WBookF", .Extended = "WBookF", .DataType = DataTypeEnum.Floating}
-        Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = Cust})
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
-        c.Version.Add(v)
-        Net_Database.DTB_CubeDefine(Req("WBook"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
-        Dim s As New BeamScenarioModel With {.Name = "Wb", .ClientFilters = New ClientFilters, .TargetCubeIdx = 2, .Horizon = 3, .CoreLayout = lay}
-        s.Blocks.Add(Role(lay, BeamBlockType.Response))
-        Net_Procedure.FLW_BeamPredictiveRun(Req("WBook"), True, s, False, "P", "")
-        Assert.Contains("Scenario Name:", File.ReadAllText(Path.Combine(BEng_DB.DTBs("WBook").pathDTB, "Beam", "Predictive", "Wb.results")))
-        Dim xls = Net_Database.BEAM_PredictiveGetFile(New BeamFileRequest With {.DbName = "WBook", .ScenarioName = "Wb", .FileType = BeamFileType.Spreadsheet}).Stream
-        Dim book As New NPOI.HSSF.UserModel.HSSFWorkbook(xls)
-        Dim sheets = Enumerable.Range(0, book.NumberOfSheets).Select(Function(n) book.GetSheetName(n) & "|" & book.GetSheetAt(n).GetRow(0).GetCell(0).ToString & "|" & book.GetSheetAt(n).GetRow(0).GetCell(1).ToString)
-        Assert.Equal({"Sheet1|Scenario|Wb", "Customer|Node Name|Customer"}, sheets)
-        Dim bmp As New System.Drawing.Bitmap(Net_Database.BEAM_PredictiveGetFile(New BeamFileRequest With {.DbName = "WBook", .ScenarioName = "Wb", .FileType = BeamFileType.Chart}).Stream)
-        Assert.Equal(New System.Drawing.Size(621, 446), bmp.Size)
     End Sub
 
 End Class
