@@ -72,12 +72,14 @@ Public Class ImpactTests
 
     ' Procedures saved while the server runs: every element with DatabaseName opens a scope,
     ' nested scopes index their elements under each database; details come from data-flow
-    ' elements only; a procedure without a name, a non-numeric entity and a system database are
-    ' left out.
+    ' elements only; a procedure without a name, a non-numeric entity, a system database and a
+    ' database named in the AvoidIndexingDBs setting are left out.
     <Fact>
     Public Sub I11_DatabaseProceduresAreFoundWithScopesDetailsAndSkips()
         MakeDb("I11Db")
         MakeDb("I11Scope")
+        MakeDb("I11Avoid")
+        SaveProcedure("I11Avoid", "P1", "<Procedure Name='A'><Step DatabaseName='I11Avoid' EntityIdx='11'/></Procedure>")
         SaveProcedure("I11Db", "P1", "<Procedure Name='Load' Description='Nightly'><Step DatabaseName='I11Db' EntityIdx='11' CubeName='V001'/></Procedure>")
         SaveProcedure("I11Scope", "P1", "<Procedure Name='Flow'><DataFlow DatabaseName='I11Scope' Detail='into Sales'><Step DatabaseName='I11Other' EntityIdx='12'/><Step EntityIdx='x'/></DataFlow><Step DatabaseName='~Sys' EntityIdx='11'/></Procedure>")
         SaveProcedure("I11Scope", "P2", "<Procedure><Step DatabaseName='I11Scope' EntityIdx='11'/></Procedure>")
@@ -93,6 +95,7 @@ Public Class ImpactTests
         Assert.Null(Impact("I11Other", DBItemTypeEnum.Entity, 12))
         Assert.Null(Impact("~Sys", DBItemTypeEnum.Entity, 11))
         Assert.Null(Impact("I11None", DBItemTypeEnum.Entity, 11))
+        Assert.Null(Impact("I11Avoid", DBItemTypeEnum.Entity, 11))
     End Sub
 
     ' A capsule saved while the server runs: its screen is found under the cube and the entity of

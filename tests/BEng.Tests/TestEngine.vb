@@ -43,6 +43,8 @@ Friend Module TestEngine
         UseTestPrincipal()
         If started Then Return
         ServerSettings.Default.BoardPath = BaseFolder
+        ' A database that impact analysis is configured to leave out (ImpactTests).
+        ServerSettings.Default.AvoidIndexingDBs = "I11Avoid; Other"
         BoardContext.Current.IsServer = True
         Try
             Net_Interface.NET_ServerInitialize(KeyFile())
