@@ -474,7 +474,7 @@ Partial Public Module BEng_DB
         Dim idxMore As Integer
         Dim idxImpl As Integer
         Dim RelsRun As Boolean
-        Dim RelsNormal As Boolean
+        Dim RelsNormal As Boolean = True
 
         On Error GoTo L0
 

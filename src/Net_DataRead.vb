@@ -217,6 +217,7 @@ Public NotInheritable Class Net_DataRead
             LicenseLevelCheck(oStm.oUsr, 0)
 
             DataReadParams.REDTheobaldSaveConnection(oStm, TheoConn, True)
+            Return True
         Finally
             PreStreamOUT(Request, oStm, _InnedModeEnum)
         End Try

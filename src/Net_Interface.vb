@@ -177,7 +177,7 @@ Public NotInheritable Class Net_Interface
 				End With
 			Next
 
-			cliLay.RowShowAll = True : cliLay.AllowLogicChanges = True : cliLay.DownTotal = False
+			cliLay.RowShowAll = True : cliLay.ColShowAll = True : cliLay.AllowLogicChanges = True : cliLay.DownTotal = False
 			If IsNothing(cliReq2.ClientFilters.Pages(cliReq2.DbName)) Then cliReq2.ClientFilters.Pages(cliReq2.DbName) = New List(Of UserSelection)
 			For Each Idx As Integer In Axis.Keys
 				Dim filter As UserSelection = Nothing
@@ -200,7 +200,7 @@ Public NotInheritable Class Net_Interface
 				End With
 			Next
 			NetInterface.NETDataEntry(oStm, cliReq2, cliLay, False, cliWrt, AlignCubes, True, False, True)
-
+			Return True
 		Finally
 			PreStreamOUT(Request, oStm, XuserMODE)
 		End Try
@@ -819,7 +819,7 @@ NON_DOWNLOADING_SLAVE:
 			Else
 				NetTask.UserRemoveAlongWithAllHisTasks(U.UserName)
 			End If
-
+			Return True
 		Catch ex As Exception
 		End Try
 	End Function
@@ -2185,7 +2185,9 @@ NON_DOWNLOADING_SLAVE:
 					End If
 				Else
 					Dim cCell(0) As SpreadCellChangedClass
-					cCell(0) = New SpreadCellChangedClass(2, 2, NewValue, Nothing)
+					cCell(0) = New SpreadCellChangedClass(1, 2, NewValue, DBNull.Value)
+					oStm.oLay.Block(1).AllowEntry = True : oStm.oLay.ColsShowAll = True
+					BLK_00.Lancio(oStm, "none", 1, True)
 					NetInterface.ExecDataEntry0(oStm, Request, cCell, False, False, False)
 					Dim wRow As Integer = oStm.oLay.ValuesROW(2).Vrow
 					Response.ObjectResponse = "Saved <" & BCube & ">=" & oStm.oLay.ValuesN(wRow, 2)

@@ -361,6 +361,7 @@ Public NotInheritable Class Net_Security
 
             'Update all objects in RAM
             SECResetProfilesInRAM()
+            Return True
 
         Finally
             Z_Users.PreStreamOUT(Request, ocPath, rvModSav)
