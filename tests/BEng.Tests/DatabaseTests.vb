@@ -312,6 +312,7 @@ Public Class DatabaseTests
         Net_Database.DTB_RelationDefine(TestEngine.Request("BNorm"), a, New List(Of Integer) From {b, c})
         Net_Database.DTB_RelationDefine(TestEngine.Request("BNorm"), b, New List(Of Integer) From {c})
         Assert.True(Net_Database.DTB_NormalizeSave(TestEngine.Request("BNorm"), New List(Of NormalizationPath) From {New NormalizationPath(a, c, b, True)}))
+        Assert.True(Net_Database.DTB_NormalizeExec(TestEngine.Request("BNorm"), Nothing))
         Dim back = Net_Database.DTB_NormalizeLoad(TestEngine.Request("BNorm")).Single()
         Assert.Equal(a, back.LessEntityIdx)
         Assert.Equal(c, back.MoreEntityIdx)

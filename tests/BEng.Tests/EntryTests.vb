@@ -6,8 +6,8 @@ Imports BoardSharedStructures.Security
 Imports BoardUtilities
 
 ''' <summary>Area A job 4, data entry, and job 3's other renders (spread, sync, pivot, Excel check file).
-''' With the stand-in key COMMON_GEN.MDBenabled is False: cube blocks compute nothing and get no column,
-''' so entries go to algorithm-block cells, and a cube write ends at that gate.</summary>
+''' The renders use SalesDatabase (an empty cube and an algorithm block); the entries write the
+''' Revenue cube of RevenueDatabase and read the values back.</summary>
 Public Class EntryTests
 
     ''' <summary>A layout by customer: block 1 the writable cube Sales, block 2 the algorithm.</summary>
@@ -67,7 +67,7 @@ Public Class EntryTests
 #Region "Job 3: renders"
 
     ' The spread has a row per customer and a column for the algorithm block (row 0 tags it "b");
-    ' the cube block gets no column behind the closed cube gate.
+    ' the cube block, whose cube holds no data, gets no column.
     <Fact>
     Public Sub LayoutToSpreadGivesARowPerCustomer()
         TestEngine.SalesDatabase("NSpread")
@@ -134,57 +134,102 @@ Public Class EntryTests
 
 #Region "Job 4: data entry"
 
-    ' An entry on the layout cached under the request's cache ID and layout GUID answers the grid;
-    ' the algorithm cell written is computed again.
-    <Fact>
-    Public Sub DataEntryOnACachedLayoutAnswersTheGrid()
-        TestEngine.SalesDatabase("NEntry")
-        Dim id = Guid.NewGuid
-        Dim before = Grid(Spread("NEntry", id))
-        Dim r = Net_Interface.NET_DataEntry(Req("NEntry"), Lay("NEntry"), id, Cell(2, 5.0), False, False, False)
-        Assert.Equal(before, Grid(r))
+    ''' <summary>Revenue (V001), or another cube, of RevenueDatabase by store, with the total row.</summary>
+    Private Shared Function RevLay(Db As String, Optional Cube As String = "V001") As CoreLayout
+        Dim l As New CoreLayout With {.Title = "Revenue by store", .DatabaseName = Db, .DownTotal = True, .RowShowAll = True, .ColShowAll = True}
+        Dim b As New InfocubeBlock With {.BlockType = T_INFOCUBE, .Position = 0, .CubeName = Cube, .AllowChanges = True}
+        l.Blocks.Add(b.ID, b)
+        l.Entities.Add(New LayoutEntity With {.EntityIdx = 11, .Group = EntityGroup.Row})
+        l.ByRowIdx.Add(11)
+        Return l
+    End Function
+
+    ''' <summary>A request under CacheID that selects the one month Month (13 is January 2021) when given.</summary>
+    Private Shared Function RevReq(Db As String, CacheID As String, Optional Month As Integer = 0) As ClientRequestWithFilters
+        Dim rq = Req(Db, CacheID)
+        rq.ClientFilters = New ClientFilters
+        If Month > 0 Then
+            Dim sel As New UserSelection(1, UserSelectionMode.Keep)
+            sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = Month})
+            rq.ClientFilters.Selections(Db) = New List(Of UserSelection) From {sel}
+        End If
+        Return rq
+    End Function
+
+    ''' <summary>The values of ROM, MIL, TUR, NAP and the total, e.g. "150;45.5;8;0;203.5".</summary>
+    Private Shared Function Values(r As LayoutResponse) As String
+        Return String.Join(";", Enumerable.Range(2, r.Values.GetLength(0) - 2).Select(Function(i) CStr(r.Values(i, 2))))
+    End Function
+
+    ''' <summary>Values of a fresh layout of Revenue by store, of the month Month when given.</summary>
+    Private Shared Function Stores(Db As String, Optional Month As Integer = 0) As String
+        Return Values(Net_Interface.NET_LayoutToSpread(RevReq(Db, "NFresh" & Guid.NewGuid.ToString("N"), Month), RevLay(Db), Guid.NewGuid))
+    End Function
+
+    ''' <summary>Saves the pending changes, unloads Db and opens it again.</summary>
+    Private Shared Sub Reopen(Db As String)
+        Assert.True(Net_Interface.NET_SavePendingChanges(True))
+        Assert.True(Net_Database.DTB_Unload(TestEngine.Request(Db), True))
+        Net_Database.DTB_OpenByName(TestEngine.Request(Db))
     End Sub
 
-    ' Changes kept with AvoidSaving wait for the commit; with none kept the commit is refused.
+    ' An entry on the cached layout writes MIL's total over the months: the answer grid and a fresh
+    ' layout show it. Without a cached layout the entry builds one; an old value that is no longer the
+    ' stored one is refused, as the engine checks it, and nothing is written.
+    <Fact>
+    Public Sub DataEntryWritesTheCube()
+        TestEngine.RevenueDatabase("NEntry")
+        Dim id = Guid.NewGuid
+        Net_Interface.NET_LayoutToSpread(RevReq("NEntry", "NCache"), RevLay("NEntry"), id)
+        Dim r = Net_Interface.NET_DataEntry(RevReq("NEntry", "NCache"), RevLay("NEntry"), id, {New SpreadCellChangedClass(3, 2, 60.0, 45.5)}, False, False, False)
+        Assert.Equal("150;60;8;0;218", Values(r))
+        Assert.Equal("150;60;8;0;218", Stores("NEntry"))
+        Net_Interface.NET_DataEntry(RevReq("NEntry", "NNew"), RevLay("NEntry"), Guid.NewGuid, {New SpreadCellChangedClass(3, 2, 61.0, 60.0)}, False, False, False)
+        Net_Interface.NET_DataEntry(RevReq("NEntry", "NStale"), RevLay("NEntry"), Guid.NewGuid, {New SpreadCellChangedClass(3, 2, 70.0, 45.5)}, False, False, False)
+        Reopen("NEntry")
+        Assert.Equal("150;61;8;0;219", Stores("NEntry"))
+    End Sub
+
+    ' With one month selected the block is physical. Changes kept with AvoidSaving are not written
+    ' until the commit writes them; with none kept the commit is refused.
     <Fact>
     Public Sub CommitWritesTheKeptChangesAndNeedsSome()
-        TestEngine.SalesDatabase("NCommit")
+        TestEngine.RevenueDatabase("NCommit")
         Dim id = Guid.NewGuid
-        Spread("NCommit", id)
-        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_DataEntryCommitChanges(Req("NCommit"), Lay("NCommit"), id, Nothing, False))
+        Net_Interface.NET_LayoutToSpread(RevReq("NCommit", "NCache", 13), RevLay("NCommit"), id)
+        Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_DataEntryCommitChanges(RevReq("NCommit", "NCache", 13), RevLay("NCommit"), id, Nothing, False))
         Assert.Equal(BoardErrorCodes.CubeWriteDENY, ex.ErrorCode)
-        Net_Interface.NET_DataEntry(Req("NCommit"), Lay("NCommit"), id, Cell(2, 5.0), False, False, True)
-        Assert.Contains("2;Cust C2;3", Grid(Net_Interface.NET_DataEntryCommitChanges(Req("NCommit"), Lay("NCommit"), id, Nothing, False)))
+        Net_Interface.NET_DataEntry(RevReq("NCommit", "NCache", 13), RevLay("NCommit"), id, {New SpreadCellChangedClass(5, 2, 12.0, 0.0)}, False, False, True)
+        Assert.Equal("120;45.5;8;0;173.5", Stores("NCommit", 13))
+        Net_Interface.NET_DataEntryCommitChanges(RevReq("NCommit", "NCache", 13), RevLay("NCommit"), id, Nothing, False)
+        Reopen("NCommit")
+        Assert.Equal("120;45.5;8;12;185.5", Stores("NCommit", 13))
     End Sub
 
-    ' The straight entry finds the layout by cache ID and GUID: another cache ID, or another GUID, finds none.
+    ' The straight entry writes on the layout cached under the cache ID and GUID: another cache ID,
+    ' or another GUID, finds none.
     <Fact>
-    Public Sub StraightEntryNeedsTheCachedLayout()
-        TestEngine.SalesDatabase("NStraight")
-        Dim id = Guid.NewGuid
-        Spread("NStraight", id, "NCacheA")
-        Assert.False(Net_Interface.NET_DataEntryStraight(Req("NStraight", "NCacheB"), id, Cell(2, 5.0), False))
-        Assert.False(Net_Interface.NET_DataEntryStraight(Req("NStraight", "NCacheA"), Guid.NewGuid, Cell(2, 5.0), False))
-        Assert.True(Net_Interface.NET_DataEntryStraight(Req("NStraight", "NCacheA"), id, Cell(2, 5.0), False))
+    Public Sub StraightEntryWritesOnTheCachedLayout()
+        TestEngine.RevenueDatabase("NStraight")
+        Dim id = Guid.NewGuid, cell = {New SpreadCellChangedClass(4, 2, 9.0, 8.0)}
+        Net_Interface.NET_LayoutToSpread(RevReq("NStraight", "NCacheA", 13), RevLay("NStraight"), id)
+        Assert.False(Net_Interface.NET_DataEntryStraight(RevReq("NStraight", "NCacheB", 13), id, cell, False))
+        Assert.False(Net_Interface.NET_DataEntryStraight(RevReq("NStraight", "NCacheA", 13), Guid.NewGuid, cell, False))
+        Assert.True(Net_Interface.NET_DataEntryStraight(RevReq("NStraight", "NCacheA", 13), id, cell, False))
+        Reopen("NStraight")
+        Assert.Equal("120;45.5;9;0;174.5", Stores("NStraight", 13))
     End Sub
 
-    ' Without a cached layout the entry builds it from the client's layout.
+    ' Inserting a row writes the cube value at the given members, here NAP in January 2021, which
+    ' had no data.
     <Fact>
-    Public Sub DataEntryWithoutACachedLayoutBuildsIt()
-        TestEngine.SalesDatabase("NFresh")
-        Dim r = Net_Interface.NET_DataEntry(Req("NFresh", "NFreshCache"), Lay("NFresh"), Guid.NewGuid, Cell(2, 5.0), False, False, False)
-        Assert.Contains("2;Cust C2;3", Grid(r))
-    End Sub
-
-    ' Inserting a row writes the cube values at the given members; the call answers False.
-    <Fact>
-    Public Sub InsertRowsRuns()
-        TestEngine.SalesDatabase("NInsert")
-        Dim rq = Req("NInsert")
-        rq.ClientFilters = New ClientFilters
-        Dim axis As New GenericSerializableHashtable(Of Integer, Integer) From {{11, 2}}
-        Dim values As New GenericSerializableHashtable(Of String, Object) From {{"V001", 4.0}}
-        Assert.False(Net_Interface.NET_InsertRows(rq, axis, values, False))
+    Public Sub InsertRowsWritesAMemberWithoutData()
+        TestEngine.RevenueDatabase("NInsert")
+        Dim axis As New GenericSerializableHashtable(Of Integer, Integer) From {{1, 13}, {11, 4}}
+        Dim values As New GenericSerializableHashtable(Of String, Object) From {{"V001", 5.0}}
+        Assert.True(Net_Interface.NET_InsertRows(RevReq("NInsert", "NCache"), axis, values, False))
+        Reopen("NInsert")
+        Assert.Equal("150;45.5;8;5;208.5", Stores("NInsert"))
     End Sub
 
     ' A Spreadsheet licence may not insert rows nor enter straight; a licence 4 (Mobile) may not enter.
@@ -210,14 +255,85 @@ Public Class EntryTests
             End Sub)
     End Sub
 
-    ' XLS_BCube with a new value writes one cell of a cube; behind the closed cube gate the value read back is empty.
+    ' XLS_BCube with a new value writes one cell, here ROM's total over the months, which is spread
+    ' on the months as they stood (120:30).
     <Fact>
-    Public Sub BCubeNewValueEndsAtTheCubeGate()
-        TestEngine.SalesDatabase("NBCube")
-        Dim r = Net_Interface.XLS_BCube(Req("NBCube"), "Sales", {"C2"}, "", 7.0)
-        Assert.Equal("Saved <Sales>=", r.ObjectResponse)
-        Assert.Contains("Customer=C2", r.MessageResponse)
-        Assert.Null(Net_Interface.XLS_BCube(Req("NBCube"), "sales", {"C2"}, "ycv").ObjectResponse)
+    Public Sub BCubeWritesANewValue()
+        TestEngine.RevenueDatabase("NBCube")
+        Assert.Equal("Saved <Revenue>=200", Net_Interface.XLS_BCube(RevReq("NBCube", "NCache"), "Revenue", {"ROM"}, "", 200.0).ObjectResponse)
+        Assert.Equal(200.0, Net_Interface.XLS_BCube(RevReq("NBCube", "NCache"), "Revenue", {"ROM"}, "").ObjectResponse)
+        Reopen("NBCube")
+        Assert.Equal("160;45.5;8;0;213.5", Stores("NBCube", 13))
+    End Sub
+
+    ' On the ~Security database XLS_BCube writes a user's Users Disabled and Users Profile (a Text
+    ' cube); the lookups of the security map hold them once the map reloads (here as a profile is
+    ' deleted), and the profile saved by SEC_ProfilesSave is there.
+    <Fact>
+    Public Sub BCubeWritesTheSecurityMap()
+        TestEngine.Start()
+        Dim active = BEng_DB.DTBsSecurityActive, list = BEng_DB.DtbList, profiles = NetSecurity.MasterProfiles
+        Dim sec = BEng_DB.DTBsSecurity, lng = BEng_DB.DTBsLanguage, dis = BEng_DB.DTBsDisabled, fld = BEng_DB.DTBsFolderProfiles
+        Dim rq = TestEngine.Request("~Security")
+        Dim Plain = Function() New ClientRequest With {.MachineCookie = rq.MachineCookie, .TaskID = Guid.NewGuid}
+        Try
+            Net_Database.DTB_TimeSet(rq, New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2021}, True)
+            For Each n In {"Users", "Profiles", "Languages", "Folder Profile List"}
+                Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+                ents.Add(New CoreEntity With {.Idx = -1, .Description = n, .MaxItemNumber = 1000}, DBActionEnum.Add)
+                Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request("~Security"), Nothing, ents, -1, False)
+            Next
+            For Each c In {Tuple.Create("Users Profile", DataTypeEnum.Text), Tuple.Create("Users Language", DataTypeEnum.Text), Tuple.Create("Users Disabled", DataTypeEnum.Num), Tuple.Create("Assigned Folders Profiles", DataTypeEnum.BinaryBoolean)}
+                Dim cube As New Cube With {.Idx = -1, .Extended = c.Item1, .DataType = c.Item2}
+                cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
+                cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
+                If c.Item2 = DataTypeEnum.BinaryBoolean Then cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 14})
+                Net_Database.DTB_CubeDefine(TestEngine.Request("~Security"), cube, CubeVersionsCreationMode.None, Nothing, False, False)
+            Next
+            Net_Security.SEC_ModifyUser(Plain(), New BoardUser("YEntAnn"))
+            Z_Users.DtbListLoad()
+            Dim saved As New GenericSerializableHashtable(Of String, BoardSecurityProfile)
+            For Each p In profiles
+                saved.Add(p.Key, p.Value)
+            Next
+            saved.Add("YEntProf", New BoardSecurityProfile With {.ProfileName = "YEntProf"})
+            Assert.True(Net_Security.SEC_ProfilesSave(Plain(), saved))
+            Net_Security.SEC_CreateUserProfile(Plain(), New BoardSecurityProfile With {.ProfileName = "YEntTmp"})
+            Assert.Equal("Saved <Users Disabled>=1", Net_Interface.XLS_BCube(TestEngine.Request("~Security"), "Users Disabled", {"YEntAnn"}, "", 1).ObjectResponse)
+            Assert.Equal("Saved <Users Profile>=YEntProf", Net_Interface.XLS_BCube(TestEngine.Request("~Security"), "Users Profile", {"YEntAnn"}, "", "YEntProf").ObjectResponse)
+            Net_Security.SEC_DeleteUserProfile(Plain(), "YEntTmp")
+            Assert.True(BEng_DB.DTBsDisabled("YEntAnn"))
+            Assert.Equal("YEntProf", BEng_DB.DTBsSecurity("YEntAnn"))
+            Assert.NotNull(Net_Security.SEC_GetUserProfile(Plain(), "YEntProf"))
+        Finally
+            BEng_DB.DTBsSecurityActive = False
+            If NetSecurity.MasterAuthenticationObjects.ContainsKey("YEntAnn") Then Net_Security.SEC_DeleteUser(Plain(), "YEntAnn")
+            For Each p In {"YEntProf", "YEntTmp"}.Where(Function(x) NetSecurity.MasterProfiles.ContainsKey(x))
+                Net_Security.SEC_DeleteUserProfile(Plain(), p)
+            Next
+            Net_Database.DTB_DeleteDataBase(TestEngine.Request("~Security"))
+            BEng_DB.DTBs.Remove("~Security")
+            BEng_DB.DTBsSecurityActive = active : BEng_DB.DtbList = list
+            BEng_DB.DTBsSecurity = sec : BEng_DB.DTBsLanguage = lng : BEng_DB.DTBsDisabled = dis : BEng_DB.DTBsFolderProfiles = fld
+        End Try
+    End Sub
+
+    ' An attachment written through a cell of a layout of an attachment cube, one month selected,
+    ' is read back by NET_GetBLOBfromDatabase from the place that the cell then shows.
+    <Fact>
+    Public Sub AttachmentWrittenThroughACellIsReadBack()
+        TestEngine.RevenueDatabase("NBlob")
+        Dim cube As New Cube With {.Idx = -1, .Name = "Docs", .Extended = "Docs", .DataType = DataTypeEnum.Attachment}
+        cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
+        Net_Database.DTB_CubeDefine(TestEngine.Request("NBlob"), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Net_Interface.NET_SetBLOBtoDatabase(New BLOBFileWriteInfo With {.Request = RevReq("NBlob", "NCache", 13), .Layout = RevLay("NBlob", "V002"),
+            .Cell = New SpreadCellChangedClass(2, 2, 1, 0), .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("ROM invoice"))})
+        Reopen("NBlob")
+        Dim cell = Net_Interface.NET_LayoutToSpread(RevReq("NBlob", "NCache2", 13), RevLay("NBlob", "V002"), Guid.NewGuid).Values(2, 2)
+        Dim f = Net_Interface.NET_GetBLOBfromDatabase(New BLOBFileRequest With {.DbName = "NBlob", .BlobFileAttributes = CType(cell, List(Of BLOBType)).Single})
+        Assert.Equal("ROM invoice", New StreamReader(f.Stream).ReadToEnd)
     End Sub
 
     ' An unknown cube answers N.A.; a read function that names nothing is refused, a write ignores it.

@@ -115,7 +115,7 @@ Public Class SessionTests
         TestEngine.Start()
         Dim u = NetTask.oUsrList(TestEngine.TestUser)
         u.oLays("A1Screen") = New Dictionary(Of Guid, TYPES_Layout.LayoutType)
-        Net_Interface.NET_Disconnect(Plain())
+        Assert.True(Net_Interface.NET_Disconnect(Plain()))
         Assert.Same(u, NetTask.oUsrList(TestEngine.TestUser))
         Assert.True(u.IsActive)
         Assert.Empty(u.oLays)
