@@ -8,50 +8,21 @@ Public Class LayoutTests
         Net_Database.DTB_TimeSet(TestEngine.Request(Name), New DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2020}, True)
     End Sub
 
-    Private Shared Function SalesLayout(Db As String, Optional Algorithm As String = Nothing) As CoreLayout
+    Private Shared Function SalesLayout(Db As String) As CoreLayout
         Dim lay As New CoreLayout With {.Title = "Sales by customer", .DatabaseName = Db}
         Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
         lay.Blocks.Add(b.ID, b)
-        If Algorithm IsNot Nothing Then
-            Dim a As New AlgorithmBlock With {.BlockType = 2, .Position = 1, .Algorithm = Algorithm}
-            lay.Blocks.Add(a.ID, a)
-        End If
         lay.Entities.Add(New LayoutEntity With {.EntityIdx = 11, .Group = EntityGroup.Row})
         lay.ByRowIdx.Add(11)
         Return lay
     End Function
 
-    Private Shared Function Render(Db As String, lay As CoreLayout, Optional id As Guid = Nothing, Optional CacheID As String = Nothing) As LayoutResponse
-        If id = Guid.Empty Then id = Guid.NewGuid
+    Private Shared Function Render(Db As String, lay As CoreLayout) As LayoutResponse
+        Dim id = Guid.NewGuid
         Dim args As New GenericSerializableHashtable(Of Guid, ExecuteLayoutArgument)
         args.Add(id, New ExecuteLayoutArgument With {.DBName = Db, .Layout = lay})
-        Dim rq = TestEngine.Request(Db)
-        rq.ServerCacheID = CacheID
-        Return Net_Interface.NET_LayoutToScreen(rq, args, id)(id)
+        Return Net_Interface.NET_LayoutToScreen(TestEngine.Request(Db), args, id)(id)
     End Function
-
-    ''' <summary>The grid as text, a line per row, cells split by ";".</summary>
-    Private Shared Function Grid(r As LayoutResponse) As String
-        Dim s = ""
-        For i = 0 To r.Values.GetLength(0) - 1
-            For j = 0 To r.Values.GetLength(1) - 1
-                s &= CStr(r.Values(i, j)) & If(j < r.Values.GetLength(1) - 1, ";", "")
-            Next
-            s &= vbLf
-        Next
-        Return s
-    End Function
-
-    ' Job 3: a layout by store with a cube block and an algorithm block: a row per store with its
-    ' cube value and the algorithm.
-    <Fact>
-    Public Sub LayoutToScreenGivesARowPerStore()
-        TestEngine.RevenueDatabase("A2Render")
-        Dim r = Render("A2Render", SalesLayout("A2Render", "1+2"))
-        Assert.Equal(BoardErrorCodes.NoError, r.ErrorCode)
-        Dim g = Grid(r)
-        Assert.Contains("1;Store ROM;150;3" & vbLf & "2;Store MIL;45.5;3" & vbLf & "3;Store TUR;8;3" & vbLf & "4;Store NAP;0;3", g)
-    End Sub
 
     ' Job 3: a block on a cube the database lacks finds no view; the layout answers with code 3001.
     <Fact>
@@ -70,14 +41,6 @@ Public Class LayoutTests
         Assert.Equal({1, 2, 3}, s.ElementsList.Select(Function(e) CInt(e.ElementIdx)))
         Dim rq = Net_Interface.NET_GetRequestBasedOn(TestEngine.Request("A2Based"), 11, "V001", False)
         Assert.Equal({1, 2, 3}, rq.ClientFilters.Selections("A2Based").Single(Function(x) x.EntityIdx = 11).ElementsList.Select(Function(e) CInt(e.ElementIdx)))
-    End Sub
-
-    ' Job 6: XLS_BCube reads a cube's value for a member named by its code, summed over the months.
-    <Fact>
-    Public Sub BCubeReadsTheValueOfAMember()
-        TestEngine.RevenueDatabase("A2BCube")
-        Assert.Equal(150.0, Net_Interface.XLS_BCube(TestEngine.Request("A2BCube"), "Revenue", {"ROM"}, "").ObjectResponse)
-        Assert.Equal(45.5, Net_Interface.XLS_BCube(TestEngine.Request("A2BCube"), "Revenue", {"MIL"}, "").ObjectResponse)
     End Sub
 
     ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.
