@@ -227,8 +227,11 @@ Public Module CRW_01
                     ' Capsules under the PinBoard folder, or with any path segment that starts
                     ' with an underscore, are skipped; the test ignores case. Progress is
                     ' reported before this check, so skipped capsules still advance it.
-                    If CapsuleFullPath.ToLower.StartsWith((pathBASE + "\Capsules\PinBoard").ToLower) OrElse
-                       CapsuleFullPath.ToLower.Contains("\_") Then Continue For
+                    ' Both sides are compared in the full native form, as a listing may mix
+                    ' separators or double them.
+                    Dim NativeFullPath As String = Path.GetFullPath(CapsuleFullPath.Replace("\"c, Path.DirectorySeparatorChar)).ToLower
+                    If NativeFullPath.StartsWith(Path.GetFullPath((pathBASE + "\Capsules\PinBoard").Replace("\"c, Path.DirectorySeparatorChar)).ToLower) OrElse
+                       NativeFullPath.Contains(Path.DirectorySeparatorChar & "_") Then Continue For
                     Me.CpsIndicizza(CapsuleFullPath)
                 Catch ex As Exception
 

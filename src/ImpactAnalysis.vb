@@ -548,8 +548,9 @@ Public Class ImpactAnalysis
 
         Try
             ' Pinboard capsules are skipped, as is any path containing "\_", meaning folders or
-            ' files whose name starts with an underscore.
-            If String.IsNullOrEmpty(capsulePath) OrElse capsulePath.ToLower.StartsWith(pathBASE.ToLower & "\capsules\pinboard") OrElse capsulePath.ToLower.Contains("\_") Then
+            ' files whose name starts with an underscore. Both sides are compared in the full
+            ' native form, as a listing may mix separators or double them.
+            If String.IsNullOrEmpty(capsulePath) OrElse Path.GetFullPath(NativePath(capsulePath)).ToLower.StartsWith(Path.GetFullPath(NativePath(pathBASE.ToLower & "\capsules\pinboard"))) OrElse Path.GetFullPath(NativePath(capsulePath)).Contains(NativePath("\_")) Then
                 Exit Sub
             End If
 

@@ -123,6 +123,26 @@ Public Class ImpactTests
         Assert.Equal({"Store review", "Load stores"}, {ent.OfType(Of ScreenEntry).Single.ScreenName, ent.OfType(Of CapsuleProcedureEntry).Single.ProcedureName})
     End Sub
 
+    ' Capsules under Pinboard, and those in a folder or file starting with an underscore, are left
+    ' out of the running index, the full index and the crawler; a third with the same screen stays.
+    <Fact>
+    Public Sub I11_PinboardAndUnderscoreCapsulesAreSkipped()
+        MakeDb("I11Skip")
+        Dim blocks = "<EntityBlock DatabaseName='I11Skip' EntityIdx='11'/>"
+        SaveCapsule("Pinboard\Notes.cpsx", "I11Skip", Guid.NewGuid, "I11 skipped", blocks, "<Procedure Name='P'/>")
+        SaveCapsule("I11Skip\_Draft.cpsx", "I11Skip", Guid.NewGuid, "I11 skipped", blocks, "<Procedure Name='P'/>")
+        SaveCapsule("I11Skip\Control.cpsx", "I11Skip", Guid.NewGuid, "I11 skipped", blocks, "<Procedure Name='P'/>")
+        Dim kept = {Path.Combine("i11skip", "control.cpsx")}
+        WaitFor(Function() Impact("I11Skip", DBItemTypeEnum.Entity, 11).Count > 0)
+        Assert.Equal(kept, Impact("I11Skip", DBItemTypeEnum.Entity, 11).OfType(Of ScreenEntry).Select(Function(e) e.CapsulePath))
+        ImpactAnalysis.InitializeCpsIndexing()
+        WaitFor(Function() Impact("I11Skip", DBItemTypeEnum.Entity, 11).Count > 0)
+        Assert.Equal(kept, Impact("I11Skip", DBItemTypeEnum.Entity, 11).OfType(Of ScreenEntry).Select(Function(e) e.CapsulePath))
+        Scan("I11Skip")
+        Dim found = Net_Crawler.CRW_Find(TestEngine.Request("I11Skip"), "I11 skipped")(CrawlerSourceEnum.SrcScr)
+        Assert.Equal({"Control"}, found.Select(Function(f) CType(f.Second, CrawlerScreenResult).CpsxName))
+    End Sub
+
 #End Region
 
 #Region "Job 15: crawler"

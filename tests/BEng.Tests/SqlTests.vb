@@ -1,6 +1,7 @@
 Imports System.Data.Odbc
 Imports BoardSharedStructures
 Imports BoardSharedStructures.DBManagement
+Imports BoardSharedStructures.Z_Users.FOREIGN_QUERY
 Imports BoardUtilities
 
 ''' <summary>
@@ -220,6 +221,31 @@ Public Class SqlTests
         Dim idx = Net_DataRead.RED_SetDTProtocol(TestEngine.Request("SDrill"), p, New List(Of DB_Group))
         Dim t = Net_Interface.NET_DrillThrough(rq, idx, False)
         Assert.Equal({"ROM 120", "ROM 30", "TUR 8"}, t.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).OrderBy(Function(x) x))
+    End Sub
+
+    ' Area C job 10: a fast track builds its entity and cube from the rows of its query. No query
+    ' asks for hierarchies, so the cube takes its sparsity from a scan of its own.
+    <Fact>
+    Public Sub FastTrackBuildsTheEntityAndTheCubeFromTheQueryRows()
+        Sql("DROP TABLE IF EXISTS dr_ftk")
+        Sql("CREATE TABLE dr_ftk (d CHAR(8), vineyard CHAR(6), hl DOUBLE)")
+        Sql("INSERT INTO dr_ftk VALUES (?, ?, ?), (?, ?, ?), (?, ?, ?), (?, ?, ?)", "20220110", "VY1", 3.5, "20220211", "VY2", 8, "20220312", "VY1", 0.5, "20230101", "VY3", 12)
+        Connect("SFtk")
+        Net_Database.DTB_TimeSet(TestEngine.Request("SFtk"), New DBManager_TimeProperties With {.YearFrom = 2022, .YearTo = 2023}, True)
+        Dim q As New SqlQuery With {.QueryTitle = "wine", .SQLCommand = "select d, vineyard, hl from dr_ftk", .CubeDataType = DataTypeEnum.Floating, .VersionsCount = 1}
+        q.Connection = New ProtocolConnection With {.ConName = "SFtk", .ConRDBMStype = MySql, .ConConnectionString = Source, .ConUserName = DbUser, .ConPassword = DbPassword}
+        q.Fields.Add(New SQLField With {.FieldName = "d", .AsName = "Month", .FieldType = FieldType.Date})
+        q.Fields.Add(New SQLField With {.FieldName = "vineyard", .AsName = "Vineyard", .FieldType = FieldType.Entity})
+        q.Fields.Add(New SQLField With {.FieldName = "hl", .AsName = "Hectoliters", .FieldType = FieldType.Measure})
+        Dim ftk As New FastTrack.FastTrackConfiguration
+        ftk.Queries.Add(q)
+        Dim dd = Net_Procedure.FLW_FastTrackEXEC(TestEngine.Request("SFtk"), "P", "", ftk, "SFtk").DD
+        Assert.Equal(3, dd.Entities.Values.Single(Function(e) e.CoreEntity.Description = "Vineyard").ItemNumber)
+        Dim cube = Net_Database.DTB_OpenByName(TestEngine.Request("SFtk")).DD.Cubes.Single(Function(c) c.Extended.Trim = "Hectoliters")
+        Net_Procedure.FLW_ExtractCube(TestEngine.Request("SFtk"), "P", "", cube.Name.Trim, 1, "SFtk.txt", True, True, Nothing)
+        Dim rows = File.ReadAllLines(Path.Combine(TestEngine.BoardFolder, "Dataset", "SFtk", "SFtk.txt")).Skip(1).Select(Function(l) l.Split(vbTab(0)))
+        Assert.Equal(24.0, rows.Sum(Function(r) CDbl(r(2))))
+        Assert.Equal(4.0, rows.Where(Function(r) r(0) = "VY1").Sum(Function(r) CDbl(r(2))))
     End Sub
 
 End Class
