@@ -779,9 +779,9 @@ Public Module SKE_FastTrack
               Dim NewDimensionsAsIntegersSparse As New List(Of Integer)
               Dim SuggestedCubeDimensions As New List(Of Short)
 
+              If Not CubesSparsity.ContainsKey(Qry.QueryTitle) Then CubesSparsity(Qry.QueryTitle) = ScanForSparsity(oStm, Qry)
               ' Positive values are entity numbers the scan marked as sparse. Negative values are
               ' packed entity pairs. Zero is ignored.
-              If Not CubesSparsity.ContainsKey(Qry.QueryTitle) Then CubesSparsity(Qry.QueryTitle) = ScanForSparsity(oStm, Qry)
               For Each EntNr As Integer In CubesSparsity(Qry.QueryTitle)
                 If EntNr > 0 Then
                   NewDimensionsAsIntegersSorted.Add(oStm.oDtb.DDe(EntNr).idx)
