@@ -552,7 +552,7 @@ TheEnd:
                     If DrlIdx_arr(Ij) > SKE_Main.MAX_CHUNK_SIZE Then
                         For IDEnt = 1 To Ij_Max
                             If Not IDEnt = Ij Then
-                                If Choosen_One = 0 OrElse CtrIdx_arr(Ij) > CtrIdx_arr(Choosen_One) Then Choosen_One = IDEnt
+                                If Choosen_One = 0 OrElse CtrIdx_arr(IDEnt) > CtrIdx_arr(Choosen_One) Then Choosen_One = IDEnt
                             End If
                         Next
                         Exit For
@@ -562,11 +562,18 @@ TheEnd:
                 ' Otherwise the chosen slot is the one whose complement product is largest while
                 ' still within the limit. With a limit of 5000 this is slot 2 (2000), so
                 ' Chunks_visible becomes 50.
-                If Choosen_One = 0 AndAlso DrlIdx_arr(Ij) <= SKE_Main.MAX_CHUNK_SIZE Then
+                If Choosen_One = 0 Then
                     For Ij = 1 To Ij_Max
                         If CtrIdx_arr(Ij) <= SKE_Main.MAX_CHUNK_SIZE Then
                             If Choosen_One = 0 OrElse CtrIdx_arr(Ij) > CtrIdx_arr(Choosen_One) Then Choosen_One = Ij
                         End If
+                    Next
+                End If
+
+                ' When no complement product fits, the slot with the smallest one is used.
+                If Choosen_One = 0 Then
+                    For Ij = 1 To Ij_Max
+                        If Choosen_One = 0 OrElse CtrIdx_arr(Ij) < CtrIdx_arr(Choosen_One) Then Choosen_One = Ij
                     Next
                 End If
 
