@@ -63,7 +63,7 @@ Partial Public Module BEng_DB
             Dim FlatRow As Integer
             If MDXfrx.Fields <> String.Empty Then
                 Dim ro As DataRow
-                For jmdx As Long = 0 To Math.Min(200, MDXfrx.HereCELL.Axes(1).Positions.Count) - 1 'AGGIUNTO Math.min PER GESTIRE NUMERO MAX LINEE IN ANTEPRIMA BEntImport
+                For jmdx As Long = 0 To If(KeepTop200, Math.Min(200, MDXfrx.HereCELL.Axes(1).Positions.Count), MDXfrx.HereCELL.Axes(1).Positions.Count) - 1 'AGGIUNTO Math.min PER GESTIRE NUMERO MAX LINEE IN ANTEPRIMA BEntImport
                     FlatRow = MDXfrx.FlatRow
                     If FlatRow = -2 Then
                         Exit For
@@ -137,7 +137,11 @@ Partial Public Module BEng_DB
             DtbStr &= "m" & tmpNam
             DtbStr &= Format(ver.VersionNumber, "0000")
             DtbStr &= Format(CByte(ThisCube.DataType), "00")
-            DtbStr &= Format(nrd, "0000")
+            Dim nrdOut As Integer = 0
+            For i = 0 To nrd - 1
+                If ver.Dimensions.Item(i).EntityIdx <> 0 Then nrdOut += 1
+            Next
+            DtbStr &= Format(nrdOut, "0000")
             DtbStr &= Format(ThisCube.MXCEntityIdx, "00000")
             For i = 0 To nrd - 1
                 xDms = ver.Dimensions.Item(i).EntityIdx
@@ -172,7 +176,7 @@ Partial Public Module BEng_DB
             End If
         Next
         '---------------------------------------
-        TmpCol = BDB_VrbDfnDo(oStm, ThisCube.Hidden, IsRubberCube, IsRubberCubeWriteEnabled, BMeasureName, CubeName, BuildingNewRubberCube, ThisCube.BLOBExtension, tenMode, tenVariances, 0, ThisCube.Group)
+        TmpCol = BDB_VrbDfnDo(oStm, ThisCube.Hidden, IsRubberCube, IsRubberCubeWriteEnabled, BMeasureName, CubeName, BuildingNewRubberCube, ThisCube.BLOBExtension, tenMode, tenVariances, tenRuledEidx, ThisCube.Group)
         IsItGrouped = False
         If (Not IsNothing(DbGroups)) AndAlso OriginalCubeName < 0 Then
             IsItGrouped = True
@@ -289,7 +293,7 @@ Partial Public Module BEng_DB
                             tmpNam = Z_Common.FixedLenString(Mid(dms(ind), 2, 4), 4)
                             Rec.nam = tmpNam
                             Rec.ver = Val(Mid(dms(ind), 6, 4))
-                            iret = BeMaintain_DDv(oStm, "delete", Rec, False, False)
+                            Call BeMaintain_DDv(oStm, "delete", Rec, False, False)
 
                             Call BEng_DD.DDramV4(oStm.oDtb, True)      '2014/02/07 su bug 9797
 
@@ -345,6 +349,7 @@ Partial Public Module BEng_DB
         Catch
             Err.Clear()
             DtbStr = "KO"
+            Throw
         End Try
         Return iret
 
@@ -365,7 +370,7 @@ Partial Public Module BEng_DB
         Dim FileAdress As String
         Dim Res As New ParseFileResponse()
 
-        On Error Resume Next
+        On Error GoTo 0
         BDB_FileParse_ASC = Nothing
         If COMMON_GEN.IsHTTPaddress(wFile) Then
             FileAdress = wFile

@@ -143,6 +143,16 @@ Public Class DatabaseTests
         Assert.DoesNotContain(r.DD.Cubes, Function(x) x.Extended.Trim = "Revenue")
     End Sub
 
+    ' A version dimension left at entity 0 is not written, and not counted either.
+    <Fact>
+    Public Sub CubeVersionWithAnUnsetDimensionKeepsTheOthers()
+        NewDb("BCubZero")
+        Dim prod = AddEntity("BCubZero", "Product")
+        Dim r = DefineCube("BCubZero", "Units", prod, 0, 9)
+        Dim made = r.DD.Cubes.Single(Function(x) x.Extended.Trim = "Units")
+        Assert.Equal({9, prod}, made.Version.Single().Dimensions.Select(Function(d) d.EntityIdx).OrderBy(Function(x) x).ToArray())
+    End Sub
+
     ' J8
     <Fact>
     Public Sub RulesAreSavedAndLoadedBack()
