@@ -20,9 +20,9 @@ Partial Public Module BEng_DB
         ' after it.
         If UCase(Right(AsciiFile, 4)) <> ".CFG" Then
             Try
-                ' Keeps the text up to and including the first dot and appends "Cfg", so
+                ' Replaces the file name's extension with "Cfg", so
                 ' "sales.txt" becomes "sales.Cfg".
-                Dim sFileName As String = Left(AsciiFile, InStr(AsciiFile, ".")) + "Cfg"
+                Dim sFileName As String = Path.ChangeExtension(AsciiFile, "Cfg")
                 ' With no layout file, or an empty one, an empty list is returned rather than
                 ' Nothing.
                 If Dir(sFileName) <> "" Then

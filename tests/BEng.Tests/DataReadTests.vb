@@ -158,6 +158,15 @@ Public Class DataReadTests
     End Sub
 
     <Fact>
+    Public Sub FixedWidthPreviewFindsTheCfgLayoutInAFolderWithADot()
+        Dim rq = NewDb("C1FixDot")
+        Dim dir = SourceFolder("C1FixDot.v2", "f.txt", "202101C01   10" & vbCrLf)
+        File.WriteAllText(Path.Combine(dir, "f.Cfg"), "Date    1    6    Month" & vbCrLf & "Code    7    3    Customer" & vbCrLf)
+        Dim r = Net_DataRead.RED_GetAsciiParseFile(rq, dir, "f.txt", 1)
+        Assert.Equal({Month, Customer}, r.PreconfiguredFields.Select(Function(f) f.Idx).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub FileListWithNoPathListsTheDatasetFolder()
         File.WriteAllText(Path.Combine(TestEngine.BoardFolder, "Dataset", "C1List.csv"), "x;y")
         Dim files = Net_DataRead.RED_GetAsciiProtocolFileList(TestEngine.Request(""), "", "C1*.csv")
