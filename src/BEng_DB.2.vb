@@ -127,6 +127,7 @@ Partial Public Module BEng_DB
         For Each recDDr As RecordDDr In lRecDDr
             If oStm.oDtb.BeXmlDDr.Records.Contains(recDDr) Then
                 oStm.oDtb.BeXmlDDr.Records.Remove(recDDr)
+                recUpdate = True
             End If
         Next
         ' Inserimento DDr nuove
@@ -135,7 +136,7 @@ Partial Public Module BEng_DB
                 oStm.oDtb.BeXmlDDr.Records.Add(recDDr)
             End If
         Next
-        ' Saved only when a relation was changed or added.
+        ' Saved only when a relation was changed, added or removed.
         If recUpdate Then
             oStm.oDtb.BeXmlDDrSerialize()
         End If
@@ -488,7 +489,8 @@ Partial Public Module BEng_DB
                 Ddr.lessidx = wless
                 Ddr.moreidx = wmore
                 Ddr.offs = wOffs
-                Ddr.exec = False
+                Ddr.impl = wImpl
+                Ddr.exec = wExec
 
                 ' A record with the same pair is replaced, so each pair appears once.
                 For Each ADdr As RecordDDr In oStm.oDtb.BeXmlDDr.Records
