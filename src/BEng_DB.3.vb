@@ -493,7 +493,7 @@ Partial Public Module BEng_DB
                         End If
                     Next
                 End If
-                If Not IsNothing(HereMode) Then
+                If HereMode <> 0 OrElse HereSize <> 0 Then
                     HereDDj.HugeMode = HereMode
                     HereDDj.HugeSize = HereSize
                 End If
