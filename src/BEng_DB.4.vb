@@ -219,9 +219,9 @@ Partial Public Module BEng_DB
         For R = 1 To oStm.oDtb.BeXmlDDv.Records.Count
             v += 1
             Dim nLoad As Boolean = False
-            ' Slots already present in DDv are kept as they are. v is only advanced past their
+            ' Unless ReloadDDV is set, slots already present in DDv are kept as they are. v is only advanced past their
             ' extra versions, so later records still land in their own slots.
-            If v <= ivxNew Then nLoad = True
+            If v <= ivxNew AndAlso Not ReloadDDV Then nLoad = True
             Dim moreIvxQtvs As Short = 0
             If oStm.oDtb.BeXmlDDv.Records(R - 1).tenMode > 0 Then '=1 per ora riservato alle chiamate da BeDTB e solo prima della prima ten process (di recenti)
                 moreIvxQtvs = Z_Test.DDtenGetEngineParams_VerNr(oStm.oDtb.BeXmlDDv.Records(R - 1).typ, oStm.oDtb.BeXmlDDv.Records(R - 1).tenMode, oStm.oDtb.BeXmlDDv.Records(R - 1).nrd) - 1
@@ -449,7 +449,9 @@ Partial Public Module BEng_DB
                         ' which the Catch below turns into KO. Example: three entities with dmx
                         ' 100000 give 1E15, which is not above 1E15, so X1; one more factor of 10
                         ' gives X2.
-                        If dmx > 79000000000000000000000000000D Then
+                        If oDtb.DDv(j).Dims.isj(oDtb.DDv(j).Dims.nrd) Then
+                            oDtb.DDv(j).EngineBit = BoardSharedStructures.EngineBit.X4
+                        ElseIf dmx > 79000000000000000000000000000D Then
                             oDtb.DDv(j).EngineBit = BoardSharedStructures.EngineBit.X3
                         ElseIf dmx > 1000000000000000D Then
                             oDtb.DDv(j).EngineBit = BoardSharedStructures.EngineBit.X2
