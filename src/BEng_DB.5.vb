@@ -32,7 +32,7 @@ Partial Public Module BEng_DB
       oStm.oLay = Nothing
     End If
 
-    BDB_SessionOpen_Init(oStm, DbNam, IsCapsuling, HereDbMode)
+    BDB_SessionOpen_Reset = BDB_SessionOpen_Init(oStm, DbNam, IsCapsuling, HereDbMode)
     BDB_SessionOpen_Lock(oStm, DbNam, IsCapsuling, HereDbMode)
 
   End Function
