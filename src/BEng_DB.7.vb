@@ -399,10 +399,10 @@ L2:
                             If oStm.oDtb.ENT(e2).B_RelMoreGet(oStm, w_offs) > 0 Then
                                 w_value = oStm.oDtb.ENT(e2).B_RelMoreGet(oStm, w_offs)
                             End If
-                            oStm.oDtb.ENT(e3).BIdxSeek(oStm, w_sidx)
-                            If oStm.SessionDTB.oEnt(e3).NoMatch = False Then
-                                If oStm.oDtb.ENT(e3).B_RelMoreGet(oStm, w_offs2) > 0 Then
-                                    w_target = oStm.oDtb.ENT(e3).B_RelMoreGet(oStm, w_offs2)
+                            oStm.oDtb.ENT(e1).BIdxSeek(oStm, w_sidx)
+                            If oStm.SessionDTB.oEnt(e1).NoMatch = False Then
+                                If oStm.oDtb.ENT(e1).B_RelMoreGet(oStm, w_offs2) > 0 Then
+                                    w_target = oStm.oDtb.ENT(e1).B_RelMoreGet(oStm, w_offs2)
                                     w_exs = True
                                     ' Only changed values are written, and each changed entity is
                                     ' recorded once so it is saved once after the loop.

@@ -330,6 +330,32 @@ Public Class DatabaseTests
         Assert.True(back.CanExec)
     End Sub
 
+    ' Shop -> Nation is recomputed as Shop -> Town -> Nation.
+    <Fact>
+    Public Sub NormalizeTakesEachShopsNationFromItsTown()
+        NewDb("BNormRun")
+        Dim a = AddEntity("BNormRun", "Shop")
+        Dim b = AddEntity("BNormRun", "Town")
+        Dim c = AddEntity("BNormRun", "Nation")
+        SetElements("BNormRun", a, DBActionEnum.Insert, New Element(0, "S1", "Shop 1"), New Element(0, "S2", "Shop 2"))
+        SetElements("BNormRun", b, DBActionEnum.Insert, New Element(0, "T1", "Town 1"), New Element(0, "T2", "Town 2"))
+        SetElements("BNormRun", c, DBActionEnum.Insert, New Element(0, "N1", "Nation 1"), New Element(0, "N2", "Nation 2"))
+        Net_Database.DTB_RelationDefine(TestEngine.Request("BNormRun"), a, New List(Of Integer) From {b, c})
+        Net_Database.DTB_RelationDefine(TestEngine.Request("BNormRun"), b, New List(Of Integer) From {c})
+        Dim links As New GenericSerializableHashtable(Of Integer, Integer)
+        links.Add(1, 2) : links.Add(2, 1)
+        Net_Database.DTB_RelationElementsSetIdx(TestEngine.Request("BNormRun"), a, b, links) ' S1 in T2, S2 in T1
+        Net_Database.DTB_RelationElementsSetIdx(TestEngine.Request("BNormRun"), b, c, links) ' T1 in N2, T2 in N1
+        Dim stale As New GenericSerializableHashtable(Of Integer, Integer)
+        stale.Add(1, 2) : stale.Add(2, 2)
+        Net_Database.DTB_RelationElementsSetIdx(TestEngine.Request("BNormRun"), a, c, stale)
+        Net_Database.DTB_NormalizeSave(TestEngine.Request("BNormRun"), New List(Of NormalizationPath) From {New NormalizationPath(a, c, b, True)})
+        Net_Procedure.FLW_Normalize(TestEngine.Request("BNormRun"), "P", "", a)
+        Dim got = Net_Database.DTB_RelationElementsGetIdx(TestEngine.Request("BNormRun"), a, c)
+        Assert.Equal(1, got(1))
+        Assert.Equal(2, got(2))
+    End Sub
+
     <Fact>
     Public Sub EmptySecurityTableRemovesTheSecurityFile()
         NewDb("BSecClr")
