@@ -118,9 +118,9 @@ Partial Public Module BEng_DB
                 If .oDtb.DDe(ir).ItemNr > 0 And .oDtb.DDe(ix0).ItemNr > 0 Then
                   offs = .oDtb.DDr(DDrm).offs
                   .oDtb.ENT(ir).MoveFirst(oStm)
+                  StopNormalProcessing = True
                   While .SessionDTB.oEnt(ir).Sidx <> 0
 
-                    StopNormalProcessing = True
                     ' For a numeric result, Nothing means 0, so an unset link counts as broken. A
                     ' nonzero link is also broken when the parent index has no such member.
                     If .oDtb.ENT(ir).B_RelMoreGet(oStm, offs) = Nothing Then
