@@ -82,6 +82,12 @@ Partial Public Module BEng_DB
             Next
         Next
     End Sub
+    Private Function HasZeroXMax(oDtb As oDtbType, DDv As DDvType) As Boolean
+        For jj As Integer = 1 To DDv.Dims.nrd
+            If oDtb.DDe(DDv.Dims.DDe(jj)).xMax = 0 Then Return True
+        Next
+        Return False
+    End Function
     Private Sub SetMaxItemNrMAX(oDtb As oDtbType,
                                 DDvList As List(Of DDvType), DDjList As List(Of DDjType), DDeList As List(Of DDeType),
                                 DDeDmxCalc As Dictionary(Of DDeType, Integer))
@@ -186,7 +192,7 @@ Partial Public Module BEng_DB
                 thisDDe = oDtb.DDe(oDtb.EntTbl(DDj.Dims.dms(ii)))
                 If thisDDe.dmx > 0 Then
                     PK_CNJ *= thisDDe.dmx
-                Else
+                ElseIf thisDDe.xMax > 0 Then
                     PK_CNJ = CDec(PK_CNJ * thisDDe.xMax * MaxItemNrSaturationMult)
                 End If
             Next
@@ -203,7 +209,7 @@ Partial Public Module BEng_DB
                 thisDDe = oDtb.DDe(oDtb.EntTbl(DDj.Dims.dms(ii)))
                 If thisDDe.dmx > 0 Then
                     DDeDmxCalc(thisDDe) = thisDDe.dmx
-                Else
+                ElseIf thisDDe.xMax > 0 Then
                     ' Fixed dmx wins; otherwise the group can only shrink what a cube already
                     ' allowed.
                     DDeDmxCalc(thisDDe) = CInt(Math.Min(DDeDmxCalc(thisDDe), thisDDe.xMax * MaxItemNrSaturationMult * Coeff))
@@ -268,11 +274,13 @@ Partial Public Module BEng_DB
         End If
         '============================================================================================================
 
+        Dim DmxKept(oDtb.DDeNr) As Integer
         If ApplyToDDe And MaxItemNrMaximize Then
             ' Clearing dmx lets the save step write a new size, because that step skips every
             ' dimension whose dmx is already non-zero.
             For iDDe As Integer = 11 To oDtb.DDeNr
                 If oDtb.DDe(iDDe).idx <= 10 Then Continue For
+                DmxKept(iDDe) = oDtb.DDe(iDDe).dmx
                 oDtb.DDe(iDDe).dmx = 0
             Next
         End If
@@ -292,13 +300,14 @@ Partial Public Module BEng_DB
             ' add eventually missing DDe in DDv(s) for the ones necessary
             For Each thisDDeForcedFree As DDeType In DDeList
                 ' DDV
-                For Each thisDDv As DDvType In DDvList
+                For iDDv As Integer = 1 To oDtb.DDvNr
+                    Dim thisDDv As DDvType = oDtb.DDv(iDDv)
                     For jj As Integer = 1 To thisDDv.Dims.nrd
                         Dim iDDe As Short = thisDDv.Dims.DDe(jj)
                         If iDDe <= 10 Then Continue For
                         If thisDDeForcedFree.iDDe <> iDDe Then Continue For
                         If ApplyToDDe And Not thisDDv.IsEmpty(False) Then Exit Sub
-                        If DDvList.Contains(thisDDv) Then Exit For
+                        If DDvList.Contains(thisDDv) OrElse HasZeroXMax(oDtb, thisDDv) Then Exit For
                         DDvList.Add(thisDDv)
                         Exit For
                     Next
@@ -429,7 +438,7 @@ Partial Public Module BEng_DB
                 For Each DDe As DDeType In DDeList
                     If DDe.iDDe <= 10 Then Continue For
                     Dim oNewValue As Integer = DDeDmxCalc(DDe)
-                    If oNewValue = 0 Then Continue For
+                    If oNewValue = 0 OrElse oNewValue = Int32.MaxValue Then Continue For
                     ' A size already fixed on a dimension is never overwritten; 0 results are
                     ' skipped as well.
                     If oDtb.DDe(DDe.iDDe).dmx <> 0 Then Continue For
@@ -516,6 +525,10 @@ Partial Public Module BEng_DB
             ' Any exception ends the call silently. Definitions already serialized before it stay
             ' written.
             Err.Clear()
+        Finally
+            For iDDe As Integer = 11 To oDtb.DDeNr
+                If oDtb.DDe(iDDe).dmx = 0 Then oDtb.DDe(iDDe).dmx = DmxKept(iDDe)
+            Next
         End Try
     End Sub
 #End Region
