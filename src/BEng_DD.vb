@@ -657,9 +657,9 @@ Module BEng_DD
         End If
         If Z_Users.FileExists(xmlFileName) Then
             Dim xs As New XmlSerializer(GetType(CustomTimeEntityPropertiesType()))
-            Dim s As New FileStream(xmlFileName, FileMode.Open)
-            oDtb.CustomTimeEntityProperties = CType(xs.Deserialize(s), CustomTimeEntityPropertiesType())
-            s.Close()
+            Using s As New FileStream(xmlFileName, FileMode.Open)
+                oDtb.CustomTimeEntityProperties = CType(xs.Deserialize(s), CustomTimeEntityPropertiesType())
+            End Using
         Else
             ' Four entries at positions 0 to 3, each named "A" plus the three-digit slot, for
             ' example "A002".
@@ -872,7 +872,7 @@ Module BEng_DD
                 End If
             Next
         Catch ex As Exception
-            oStm.oDtb.DDe(iDDe).CustomTimeEntity.Compliant = False
+            Compliant = False
         Finally
             oStm.oDtb.DDe(iDDe).CustomTimeEntity.Compliant = Compliant
         End Try
