@@ -263,6 +263,8 @@ Module BEng_FRX4ten
                 Dim tmp As Date
                 If DateTime.TryParse(oFrx.Vals(valn).VarVal, tmp) Then
                     VBUFdate(valn, CURSOR) = tmp
+                Else
+                    VBUFdate(valn, CURSOR) = Nothing
                 End If
             Else
                 VBUF(valn, CURSOR) = oFrx.Vals(valn).VarDbl
@@ -273,14 +275,18 @@ Module BEng_FRX4ten
             If CURSOR = CHUNK_SIZE0cur Then
                 CURSOR = -1
                 Dim CHUNK_SIZE0cur_ = CHUNK_SIZE0cur
-                ' Waits for a previous filing task that is still running.
-                If Not IsNothing(CurTask) AndAlso CurTask.Status = TaskStatus.Running Then CurTask.Wait()
+                ' Waits for the previous filing task. Any error it threw is raised once this
+                ' chunk has been handed to the next task.
+                Dim PrevTask As Task = CurTask
+                If Not IsNothing(PrevTask) Then Task.WaitAny(PrevTask)
+                CURSOR2 = -2
                 CurTask = Task.Factory.StartNew(Sub() ReadGo4EseguiCUBESdo(CHUNK_SIZE0cur_))
                 ' Blocks until the task has added the rows to tenRECS_Count and signalled, so
                 ' writing the next chunk starts only once reading has begun.
                 Me.AsyncState.WaitOne()
                 Thread.Sleep(10)
                 CHUNK_SIZE0cur = CHUNK_SIZE0
+                If Not IsNothing(PrevTask) Then PrevTask.Wait()
 
             End If
 
@@ -313,6 +319,7 @@ Module BEng_FRX4ten
 
             '-------------------------------------------------------------------------------------------------------------------------------------------------------------
             Me.AsyncState.Set()
+            Try
             For row_X As Int32 = 0 To LastRow
                 ' Rows below row_X - 2 have already been filed, so the writer may refill them.
                 CURSOR2 = row_X - 2
@@ -387,9 +394,11 @@ Module BEng_FRX4ten
                 End Select
 
             Next
+            Finally
             ' This points past the last slot, so the writer no longer waits until the next task
             ' starts.
             CURSOR2 = CHUNK_SIZE0 + 1
+            End Try
 
         End Sub
 
