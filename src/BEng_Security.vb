@@ -37,10 +37,12 @@ Public Module BEng_Security
         If FileExists(WholeSctPathOLD) Then
             ' old way
             Dim ReaderXML As New XmlSerializer(GetType(GenericSerializableHashtable(Of String, SctDtbProfileType)))
-            Dim streamXML As New FileStream(WholeSctPathOLD, FileMode.Open)
-            Dim readerSettings As New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Prohibit, .XmlResolver = Nothing}
-            SctDtbProfilesOld = CType(ReaderXML.Deserialize(XmlReader.Create(streamXML, readerSettings)), GenericSerializableHashtable(Of String, SctDtbProfileType))
-            streamXML.Close()
+            Using streamXML As New FileStream(WholeSctPathOLD, FileMode.Open)
+                Dim readerSettings As New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Prohibit, .XmlResolver = Nothing}
+                Using xmlRdr As XmlReader = XmlReader.Create(streamXML, readerSettings)
+                    SctDtbProfilesOld = CType(ReaderXML.Deserialize(xmlRdr), GenericSerializableHashtable(Of String, SctDtbProfileType))
+                End Using
+            End Using
             ' save file in new format
             Try
                 SecureSerializer.WriteSecureFile(SctDtbProfilesOld, WholeSctPathNEW)
@@ -200,11 +202,13 @@ Public Module BEng_Security
             Exit Sub
         End If
         '   Select Profile           
+        Err.Clear()
         If oStm.oDtb.SctDtbProfiles.ContainsKey(oStm.SessionDTB.oSct.Profile) Then
             profile = oStm.oDtb.SctDtbProfiles(oStm.SessionDTB.oSct.Profile)
         Else
             Exit Sub
         End If
+        If Err.Number <> 0 Then Exit Sub
         '   Store Profile identifier           
         oStm.SessionDTB.oSct.PassOn = 1
         '   Store Profile Role
