@@ -185,9 +185,7 @@ Module BEng_Time
                     WrnMsg = "Warning!:" & vbLf & "Week Definition has been changed" & vbLf & "Data loaded by Week will be lost" & vbLf & vbLf & WrnMsg
                 End If
             End If
-            If lswY0 = 1 Then
-                DtbStr = "OK" & WrnMsg
-            Else
+            If lswY0 <> 1 Then
                 DtbStr = "OK"
                 Exit Sub
             End If
@@ -197,6 +195,7 @@ Module BEng_Time
         ' and the quarter and day flags are stored.
         If NewTime.YearFrom = 0 And NewTime.YearTo = 0 Then
             r1error = -1
+            Err.Clear()
             ClearTime(oStm)
             DtbStr = "OK"
 
@@ -206,6 +205,7 @@ Module BEng_Time
             oStm.oDtb.BeXmlHDR.TimeProperties.ActiveQuarter = NewTime.ActiveQuarter
             oStm.oDtb.BeXmlHDR.TimeProperties.ActiveDay = NewTime.ActiveDay
             oStm.oDtb.BeDDheaderSerialize()
+            If Err.Number <> 0 Then DtbStr = "KO"
 
         Else
             '*** CONTROLS ***
@@ -266,6 +266,7 @@ Module BEng_Time
             Else
                 oStm.oDtb.DtbVerSet(0, True)
             End If
+            If Err.Number = 0 Then DtbStr = "OK" & WrnMsg
 
         End If
     End Sub
