@@ -288,6 +288,7 @@ Module BEng_Utils
     On Error GoTo NoCompatibleDriver
 
     Dim sSql() As String = IniFile.IniReadValue("odbc.ini", "ODBC 32 bit Data Sources")
+    If sSql.Length = 0 Then GoTo NoCompatibleDriver
 
     Dim rArr(UBound(sSql)) As String
     j = -1
@@ -329,7 +330,7 @@ NoCompatibleDriver:
       ' With a Nothing key the Win32 call returns the key names of the section. A bare file name
       ' is looked up in the Windows directory, and the result is cut at what fits in 1000 bytes.
       Dim ByteCount As Integer = GetPrivateProfileString(Section, Key, "", Buf, Buf.GetLength(0), path)
-      Return System.Text.Encoding.ASCII.GetString(Buf, 0, ByteCount - 0).Split(New Char())
+      Return System.Text.Encoding.ASCII.GetString(Buf, 0, ByteCount - 0).Split(New Char() {ChrW(0)}, StringSplitOptions.RemoveEmptyEntries)
     End Function
   End Class
 
