@@ -61,9 +61,9 @@ Public NotInheritable Class DReadConnections
             Else
                 Dim Serializer As XmlSerializer = New XmlSerializer(GetType(DReadConnections))
                 Dim LoadedReadTBL As DReadConnections
-                Dim fs As New FileStream(WPath, FileMode.Open)
-                LoadedReadTBL = Serializer.Deserialize(fs)
-                fs.Close()
+                Using fs As New FileStream(WPath, FileMode.Open)
+                    LoadedReadTBL = Serializer.Deserialize(fs)
+                End Using
 
                 Try
                     For Each r As DReadConnection In LoadedReadTBL.Records
@@ -263,9 +263,9 @@ Public NotInheritable Class DReadProtocols
         If FileExists(WPath) Then
             Dim Serializer As XmlSerializer = New XmlSerializer(GetType(DReadProtocols))
             Dim LoadedReadTBL As DReadProtocols
-            Dim fs As New FileStream(WPath, FileMode.Open)
-            LoadedReadTBL = Serializer.Deserialize(fs)
-            fs.Close()
+            Using fs As New FileStream(WPath, FileMode.Open)
+                LoadedReadTBL = Serializer.Deserialize(fs)
+            End Using
 
             Try
                 Dim wObj As Object
