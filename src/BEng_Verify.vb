@@ -51,13 +51,12 @@ Module BEng_Verify
 
         ProgressGeneric(oStm, 1, "DbVerify Started <" & oStm.oDtb.DbNam & ">")
 
-        Dim I As Boolean, C As Boolean, R As Boolean, M As Boolean, S As Boolean
+        Dim I As Boolean, C As Boolean, R As Boolean, M As Boolean, S As Boolean, P As Boolean
 
         Dim wRet As String = DtbVerifyDo(oStm, DoOptimize)
         ProgressGeneric(oStm, 100, "DbVerify Completed <" & oStm.oDtb.DbNam & ">")
 
-        ' An empty result comes back when the check itself failed and DtbVerifyDo skipped straight
-        ' to its cleanup.
+        ' An empty result comes back when DtbVerifyDo produced no report.
         If wRet <> String.Empty Then
             ParseCommands(strArr, wRet, True, False)
 
@@ -78,10 +77,10 @@ Module BEng_Verify
                         wStr &= vbCrLf & "....WARNING! Corrupted Relations Found"
                         R = True
                     End If
-                    ' "^" and "$" share flag R, so only whichever appears first adds a heading.
-                    If Left(Trim(strArr(n)), 1) = "$" And Not R Then
+                    ' "^" and "$" each have their own flag, so each adds its own heading.
+                    If Left(Trim(strArr(n)), 1) = "$" And Not P Then
                         wStr &= vbCrLf & "....Repaired Relations"
-                        R = True
+                        P = True
                     End If
                     If Left(Trim(strArr(n)), 1) = "%" And Not M Then
                         wStr &= vbCrLf & "....Repaired InfoCubes"
@@ -117,8 +116,9 @@ Module BEng_Verify
         Dim wDDv As Short
         Dim wDDe As Short
 
-        ' On failure the return value is never assigned, so the caller gets an empty string.
-        If Not wRet Then GoTo ExitSub
+        ' On failure the work is skipped and the corrupted-database report is built and logged;
+        ' the dictionary is not reset, ExitSub closes it.
+        If Not wRet Then GoTo ReportSub
 
         DtbVerifyDo = String.Empty
 
@@ -209,6 +209,7 @@ Module BEng_Verify
 
         oStm.oDtb.BeXmlDDClose(True)
 
+ReportSub:
         If Not wRet Then
             DtbVerifyDo = "KO" & vbCrLf _
                         & "WARNING! Database Corrupted" & vbCrLf _
@@ -397,9 +398,9 @@ ErrorHandler:
 
                     k = oStm.oDtb.h_REC_LEN(wDDv)
 
-                    ' The .bm5 length must equal the record count times the record length. CInt
-                    ' rounds, so 490 bytes at 40 per record still gives 12.
-                    If CInt(Decimal.Divide(FileLen(oStm.oDtb.pathDbNam & oStm.oDtb.DDv(wDDv).tbl & ".bm5"), k)) <> IdxMax Then
+                    ' The .bm5 length must equal the record count times the record length
+                    ' exactly, so 490 bytes at 40 per record for 12 records fails.
+                    If FileLen(oStm.oDtb.pathDbNam & oStm.oDtb.DDv(wDDv).tbl & ".bm5") <> CLng(IdxMax) * k Then
                         wCheckOrder = True
                         ' ".bm?" removes every single-character .bm extension of the table, .bm5
                         ' included.
