@@ -266,12 +266,13 @@ Module BLK_00
                 ElseIf oStm.oDtb.DDe(ddeIdx).Tree > 1 _
                 AndAlso oStm.oLay.PD_Tree.ContainsKey(oStm.oDtb.DDe(ddeIdx).Tree) Then
                   ' verifichiamo se trasponibile a parità di Tree
+                  ddeNewIdx = 0
                   If oStm.oDtb.DDe(ddeIdx).idxReplicated > 0 Then
                     ddeNewIdx = oStm.oDtb.EntTbl(oStm.oDtb.DDe(ddeIdx).idxReplicated)
                   ElseIf oStm.oDtb.DDe(ddeIdx).idxOriginal > 0 Then
                     ddeNewIdx = oStm.oDtb.EntTbl(oStm.oDtb.DDe(ddeIdx).idxOriginal)
                   End If
-                  If Not DDeOnLay.Contains(ddeNewIdx) Then
+                  If ddeNewIdx > 0 AndAlso Not DDeOnLay.Contains(ddeNewIdx) Then
                     .Dims.DDe(d1) = ddeNewIdx
                     .Dims.dmh(d1) = oStm.oDtb.DDe(ddeNewIdx).idx
                     bolIn = True
@@ -367,8 +368,8 @@ Module BLK_00
               If Not oStm.oLay.Block(d1).TotalBy Then Exit For
 
               For d3 = 1 To oStm.oLay.EntsNr
-                If oStm.oLay.Block(oStm.oLay.LayProps.blk).TotalByDDe(d3) > 0 Then
-                  DDeCur = oStm.oLay.Block(oStm.oLay.LayProps.blk).TotalByDDe(d3)
+                If oStm.oLay.Block(d1).TotalByDDe(d3) > 0 Then
+                  DDeCur = oStm.oLay.Block(d1).TotalByDDe(d3)
                   If RTDDeSel.Contains(oStm.oDtb.DDe(DDeCur).idx) Then
                     Exit For
                   Else
@@ -872,7 +873,7 @@ Module BLK_00
                       ' 6-11-2017
                       dsList.Add(.ValuesN.DBL(DataColumnNr, d2) / .Block(d1).factor)
 
-                    ElseIf .ValuesROW(r).rife < 0 OrElse r = posRowIni Then
+                    ElseIf (.ValuesROW(r).rife < 0 OrElse r = posRowIni) AndAlso dsList.Count > 0 Then
                       Dim dsArr As Double() = dsList.ToArray
                       Dim mediaX As Double = dsArr.Average
                       ' Sample standard deviation, dividing by n - 1. Example: for 2, 4, 6 the
@@ -2039,7 +2040,7 @@ Module BLK_00
               ' Above the limit, the entity name and element count are shown instead. Example:
               ' limit 3 and 5 elements give "<entity>(5)".
               If sel.ElementsList.Count > maxItems Then
-                onp_SEL = vbLf & oStm.oDtb.DDe(d2IdxSel).est.Trim & "(" & sel.ElementsList.Count.ToString & ")"
+                onp_SEL = onp_SEL & vbLf & oStm.oDtb.DDe(d2IdxSel).est.Trim & "(" & sel.ElementsList.Count.ToString & ")"
               Else
                 ' 8 7 2019
                 For Each elem In sel.ElementsList
@@ -3443,6 +3444,8 @@ Module BLK_00
           HdnROWdoLoop(oStm.oLay, CntRow, r, Row_Ini, Row_End, CoupleEpos, True)
         End If
 
+        If Not wExec Then Return rTot
+
       End With
     End With
 
@@ -3644,7 +3647,6 @@ Module BLK_00
               If .VRowDic.ContainsKey(RowALL) Then
 
                 Row += 1
-                .ThisRow = .ThisRow + 1
                 .ValuesROW(Row).Vrow = .VRowDic(RowALL)
                 .ValuesROW(Row).rife = v
                 .ValuesROW(Row).sIdx = .NED(v).idx
@@ -4024,7 +4026,7 @@ Module BLK_00
         Throw New BoardServerException(BoardErrorCodes.BeamSharedGenericServerError)
       End If
 
-      If ENT_Released Then DoPicker(oStm)
+      DoPicker(oStm)
 
       If oStm.oLay.WintOn > 0 Then Frcst_Do(oStm, 1, False)
 
@@ -4185,8 +4187,8 @@ Module BLK_00
     Finally
 
       ' Cube dimensions are restored on every exit path.
-      If rubberCube Then RubberCubeResetToOriginal(oStm, OriginalParksSdd)
       If oStm.oLay.PD_TrasposeIn Then RubberCubeResetToOriginal(oStm, OriginalParksPD)
+      If rubberCube Then RubberCubeResetToOriginal(oStm, OriginalParksSdd)
 
       If Not IsNothing(oStm.oLay) Then
         oStm.oLay.DirtyValues = False
