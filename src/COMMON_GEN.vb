@@ -578,7 +578,7 @@ Module COMMON_GEN '05/04/2014
         End If
         ' The same decode runs for the cube's own dimensions, from nrd down to 2, on the value
         ' found at pos. Dimensions flagged isj get no pair.
-        For wf = oDDv.Dims.nrd To 2 Step -1
+        S1 = 0 : For wf = oDDv.Dims.nrd To 2 Step -1
             If oDDv.Dims.isj(wf) Then Continue For '15/07/2016 - 08/03/2018
             dmh = oDDv.Dims.dmh(wf)
             If S1 = 0 Then
@@ -866,11 +866,11 @@ Module COMMON_GEN '05/04/2014
         '
         wDsk = Left(wDsk, 3)
         ' The drive root is the first three characters: D:\Data gives D:\.
-        GetDiskFreeSpace(wDsk, wiy, wiz, wix, wil)
+        If GetDiskFreeSpace(wDsk, wiy, wiz, wix, wil) = 0 Then GoTo ErrorManager
         ' Free clusters × sectors per cluster × bytes per sector, in millions of bytes. 1000000
         ' clusters of 8 × 512 bytes give 4096.
         DiskSpaceFreeMb = wix / 1000000 * wiy * wiz
-        If DiskSpaceFreeMb Then Exit Function
+        Exit Function
 
 ErrorManager:
         ' Errors are reported as 1000000.
