@@ -828,6 +828,8 @@ Public Module COMMON_TYPES_D
                 For Each VarMode As VarianceModeEnum In oDDv.tenVarianceList
 
                     If VarMode > VarianceModeEnum.TimedBegin Then
+                        '
+                        oDDv.oDtb.TimedVarianceDDvList(VarMode).Add(oDDv)
                         ' The interval changes only for a more frequent mode and is never
                         ' widened here.
                         If VarMode < oDDv.oDtb.TimedVarianceMostFrequent Then
@@ -1563,9 +1565,13 @@ Public Module COMMON_TYPES_D
                 '
                 Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(bm1Header))
                 Dim myFileStream As New System.IO.FileStream(pathDbNam & "bm1Hdr.xml", System.IO.FileMode.Open, System.IO.FileAccess.Read)
-                Dim TMPbeXmlHDR As bm1Header = CType(serializer.Deserialize(myFileStream), bm1Header)
-                TMPbeXmlHDR.SCTdate = String.Empty
-                myFileStream.Close()
+                Dim TMPbeXmlHDR As bm1Header
+                Try
+                    TMPbeXmlHDR = CType(serializer.Deserialize(myFileStream), bm1Header)
+                    TMPbeXmlHDR.SCTdate = String.Empty
+                Finally
+                    myFileStream.Close()
+                End Try
                 '
                 SerializeToBinaryFile(TMPbeXmlHDR, FileNameDat)
                 FileKill(FileNameXml)
@@ -1795,14 +1801,17 @@ Public Module COMMON_TYPES_D
                 Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(RulXmlList))
                 myFileStream = New System.IO.FileStream(fileNameXml, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 Dim TmpbeXmlRules As New RulXmlList
-                TmpbeXmlRules = CType(serializer.Deserialize(myFileStream), RulXmlList)
-                For Each rec As RecordRul In TmpbeXmlRules.Records
-                    rec.Title = XMLdecode(rec.Title)
-                    For Each rr As RulElementType In rec.RulElement
-                        rr.Formula = XMLdecode(rr.Formula)
+                Try
+                    TmpbeXmlRules = CType(serializer.Deserialize(myFileStream), RulXmlList)
+                    For Each rec As RecordRul In TmpbeXmlRules.Records
+                        rec.Title = XMLdecode(rec.Title)
+                        For Each rr As RulElementType In rec.RulElement
+                            rr.Formula = XMLdecode(rr.Formula)
+                        Next
                     Next
-                Next
-                myFileStream.Close()
+                Finally
+                    myFileStream.Close()
+                End Try
                 SerializeToBinaryFile(TmpbeXmlRules, fileNameDat)
                 FileKill(fileNameXml)
                 '
