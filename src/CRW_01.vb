@@ -453,7 +453,8 @@ Public Module CRW_01
                         Dim cubeName As String = dr.Item("CubeName").ToString()
                         If Not DTBCrw.CubeEstFromName.ContainsKey(cubeName) Then Continue For
                         Dim CubeEst As String = Me.DTBsCRW(DbName).CubeEstFromName(cubeName)
-                        Dim CubeIdx As Integer = Me.DTBsCRW(DbName).CubeIdxFromName(cubeName)
+                        Dim CubeIdx As Integer = 0
+                        Me.DTBsCRW(DbName).CubeIdxFromName.TryGetValue(cubeName, CubeIdx)
                         If Not CapsuleElems.Contains(CubeEst) Then
                             CapsuleElems.Add(CubeEst)
 
@@ -995,7 +996,7 @@ Public Module CRW_01
 
                         For Each mw In mwrd
 
-                            If mw.Length = 1 Then Continue For
+                            If mw.Length < 2 Then Continue For
                             idx = DbDIC_k(k).IndexOf(mw, StringComparison.OrdinalIgnoreCase)
                             Do While idx > -1
 

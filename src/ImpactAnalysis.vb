@@ -673,7 +673,7 @@ Public Class ImpactAnalysis
                 'US/MZ evito di aggiungere di nuovo le stesse capsule allo stesso screen
                 If infocubeAdded.Contains(cubeName) Then Continue For
                 infocubeAdded.Add(cubeName)
-                If tmpCRW.CubeEstFromName.ContainsKey(cubeName) Then
+                If tmpCRW.CubeIdxFromName.ContainsKey(cubeName) Then
                     Dim cube As String = tmpCRW.CubeEstFromName(cubeName)
                     Dim CubeIdx As Integer = tmpCRW.CubeIdxFromName(cubeName)
 

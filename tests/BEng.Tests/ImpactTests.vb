@@ -211,6 +211,17 @@ Public Class ImpactTests
         Assert.Equal(g, r.ScreenID)
     End Sub
 
+    ' Words split by a double space are each searched: the screen is found by one of them.
+    <Fact>
+    Public Sub I15_ScreenIsFoundByOneOfWordsSplitByADoubleSpace()
+        MakeDb("I15Words")
+        Dim g = Guid.NewGuid
+        SaveCapsule("I15Words\Budget.cpsx", "I15Words", g, "Quarterly review", "<EntityBlock DatabaseName='I15Words' EntityIdx='11'/>", "<Procedure Name='P'/>")
+        Scan("I15Words")
+        Dim found = Net_Crawler.CRW_Find(TestEngine.Request("I15Words"), "Quarter  Zulu")(CrawlerSourceEnum.SrcScr)
+        Assert.Equal(g, CType(found.Single.Second, CrawlerScreenResult).ScreenID)
+    End Sub
+
 #End Region
 
 #Region "Nexel"
