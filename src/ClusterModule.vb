@@ -85,8 +85,8 @@ Public Module ClusterModule
     ''' <summary>
     ''' Builds, per database, the catch-up a reconnecting worker needs, based on the worker's
     ''' TodayNr and DLCounter. It returns Nothing, not an empty dictionary, when history is disabled
-    ''' (DailyHistoryLenght = 0). Dictionary keys ignore case. A database that throws is left out
-    ''' silently.
+    ''' (DailyHistoryLenght = 0). Dictionary keys ignore case. A database that throws is left out,
+    ''' and the error is logged when KLS_ErrLog is set.
     ''' </summary>
     Public Function KLMClusteredDBsHistoryGet(ByVal ClusteredDBs As GenericSerializableHashtable(Of String, ClusteredDBtype)) As Dictionary(Of String, KLM_DLRequest)
 
@@ -163,6 +163,7 @@ Public Module ClusterModule
                     End If
 
                 Catch ex As Exception
+                    If Not IsNothing(KLS_ErrLog) Then KLS_ErrLog.LogUpdate(KLS_ErrLogType.EventType.MasterDownload, ex, DbNam, String.Empty)
                 End Try
             End If
         Next
@@ -406,6 +407,13 @@ Public Module ClusterModule
                                             End With
                                             ThisNew(A)(cptr) = DeltaCubeBitsAndValuesTypeNew
                                         Next
+                                    Else
+                                        ' The map reset marker is kept, with fresh entries and no
+                                        ' values copied, so the reset reaches the receiver.
+                                        ThisNew.Add(A, New Dictionary(Of Integer, DeltaCubeBitsAndValuesType))
+                                        For Each cptr As Integer In .Item(iDDv).Item(A).Keys
+                                            ThisNew(A)(cptr) = New DeltaCubeBitsAndValuesType(oDDv.h_FLD_UB, False)
+                                        Next
                                     End If
                                 Next
                                 KLMdeltaCubesDestination.iDDvTEN(iMap0).Add(iDDv, ThisNew)
@@ -466,6 +474,42 @@ Public Module ClusterModule
                     Next
                 Next
             End With
+        End If
+
+        If Not IsNothing(KLMdeltaJarrs_Source) AndAlso Not IsNothing(TMP_KLSdeltaJarrs) Then
+            ' Index deltas are merged key by key; the later value wins.
+            If Not IsNothing(KLMdeltaJarrs_Source.Jarr128) Then
+                For Each iDDj As Short In KLMdeltaJarrs_Source.Jarr128.Keys
+                    If Not TMP_KLSdeltaJarrs.Jarr128.ContainsKey(iDDj) Then
+                        TMP_KLSdeltaJarrs.Jarr128.Item(iDDj) = New Dictionary(Of Decimal, Integer)
+                    End If
+                    For Each k As Decimal In KLMdeltaJarrs_Source.Jarr128(iDDj).Keys
+                        TMP_KLSdeltaJarrs.Jarr128(iDDj).Item(k) = KLMdeltaJarrs_Source.Jarr128(iDDj).Item(k)
+                    Next
+                Next
+            End If
+            If Not IsNothing(KLMdeltaJarrs_Source.Jarr064) Then
+                For Each iDDj As Short In KLMdeltaJarrs_Source.Jarr064.Keys
+                    If Not TMP_KLSdeltaJarrs.Jarr064.ContainsKey(iDDj) Then
+                        TMP_KLSdeltaJarrs.Jarr064.Item(iDDj) = New Dictionary(Of Double, Integer)
+                    End If
+                    For Each k As Double In KLMdeltaJarrs_Source.Jarr064(iDDj).Keys
+                        TMP_KLSdeltaJarrs.Jarr064(iDDj).Item(k) = KLMdeltaJarrs_Source.Jarr064(iDDj).Item(k)
+                    Next
+                Next
+            End If
+            For iMap0 As Int16 = 0 To oDtb.MAPSnr0
+                If Not IsNothing(KLMdeltaJarrs_Source.JarrTEN(iMap0)) Then
+                    For Each iDDj As Short In KLMdeltaJarrs_Source.JarrTEN(iMap0).Keys
+                        If Not TMP_KLSdeltaJarrs.JarrTEN(iMap0).ContainsKey(iDDj) Then
+                            TMP_KLSdeltaJarrs.JarrTEN(iMap0).Item(iDDj) = New Dictionary(Of ULong, Integer)
+                        End If
+                        For Each HashKey As ULong In KLMdeltaJarrs_Source.JarrTEN(iMap0)(iDDj).Keys
+                            TMP_KLSdeltaJarrs.JarrTEN(iMap0)(iDDj).Item(HashKey) = KLMdeltaJarrs_Source.JarrTEN(iMap0)(iDDj).Item(HashKey)
+                        Next
+                    Next
+                End If
+            Next
         End If
 
         Dim CubeIdxsToClear As Boolean = False
@@ -1144,10 +1188,14 @@ Public Module ClusterModule
                                     End If
                                 Next
 
-                                ' One merger runs per map, in parallel. Parallel.ForEach blocks
-                                ' until every item is done, so the DDv locks taken above stay held
-                                ' by this thread for the whole run.
-                                If ThisSplMergers.Count > 0 Then Parallel.ForEach(ThisSplMergers, Sub(KUPC) KUPC.Exec())
+                                ' One merger runs per map, one after another, since the mergers
+                                ' share the session and MergeAutoAlignIdxs. The DDv locks taken
+                                ' above stay held by this thread for the whole run.
+                                For Each KUPC As KLM_UPDATE_CUBES_TEN_CLASS In ThisSplMergers
+                                    KUPC.SelectionPerformed = CubeIdxsToClear
+                                    KUPC.Exec()
+                                    CubeIdxsToClear = KUPC.SelectionPerformed
+                                Next
                             Catch ex As Exception
                                 Throw ex
                             Finally
@@ -1318,9 +1366,9 @@ Public Module ClusterModule
                             Dim ULRequest As KLS_ULRequest
                             Dim SlaveDeltaCubes As KLSdeltaCubesType
                             ' The pending buffers are swapped for empty ones under SLK_KLS, so
-                            ' edits made during the upload go into the new buffers. From here on,
-                            ' the swapped-out deltas exist only in this request; nothing puts them
-                            ' back if compacting or sending throws.
+                            ' edits made during the upload go into the new buffers. If compacting
+                            ' or sending throws, the swapped-out deltas are merged back under the
+                            ' newer edits.
                             SyncLock oDtb.SLK_KLS
                                 If oDtb.iSlave Then
                                     ' Only worker databases with pending entity or cube deltas are
@@ -1367,35 +1415,40 @@ Public Module ClusterModule
                                 Catch ex As Exception
                                 End Try
 
-                                ' The delta is sent compacted. Compacted deltas must go through
-                                ' KLMsetCubesExpand before KLMmergeDeltas or KLMupdateCubes use
-                                ' them.
-                                ULRequest.KLSdeltaCubes = KLMgetCubesCompact(oDtb, SlaveDeltaCubes)
-                                ' KLMgetCubesCompact copies the clear sets only when
-                                ' CubeIdxsToClear has entries; these two lines send them in every
-                                ' case.
-                                ULRequest.KLSdeltaCubes.CubeIdxsToClear = SlaveDeltaCubes.CubeIdxsToClear
-                                ULRequest.KLSdeltaCubes.TimeIdxsToClear = SlaveDeltaCubes.TimeIdxsToClear
+                                Try
+                                    ' The delta is sent compacted. Compacted deltas must go through
+                                    ' KLMsetCubesExpand before KLMmergeDeltas or KLMupdateCubes use
+                                    ' them.
+                                    ULRequest.KLSdeltaCubes = KLMgetCubesCompact(oDtb, SlaveDeltaCubes)
+                                    ' KLMgetCubesCompact copies the clear sets only when
+                                    ' CubeIdxsToClear has entries; these two lines send them in every
+                                    ' case.
+                                    ULRequest.KLSdeltaCubes.CubeIdxsToClear = SlaveDeltaCubes.CubeIdxsToClear
+                                    ULRequest.KLSdeltaCubes.TimeIdxsToClear = SlaveDeltaCubes.TimeIdxsToClear
 
-                                System.Threading.Thread.Sleep(200)
+                                    System.Threading.Thread.Sleep(200)
 
-                                ULRequest.DbNam = oDtb.DbNam
+                                    ULRequest.DbNam = oDtb.DbNam
 
-                                ULRequest.SlaveName = CLST_VISIBLE_CommonTypes.iSlaveData.SlaveName
+                                    ULRequest.SlaveName = CLST_VISIBLE_CommonTypes.iSlaveData.SlaveName
 
-                                ' Skip 0 does not filter anything; this is the entry count of
-                                ' NetTask.oUsrList.
-                                ULRequest.UsersNR = (From pair As KeyValuePair(Of String, oUsrType) In NetTask.oUsrList Skip 0).Count
+                                    ' Skip 0 does not filter anything; this is the entry count of
+                                    ' NetTask.oUsrList.
+                                    ULRequest.UsersNR = (From pair As KeyValuePair(Of String, oUsrType) In NetTask.oUsrList Skip 0).Count
 
-                                ULRequest.PrivateNetwork = CLST_VISIBLE_CommonTypes.iSlaveData.PrivateNetwork
+                                    ULRequest.PrivateNetwork = CLST_VISIBLE_CommonTypes.iSlaveData.PrivateNetwork
 
-                                ' On the master itself, the service implementation is called
-                                ' directly instead of through WCF.
-                                If CLST_VISIBLE_CommonTypes.IamMaster Then
-                                    WCF_ImplementsReceiver.BoardClusterServiceImplementation.KLS_UL(ULRequest)
-                                Else
-                                    wsHttp.KLS_UL(ULRequest)
-                                End If
+                                    ' On the master itself, the service implementation is called
+                                    ' directly instead of through WCF.
+                                    If CLST_VISIBLE_CommonTypes.IamMaster Then
+                                        WCF_ImplementsReceiver.BoardClusterServiceImplementation.KLS_UL(ULRequest)
+                                    Else
+                                        wsHttp.KLS_UL(ULRequest)
+                                    End If
+                                Catch ex As Exception
+                                    KLSrestorePendingDeltas(oDtb, ULRequest.KLSdeltaEnts, SlaveDeltaCubes)
+                                    Throw
+                                End Try
                             End If
 
                         Next
@@ -1411,6 +1464,28 @@ Public Module ClusterModule
 
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Puts deltas that could not be uploaded back into the pending buffers. Edits made since the
+    ''' swap are merged on top, so they still win.
+    ''' </summary>
+    Private Sub KLSrestorePendingDeltas(ByVal oDtb As oDtbType, ByVal SentEnts As KLSdeltaEntsType, ByVal SentCubes As KLSdeltaCubesType)
+        SyncLock oDtb.SLK_KLS
+            Dim NewerEnts As KLSdeltaEntsType = oDtb.KLSdeltaEnts
+            Dim NewerCubes As KLSdeltaCubesType = oDtb.KLSdeltaCubes
+            oDtb.KLSdeltaEnts = SentEnts
+            oDtb.KLSdeltaCubes = SentCubes
+            For Each iDDe As Short In NewerEnts.DDeElements.Keys
+                For Each ELM As KLSdeltaElementType In NewerEnts.DDeElements(iDDe).Values
+                    SentEnts.MergeElement(iDDe, ELM.Sidx, ELM.Code, ELM.Desc)
+                    For Each iMap0 As Int16 In ELM.RelsOffsMoreIdx.Keys
+                        SentEnts.MergeRels(iDDe, ELM.Sidx, iMap0, ELM.RelsOffsMoreIdx(iMap0))
+                    Next
+                Next
+            Next
+            KLMmergeDeltas(oDtb, 3, Nothing, Nothing, NewerCubes, Nothing)
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -1493,9 +1568,10 @@ Public Module ClusterModule
                     ' Example with DownloadInterval_min = 10 and t0 = 85,900,000. Adding 600,000
                     ' gives 86,500,000, which is above 86,400,000, so WEDaily is True and the next
                     ' download time wraps to 100,000.
-                    WEDaily = t0 + CLST_VISIBLE_CommonTypes.MasterParams.DownloadInterval_min * 60000 > 86400000
+                    Dim tDay As Integer = ((t0 Mod msPerDay) + msPerDay) Mod msPerDay
+                    WEDaily = tDay + CLST_VISIBLE_CommonTypes.MasterParams.DownloadInterval_min * 60000 > 86400000
 
-                    KLM_NextDownLoadTime_ms = CInt((t0 + CLST_VISIBLE_CommonTypes.MasterParams.DownloadInterval_min * 60000) Mod 86400000)
+                    KLM_NextDownLoadTime_ms = CInt((tDay + CLST_VISIBLE_CommonTypes.MasterParams.DownloadInterval_min * 60000) Mod 86400000)
 
                     ' Each cycle gets a new counter. Together with today's day number, it is the
                     ' version passed to KLMverSetToDTB and to each KLM_DL_Class.
@@ -1800,8 +1876,8 @@ Public Module ClusterModule
     End Function
 
     ''' <summary>
-    ''' Applies one map's TEN delta for one cube. KLMupdateCubes runs one instance per map in
-    ''' parallel while it holds the cube's locks. CubeIdxs is the caller's MergeAutoAlignIdxs, so
+    ''' Applies one map's TEN delta for one cube. KLMupdateCubes runs one instance per map, in
+    ''' turn, while it holds the cube's locks. CubeIdxs is the caller's MergeAutoAlignIdxs, so
     ''' anything added here reaches the caller.
     ''' </summary>
     Public NotInheritable Class KLM_UPDATE_CUBES_TEN_CLASS
@@ -1829,6 +1905,18 @@ Public Module ClusterModule
             SaveBook = _SaveBook
             SelectPerformed = _SelectPerformed
         End Sub
+
+        ''' <summary>
+        ''' Whether the time selection for clearing has been built on the shared session.
+        ''' </summary>
+        Public Property SelectionPerformed As Boolean
+            Get
+                Return SelectPerformed
+            End Get
+            Set(value As Boolean)
+                SelectPerformed = value
+            End Set
+        End Property
 
         Public Sub Exec()
 
@@ -1864,6 +1952,10 @@ Public Module ClusterModule
                         ' Periods are cleared for this map only, and only on a non-empty cube that
                         ' was not just reset.
                         If Not IsNothing(HereKLSdeltaCubes.CubeIdxsToClear) AndAlso HereKLSdeltaCubes.CubeIdxsToClear.Contains(oDDv.idx) Then
+                            If Not SelectPerformed Then
+                                KLSupdateCubesClearPeriodsSelect(oStm, HereKLSdeltaCubes)
+                                SelectPerformed = True
+                            End If
                             KLSupdateCubesClearPeriods(oStm, oDDv, HereKLSdeltaCubes, iMap0)
                         End If
                     End If

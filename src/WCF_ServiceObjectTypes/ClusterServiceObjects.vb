@@ -306,7 +306,7 @@ Namespace WCF_ServiceObjectTypes
             DownloadInterval_ms = CLST_VISIBLE_CommonTypes.MasterParams.DownloadInterval_min * 60000
 
 
-            NextDownloadInterval_ms = CInt(KLM_NextDownLoadTime_ms - GetTickCount() + _
+            NextDownloadInterval_ms = CInt(KLM_NextDownLoadTime_ms - ((GetTickCount() Mod 86400000) + 86400000) Mod 86400000 + _
                 CLST_VISIBLE_CommonTypes.MasterParams.DownloadMaxDelay_sec * 1000 * (Rnd() + 0.1) / 10)
             If (NextDownloadInterval_ms < 0) Then NextDownloadInterval_ms += 86400000
 
