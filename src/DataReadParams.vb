@@ -29,7 +29,7 @@ Public NotInheritable Class DataReadParams
         If IsNothing(ConnFilter) Then Return Connections
         ' A call with no user or no user name gets the full list.
         If Not IsNothing(oStm) AndAlso Not IsNothing(oStm.oUsr) AndAlso Not String.IsNullOrEmpty(oStm.oUsr.UserName) Then
-          If ConnFilter.Users(oStm.oUsr.UserName).UserAdmin Then Return Connections 'Go Admin if User is admin or pass inexistent user
+          If ConnFilter.Users.ContainsKey(oStm.oUsr.UserName) AndAlso ConnFilter.Users(oStm.oUsr.UserName).UserAdmin Then Return Connections 'Go Admin if User is admin
           ' A user known to the filter sees only the connections the filter allows. A user not in
           ' the filter gets an empty list.
           If Not ConnFilter.Users.ContainsKey(oStm.oUsr.UserName) Then Return New List(Of TheobaldConnection)
@@ -1060,6 +1060,10 @@ Public NotInheritable Class DataReadParams
                 .HyperCubeIdx = 0
               Case "More"
                 .Type = DBManagerDataReaderFieldTypeEnum.BRDMR
+                .EntityIdx = Nothing
+                .HyperCubeIdx = 0
+              Case "None"
+                .Type = DBManagerDataReaderFieldTypeEnum.BRDNN
                 .EntityIdx = Nothing
                 .HyperCubeIdx = 0
               Case Else ''Case "Hype" or something unknown

@@ -97,6 +97,17 @@ Public Class DataReadTests
     End Sub
 
     <Fact>
+    Public Sub DrillThroughProtocolLoadsAFieldOfNoTypeAsSaved()
+        Dim rq = NewDb("C1DtNone")
+        Dim p As New DrillThroughDataReadProtocol With {.Title = "dt"}
+        p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDNN, .Sqlfield = "note"})
+        Dim idx = Net_DataRead.RED_SetDTProtocol(rq, p, Group(0))
+        Dim f = Net_DataRead.RED_GetDTProtocol(TestEngine.Request("C1DtNone"), idx).Fields.Single()
+        Assert.Equal(DBManagerDataReaderFieldTypeEnum.BRDNN, f.Type)
+        Assert.Equal("note", f.Sqlfield)
+    End Sub
+
+    <Fact>
     Public Sub SettingOneKindOfGroupsKeepsTheOthers()
         Dim rq = NewDb("C1Groups")
         Net_DataRead.RED_SetAsciiGroups(rq, Group(1, 2))
