@@ -83,15 +83,19 @@ Partial Public Module FRX_00
             ' When the input already has a LOG extension, the error log uses "___" instead so the
             ' input is not overwritten. Otherwise the text after the first dot is replaced by LOG,
             ' so "a.txt" becomes "a.LOG".
-            If InStr(FileName, ".") > 0 Then
-                errFname = Right(FileName, Len(FileName) - InStr(FileName, "."))
+            ' The first dot of the file name, not of a folder's name.
+            Dim iDot As Integer = InStr(Len(FileName) - Len(IO.Path.GetFileName(FileName)) + 1, FileName, ".")
+            If iDot > 0 Then
+                errFname = Right(FileName, Len(FileName) - iDot)
                 If UCase(errFname) = "LOG" Then
-                    errFname = Left(FileName, InStr(FileName, ".")) & "___"
+                    errFname = Left(FileName, iDot) & "___"
                 Else
                     errFname = String.Empty
                 End If
+            Else
+                errFname = FileName & ".LOG"
             End If
-            If errFname = String.Empty Then errFname = Left(FileName, InStr(FileName, ".")) & "LOG"
+            If errFname = String.Empty Then errFname = Left(FileName, iDot) & "LOG"
             BoardAsyncLogger.KillLogFile(errFname, False)
             fstr = FileGetName(FileName)
         End If
@@ -148,6 +152,7 @@ L0:
         If oFrx.HasHeaders Then
             riga = dr.ReadLine()
         End If
+        If oFrx.ODBCmode = False Then leggi = CShort(Not dr.EndOfStream)
         currec = 0
         While leggi
 
@@ -227,7 +232,7 @@ L1:
                     If oFrx.Rents(j).sdes > 0 Then
                         ixCol = CShort(oFrx.Rents(j).sdes - 1)
                         Ris = If(hCon.RDBMStype > 50, CStr(oFrx.FlatMDX.FieldValue(ixCol)), GetDRSchef(oStm, ixCol))
-                        If ixCol > 0 Then
+                        If ixCol >= 0 Then
                             oFrx.Rents(j).desc = RTrim(Ris)
                         End If
                     End If
@@ -437,7 +442,9 @@ L7:
                 For t = 1 To oFrx.frCube
                     ' Database rows with cube values append each value right-aligned in 20
                     ' characters. Longer values keep only their last 20 characters.
-                    riga += Right(StrDup(20, " ") & Val(hCon.NDST.GetValue(CInt((oFrx.Vals(t).sVal) - 1)).ToString), 20)
+                    riga += Right(StrDup(20, " ") & Val(If(hCon.RDBMStype > 50,
+                                                           oFrx.FlatMDX.FieldValue(CInt((oFrx.Vals(t).sVal) - 1)),
+                                                           hCon.NDST.GetValue(CInt((oFrx.Vals(t).sVal) - 1))).ToString), 20)
                 Next t
             End If
             If doLog Then
@@ -455,11 +462,19 @@ L7:
 
 L8:         ' Fine ciclo lettura
             If oFrx.ODBCmode Then
+                If hCon.RDBMStype > 50 Then
+                    If oFrx.IsMeasureMD Then
+                        mdxRes = oFrx.FlatMDX.FlatCube(oStm)
+                    Else
+                        mdxRes = oFrx.FlatMDX.FlatRow
+                    End If
+                    leggi = CShort(mdxRes <> -2)
+                End If
             Else
-                ' The flat file ends when the stream is exhausted or once currec passes
+                ' The flat file ends when the stream is exhausted or once currec reaches
                 ' SampleTopRecs.
                 leggi = CShort(Not dr.EndOfStream) ' Fine Lettura flat file di input
-                If oFrx.SampleTopRecs > 0 AndAlso currec > oFrx.SampleTopRecs Then
+                If oFrx.SampleTopRecs > 0 AndAlso currec >= oFrx.SampleTopRecs Then
                     leggi = 0
                 End If
             End If
