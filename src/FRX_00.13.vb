@@ -30,11 +30,11 @@ Partial Public Module FRX_00
 
       ' The key is the pair of Jbuf and Pbuf064 for the row. A key already present, from this page
       ' or an earlier one, is merged into its element instead of added.
-      If Not oDDv.BAR5064.ContainsKey(par) Then
+      If DoSendData2DeltaCubes Then
+        DeltaCubeBitsAndValues = GetMyBitsAndValues(oStm, oDDv, par, Nothing)
+      End If
 
-        If DoSendData2DeltaCubes Then
-          DeltaCubeBitsAndValues = GetMyBitsAndValues(oStm, oDDv, par, Nothing)
-        End If
+      If Not oDDv.BAR5064.ContainsKey(par) Then
 
 
         Select Case oDDv.typ
@@ -626,7 +626,9 @@ Partial Public Module FRX_00
         Dim nField As Short = oStm.oFrx.ReaderProt.Field(oStm.oFrx.frI - 1).start - 1
 
         If oStm.oFrx.ReaderFieldTipo(oStm.oFrx.frI) = 4 Then
-          If bIsComma Then 'contempla la possibilita' che siano separati dalla virgola
+          If oStm.oFrx.rigaSplit.Count <= nField Then
+            oStm.oFrx.EngEtl.SF_SetNumberRC(oStm.oFrx.frI + 2, 3, 0)
+          ElseIf bIsComma Then 'contempla la possibilita' che siano separati dalla virgola
             If oStm.oFrx.rigaSplit(nField) = String.Empty Then
               oStm.oFrx.EngEtl.SF_SetNumberRC(oStm.oFrx.frI + 2, 3, 0)
             Else
