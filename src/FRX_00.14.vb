@@ -45,6 +45,7 @@ Partial Public Module FRX_00
                 On Error Resume Next
                 Dim v As Int16
                 Dim saveUserProp As Boolean
+                Dim saveFailed As Boolean
                 For v = 1 To .DDeNr
                     BEng_DD.ENTindex(oStm, v)
                 Next
@@ -53,6 +54,7 @@ Partial Public Module FRX_00
                     If CNJresetWBS(v) = True Then
                         Dim thdCNJ As New THREADS.CNJthreadClass(oStm, .DDj(v), False)
                         thdCNJ.BEngCNJsave()
+                        NoteSaveError(saveFailed)
                     End If
                 Next
                 If Me.frV > 0 AndAlso Not Me.OutMem Then
@@ -62,6 +64,7 @@ Partial Public Module FRX_00
                         If Me.RVars(v).tbl <> "XESCLUDI" AndAlso Not Me.errResponse = 3 Then
                             With .DDv(Me.RVars(v).DDv)
                                 .BAR5saveBook(oStm, False, False, False)
+                                NoteSaveError(saveFailed)
                             End With
                         End If
                     Next
@@ -73,6 +76,7 @@ Partial Public Module FRX_00
                     If Me.Rents(v).reload Then
                         saveUserProp = True
                         .ENT(Me.Rents(v).TABL).ENT5saveBook(oStm, True)
+                        NoteSaveError(saveFailed)
                         ' An entity saved here with a full reload leaves RelsUpdated, so the loop
                         ' below does not save it a second time.
                         If Me.RelsHashSet.Contains(Me.Rents(v).TABL) Then
@@ -86,6 +90,7 @@ Partial Public Module FRX_00
                             If Me.Rents(v).descrepl Then
                                 saveUserProp = True
                                 .ENT(Me.Rents(v).TABL).ENT5saveBook(oStm, True)
+                                NoteSaveError(saveFailed)
                                 .ENT(Me.Rents(v).TABL).ResetCodeDescWidth(oStm.oDtb, False)
                                 If Me.RelsHashSet.Contains(Me.Rents(v).TABL) Then
                                     Me.RelsUpdated.Remove(Me.Rents(v).TABL) 'update it from EndsRead not RelIdx
@@ -99,6 +104,7 @@ Partial Public Module FRX_00
                 ' had descriptions replaced get this lighter save.
                 For Each Item As Int16 In RelsUpdated
                     .ENT(Item).ENT5saveBook(oStm, False)
+                    NoteSaveError(saveFailed)
                 Next
                 ' This runs after every entity save above, so those saves still see the CX
                 ' dictionaries.
@@ -122,8 +128,8 @@ Partial Public Module FRX_00
 
                 Dim fine As Double = DateAndTime.Timer
 
-                ' Done is False when a break was requested or errResponse is 2.
-                Stats.Done = Not (NetTask.IsBreakASAP(DifferentThread)) AndAlso errResponse <> 2
+                ' Done is False when a break was requested, errResponse is 2, or a save failed.
+                Stats.Done = Not (NetTask.IsBreakASAP(DifferentThread)) AndAlso errResponse <> 2 AndAlso Not saveFailed
                 Stats.LastDate = Format(Now, "Short Date")
                 Stats.ElapsedTimeDbl = fine - inizio
                 ' For example, 1000 records with 15 bad gives RecordsRead 985.
@@ -134,8 +140,8 @@ Partial Public Module FRX_00
                 oStm.oDtb.oCommon.CommonXmlSave_DReadProt(oStm, Stats)
 
                 ' The database version is bumped only when some entity was reloaded, had
-                ' descriptions replaced, or had its maximum reset.
-                If saveUserProp Then
+                ' descriptions replaced, or had its maximum reset, and no save failed.
+                If saveUserProp AndAlso Not saveFailed Then
                     oStm.oDtb.DtbVerSet(0, True)
                 End If
                 '----------------------------------------------------- 
@@ -159,6 +165,14 @@ Partial Public Module FRX_00
                 Me.ReadGoing = False
                 oStm.oDtb.DataReadAppendingSet(0, oStm.oUsr.UserName)
             End With
+        End Sub
+
+        Private Sub NoteSaveError(ByRef failed As Boolean)
+            If Err.Number <> 0 Then
+                failed = True
+                If String.IsNullOrEmpty(Me.errMsg) Then Me.errMsg = Err.Description
+                Err.Clear()
+            End If
         End Sub
 
         Private Sub ReloadEMXdo(ByVal oStm As oStmType)
