@@ -48,6 +48,7 @@ Partial Public Module FRX_00
         Dim SelRep As Boolean ' gestione del reset dei Sel 
         Dim hasRow As Boolean
         Dim ddvz As TYPES_DB.DDvType
+        Dim fso As BoardConnectorStreamReader = Nothing
         CountryObj = oStm.oDtb
 
         With oStm.oFrx
@@ -184,12 +185,14 @@ Partial Public Module FRX_00
                                     Else
                                         .etcod = String.Empty
                                     End If
+                                ElseIf oStm.SessionDTB.oCon.RDBMStype > 50 Then
+                                    .etcod = RTrim(CStr(.FlatMDX.FieldValue(CType(.etw, Integer))))
                                 Else
                                     .etcod = RTrim(oStm.SessionDTB.oCon.NDST.GetValue(CType(.etw, Integer)).ToString)
                                 End If
                                 If Trim(.etcod) <> "" Then
                                     If .etiType = 3 Then
-                                        .etcodl = Format(oStm.SessionDTB.oCon.NDST.GetValue(CType(.etw, Integer)), "yyyyMMdd")
+                                        .etcodl = Format(If(oStm.SessionDTB.oCon.RDBMStype > 50, CDate(.FlatMDX.FieldValue(CType(.etw, Integer))), oStm.SessionDTB.oCon.NDST.GetValue(CType(.etw, Integer))), "yyyyMMdd")
                                     Else
                                         .etcodl = RdbTime(oStm, .et, .etcod)
                                     End If
@@ -197,9 +200,9 @@ Partial Public Module FRX_00
                                     ' Break requests are polled every 50000 rows, e.g. at rows
                                     ' 50000 and 100000.
                                     If .nrrec Mod 50000 = 0 Then
-                                        ' Leaving the loop here still closes the reader and
-                                        ' clears the periods gathered so far, while the file
-                                        ' branch jumps to Ret5 and clears nothing.
+                                        ' Leaving the loop here still closes the reader, and
+                                        ' the read then ends through Ret5, as the file branch
+                                        ' does, so nothing is cleared.
                                         If IsBreakASAP(.oReadFinalize.DifferentThread) Then : .oReadFinalize.ReadGoing = False : Exit Do : End If
                                     End If
                                     '--
@@ -227,7 +230,11 @@ Partial Public Module FRX_00
                                         End If
                                     End If
                                 End If
-                                hasRow = oStm.SessionDTB.oCon.NDST.Read
+                                If oStm.SessionDTB.oCon.RDBMStype > 50 Then
+                                    hasRow = If(.IsMeasureMD, .FlatMDX.FlatCube(oStm), .FlatMDX.FlatRow()) <> -2
+                                Else
+                                    hasRow = oStm.SessionDTB.oCon.NDST.Read
+                                End If
                             Loop
 
                             If Not IsNothing(oStm.SessionDTB.oCon) Then
@@ -235,6 +242,7 @@ Partial Public Module FRX_00
                                     If Not oStm.SessionDTB.oCon.NDST.IsClosed Then : oStm.SessionDTB.oCon.NDST.Close() : End If
                                 End If
                             End If
+                            If Not .oReadFinalize.ReadGoing Then GoTo Ret5
 
                             ' No matched period means nothing to replace, so the clearing step
                             ' is skipped and the sub leaves through Ret1.
@@ -242,7 +250,6 @@ Partial Public Module FRX_00
                         Case False
 
                             '--------------------------
-                            Dim fso As BoardConnectorStreamReader
                             Dim readOn As Boolean = True
                             If .HTTPmode Then
                                 Dim breq As BoardWebRequest = BoardWebRequest.Create(FileName, oStm.oDtb.DbNam, CreateCallback(oStm))
@@ -293,7 +300,7 @@ Partial Public Module FRX_00
                                 .etcodl = RdbTime(oStm, .et, .etcod)
                                 .nrrec += 1
                                 If .nrrec Mod 50000 = 0 Then
-                                    If IsBreakASAP(.oReadFinalize.DifferentThread) Then : GoTo Ret5 : End If
+                                    If IsBreakASAP(.oReadFinalize.DifferentThread) Then : fso.Close() : GoTo Ret5 : End If
                                 End If
                                 If .etcodl <> .etcodl1 Then
                                     .etcodl1 = .etcodl
@@ -425,10 +432,13 @@ Ret1:
 Ret11:
 
         If oStm.oFrx.ODBCmode Then
+            If Not IsNothing(oStm.SessionDTB.oCon) AndAlso Not IsNothing(oStm.SessionDTB.oCon.NDST) AndAlso Not oStm.SessionDTB.oCon.NDST.IsClosed Then : oStm.SessionDTB.oCon.NDST.Close() : End If
             If oStm.oFrx.ODBCerror = String.Empty Then
                 If Not IsNothing(oStm.SessionDTB.oCon.NCON) Then
                 End If
             End If
+        ElseIf Not IsNothing(fso) Then
+            fso.Close()
         End If
         ' Keeps a message already set; otherwise records the runtime error text.
         If oStm.oFrx.ODBCerror = String.Empty Then : oStm.oFrx.ODBCerror = Err.Description : End If
