@@ -145,21 +145,29 @@ Partial Module FRX_00
                                     oFrx.etcod = String.Empty
                                 End If
                             Else
-                                oFrx.etcod = RTrim(oStm.SessionDTB.oCon.NDST.GetValue(oFrx.etw).ToString)
+                                If oStm.SessionDTB.oCon.RDBMStype > 50 Then
+                                    oFrx.etcod = RTrim(Convert.ToString(oFrx.FlatMDX.FieldValue(oFrx.etw)))
+                                Else
+                                    oFrx.etcod = RTrim(oStm.SessionDTB.oCon.NDST.GetValue(oFrx.etw).ToString)
+                                End If
                             End If
                             ' Blank codes are skipped and are not counted in nrrec.
                             If Trim(oFrx.etcod) <> "" Then
 
                                 If oFrx.etiType = 3 Then
-                                    oFrx.etcodl = Format(oStm.SessionDTB.oCon.NDST.GetValue(oFrx.etw), "yyyyMMdd")
+                                    If oStm.SessionDTB.oCon.RDBMStype > 50 Then
+                                        oFrx.etcodl = Format(CDate(oFrx.FlatMDX.FieldValue(oFrx.etw)), "yyyyMMdd")
+                                    Else
+                                        oFrx.etcodl = Format(oStm.SessionDTB.oCon.NDST.GetValue(oFrx.etw), "yyyyMMdd")
+                                    End If
                                 Else
                                     oFrx.etcodl = RdbTime(oStm, oFrx.et, oFrx.etcod)
                                 End If
 
                                 oFrx.nrrec = oFrx.nrrec + 1
                                 ' Every 50000 counted records a break request is checked. On a
-                                ' break the loop ends, and the members collected so far are still
-                                ' cleared below.
+                                ' break the loop ends, the reader is closed and the read ends at
+                                ' L5, so no cube is cleared.
                                 If oFrx.nrrec Mod 50000 = 0 Then
                                     If NetTask.IsBreakASAP(oFrx.oReadFinalize.DifferentThread) Then
                                         oFrx.oReadFinalize.ReadGoing = False
@@ -195,13 +203,22 @@ Partial Module FRX_00
                                     End If
                                 End If
                             End If
-                            conti = oStm.SessionDTB.oCon.NDST.Read
+                            If oStm.SessionDTB.oCon.RDBMStype > 50 Then
+                                If oFrx.IsMeasureMD Then
+                                    conti = Not (oFrx.FlatMDX.FlatCube(oStm) = -2)
+                                Else
+                                    conti = Not (oFrx.FlatMDX.FlatRow = -2)
+                                End If
+                            Else
+                                conti = oStm.SessionDTB.oCon.NDST.Read
+                            End If
                         Loop
                         If Not IsNothing(oStm.SessionDTB.oCon) AndAlso
                             Not IsNothing(oStm.SessionDTB.oCon.NDST) AndAlso
                             Not oStm.SessionDTB.oCon.NDST.IsClosed Then
                             oStm.SessionDTB.oCon.NDST.Close()
                         End If
+                        If Not oFrx.oReadFinalize.ReadGoing Then GoTo L5
                         ' When no known member was found, no cube is cleared and codes are not
                         ' reloaded.
                         If k = 0 Then GoTo L1
@@ -255,7 +272,10 @@ Partial Module FRX_00
                                 oFrx.nrrec = oFrx.nrrec + 1
                                 If oFrx.nrrec Mod 50000 = 0 Then
                                     ' A break request here goes to L5, so no cube is cleared.
-                                    If NetTask.IsBreakASAP(oFrx.oReadFinalize.DifferentThread) Then GoTo L5
+                                    If NetTask.IsBreakASAP(oFrx.oReadFinalize.DifferentThread) Then
+                                        DTreader.Close()
+                                        GoTo L5
+                                    End If
                                 End If
                                 If oFrx.etcodl <> oFrx.etcodl1 Then
                                     oFrx.etcodl1 = oFrx.etcodl
@@ -384,7 +404,7 @@ L3:
         If oFrx.ODBCerror = String.Empty Then
             oFrx.ODBCerror = Err.Description
         End If
-        Resume L5
+        GoTo L5
 ' Any exit through L5 marks the read as no longer going.
 L5:
         On Error Resume Next

@@ -132,13 +132,15 @@ Partial Public Module FRX_00
                                         Else
                                             .etcod = String.Empty
                                         End If
+                                    ElseIf oStm.SessionDTB.oCon.RDBMStype > 50 Then
+                                        .etcod = RTrim(Convert.ToString(.FlatMDX.FieldValue(.etw)))
                                     Else
                                         .etcod = RTrim(oStm.SessionDTB.oCon.NDST.GetValue(.etw).ToString)
                                     End If
 
                                     If Trim(.etcod) <> "" Then
                                         If .etiType = 3 Then
-                                            .etcodl = Format(oStm.SessionDTB.oCon.NDST.GetValue(.etw), "yyyyMMdd")
+                                            .etcodl = Format(If(oStm.SessionDTB.oCon.RDBMStype > 50, CDate(.FlatMDX.FieldValue(.etw)), oStm.SessionDTB.oCon.NDST.GetValue(.etw)), "yyyyMMdd")
                                         Else
                                             .etcodl = RGA_01.RdbTime(oStm, .et, .etcod)
                                         End If
@@ -146,7 +148,7 @@ Partial Public Module FRX_00
                                         .nrrec += 1
                                         ' Every 50,000 counted records, the task is checked for a
                                         ' break request. Stopping here clears ReadGoing and leaves
-                                        ' the loop.
+                                        ' the loop; the reader is closed and no cube is cleared.
                                         If .nrrec Mod 50000 = 0 Then
                                             If NetTask.IsBreakASAP(oFrxType.oReadFinalize.DifferentThread) Then
                                                 oFrxType.oReadFinalize.ReadGoing = False
@@ -185,11 +187,16 @@ Partial Public Module FRX_00
                                             End If
                                         End If
                                     End If
-                                    FlatREC1st = oStm.SessionDTB.oCon.NDST.Read()
+                                    If oStm.SessionDTB.oCon.RDBMStype > 50 Then
+                                        FlatREC1st = If(.IsMeasureMD, .FlatMDX.FlatCube(oStm), .FlatMDX.FlatRow()) <> -2
+                                    Else
+                                        FlatREC1st = oStm.SessionDTB.oCon.NDST.Read()
+                                    End If
                                 End While
                                 If Not IsNothing(oStm.SessionDTB.oCon) AndAlso _
                                     Not IsNothing(oStm.SessionDTB.oCon.NDST) _
                                     AndAlso Not oStm.SessionDTB.oCon.NDST.IsClosed Then oStm.SessionDTB.oCon.NDST.Close()
+                                If Not oFrxType.oReadFinalize.ReadGoing Then GoTo ErrExit
 
                                 ' No period matched a known member, so no cube is cleared.
                                 If nTabsub = 0 Then
