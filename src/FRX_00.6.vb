@@ -34,18 +34,22 @@ Partial Public Module FRX_00
             MemoryStatusGet(oStm)
             On Error Resume Next
             If Not .ODBCmode AndAlso Not .HTTPmode Then
-                If InStr(FileName, ".", CompareMethod.Binary) > 0 Then  'è specificata estensione?
-                    tmp = Right(FileName, Len(FileName) - InStr(FileName, ".", CompareMethod.Binary))
+                ' The first dot of the file name, not of a folder's name.
+                Dim iDot As Integer = InStr(Len(FileName) - Len(IO.Path.GetFileName(FileName)) + 1, FileName, ".")
+                If iDot > 0 Then  'è specificata estensione?
+                    tmp = Right(FileName, Len(FileName) - iDot)
                     ' An input file with a LOG extension logs to ".___", so the log never
                     ' overwrites it. The extension is taken after the first dot.
                     If UCase(tmp) = "LOG" Then
-                        FileLog = Left(FileName, InStr(FileName, ".", CompareMethod.Binary)) & "___"
+                        FileLog = Left(FileName, iDot) & "___"
                     Else
                         FileLog = String.Empty
                     End If
+                Else
+                    FileLog = FileName & ".LOG"
                 End If
                 If FileLog = String.Empty Then
-                    FileLog = Left(FileName, InStr(FileName, ".", CompareMethod.Binary)) & "LOG"
+                    FileLog = Left(FileName, iDot) & "LOG"
                 End If
                 FileKill(FileLog)
                 FileTitle = FileGetName(FileName)
@@ -112,7 +116,7 @@ Partial Public Module FRX_00
             Do While cntrec <> 0    'se è -1 allora legge ancora (odbc A FALSE, odbc+msr A TRUE)
                 If Not .ODBCmode Then
                     RigaMono = SqlReader.ReadLine()
-                    If RigaMono.Trim = String.Empty Then GoTo prossimo
+                    If RigaMono Is Nothing OrElse RigaMono.Trim = String.Empty Then GoTo prossimo
                     ' A CSV line that cannot be split ends the read when it has no separator at
                     ' all. Otherwise only that line is skipped. Neither case counts as rejected.
                     If .CSVmode AndAlso Not .SetRigaSplitted(RigaMono, False) Then
@@ -218,7 +222,7 @@ Partial Public Module FRX_00
                                 tmp = FixedLenString(DVAL, 200)
                                 RigaMono = RigaMono & Left(tmp, oDtb.DDe(.Rents(i).TABL).wde)
                             End If
-                            If DDiCh > 0 Then .Rents(i).desc = RTrim(DVAL)
+                            If DDiCh >= 0 Then .Rents(i).desc = RTrim(DVAL)
                         End If
                     ElseIf .CSVmode Then
                         .Rents(i).desc = String.Empty
@@ -359,9 +363,9 @@ prossimo:
                     End If
                 Else
                     cntrec = Not SqlReader.EndOfStream
-                    ' Reading stops once ix passes SampleTopRecs. Blank and CSV-skipped rows do
+                    ' Reading stops once ix reaches SampleTopRecs. Blank and CSV-skipped rows do
                     ' not raise ix, so they do not count toward the sample.
-                    If .SampleTopRecs > 0 AndAlso ix > .SampleTopRecs Then cntrec = 0
+                    If .SampleTopRecs > 0 AndAlso ix >= .SampleTopRecs Then cntrec = 0
                 End If
             Loop
             GoTo fine
@@ -405,6 +409,7 @@ warnlog:    'warning!!
                 .oReadFinalize.KLSentityLocked Then 'ha ordinano stop o memoria insufficiente
                 GoTo fine
             End If
+            On Error GoTo -1
             On Error GoTo noOPEN
             GoTo prossimo
 
