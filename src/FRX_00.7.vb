@@ -72,17 +72,21 @@ Partial Public Module FRX_00
         If Not FR.ODBCmode AndAlso Not FR.HTTPmode Then
             ' InStr finds the first dot, so "a.b.txt" logs to "a.LOG". A source file with a LOG
             ' extension logs to "name.___" so that FileKill does not delete the input.
-            If InStr(FileName, ".", CompareMethod.Binary) > 0 Then
-                p = Right(FileName, Len(FileName) - InStr(FileName, ".", CompareMethod.Binary))
+            ' The first dot of the file name, not of a folder's name.
+            Dim iDot As Integer = InStr(Len(FileName) - Len(IO.Path.GetFileName(FileName)) + 1, FileName, ".")
+            If iDot > 0 Then
+                p = Right(FileName, Len(FileName) - iDot)
                 If UCase(p) = "LOG" Then
-                    NomeLog = Left(FileName, InStr(FileName, ".", CompareMethod.Binary)) & "___"
+                    NomeLog = Left(FileName, iDot) & "___"
                 Else
                     NomeLog = ""
                 End If
+            Else
+                ' With no dot in the name, ".LOG" is added to it.
+                NomeLog = FileName & ".LOG"
             End If
-            ' With no dot in the name, the log file is named just "LOG".
             If NomeLog = "" Then
-                NomeLog = Left(FileName, InStr(FileName, ".", CompareMethod.Binary)) & "LOG"
+                NomeLog = Left(FileName, iDot) & "LOG"
             End If
             FileKill(NomeLog)
             bud = FileGetName(FileName)
@@ -152,6 +156,7 @@ escinp:
         If FR.HasHeaders Then
             riga1 = RIO.ReadLine()
         End If
+        If Not FR.ODBCmode Then EndOfStream = Not RIO.EndOfStream
 
         idx0 = 0
         ' The end test runs before the first read, so an empty source processes no rows.
@@ -305,7 +310,7 @@ errLoop:
                 Else
                     For or1 = 1 To FR.EaMax
                         If FR.ODBCmode Then
-                            FR.ValAcr(FR.iacr, or1, or2) = con.NDST.GetValue(or2).ToString
+                            FR.ValAcr(FR.iacr, or1, or2) = con.NDST.GetValue(FR.Vals(or2).sVal - 1 + (or1 - 1)).ToString
                         Else
                             ' Repeated acr fields sit side by side. With sVal 10 and wVal 5,
                             ' occurrences 1, 2 and 3 start at 10, 15 and 20.
@@ -366,7 +371,7 @@ errLoop:
                     End If
 
                     '11 VERIFICA DECODIFICA 11
-                    If w > 0 Then
+                    If w >= 0 Then
                         FR.Rents(or2).desc = RTrim(cod)
                     End If
                 End If
@@ -757,7 +762,7 @@ nxtLine:
         LogRowError(FR.oReadFinalize.errMsg, doLog, NomeLog, n, con, FR, riga1, idx0)
 
         ' errSTOP makes the first rejected row end the whole read.
-        If errSTOP OrElse FR.oReadFinalize.OutMem OrElse DTB.DTBcorrupted OrElse FR.oReadFinalize.KLSentityLocked Then
+        If errSTOP OrElse FR.oReadFinalize.OutMem OrElse DTB.DTBcorrupted OrElse FR.oReadFinalize.KLSentityLocked OrElse (Not FR.ODBCmode AndAlso RIO Is Nothing) Then
             GoTo endRead
         End If
 
@@ -777,9 +782,9 @@ nxtLine0:
             End If
         Else
             EndOfStream = Not RIO.EndOfStream
-            ' With SampleTopRecs 10, the loop stops after the row that makes idx0 reach 11.
+            ' With SampleTopRecs 10, the loop stops after the row that makes idx0 reach 10.
             If FR.SampleTopRecs > 0 Then
-                If idx0 > FR.SampleTopRecs Then
+                If idx0 >= FR.SampleTopRecs Then
                     EndOfStream = False
                 End If
             End If
