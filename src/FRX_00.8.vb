@@ -284,6 +284,7 @@ Partial Public Module FRX_00
                         Else
                             Select Case .Vals(I).VarValType
                                 Case 0 ' DBLTYPE
+                                    .Vals(I).VarValOK = False
                                     If SEP Then
                                         ' Zero counts as no value, so rows with a zero measure are
                                         ' not written for that variable.
@@ -329,7 +330,7 @@ Partial Public Module FRX_00
                     Else
                         For ea = 1 To .EaMax
                             If .ODBCmode Then
-                                .ValAcr(.iacr, ea, I) = CStr(s.NDST.GetValue(I).ToString)
+                                .ValAcr(.iacr, ea, I) = CStr(s.NDST.GetValue(.Vals(I).sVal - 1 + (ea - 1)).ToString)
                             Else
                                 ' The EaMax slots lie side by side. With sVal 10 and wVal 5, slot
                                 ' 3 is read from position 20.
@@ -431,11 +432,12 @@ FINE:
                         wx = Not yd = -2
                     End If
                 Else
+                    wx = 0
                     wx = Not oStmTextReader.EndOfStream
-                    ' ov is checked after counting, so SampleTopRecs = 100 processes 101 counted
+                    ' ov is checked after counting, so SampleTopRecs = 100 processes 100 counted
                     ' rows.
                     If .SampleTopRecs > 0 Then
-                        If ov > .SampleTopRecs Then
+                        If ov >= .SampleTopRecs Then
                             wx = 0
                         End If
                     End If
