@@ -87,20 +87,24 @@ Partial Public Module FRX_00
             'FILE
             '---------------------------------------------------------------------------------------------------
             '
-            If InStr(FileName, ".") > 0 Then
+            ' The first dot of the file name, not of a folder's name.
+            Dim iDot As Integer = InStr(Len(FileName) - Len(IO.Path.GetFileName(FileName)) + 1, FileName, ".")
+            If iDot > 0 Then
                 ' The split is at the first dot, so "a.b.txt" gives the extension "b.txt" and the
                 ' log "a.LOG".
-                ifr = Right(FileName, Len(FileName) - InStr(FileName, "."))
+                ifr = Right(FileName, Len(FileName) - iDot)
                 If UCase(ifr) = "LOG" Then
                     ' A source already ending in .LOG gets a "___" extension for its log, so
                     ' KillLogFile does not delete the source.
-                    i = Left(FileName, InStr(FileName, ".")) & "___"
+                    i = Left(FileName, iDot) & "___"
                 Else
                     i = ""
                 End If
+            Else
+                i = FileName & ".LOG"
             End If
             If i = "" Then
-                i = Left(FileName, InStr(FileName, ".")) & "LOG"
+                i = Left(FileName, iDot) & "LOG"
             End If
 
             BoardAsyncLogger.KillLogFile(i, False)
@@ -360,7 +364,7 @@ L1:
 
                     For d = 1 To oFrx.EaMax
                         If oFrx.ODBCmode Then
-                            oFrx.ValAcr(oFrx.iacr, d, r) = oCon.NDST.GetValue(r).ToString()
+                            oFrx.ValAcr(oFrx.iacr, d, r) = oCon.NDST.GetValue(CInt(oFrx.Vals(r).sVal) - 1 + (d - 1)).ToString()
                         Else
                             oFrx.ValAcr(oFrx.iacr, d, r) = Mid(Line, oFrx.Vals(r).sVal + (oFrx.Vals(r).wVal * (d - 1)), oFrx.Vals(r).wVal)
                             If appJA Then
@@ -420,7 +424,7 @@ L1:
                         Dp = FixedLenString(ac, 200)
                         Line = Line & Left(Dp, oDtb.DDe(oFrx.Rents(r).TABL).wde)
                     End If
-                    If o > 0 Then
+                    If o >= 0 Then
                         oFrx.Rents(r).desc = RTrim(ac)
                     End If
                 End If
@@ -823,10 +827,10 @@ L9:
             End If
         Else
             sStatus = FileRead.EndOfStream = False
-            ' The limit is checked after the row is counted, so reading ends once dLine passes
+            ' The limit is checked after the row is counted, so reading ends once dLine reaches
             ' SampleTopRecs.
             If oFrx.SampleTopRecs > 0 Then
-                If dLine > oFrx.SampleTopRecs Then
+                If dLine >= oFrx.SampleTopRecs Then
                     sStatus = 0
                 End If
             End If

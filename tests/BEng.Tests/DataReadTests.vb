@@ -211,6 +211,31 @@ Public Class DataReadTests
         Assert.Contains("RBT1825", File.ReadAllText(Path.Combine(dir, "s.LOG")))
     End Sub
 
+    ' A source file without an extension logs its discards beside it, as name.LOG.
+    <Fact>
+    Public Sub DataReadOfAFileWithoutExtensionLogsItsDiscardsBesideIt()
+        Dim rq = NewDb("C1NoExt")
+        Dim dir = SourceFolder("C1NoExtFiles", "s", "20210115;C09;10" & vbCrLf)
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(rq, CsvProtocol(dir, False), New List(Of DB_Group))
+        Net_Procedure.FLW_DataRead(TestEngine.Request("C1NoExt"), "", "", idx, DataReadProtocolType.Text, dir & "\s", False, True, False)
+        Assert.Contains("RBT1825", File.ReadAllText(Path.Combine(dir, "s.LOG")))
+    End Sub
+
+    ' A record limit of N loads the first N records of the file and no more.
+    <Fact>
+    Public Sub DataReadWithARecordLimitLoadsThatManyRecords()
+        Dim rq = NewDb("C1Top")
+        Dim dir = SourceFolder("C1TopFiles", "t.csv", "20210115;C01;10" & vbCrLf & "20210220;C02;5" & vbCrLf & "20210320;C03;7" & vbCrLf)
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(rq, CsvProtocol(dir, True), New List(Of DB_Group))
+        TYPES_DB.DB10params.ExitAfterRecord = 2
+        Try
+            Net_Procedure.FLW_DataRead(TestEngine.Request("C1Top"), "", "", idx, DataReadProtocolType.Text, "all", False, False, False)
+        Finally
+            TYPES_DB.DB10params.ExitAfterRecord = 0
+        End Try
+        Assert.Equal(2, CubeCells("C1Top"))
+    End Sub
+
     <Fact>
     Public Sub DataReadOfAnUnknownKindIsRefused()
         Dim rq = NewDb("C1Kind")

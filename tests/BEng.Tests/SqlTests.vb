@@ -187,6 +187,24 @@ Public Class SqlTests
         Assert.Equal(0, p.DiscRec)
     End Sub
 
+    ' The description of a member may stand in the first column of the query.
+    <Fact>
+    Public Sub OdbcDataReadTakesADescriptionFromTheFirstColumn()
+        Sql("DROP TABLE IF EXISTS s_desc")
+        Sql("CREATE TABLE s_desc (descr CHAR(20), d CHAR(8), cust CHAR(6), amount DOUBLE)")
+        Sql("INSERT INTO s_desc VALUES (?, ?, ?, ?)", "Rossi", "20210115", "C01", 10.5)
+        Connect("SDesc")
+        Dim p As New ODBCDataReadProtocol With {.Title = "sales", .SqlSelect = "select descr, d, cust, amount from s_desc"}
+        p.ProtocolConnection.ConName = "SDesc"
+        p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDDS, .EntityIdx = Customer})
+        p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = Month})
+        p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = Customer, .Mode = DBManagerReadTypeEnum.APPEND})
+        p.Fields.Add(New ODBCDataReadField With {.Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
+        Dim idx = Net_DataRead.RED_SetOdbcProtocol(NewDb("SDesc"), p, New List(Of DB_Group))
+        Net_Procedure.FLW_DataRead(TestEngine.Request("SDesc"), "", "", idx, DataReadProtocolType.ODBC, "", False, False, False)
+        Assert.Equal("Rossi", Net_Interface.NET_ElementByIdx(TestEngine.Request("SDesc"), Customer, 1).Description.Trim)
+    End Sub
+
     <Fact>
     Public Sub OdbcDataReadTakesDaysFromADateColumn()
         Sql("DROP TABLE IF EXISTS s_days")
