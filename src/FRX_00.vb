@@ -335,6 +335,7 @@ Partial Public Module FRX_00
                     End If
                 End If
             End If
+        End If
 
             ' The lock flag is cleared whatever the outcome.
             oStm.oFrx.LockDtb = False
@@ -357,7 +358,6 @@ Partial Public Module FRX_00
             End If
             ' Finalizing needs both the DoFinalize request and a read that is still going.
             If TheReadFinalize.DoFinalize AndAlso TheReadFinalize.ReadGoing Then TheReadFinalize.ReadFinalize(oStm)
-        End If
     End Sub
 #End Region
 
