@@ -2382,7 +2382,7 @@ JOBlancioFLWstart:
                     End If
                 Else
                     For ii = 1 To oStm.oLay.BlockNr 'SFC V.3.0.2.1
-                        If ii <> oStm.SessionDTB.oJob.JOBtargetBlk AndAlso Not oStm.oLay.Block(ii).oDDv.IsEmpty(False) Then
+                        If ii <> oStm.SessionDTB.oJob.JOBtargetBlk AndAlso Not IsNothing(oStm.oLay.Block(ii).oDDv) AndAlso Not oStm.oLay.Block(ii).oDDv.IsEmpty(False) Then
                             SomethingElseWrite = True
 
                             Exit For
@@ -3476,7 +3476,7 @@ JOBlancioFLWstart:
                     End If
                 Else
                     For ii = 1 To oStm.oLay.BlockNr 'SFC V.3.0.2.1
-                        If ii <> oStm.SessionDTB.oJob.JOBtargetBlk AndAlso Not oStm.oLay.Block(ii).oDDv.IsEmpty(False) Then
+                        If ii <> oStm.SessionDTB.oJob.JOBtargetBlk AndAlso Not IsNothing(oStm.oLay.Block(ii).oDDv) AndAlso Not oStm.oLay.Block(ii).oDDv.IsEmpty(False) Then
                             SomethingElseWrite = True
 
                             Exit For
