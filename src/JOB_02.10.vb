@@ -377,12 +377,16 @@ Partial Public Module JOB_02
 					Else
 						oDtb.ENT(RelsToTgtDDe(i)).BIdxSeek(oStm, vSidxTgt(RelsToTgtPtr(i)))
 						If oStm.SessionDTB.oEnt(RelsToTgtDDe(i)).NoMatch Then
-							' If the related member is missing, the function returns 0 and the
-							' value cache is left unchanged.
+							' If the related member is missing, the function returns 0, and that 0 is
+							' cached for this target.
+							oStm.oLay.Block(iBlk).vSidxPre = vSidxSrc
+							oStm.oLay.Block(iBlk).ThisValueTypedPre_DBL = value
 							Return value
 						End If
 						vSidxSrc(i) = oDtb.ENT(RelsToTgtDDe(i)).B_RelMoreGet(oStm, RelsToTgtOff(i))
 						If vSidxSrc(i) = 0 Then
+							oStm.oLay.Block(iBlk).vSidxPre = vSidxSrc
+							oStm.oLay.Block(iBlk).ThisValueTypedPre_DBL = value
 							Return value
 						End If
 					End If
@@ -406,9 +410,8 @@ Partial Public Module JOB_02
 					oStm.oLay.Block(iBlk).ThisValueTypedPre_DBL = value
 					Return value
 				End If
-				' The lag is negated so the lookup moves back in time, and it is scaled by the
-				' time multiplier. Example: lag 12 with dmk 1 gives -12.
-				HsLag = CDec(-TimeLag(tmpI32)) * oDDv.Dims.dmk(oDDv.Dims.nrd)
+				' The lag is negated so the lookup moves back in time. Example: lag 12 gives -12.
+				HsLag = CDec(-TimeLag(tmpI32))
 			End If
 			If HsLag <> 0 Then
 				' With Option Strict Off the Decimal is converted implicitly to Integer. A result
@@ -604,6 +607,8 @@ Partial Public Module JOB_02
 						oDDvTrueDims = oDtb.DDv(oLay.Block(iBlk).DDv).Dims
 						Dim i32OffsetSrc As Integer = 0
 						Dim offsPrg As Short = 0
+						HsLag = 0
+						TimeLagUse = False
 						If Not oLay.Block(iBlk).IsVirtual Then
 							' Offsets are computed only when the last dimension's entity is 10 or
 							' less.
