@@ -527,9 +527,17 @@ Partial Public Module JOB_02
                         ' its offset. Only whether RelsToTgtRel is nonzero matters here, not its
                         ' sign.
                         oDtb.ENT(RelsToTgtDDe(iFld)).BIdxSeek(oStm, vSidxTgt(RelsToTgtPtr(iFld)))
-                        If oStm.SessionDTB.oEnt(RelsToTgtDDe(iFld)).NoMatch Then Return BAR5dataT1
+                        If oStm.SessionDTB.oEnt(RelsToTgtDDe(iFld)).NoMatch Then
+                            oStm.oLay.Block(iBlk).vSidxPre = vSidx1
+                            oStm.oLay.Block(iBlk).ThisValueTypedPre_GT1 = BAR5dataT1
+                            Return BAR5dataT1
+                        End If
                         vSidx1(iFld) = oDtb.ENT(RelsToTgtDDe(iFld)).B_RelMoreGet(oStm, RelsToTgtOff(iFld))
-                        If vSidx1(iFld) = 0 Then Return BAR5dataT1
+                        If vSidx1(iFld) = 0 Then
+                            oStm.oLay.Block(iBlk).vSidxPre = vSidx1
+                            oStm.oLay.Block(iBlk).ThisValueTypedPre_GT1 = BAR5dataT1
+                            Return BAR5dataT1
+                        End If
                     End If
                 End If
             Next
@@ -551,8 +559,8 @@ Partial Public Module JOB_02
                     oStm.oLay.Block(iBlk).ThisValueTypedPre_GT1 = BAR5dataT1
                     Return BAR5dataT1
                 Else
-                    ' A lag of 2 with dmk 1 gives -2, so time index 5 becomes 3.
-                    HsLag = -TimeLag(iTime) * oDDv.Dims.dmk(oDDv.Dims.nrd)
+                    ' A lag of 2 gives -2, so time index 5 becomes 3.
+                    HsLag = -TimeLag(iTime)
                 End If
             End If
             If HsLag <> 0D Then
