@@ -135,7 +135,7 @@ Partial Public Module JOB_02
                         ' A related member is found from the target index. A result of 0 means
                         ' there is no related member, and the cell value becomes 0.
                         vSid(i) = oDtb.ENT(RelsToTgtDDe(i)).B_RelMoreGet(RelsToTgtOff(i), sOrig)
-                        If vSid(i) = 0 Then TEN_FillDo4iMapDo = 0 : Exit Function
+                        If vSid(i) = 0 Then oLay.Block(iBlk).vSidxPreTEN(iMap0) = vSid : oLay.Block(iBlk).ThisValuePreTEN(iMap0) = 0 : TEN_FillDo4iMapDo = 0 : Exit Function
                     End If
                 End If
             Next i
@@ -159,10 +159,9 @@ Partial Public Module JOB_02
                     TEN_FillDo4iMapDo = 0 : Exit Function
                 End If
 
-                ' The lag moves the last dimension backwards by lag times dmk of that dimension.
-                ' For example, a lag of 2 with dmk 12 gives HsLag -24, so index 100 reads index
-                ' 76.
-                HsLag = -(TimeLag(huecoConTimeLag) * oDDv.Dims.dmk(oDDv.Dims.nrd))
+                ' The lag moves the last dimension index backwards. For example, a lag of 2
+                ' gives HsLag -2, so index 100 reads index 98.
+                HsLag = -TimeLag(huecoConTimeLag)
             End If
             If HsLag <> 0D Then vSid(oDDv.Dims.nrd) = CInt(vSid(oDDv.Dims.nrd) + HsLag)
 
