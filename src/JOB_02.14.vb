@@ -212,6 +212,7 @@ Partial Public Module JOB_02
             Dim oWorkOnTarget As String = blk
             Dim oWriteBack As String = blk
             oDDvTgts.Add(oDDvTgt)
+            blList.Add(blk.ToLower)
             ' Merge is looked for in the whole argument string. The word anywhere, even in the
             ' command part, switches the import mode to Merge.
             Dim bMerge As Boolean = oStm.EngAlg.UseCalcEXargs.ToLower.Contains("merge")
@@ -228,10 +229,11 @@ Partial Public Module JOB_02
                 If oWorkOnTarget.Contains(blk) = False Then oWorkOnTarget &= blk
                 oWriteBack = String.Empty
                 oDDvTgts.Clear()
+                blList.Clear()
                 For i As Short = 1 To oStm.oLay.BlockNr
                     Dim ib = Chr(65 + i - 1)
                     ' Virtual cubes are never written back, even when their letter is listed.
-                    If oWorkOnTarget.Contains(ib) AndAlso oLay.Block(i).oDDv.IsVirtual = False Then
+                    If oWorkOnTarget.Contains(ib) AndAlso Not IsNothing(oLay.Block(i).oDDv) AndAlso oLay.Block(i).oDDv.IsVirtual = False Then
                         Dim id As String = Chr(96 + i)
                         ' blList and oDDvTgts are filled in the same loop and the same order. That
                         ' shared order is what lines up each written value column with its import
@@ -511,7 +513,7 @@ Partial Public Module JOB_02
                                     EngAlg.SF.Recalculate()
                                     If IsNothing(BAR5128_GT1(cursor)(bTgt0)(kTGT)) Then BAR5128_GT1(cursor)(bTgt0)(kTGT) = New BAR5dataType
                                     Dim l As Int32
-                                    l = oLay.Block(bTgt0).oDDv.typ
+                                    l = oLay.Block(bTgt).oDDv.typ
                                     Select Case l
                                         Case 5
                                             ' The result goes into the field matching the target
@@ -563,7 +565,7 @@ Partial Public Module JOB_02
                                     Next
                                     EngAlg.SF.Recalculate()
                                     If IsNothing(BAR5064_GT1(cursor1)(bTgt0)(kTGT)) Then BAR5064_GT1(cursor1)(bTgt0)(kTGT) = New BAR5dataType
-                                    Select Case oLay.Block(bTgt0).oDDv.typ
+                                    Select Case oLay.Block(bTgt).oDDv.typ
                                         Case 5
                                             BAR5064_GT1(cursor1)(bTgt0)(kTGT).TypeT1 = EngAlg.SF.GetValue(bTgt, 0)
                                         Case 7
