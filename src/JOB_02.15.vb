@@ -299,9 +299,10 @@ Partial Public Module JOB_02
             Dim wBotLetter As String = Chr(65 + CInt(oStm.SessionDTB.oJob.JOBtargetBlk) - 1)
 
             Dim sDDeTemp As String : sDDeTemp = wBotLetter
-            Dim sRedim As String : sRedim = wBotLetter
+            Dim sRedim As String : sRedim = wBotLetter.ToLower & vbTab
 
             oDDvSource.Add(oDDvTgt)
+            oDDvList.Add(wBotLetter.ToLower)
 
             ' "merge" in any case anywhere in the arguments switches the load from Replace to
             ' Merge.
@@ -324,6 +325,7 @@ Partial Public Module JOB_02
 
                 sRedim = String.Empty
                 oDDvSource.Clear()
+                oDDvList.Clear()
 
                 ' Write-back columns follow block order, not the order the letters appear in the
                 ' arguments. Virtual cubes are skipped. sRedim (header), oDDvList (rows) and
@@ -333,7 +335,7 @@ Partial Public Module JOB_02
                     'define source list for DD
                     Dim wLCH As Char : wLCH = Chr(65 + i - 1)
                     If sDDeTemp.Contains(wLCH) Then
-                        If Not oLay.Block(i).oDDv.IsVirtual Then
+                        If Not IsNothing(oLay.Block(i).oDDv) AndAlso Not oLay.Block(i).oDDv.IsVirtual Then
 
                             Dim wBotLetterCol As String = Chr(96 + i)
 
