@@ -283,12 +283,13 @@ Partial Public Module JOB_02
             ' next when it wraps, ending when every list has wrapped to 0. Lists of 2 and 3
             ' indexes give 6 calls.
             For Each Prop As PropagType In Propag
+                If Prop.ListOfIdx.Count = 0 Then Exit Sub
                 Prop.xPos = 0
             Next
             Dim loop1 As Boolean = True
             While loop1
-                ' Every ListOfIdx must hold at least one index, since the first combination is
-                ' read before any check.
+                ' Every ListOfIdx holds at least one index here, since a map with an empty list
+                ' has no combination and returns before this loop.
                 For Each Prop As PropagType In Propag
                     iVidx(Prop.VidxPos) = Prop.ListOfIdx(Prop.xPos)
                 Next
