@@ -1318,7 +1318,7 @@ Partial Public Module JOB_02
                             End If
                             oDDvTgt.BAR5savePage(oStm, Riga, Nothing, BAR5064(Riga).boolX, BAR5064(Riga).wrecX, True, Not CalcNeeded, False)
                         Next
-                    Case 11 To 14
+                    Case 10 To 14
                         ' The previous-variance values are cleared before the TEN pages are
                         ' recalculated and saved.
                         If oDDvTgt.tenVarianceList.Contains(BoardSharedStructures.VarianceModeEnum.Previous) Then
