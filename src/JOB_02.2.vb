@@ -98,10 +98,10 @@ Partial Public Module JOB_02
 
             'check ddv name
             If PkrExpression.Length >= 6 Then
-                If Not (PkrExpression.Substring(0, 2) = "[V") AndAlso
-                    Not (PkrExpression.Substring(0, 2) = "[E") AndAlso
-                    Not (PkrExpression.Substring(5, 1) = "]") AndAlso
-                    Not (Val(Mid$(PkrExpression, 3, 3)) > 0.0#) Then
+                If Not ((PkrExpression.Substring(0, 2) = "[V" OrElse
+                    PkrExpression.Substring(0, 2) = "[E") AndAlso
+                    PkrExpression.Substring(5, 1) = "]" AndAlso
+                    Val(Mid$(PkrExpression, 3, 3)) > 0.0#) Then
 
                     Dim tmppk As List(Of TYPES_DB.DDvType)
 

@@ -201,6 +201,24 @@ Public Class DataReadTests
         Assert.Equal(0, p.DiscRec)
     End Sub
 
+    ' A data picker names a cube by its display name, here one starting with V.
+    <Fact>
+    Public Sub DataPickerFindsACubeByADisplayNameStartingWithV()
+        Dim rq = NewDb("C1Pick")
+        Dim c As New Cube With {.Idx = -1, .Name = "Volume", .Extended = "Volume", .DataType = DataTypeEnum.Floating}
+        Dim v As New CubeVersion With {.VersionNumber = 1}
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Month})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = Customer})
+        c.Version.Add(v)
+        Net_Database.DTB_CubeDefine(rq, c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Dim dir = SourceFolder("C1PickFiles", "v.csv", "20210115;C01;10" & vbCrLf & "20210220;C02;5" & vbCrLf)
+        Dim p = CsvProtocol(dir, True)
+        p.Fields(2).HyperCubeIdx = 2
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(TestEngine.Request("C1Pick"), p, New List(Of DB_Group))
+        Net_Procedure.FLW_DataRead(TestEngine.Request("C1Pick"), "", "", idx, DataReadProtocolType.Text, "all", False, True, False)
+        Assert.Equal(15.0, Net_Interface.NET_DataPickerGetValue(TestEngine.Request("C1Pick"), "C1Pick[Volume]", Nothing))
+    End Sub
+
     <Fact>
     Public Sub DataReadDiscardsAndLogsCodesItMayNotAppend()
         Dim rq = NewDb("C1Discard")
