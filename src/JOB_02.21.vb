@@ -945,7 +945,7 @@ LHh:
                         If eltrec <= -1 Then
                             HereIdx.Add(lv1IDX)
                             HereJdxList.Add(tmpList1)
-                            GoTo LHh
+                            Exit For
                         End If
                     Next
                 Next
