@@ -222,8 +222,8 @@ Partial Public Module JOB_02
                     For i0 As Integer = 0 To oDDvTgt.BAR5128.Count - 1
                         Dim K As BoardUtilities.TypedPairFast(Of Integer, Decimal) = oDDvTgt.BAR5128.tpKeys(i0)
 
-                        ' Only the 128-bit loop evaluates a lag per key; keys with no TimeLag
-                        ' entry or with a lag of 0 are skipped.
+                        ' Both loops evaluate a lag per key; keys with no TimeLag entry or with
+                        ' a lag of 0 are skipped.
                         If Disallowed Then
                             ' TimeDim is the 1-based time member of the key: with dmkBig(nrdBig) =
                             ' 1000 and K.Second = 4500 it is Truncate(4.5) + 1 = 5.
@@ -305,6 +305,18 @@ Partial Public Module JOB_02
 
                 For i0 As Integer = 0 To oDDvTgt.BAR5064.Count - 1
                     Dim K As BoardUtilities.TypedPairFast(Of Integer, Double) = oDDvTgt.BAR5064.tpKeys(i0)
+
+                    If Disallowed Then
+                        Dim TimeDim As Decimal = Math.Truncate(K.Second / oDDvTgt.Dims.dmk(oDDvTgt.Dims.nrd)) + 1
+                        If TimeLag.ContainsKey(TimeDim) Then
+                            TimeTgt = TimeLag(TimeDim)
+                        Else
+                            Continue For
+                        End If
+                        If TimeTgt = 0 Then Continue For
+                        If DDeSelA(oDDvTgt.time)(TimeDim + TimeTgt) = 0 Then Continue For
+                        DimVal = -TimeTgt * oDDvTgt.Dims.dmk(oDDvTgt.Dims.nrd)
+                    End If
 
                     If InstatH(K.Second - DimVal) AndAlso JarrModListTgt(K.First).InStatus Then
                         Dim iVAR5 As Long = oDDvTgt.BAR5064(K)
