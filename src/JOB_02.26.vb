@@ -207,7 +207,7 @@ Partial Public Module JOB_02
                     Dim SidxV As Integer = SidxsCur (i)
                     ' A result of 0 means the member has no related member at this offset. The key
                     ' is then dropped after the loop ends.
-                    Sidxs (DDeIdxTgt) = oDtb.ENT (i).B_RelMoreGet (_CurToTgtRelOff (i), SidxV)
+                    Sidxs (DDeIdxTgt) = oDtb.ENT (oDDv.Dims.DDe(i)).B_RelMoreGet (_CurToTgtRelOff (i), SidxV)
                     If Sidxs (DDeIdxTgt) = 0 Then _Exit = true
                 End If
             Next
@@ -263,7 +263,7 @@ Partial Public Module JOB_02
             Dim iPF = BtsL.PeriodsNrForecast
             Dim iPAYr = oStm.oDtb.DDe (BtsL.OBStime).nrPyear
             ' Makes a copy since ts.ObservedValues catch values for any Custom combination age
-            Dim Yt (Bini) As Double, Ft () As Double
+            Dim Yt (Bini) As Double, Ft (Bini) As Double
 
             ' Calendars that are not compliant follow exactly the steps of BoardWinters_.
             If Not oStm.oDtb.DDe (BtsL.OBStime).CustomTimeEntity.Compliant Then
@@ -330,6 +330,7 @@ Partial Public Module JOB_02
             _lastLoaded = iBase + 1
             ' Trims YtBig to Bini + 1 slots and keeps the packed values.
             ReDim Preserve YtBig (Bini)
+            ReDim Ft (Bini)
             If (_lastLoaded - _firstLoaded + 1 <= iPAYr * 2) Then
                 Frcst_Do_ArimaDo (oStm, YtBig, Ft, _lastLoaded, iPAYr, Bini, 0.0F, false, true)
             Else
