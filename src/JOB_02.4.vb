@@ -33,7 +33,7 @@ Partial Public Module JOB_02
 					JarrModNr = (nrcnj / 16384) - 1
 					For i As Integer = 0 To JarrModNr ' loop sulle subsidiarie da join
 						Dim Jmodulator As New JarrModAlignType(16384, nrjTgt)
-						Sparini = i * 2048
+						Sparini = i * 16384
 						InstatNAlign(Jmodulator, oDDvTgt, oDDeTgt)
 						JarrModListBig.Add(Jmodulator)
 					Next i
