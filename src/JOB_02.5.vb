@@ -203,6 +203,7 @@ Partial Public Module JOB_02
                                 Exit For            'exit if relation found , with offset 
                             End If
                         Next            'NEXT DDE of big data to check
+                        If bFOUND Then Exit For
                     Next   'NEXT Relation to tcheck if is mapped in J
                 End If
                 '*TP3 INVERTED RELATIONS REQUIRED "INFER IDD" to generate estimate
