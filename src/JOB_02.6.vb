@@ -183,9 +183,9 @@ Partial Public Module JOB_02
                         For Each E As Short In InPos.Keys
                             Pos += 1
                             BAR5TEN_mapKey(Pos) = ARRs1_c(InPos(E))
-                            BAR5TEN_TypedPair.First = ARRs1_c(OutPosFreeblock1)
-                            BAR5TEN_TypedPair.Second = VALs1_c
                         Next
+                        BAR5TEN_TypedPair.First = ARRs1_c(OutPosFreeblock1)
+                        BAR5TEN_TypedPair.Second = VALs1_c
                         If Not BAR5TEN_map.ContainsKey(BAR5TEN_mapKey) Then
                             BAR5TEN_map.Add(BAR5TEN_mapKey, New Generic.List(Of TypedPairFast(Of Integer, Double)))
                         End If
@@ -381,9 +381,9 @@ Partial Public Module JOB_02
                     Case EngineBit.JAR5T4
                         tenIdx = tenDDj.JAR5T4Ds(iMap).IdxOfGet(iARR(nrdTgt - 3), iARR(nrdTgt - 2), iARR(nrdTgt - 1), iARR(nrdTgt))
                 End Select
-                ' A zero index ends the whole map, not just this row, so later rows of iMap are
-                ' not stored.
-                If tenIdx = 0 Then Exit Sub
+                ' A zero index skips just this row, so later rows of iMap are still
+                ' stored.
+                If tenIdx = 0 Then Continue For
 
                 ' The index is split into a field and a column. With h_FLD_NR = 10, tenIdx 37
                 ' gives tenFld 3 and tenCol 7.
