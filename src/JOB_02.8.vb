@@ -676,9 +676,9 @@ Partial Public Module JOB_02
                     Csid = ListSid(wis)
                     If Csid > oDtb.DDe(Cdim).xMax OrElse Csid < oDtb.DDe(Cdim).xMin Then Exit For
                     isSelected += DDeSelA(Cdim)(Csid)
-                    ' BigX is indexed here by wis, starting at 0, while the 128 and 64 variants
+                    ' BigX is indexed here by wis + 1, starting at 1, as the 128 and 64 variants
                     ' use Cdim starting at 1.
-                    JM.BigX(wis, cnt) = Csid
+                    JM.BigX(wis + 1, cnt) = Csid
                 Next
                 If isSelected = nrjCur Then
                     JM.SelJ(cnt) = 1
