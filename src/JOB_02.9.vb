@@ -210,6 +210,8 @@ Partial Public Module JOB_02
                             oDims = oDtb.DDv(oLay.Block(Rsc).DDv).Dims
                             j = 0
                             errorC = 0
+                            HsLag = 0
+                            bFuncE = False
                             If Not oLay.Block(Rsc).IsVirtual Then
                                 If oDDVty.Dims.DDe(oDDVty.Dims.nrd) <= 10 Then
                                     nrPyear1 = oDDVty.nrPyear
