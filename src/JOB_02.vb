@@ -339,11 +339,11 @@ Partial Public Module JOB_02
                         ' and returns nothing for an empty Word. Other types return no members.
                         Case 1, 2, 3, 4
                             oDDv.BAR5TEN.SelectBasedOn(oStm, EntityIdx, entIdxBag)
-                            MembersList.AddRange(entIdxBag(EntityIdx).Keys)
+                            MembersList.AddRange(entIdxBag(oDDv.Dims.dmh(DDeD)).Keys)
                         Case 5
                             If Not String.IsNullOrEmpty(Word) Then
                                 oDDv.BAR5TEN.SelectCutIron(oStm, EntityIdx, Word, Distance, entIdxBag)
-                                MembersList.AddRange(entIdxBag(EntityIdx).Keys)
+                                MembersList.AddRange(entIdxBag(oDDv.Dims.dmh(DDeD)).Keys)
                             End If
                     End Select
                 End If
@@ -471,6 +471,7 @@ Partial Public Module JOB_02
                     Throw ex
                 Finally
                     JL.oDDvTgt.SLK_WRITING.Set()
+                    JL.oDDvTgt.MxDynRunning = False
                 End Try
             End SyncLock
             Return True
