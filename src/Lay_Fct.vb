@@ -65,6 +65,7 @@ Module Lay_Fct
         If wFase = 2 Then
             If oStm.oLay.WintOn = 1 Then
                 For iRow = 2 To wRows - 1
+                    wDDe = 0
                     pRow = oStm.oLay.ValuesROW(iRow).Vrow
                     If pRow > 0 Then
                         ' A negative rife packs two numbers: Abs / 1000 is the NED index and (Abs
@@ -81,12 +82,14 @@ Module Lay_Fct
                             End If
                         End If
                     End If
-                    Dim oDDe As Short = oStm.oLay.Ents(wDDe).DDe
-                    Dim oIdx As Short = Abs(oStm.oLay.NED(i).idx)
-                    ''optimization fast check for null values
-                    If oDDe > 0 And oIdx > 0 Then
-                        If SelectModule.SelStatusQuery(oStm, oDDe, oIdx) = False Then
-                            oStm.oLay.ValuesROW(iRow).RowOk = 0
+                    If wDDe > 0 Then
+                        Dim oDDe As Short = oStm.oLay.Ents(wDDe).DDe
+                        Dim oIdx As Short = Abs(oStm.oLay.NED(i).idx)
+                        ''optimization fast check for null values
+                        If oDDe > 0 And oIdx > 0 Then
+                            If SelectModule.SelStatusQuery(oStm, oDDe, oIdx) = False Then
+                                oStm.oLay.ValuesROW(iRow).RowOk = 0
+                            End If
                         End If
                     End If
                 Next iRow
@@ -216,6 +219,7 @@ Module Lay_Fct
                             ' one after the last nonzero value. Example: with 24 periods and the
                             ' last nonzero in the 18th, pPos is 19.
                             pPos = 0
+                            wSkippedPeriodsHSet.Clear()
                             Dim wVals As Integer = Nothing
                             If pPos = 0 Then
                                 Select Case FCtype
@@ -243,10 +247,10 @@ Module Lay_Fct
                                                     oStm.SessionDTB.oEnt(pentUnoZero).Sidx = oStm.oLay.ValuesROW(iCol).sIdx
                                                     Dim auxCstm As String = oStm.oDtb.ENT(pentUnoZero).B_CodeGet(oStm)
                                                     If auxCstm.Substring(0, tYearStart0) & "^^^^" & auxCstm.Substring(tYearStart0 + tYearLength) = oStm.oDtb.DDe(pentUnoZero).CustomTimeEntity.SingularPeriodMask Then
-                                                        wSkippedPeriodsHSet.Add(iCol)
+                                                        wSkippedPeriodsHSet.Add(.ValuesROW(iCol).Vrow)
                                                     Else
                                                         wVals = wVals + 1
-                                                        dati(wVals) = iCol
+                                                        dati(wVals) = .ValuesROW(iCol).Vrow
                                                     End If
                                                     ''END Caso speciale sto
                                                 End If
@@ -563,7 +567,7 @@ OK_posizione:
                                                             Frcst_Do_Winters(oStm, -1, wSerie, dati, FCtype, iOcc, iBlock, pPos, NOperandi, wVals, wSkippedPeriodsHSet)
                                                         End If
                                                         'Calcolo con BeamContributions
-                                                        Frcst_Do_TSeries(oStm, wSerie, wVals, j, pPos, NOperandi, .Block(iBlock).BlockFunction = 8, FCtype, dati, pRow)
+                                                        Frcst_Do_TSeries(oStm, wSerie, wVals, j, pPos, NOperandi, .Block(iBlock).BlockFunction = 8, FCtype, dati, iOcc)
                                                     Else
                                                         'Normal MAPsMode then..pRow is different!
                                                         If .Block(iBlock).BlockFunction = 200 Then
@@ -710,23 +714,23 @@ OK_posizione:
                                                         'Extrapolation via Arima
                                                         If .Block(iBlock).BlockFunction = 200 Then
                                                             Dim Itime As Integer = oStm.oDtb.DDv(oStm.oLay.Block(iBlock).DDv).time
-                                                            Frcst_Do_IdsiARX(oStm, iBlock, Itime, wSerie, dati, FCtype, iOcc, iBlock, NOperandi, wVals, pPos)
+                                                            Frcst_Do_IdsiARX(oStm, iBlock, Itime, wSerie, dati, FCtype, pRow, iBlock, NOperandi, wVals, pPos)
                                                         ElseIf (.Block(iBlock).BlockFunction = 8 OrElse pPos - j + 1 <= NOperandi * 2) Then
                                                             'To cope in case of homoarch vectors
                                                             'In case of too adherent signals
-                                                            Frcst_Do_Arima(oStm, -1, wSerie, dati, FCtype, iOcc, iBlock, pPos, NOperandi, wVals, wNoHans, oStm.BtsL IsNot Nothing)
+                                                            Frcst_Do_Arima(oStm, -1, wSerie, dati, FCtype, pRow, iBlock, pPos, NOperandi, wVals, wNoHans, oStm.BtsL IsNot Nothing)
                                                         Else
                                                             'Extrapolation with Winters
-                                                            Frcst_Do_Winters(oStm, -1, wSerie, dati, FCtype, iOcc, iBlock, pPos, NOperandi, wVals, wSkippedPeriodsHSet)
+                                                            Frcst_Do_Winters(oStm, -1, wSerie, dati, FCtype, pRow, iBlock, pPos, NOperandi, wVals, wSkippedPeriodsHSet)
                                                         End If
                                                     Else
                                                         'Extrapolation via BeamContribution
                                                         If pPos - j + 1 <= NOperandi * 2 Then
                                                             'In case of too adherent signals
-                                                            Frcst_Do_Arima(oStm, -1, wSerie, dati, FCtype, iOcc, iBlock, pPos, NOperandi, wVals, wNoHans, oStm.BtsL IsNot Nothing)
+                                                            Frcst_Do_Arima(oStm, -1, wSerie, dati, FCtype, pRow, iBlock, pPos, NOperandi, wVals, wNoHans, oStm.BtsL IsNot Nothing)
                                                         Else
                                                             'Extrapolation with Winters
-                                                            Frcst_Do_Winters(oStm, -1, wSerie, dati, FCtype, iOcc, iBlock, pPos, NOperandi, wVals, wSkippedPeriodsHSet)
+                                                            Frcst_Do_Winters(oStm, -1, wSerie, dati, FCtype, pRow, iBlock, pPos, NOperandi, wVals, wSkippedPeriodsHSet)
                                                         End If
                                                         Frcst_Do_TSeries(oStm, wSerie, wVals, j, pPos, NOperandi, .Block(iBlock).BlockFunction = 8, FCtype, dati, pRow)
 
@@ -929,8 +933,13 @@ NextBlock:
 
         If gamma = 0 Then gamma = 0.8
 
-        ' At least one full season of history is required (primo - 1 >= perty). Otherwise VARIABLE
-        ' row 0 stays 0 and every output, history positions included, is returned as 0.
+        ' At least one full season of history is required (primo - 1 >= perty). Otherwise only the
+        ' history positions are copied to row 0 and every forecast position is returned as 0.
+        If primo < perty + 1 Then
+            For j = 1 To Min(primo - 1, pernr)
+                VARIABLE(0, j) = ObservedValues(j)
+            Next
+        End If
         If primo >= perty + 1 Then
             ' With fewer than two seasons of history, the multiplicative mode 3 drops to the
             ' additive mode 2, while mode 1 stays. Example: perty 12 and primo 20 give 19 known
@@ -1429,11 +1438,12 @@ Manage_Error_exit:
                                         Case 2
                                             With oStm.oLay
                                                 Dim pikk0 As Integer = -1
-                                                ReDim p1.dat(wiBlk.Bend - wiBlk.Bini - wTimeAdjust)
+                                                ReDim p1.dat(.Block(ixbkxk).Bend - .Block(ixbkxk).Bini - wTimeAdjust)
                                                 Dim i As Integer = Occ
-                                                ' In case 2, Occ is a grid row; its Vrow is read
-                                                ' across the related block's V columns.
-                                                Dim iRowOrDdeIdx As Integer = .ValuesROW(i).Vrow
+                                                ' In case 2, Occ is the value row the forecast is
+                                                ' written to; it is read across the related
+                                                ' block's V columns.
+                                                Dim iRowOrDdeIdx As Integer = i
                                                 For kixb As Integer = .Block(ixbkxk).Bini + 1 To .Block(ixbkxk).Bend
                                                     If .ValuesCOL(kixb).LTVG = "V" Then
                                                         pikk0 += 1

@@ -101,6 +101,28 @@ Public Class LayoutBlockTests
         Assert.Equal({"150", "45.5", "8", "0", "203.5", "300", "91", "16", "0", "407"}, {2, 5}.SelectMany(Function(c) Enumerable.Range(2, 5).Select(Function(r) sheet.GetRow(r).GetCell(c).ToString)))
     End Sub
 
+    ' A forecast block over months with less than a year of history keeps the months already known.
+    <Fact>
+    Public Sub ForecastOnShortHistoryKeepsTheKnownMonths()
+        TestEngine.SalesDatabase("LFcst")
+        Dim dir = Path.Combine(TestEngine.BoardFolder, "LFcstFiles")
+        Directory.CreateDirectory(dir)
+        IO.File.WriteAllText(Path.Combine(dir, "sales.csv"), "20200115;C1;120" & vbCrLf & "20200215;C1;30" & vbCrLf)
+        Dim p As New AsciiDataReadProtocol With {.Title = "sales", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
+        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = 1})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 6, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = 11})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 10, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
+        Net_Procedure.FLW_DataRead(TestEngine.Request("LFcst"), "", "", Net_DataRead.RED_SetAsciiProtocol(TestEngine.Request("LFcst"), p, New List(Of DB_Group)), DataReadProtocolType.Text, "all", False, True, False)
+        Dim c = Cube()
+        c.Function = 8
+        Dim l As New CoreLayout With {.Title = "L title", .DatabaseName = "LFcst", .RowShowAll = True}
+        l.Blocks.Add(c.ID, c)
+        l.ByRowIdx.Add(1)
+        Dim rows = Grid(Render("LFcst", l)).Split(CChar(vbLf))
+        Assert.Equal("1;Jan.20;120", rows(2))
+        Assert.Equal("2;Feb.20;30", rows(3))
+    End Sub
+
     ' A pivot table of the layout's selected rows repeats the row entity as a last column; a layout
     ' without one is refused.
     <Fact>
