@@ -945,7 +945,7 @@ Public Module Lay_Nexel
                         End If
 
                     Catch ex As Exception
-
+                        Throw
                     Finally
 
                         oStm.oLay = dLayCopy
@@ -1048,6 +1048,7 @@ Public Module Lay_Nexel
 
             ' "[0-2],[0-4] : [:2],[:10] :  [0-2] : [0-4]"
             If word.Substring(5, 1) <> "." Then
+                SheetName = String.Empty
                 Return 0
             End If
 
