@@ -500,6 +500,9 @@ Lay_Prox_INH_MMJ_Get:
                                 ' the mapped row, the same value the totalling pass reads from
                                 ' ValuesROW(nPass).Vrow.
                                 B = SL.ValuesROW(CInt(B)).Vrow
+                                If B < 0 Then
+                                    Continue For
+                                End If
                                 If IsNothing(CacheMatrix(CInt(B), bVcol)) Then
                                     '20150711 ricordare che overbooking è posizionato poi ad ultimo giro. . .
                                     CacheMatrix(CInt(B), bVcol) = New BitArray(LP.nrcnjBit + 1)
@@ -511,6 +514,7 @@ Lay_Prox_INH_MMJ_Get:
 
                             Next
 LOOP_OBJ_TOT_NEXT_128:
+                            j += 1
                             ' Only block 1 reports progress.
                             If wBlk = 1 Then
                                 If j Mod 500 = 0 Then
@@ -559,6 +563,9 @@ LOOP_OBJ_TOT_NEXT_128:
                                 B = Math.Truncate(LP.DHpar + LP.jarr064(nlidx \ K_JARR)(nlidx Mod K_JARR))
                                 bVcol = CInt((LP.DHpar + LP.jarr064(nlidx \ K_JARR)(nlidx Mod K_JARR) - B) * 100000)
                                 B = SL.ValuesROW(CInt(B)).Vrow
+                                If B < 0 Then
+                                    Continue For
+                                End If
                                 If IsNothing(CacheMatrix(CInt(B), bVcol)) Then
                                     '20150711 ricordare che overbooking è posizionato poi ad ultimo giro. . .
                                     CacheMatrix(CInt(B), bVcol) = New BitArray(LP.nrcnjBit + 1)
@@ -567,6 +574,7 @@ LOOP_OBJ_TOT_NEXT_128:
 
                             Next
 LOOP_OBJ_TOT_NEXT_64:
+                            j += 1
                             If wBlk = 1 Then
                                 If j Mod 500 = 0 Then
                                     ProgressLayout(oStm, j, nRec, blkProgress, blkProgressNr, ThreadGuid)
