@@ -142,8 +142,8 @@ Partial Public NotInheritable Class RGT
         Else
 
 
-            ' Any exception stops the remaining records without a rethrow. It only counts in
-            ' ElapsedCode slot 4, and the buffers keep whatever was already loaded.
+            ' Any exception stops the remaining records. It is counted in ElapsedCode slot 4
+            ' and passed on to the caller.
             Try
                 If LP.ROWmode(LP.blk) = 1 Or LP.ROWmode(LP.blk) = 2 Then
 
@@ -224,6 +224,7 @@ Partial Public NotInheritable Class RGT
                 End If
             Catch ex As Exception
                 COMMON_TYPES_NET.ElapsedCode(0, 4) += 1  '  4= JarrMod_ComputeRecs
+                Throw
             End Try
 
 uscita:
@@ -415,6 +416,7 @@ uscita:
                 End If
             Catch ex As Exception
                 COMMON_TYPES_NET.ElapsedCode(0, 4) += 1  '  4= JarrMod_ComputeRecs
+                Throw
             End Try
 
 uscita:
@@ -807,6 +809,7 @@ uscita:
             ' The read stops after 301 row combinations, whether or not they added a row.
             If k100 > 300 Then Exit Do
         Loop
+        DrlChkMDXcube = True
 
     End Function
 
