@@ -109,7 +109,7 @@ subSeek:
 						' Ids is indexed by dimension number Evrb(iAXX), not by axis, so the
 						' offset sum below can walk dimensions 1..mNRD in order.
 						Ids(Evrb(iAXX)) = oStm.SessionDTB.oEnt(ADDe).Sidx
-						If BlkNEB.NEB(BlkNEB.NEBini(Evrb(iAXX)) + Ids(Evrb(iAXX))) < 0.0# Then nNumIsOk = False
+						If BlkNEB.NEBini(Evrb(iAXX)) + Ids(Evrb(iAXX)) > UBound(BlkNEB.NEB) OrElse BlkNEB.NEB(BlkNEB.NEBini(Evrb(iAXX)) + Ids(Evrb(iAXX))) < 0.0# Then nNumIsOk = False
 					End If
 
 				Next
@@ -140,12 +140,16 @@ subSeek:
 									' table end drops the tuple instead of throwing.
 									If BlkNEB.NEBini(j) + Ids(j) > UBound(BlkNEB.NEB) Then
 										yOk = False
-										IdsOK(j) = False
+										For iAXX = 1 To mAXX
+											If Evrb(iAXX) = j Then IdsOK(iAXX) = False
+										Next
 										Exit For
 									End If
 									If BlkNEB.NEB(BlkNEB.NEBini(j) + Ids(j)) < 0.0# Then
 										yOk = False
-										IdsOK(j) = False
+										For iAXX = 1 To mAXX
+											If Evrb(iAXX) = j Then IdsOK(iAXX) = False
+										Next
 										Exit For
 									End If
 
@@ -303,7 +307,7 @@ subSeek:
 
 						wCountRow += 1
 
-						IsOK = IsNothing(.GetValue(mNRD)) = False
+						IsOK = Not .IsDBNull(mNRD)
 
 						If IsOK Then
 
@@ -345,7 +349,7 @@ subSeek:
 								' caller.
 								If eti = kVrb Then
 									If kDrs = 3 Then
-										sUni1(kVrb) = Format(.GetValue(Edrs(kVrb)).ToString, "yyyyMMdd")
+										If Not .IsDBNull(Edrs(kVrb)) Then sUni1(kVrb) = Format(.GetValue(Edrs(kVrb)), "yyyyMMdd")
 									Else
 										sUniqTest = RdbTime(oStm, EDDe(kVrb), sUni1(kVrb))
 										If sUni1(kVrb) = sUniqTest Then
@@ -637,7 +641,7 @@ subSeek:
 
 								If eti = kVrb Then
 									If kDrs = 3 Then
-										sUni1(kVrb) = Format(FlatMDX.FieldValue(Edrs(kVrb)).ToString, "yyyyMMdd")
+										sUni1(kVrb) = Format(FlatMDX.FieldValue(Edrs(kVrb)), "yyyyMMdd")
 									Else
 										sUniqTest = RdbTime(oStm, EDDe(kVrb), sUni1(kVrb))
 										If sUni1(kVrb) = sUniqTest Then
