@@ -84,7 +84,7 @@ Partial Public Class RGT
                 If eti > 0 Then
                     ' The column type is read from the first row only and then reused for every
                     ' row.
-                    If EDDe(eti) = 7 Then
+                    If EDDe(eti) = 7 AndAlso Not IsNothing(rowDR) Then
                         GetFieldType(rowDR(Edrs(eti)).GetType, wTypCOL)
                     End If
                 End If
@@ -93,7 +93,11 @@ Partial Public Class RGT
                     valCond(0) = Not IsDBNull(rowDR(mNRD))
                     If valCond(0) Then
                         For i = 1 To mNRD
-                            wQueryString = CStr(rowDR.Item(Edrs(i)))
+                            If IsDBNull(rowDR.Item(Edrs(i))) Then
+                                wQueryString = Nothing
+                            Else
+                                wQueryString = CStr(rowDR.Item(Edrs(i)))
+                            End If
                             ' Blank keys become "_", so a key is never empty. This means the first
                             ' row never matches the unset StrEDRold entries and always triggers a
                             ' lookup.
@@ -119,7 +123,7 @@ Partial Public Class RGT
 
                                 If eti = i Then
                                     If wTypCOL = 3 Then
-                                        StrEDD(i) = Format(rowDR(Edrs(i)).ToString, "yyyyMMdd")
+                                        If Not IsDBNull(rowDR(Edrs(i))) Then StrEDD(i) = Format(rowDR(Edrs(i)), "yyyyMMdd")
                                     Else
                                         wQuery = RdbTime(oStm, EDDe(i), StrEDD(i))
                                         ' If RdbTime returns the key unchanged, eti is cleared so
