@@ -263,7 +263,10 @@ Partial Module Lay_Rga2
                                 Exit For
                             End If
                         Next
-                        If cpD(wD1) = 0 Then Exit Sub
+                        If cpD(wD1) = 0 Then
+                            If Not Is_3_For Then RdbXCONNclose(oStm, SQLclear, DataSetPagerInstance, Nothing)
+                            Exit Sub
+                        End If
                     Next
                 End If
 
@@ -279,6 +282,7 @@ Partial Module Lay_Rga2
                             ' The entity mapped for the axis must match the block's own dimension,
                             ' otherwise the read stops.
                             If cDims(wD1) <> oStm.oDtb.DDv(wDDv).Dims.DDe(wD1) Then
+                                If Not Is_3_For Then RdbXCONNclose(oStm, SQLclear, DataSetPagerInstance, Nothing)
                                 Exit Sub
                             End If
                             If ccV(wD1) <= 10 Then wYear = wD1
@@ -287,7 +291,10 @@ Partial Module Lay_Rga2
                             '-------------------------------------------------------------
                         End If
                     Next
-                    If ccV(wD1) = 0 Then Exit Sub
+                    If ccV(wD1) = 0 Then
+                        If Not Is_3_For Then RdbXCONNclose(oStm, SQLclear, DataSetPagerInstance, Nothing)
+                        Exit Sub
+                    End If
                 Next
 
                 '------------------------------------------------------------------
@@ -321,7 +328,7 @@ Partial Module Lay_Rga2
                             If ccIdx(f) > MAX_CHUNK_SIZE() Then
                                 For ixs = 1 To wDay
                                     If ixs <> f Then
-                                        If wD1 = 0 OrElse exNrC(f) > exNrC(wD1) Then wD1 = ixs
+                                        If wD1 = 0 OrElse exNrC(ixs) > exNrC(wD1) Then wD1 = ixs
                                     End If
                                 Next
                                 Exit For
@@ -390,12 +397,14 @@ Partial Module Lay_Rga2
                                     End If
                                 End If
 
-                                ' For the dimension chosen as wD1, the trailing ", " is stripped
-                                ' after every member, so its page strings never end with a
-                                ' separator.
-                                If XDx = wD1 Then
-                                    If Len(LP.EWhereLst(XDx).Lst(LP.pBuf)) > 2 Then
+                                ' For the dimension chosen as wD1, the trailing separator is
+                                ' stripped after the last member of each full page, so its
+                                ' page strings never end with a separator.
+                                If XDx = wD1 AndAlso BlkNEB.NEB(f) >= 0 AndAlso (ixl + 1) Mod LP.InBuf = 0 Then
+                                    If Right(LP.EWhereLst(XDx).Lst(LP.pBuf), 2) = ", " Then
                                         LP.EWhereLst(XDx).Lst(LP.pBuf) = Trim(Left$(LP.EWhereLst(XDx).Lst(LP.pBuf), Len(LP.EWhereLst(XDx).Lst(LP.pBuf)) - 2))
+                                    ElseIf Right(LP.EWhereLst(XDx).Lst(LP.pBuf), 1) = "," Then
+                                        LP.EWhereLst(XDx).Lst(LP.pBuf) = Trim(Left$(LP.EWhereLst(XDx).Lst(LP.pBuf), Len(LP.EWhereLst(XDx).Lst(LP.pBuf)) - 1))
                                     End If
                                 End If
                             Next
@@ -465,10 +474,12 @@ Partial Module Lay_Rga2
                         For XDx = 1 To wDay
                             EWhereStr(XDx) = String.Empty
                             If DontWrite(XDx) Then
-                                ' A page can still end with ", "; it is stripped before the list
-                                ' is wrapped in braces.
+                                ' A page can still end with ", " or ","; it is stripped before the
+                                ' list is wrapped in braces.
                                 If Right(LP.EWhereLst(XDx).Lst(wNSqEv(XDx)), 2) = ", " Then
                                     LP.EWhereLst(XDx).Lst(wNSqEv(XDx)) = Trim(Left$(LP.EWhereLst(XDx).Lst(wNSqEv(XDx)), Len(LP.EWhereLst(XDx).Lst(wNSqEv(XDx))) - 2))
+                                ElseIf Right(LP.EWhereLst(XDx).Lst(wNSqEv(XDx)), 1) = "," Then
+                                    LP.EWhereLst(XDx).Lst(wNSqEv(XDx)) = Trim(Left$(LP.EWhereLst(XDx).Lst(wNSqEv(XDx)), Len(LP.EWhereLst(XDx).Lst(wNSqEv(XDx))) - 1))
                                 End If
                                 EWhereStr(XDx) = EWhereStr(XDx) & "{" & LP.EWhereLst(XDx).Lst(wNSqEv(XDx)) & "}"
 
