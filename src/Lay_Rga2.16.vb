@@ -23,6 +23,8 @@ Partial Public NotInheritable Class RGT 'RDBMS Generalized Timeseries
         Dim DateMode As Byte
         Dim se_Time As Boolean
 
+        sqlBuffer = oStm.SessionDTB.oCon.ReadProt.sqlFeedMode
+        If oStm.SessionDTB.oCon.RDBMStype = RDBMSTypes.Sqlite Then sqlBuffer = 0
         ' VrbTotal selects the mode: 0 for a normal pass, -7 for a new query. Both resets are
         ' ByRef, so the caller sees 0 afterwards.
         If VrbTotal = 0 Then
@@ -125,7 +127,10 @@ Partial Public NotInheritable Class RGT 'RDBMS Generalized Timeseries
                     End If
                 Next
                 'avoids crash on duplicates
-                If TimCod(nPrd) = 0 Then Exit Sub
+                If TimCod(nPrd) = 0 Then
+                    If Not Is_3_For Then RdbXCONNclose(oStm, ClearNow, rdr, Nothing)
+                    Exit Sub
+                End If
             Next
             '------------------------------------------------------------
             '------------------------------------------------------------
@@ -139,6 +144,7 @@ Partial Public NotInheritable Class RGT 'RDBMS Generalized Timeseries
                         TimIdx(nPrd) = CShort(r - 1)
                         e(nPrd) = oStm.oDtb.EntTbl(time(nPrd))
                         If e(nPrd) <> oStm.oDtb.DDv(wDDv).Dims.DDe(nPrd) Then
+                            If Not Is_3_For Then RdbXCONNclose(oStm, ClearNow, rdr, Nothing)
                             Exit Sub
                         End If
 
@@ -147,7 +153,10 @@ Partial Public NotInheritable Class RGT 'RDBMS Generalized Timeseries
                         End If
                     End If
                 Next
-                If time(nPrd) = 0 Then Exit Sub
+                If time(nPrd) = 0 Then
+                    If Not Is_3_For Then RdbXCONNclose(oStm, ClearNow, rdr, Nothing)
+                    Exit Sub
+                End If
             Next
             '------------------------------------------------------------
             '------------------------------------------------------------
@@ -248,6 +257,9 @@ Partial Public NotInheritable Class RGT 'RDBMS Generalized Timeseries
                 nrT = e(r)
                 nItm = -1
                 se(r) = GetEWhereDo(oStm, r, nrT)
+                se(r) = True
+                LP.pNr(r) = CInt(Math.Ceiling((wLast - wFirst + 1) / LP.InBuf) - 1)
+                ReDim LP.EWhereLst(r).Lst(LP.pNr(r))
                 EWhereDo = True
                 oStm.SessionDTB.oEnt(nrT).Index = TYPES_DB.ENTindexEnum.idx
 
