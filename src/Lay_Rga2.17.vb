@@ -360,7 +360,11 @@ Partial Module Lay_Rga2
                         dr.BeginEdit()
                         b = True
                         For p = 1 To mNRD
-                            sFld = CStr(dr(Edrs(p)))
+                            If IsDBNull(dr(Edrs(p))) Then
+                                sFld = Nothing
+                            Else
+                                sFld = CStr(dr(Edrs(p)))
+                            End If
                             ' Null and blank keys become "_". This is the same code that the
                             ' filter builder widens to match empty strings and NULL columns.
                             If IsNothing(sFld) Then
@@ -385,7 +389,7 @@ Partial Module Lay_Rga2
                                 Tst(p) = True
                                 If eti = p Then
                                     If wDate = 3 Then
-                                        tVal(p) = Format(dr(Edrs(p)).ToString(), "yyyyMMdd")
+                                        If Not IsDBNull(dr(Edrs(p))) Then tVal(p) = Format(CDate(dr(Edrs(p))), "yyyyMMdd")
                                     Else
                                         ' eti is ByRef and is the caller's pFld. Once the time
                                         ' conversion returns its input unchanged, it is switched
@@ -459,6 +463,7 @@ Partial Module Lay_Rga2
                         Try
                             dr.EndEdit()
                         Catch ex As Exception
+                            oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, ex.Message)
                         End Try
                         dr = oPager.MoveNext()
                     Loop
@@ -565,6 +570,8 @@ Partial Module Lay_Rga2
                             End If
                             If pX(pD) > BlkNEB.NEBend(pD) Then
                                 pX(pD) = pXfirst(pD)
+                                oStm.oDtb.ENT(EDDe(pD)).BIdxSeek(oStm, pX(pD) - BlkNEB.NEBini(pD))
+                                tVal(pD) = RTrim(oStm.oDtb.ENT(EDDe(pD)).B_CodeGet(oStm))
                             End If
                             If Rip > 0 Then
                                 Exit For
@@ -574,6 +581,7 @@ Partial Module Lay_Rga2
                     RdbScanDFtblsub = True
                 End If
             Catch ex As Exception
+                oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, ex.Message)
                 RdbScanDFtblsub = False
             Finally
                 If oPager2 IsNot Nothing Then
