@@ -458,9 +458,9 @@ Partial Module Lay_Rga2
                                     End If
 
                                 End If
-                                ' Unlike the numeric types, the date is added onto whatever the
-                                ' cell already holds.
-                                SL.ValuesN(CInt(myX), iCol) = SL.ValuesN(CInt(myX), iCol) + BAR5lst.vals(FldIdx)
+                                ' The date is assigned to the cell, replacing whatever it
+                                ' already holds.
+                                SL.ValuesN(CInt(myX), iCol) = BAR5lst.vals(FldIdx)
                             End If
                         End If
                     Next
