@@ -205,7 +205,7 @@ Partial Module Lay_Rga2
                                             myDT.wrecX(fld) = .vals(mIdx)
                                         End If
                                     End If
-                                    SL.ValuesN(RofsR, RofsC) += .vals(mIdx)
+                                    SL.ValuesN(RofsR, RofsC) = .vals(mIdx)
                                 End If
                             End If
                         Next
