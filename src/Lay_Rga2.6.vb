@@ -506,8 +506,9 @@ Partial Module Lay_Rga2
                     End If
 
 
-                    If oDDv.prot <> 0 Then RdbXCONNclose(oStm, wWrite, Nothing, Nothing)
                 End If
+
+                If oDDv.prot <> 0 Then RdbXCONNclose(oStm, wWrite, Nothing, Nothing)
             End If
         End Sub
 
