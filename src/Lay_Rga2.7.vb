@@ -482,9 +482,9 @@ Partial Module Lay_Rga2
                         ' pDic.
                         StatsValuesSet(SL, oDDv, LayBlk.XlsStats, LayBlk.BlockFunctionAnalytical, pDic, oEntIdx, oStm.oDtb.DDe(oEntIdx).xMin, ct, iCycle, bx, v, by, 0)
                     End If
-                    'Close RDB
-                    If oDDv.prot <> 0 Then RdbXCONNclose(oStm, wWrite, Nothing, Nothing)
                 End If
+                'Close RDB
+                If oDDv.prot <> 0 Then RdbXCONNclose(oStm, wWrite, Nothing, Nothing)
             End If
 
         End Sub
