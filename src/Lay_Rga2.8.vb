@@ -101,7 +101,7 @@ Partial Module Lay_Rga2
                     GoTo Next_rec
                 End If
 
-                ReDim ArryBuf(t, LP.h_FLD_NR)
+                ReDim ArryBuf(t + Math.Max(wLast, 0), LP.h_FLD_NR)
 
                 ' With Cycle 0 the sum starts at the first period of the time dimension. Otherwise
                 ' the window is taken relative to t.
@@ -314,14 +314,14 @@ Partial Module Lay_Rga2
                                     For f = 0 To LP.h_FLD_NR - 1
                                         If bits.Item(f) Then
                                             r = r + 1
-                                            ArryBuf(colCur, f) = bits.Item(r)
+                                            ArryBuf(colCur, f) = RTrimT3(oStm, Nothing, oDDv, j, vBAR.pagIdx, f, SparCur + f + 1, LP)
                                         End If
                                     Next
                                 Else
                                     For f = 0 To LP.h_FLD_NR - 1
                                         If bits.Item(f) Then
                                             r = r + 1
-                                            MyArryBuf(f) = bits.Item(r)
+                                            MyArryBuf(f) = RTrimT3(oStm, Nothing, oDDv, j, vBAR.pagIdx, f, SparCur + f + 1, LP)
                                         End If
                                     Next
                                 End If
@@ -486,14 +486,14 @@ Partial Module Lay_Rga2
                                     For f = 0 To LP.h_FLD_NR - 1
                                         If bits.Item(f) Then
                                             r = r + 1
-                                            ArryBuf(colCur, f) = bits.Item(r)
+                                            ArryBuf(colCur, f) = RTrimT3(oStm, Nothing, oDDv, j, vBAR.pagIdx, f, SparCur + f + 1, LP)
                                         End If
                                     Next
                                 Else
                                     For f = 0 To LP.h_FLD_NR - 1
                                         If bits.Item(f) Then
                                             r = r + 1
-                                            MyArryBuf(f) = bits.Item(r)
+                                            MyArryBuf(f) = RTrimT3(oStm, Nothing, oDDv, j, vBAR.pagIdx, f, SparCur + f + 1, LP)
                                         End If
                                     Next
                                 End If
@@ -517,20 +517,20 @@ Partial Module Lay_Rga2
                         If HereBlockFunction = TimeSeriesSpecialFunction.BySum Then
 
                             ' Scans from the newest period back and acts only on the first
-                            ' non-empty, non-zero value. VLast keeps the newest period already
+                            ' non-empty value that is text, a date, an attachment or non-zero. VLast keeps the newest period already
                             ' written to each cell across calls. A newer period replaces the cell,
                             ' the same period adds to it, and an older period is ignored.
                             For k = wLast To wFirst Step -1
-                                If Not IsNothing(ArryBuf(k, f)) And ArryBuf(k, f) <> 0 Then
+                                If Not IsNothing(ArryBuf(k, f)) AndAlso (wtyp = 5 OrElse wtyp = 7 OrElse wtyp = 8 OrElse ArryBuf(k, f) <> 0) Then
                                     If k > VLast(RowIdx, ColIdx) Then
                                         VLast(RowIdx, ColIdx) = k
                                         SL.ValuesN(RowIdx, ColIdx) = (ArryBuf(k, f))
                                         Exit For
                                         'exit for appena trova dato
                                     ElseIf k = VLast(RowIdx, ColIdx) Then
-                                        ' String and date values cannot be added, so for the same
-                                        ' period the value is replaced.
-                                        If wtyp = 5 Or wtyp = 6 Then  'stringa o data
+                                        ' String, date and attachment values cannot be added, so
+                                        ' for the same period the value is replaced.
+                                        If wtyp = 5 Or wtyp = 7 Or wtyp = 8 Then  'stringa o data
                                             SL.ValuesN(RowIdx, ColIdx) = (ArryBuf(k, f))
                                         Else
                                             SL.ValuesN(RowIdx, ColIdx) += (ArryBuf(k, f))
