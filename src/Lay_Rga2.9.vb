@@ -68,7 +68,7 @@ Partial Module Lay_Rga2
                     If TimePunt > 0 And fepgth <> TimePunt - 1 Then
                         Exit Sub 'Mix
                     End If
-                    wValues = New Object(fepgth, LP.h_FLD_NR) {}
+                    wValues = New Object(fepgth + Math.Max(wLast, 0), LP.h_FLD_NR) {}
                     ' With no cycle, the range starts at the first period of the time dimension.
                     ' With a cycle, it starts fepgth steps past wFirst.
                     If LayBlk.Cycle = 0 Then
@@ -259,14 +259,14 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = bitTG(wCol)
+                                            wValues(fepgth, wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGb.pagIdx, wf, SparCur + wf + 1, LP)
                                         End If
                                     Next
                                 Else
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            Values(wf) = bitTG(wCol)
+                                            Values(wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGb.pagIdx, wf, SparCur + wf + 1, LP)
                                         End If
                                     Next
                                 End If
@@ -427,14 +427,14 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = CBool(bitTG(wCol))
+                                            wValues(fepgth, wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGs.pagIdx, wf, SparCur + wf + 1, LP)
                                         End If
                                     Next
                                 Else
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            Values(wf) = bitTG(wCol)
+                                            Values(wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGs.pagIdx, wf, SparCur + wf + 1, LP)
                                         End If
                                     Next
                                 End If
@@ -461,19 +461,20 @@ Partial Module Lay_Rga2
                         GetMyRowCol064(dumRow, wColumn, SparCur, LastCycle)
                         wRow = dumRow
                         If HereBlockFunction = 6 Then
-                            ' Scans from the newest period back and stops at the first non-empty,
-                            ' non-zero value. A period newer than VLast replaces the cell and is
-                            ' recorded in VLast. The same period adds to the cell, or replaces it
-                            ' for percentages and text. An older period leaves the cell as it is.
+                            ' Scans from the newest period back and stops at the first non-empty
+                            ' value that is text, a date, an attachment or non-zero. A period newer
+                            ' than VLast replaces the cell and is recorded in VLast. The same period
+                            ' adds to the cell, or replaces it for text, dates and attachments. An
+                            ' older period leaves the cell as it is.
                             For wb = wLast To wFirst Step -1
-                                If Not IsNothing(wValues(wb, rc)) And wValues(wb, rc) <> 0 Then
+                                If Not IsNothing(wValues(wb, rc)) AndAlso (wtyp = enuTypExcel.A09Perc OrElse wtyp = enuTypExcel.A12TextOption OrElse wtyp = enuTypExcel.A13Boolean OrElse wValues(wb, rc) <> 0) Then
                                     If wb > VLast(CInt(wRow), wColumn) Then
                                         VLast(CInt(wRow), wColumn) = wb
                                         SL.ValuesN(CInt(wRow), wColumn) = wValues(wb, rc)
                                         Exit For
                                     Else
                                         If wb = VLast(wRow, wColumn) Then
-                                            If wtyp = enuTypExcel.A09Perc Or wtyp = enuTypExcel.A06Text Then
+                                            If wtyp = enuTypExcel.A09Perc Or wtyp = enuTypExcel.A12TextOption Or wtyp = enuTypExcel.A13Boolean Then
                                                 SL.ValuesN(CInt(wRow), wColumn) = wValues(wb, rc)
                                             Else
                                                 SL.ValuesN(CInt(wRow), wColumn) = SL.ValuesN(CInt(wRow), wColumn) + wValues(wb, rc)

@@ -336,6 +336,46 @@ Public Class EntryTests
         Assert.Equal("ROM invoice", New StreamReader(f.Stream).ReadToEnd)
     End Sub
 
+    ' Block function 6 shows each store's latest period. On an attachment cube the cell shows the
+    ' attachment of that period, read back like a plain cell's.
+    <Fact>
+    Public Sub LatestPeriodOfAnAttachmentCubeShowsTheAttachment()
+        TestEngine.RevenueDatabase("NBlobLast")
+        Dim cube As New Cube With {.Idx = -1, .Name = "Docs", .Extended = "Docs", .DataType = DataTypeEnum.Attachment}
+        cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
+        Net_Database.DTB_CubeDefine(TestEngine.Request("NBlobLast"), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Net_Interface.NET_SetBLOBtoDatabase(New BLOBFileWriteInfo With {.Request = RevReq("NBlobLast", "NCache", 13), .Layout = RevLay("NBlobLast", "V002"),
+            .Cell = New SpreadCellChangedClass(2, 2, 1, 0), .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("ROM invoice"))})
+        Reopen("NBlobLast")
+        Dim l = RevLay("NBlobLast", "V002")
+        CType(l.Blocks.Values.First(), InfocubeBlock).Function = 6
+        Dim cell = Net_Interface.NET_LayoutToSpread(RevReq("NBlobLast", "NCache2"), l, Guid.NewGuid).Values(2, 2)
+        Dim f = Net_Interface.NET_GetBLOBfromDatabase(New BLOBFileRequest With {.DbName = "NBlobLast", .BlobFileAttributes = CType(cell, List(Of BLOBType)).Single})
+        Assert.Equal("ROM invoice", New StreamReader(f.Stream).ReadToEnd)
+    End Sub
+
+    ' Block function 6 shows each store's latest period. On a date cube ROM, with dates in January
+    ' and February 2021, shows the February date.
+    <Fact>
+    Public Sub LatestPeriodOfADateCubeShowsTheLatestDate()
+        TestEngine.RevenueDatabase("NDateLast")
+        Dim cube As New Cube With {.Idx = -1, .Name = "Due", .Extended = "Due", .DataType = DataTypeEnum.Date}
+        cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
+        Net_Database.DTB_CubeDefine(TestEngine.Request("NDateLast"), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        For Each m In {Tuple.Create(13, #2021-01-20#), Tuple.Create(14, #2021-02-20#)}
+            Dim axis As New GenericSerializableHashtable(Of Integer, Integer) From {{1, m.Item1}, {11, 1}}
+            Dim vals As New GenericSerializableHashtable(Of String, Object) From {{"V002", m.Item2}}
+            Assert.True(Net_Interface.NET_InsertRows(RevReq("NDateLast", "NCache"), axis, vals, False))
+        Next
+        Dim l = RevLay("NDateLast", "V002")
+        CType(l.Blocks.Values.First(), InfocubeBlock).Function = 6
+        Assert.Equal(#2021-02-20#, Net_Interface.NET_LayoutToSpread(RevReq("NDateLast", "NCache2"), l, Guid.NewGuid).Values(2, 2))
+    End Sub
+
     ' An unknown cube answers N.A.; a read function that names nothing is refused, a write ignores it.
     <Fact>
     Public Sub BCubeNamesAndFunctions()
