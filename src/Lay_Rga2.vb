@@ -270,6 +270,7 @@ Partial Module Lay_Rga2
             'in caso di successo, LP è chiuso e non-disponibile dal thread chiamante
             'in caso di successo, oStm viene recuperato dal thread chiamante quando chiude LegTBL
 
+            Dim readerCounted As Boolean = False
             Try
 
                 If SL.Block(LP.blk).VarianceMode Then
@@ -282,6 +283,7 @@ Partial Module Lay_Rga2
                 SyncLock oDDv.SLK_DDV_COUNTERS
                     oDDv.SLK_READING.Reset()
                     oDDv.SLK_READING_COUNTER += 1
+                    readerCounted = True
                 End SyncLock
 
                 ReDim dmk(oDDv.Dims.nrd)
@@ -482,8 +484,10 @@ Partial Module Lay_Rga2
             Finally
                 If Not IsNothing(BR) Then BR.Dispose()
                 SyncLock oDDv.SLK_DDV_COUNTERS
-                    oDDv.SLK_READING_COUNTER = Math.Max(0, oDDv.SLK_READING_COUNTER - 1)
-                    If oDDv.SLK_READING_COUNTER = 0 Then oDDv.SLK_READING.Set()
+                    If readerCounted Then
+                        oDDv.SLK_READING_COUNTER = Math.Max(0, oDDv.SLK_READING_COUNTER - 1)
+                        If oDDv.SLK_READING_COUNTER = 0 Then oDDv.SLK_READING.Set()
+                    End If
                 End SyncLock
                 If Not IsNothing(state) Then
                     CType(state, System.Threading.AutoResetEvent).Set()
