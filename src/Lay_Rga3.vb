@@ -230,6 +230,7 @@ Public Module Lay_Rga3
                                 Grp = 3
                                 wPos = 0
                                 Rofs = 0
+                                TotalByDDe = 0
                                 modo = 3
                                 Punta = 0
                                 Found = True
@@ -360,7 +361,15 @@ Public Module Lay_Rga3
                 Next
                 ' Without a relation between time and calendar nothing can be mapped, so NEB
                 ' is left unchanged.
-                If offsRef = 0 Then Exit Sub
+                If offsRef = 0 Then
+                    If eidxKey11 <> TYPES_DB.ENTindexEnum.idx Then
+                        oStm.SessionDTB.oEnt(DDeTime).Index = eidxKey11
+                    End If
+                    If eidxKeyRef <> TYPES_DB.ENTindexEnum.idx Then
+                        oStm.SessionDTB.oEnt(Calendar).Index = eidxKeyRef
+                    End If
+                    Exit Sub
+                End If
             End If
 
 
@@ -1151,7 +1160,9 @@ Public Module Lay_Rga3
                             End If
 
                             If Jdmk > 0 Then
-                                NEJ(NEBini(FisPos) + j) = Jdmk * (w - 1)
+                                For y = 1 To nc
+                                    NEJ(NEBini(FisPos) + wvec(y)) = Jdmk * (w - 1)
+                                Next
                             End If
 
                         End If
@@ -1274,7 +1285,9 @@ Public Module Lay_Rga3
                             End If
 
                             If Jdmk > 0 Then
-                                NEJ(NEBini(FisPos) + j) = Jdmk * (w - 1)
+                                For y = 1 To nc
+                                    NEJ(NEBini(FisPos) + wvec(y)) = Jdmk * (w - 1)
+                                Next
                             End If
 
                         End If
