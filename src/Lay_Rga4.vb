@@ -143,6 +143,7 @@ Module Lay_Rga4
                         tmpList.Add(dicRels(iD)(i) - oDtb.DDe(oDDv.Dims.DDe(iD)).nrPyear)
                     Next
                     dicRels(iD) = tmpList
+                    sIdxes(iD) -= oDtb.DDe(oDDv.Dims.DDe(iD)).nrPyear
                 End If
             Next
         End If
@@ -168,6 +169,7 @@ Module Lay_Rga4
                 s = dmhLst(iD)
                 With oStm.oDtb.EntTbl(s)
                     sMax(iD) = dicRels(iD + 1).Count - 1
+                    If sMax(iD) < 0 Then GoTo LBL_FUNCTION_RET
                     sMin(iD) = 0
                     iD_low += 1
                 End With
