@@ -158,7 +158,7 @@ Partial Public Module Lay_Rga5ten
                 ReDim LPdyn.JarrMod(LPdyn.JarrModNr)
 
                 'Converte da TEN3(TENBYTE) a K_TENBYTE
-                Select Case oDDv.EngineBit
+                Select Case DDjEngine
                     Case EngineBit._101_1D
                         oDDj.JAR5T1Ds(iMap0).CloneArray(Me.jarrTENi)
                     Case EngineBit._101_2D
@@ -199,7 +199,7 @@ Partial Public Module Lay_Rga5ten
             LPdyn.DHcnj = 0
 
             ' GET JARRAY dello STATO ATTUALE
-            JarrGet_AJ(oDDj.EngineBit)
+            If Not JarrGet_AJ(oDDj.EngineBit) Then Exit Sub
 
             'VALUT'aRow[AJ,Iflag]
             SyncLock oDDj.SLK_CNJ
@@ -515,17 +515,18 @@ vSkipDo:
                 jarrTENi.Add(iTEN)
             Next
 
+            'Setup del nr Righe da Displayare
+            LPdyn.nrcnj = oDDj.IdxMaxRounded(iMap0)
+            LPdyn.JarrModNr = (oDDj.IdxMaxRounded(iMap0) + 1) / oDDv.h_FLD_NR - 1
+            ReDim LPdyn.JarrMod(LPdyn.JarrModNr)
+
             'Adjust values
             For wJA = 0 To LPdyn.JarrModNr
-                ' This uses JarrModNr as it stood before the recomputation below.
+                ' This uses JarrModNr as computed above for the restored join.
                 LPdyn.Sparini = wJA * oDDv.h_FLD_NR
                 LPdyn.JarrMod(LPdyn.Sparini \ LP.h_FLD_NR) = NBuf_CnjDoSlim()
             Next wJA
 
-
-            'Setup del nr Righe da Displayare
-            LPdyn.nrcnj = oDDj.IdxMaxRounded(iMap0)
-            LPdyn.JarrModNr = (oDDj.IdxMaxRounded(iMap0) + 1) / oDDv.h_FLD_NR - 1
             ' The saved block flags replace whatever the loop above wrote into JarrMod.
             If IsByDay Then
                 'Recall Ridimensionato...
