@@ -485,12 +485,13 @@ Partial Public Module Lay_Rga5ten
 								Next
 							End If
 						Catch ex As Exception
+							Throw
 
 						End Try
 
 					End If
-					' This runs after both SubStrada paths, and also when the per-key copy
-					' ended early through the Catch.
+					' This runs after both SubStrada paths, once the per-key copy has
+					' completed.
 					NBuf_JOB_TEN_BER_to_BERs()
 			End Select
 #End Region
