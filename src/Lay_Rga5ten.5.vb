@@ -21,8 +21,8 @@ Partial Public Module Lay_Rga5ten   'RGA
         ''' <summary>
         ''' Copies the block's BER rows into the job's BERs page for the current map. With JobAcrDDe
         ''' 0 only column 0 is copied, to column blk - 1. Otherwise columns 0 to iCend go to an
-        ''' offset of (blk - 1) times iCend. For example, Bini 2, Bend 7 and blk 3 give iCend 4, so
-        ''' columns 0 to 4 land at 8 to 12.
+        ''' offset of (blk - 1) times (iCend + 1). For example, Bini 2, Bend 7 and blk 3 give iCend
+        ''' 3, so columns 0 to 3 land at 8 to 11.
         ''' </summary>
         Private Sub NBuf_JOB_TEN_BER_to_BERs()
             '******************************************************************
@@ -38,8 +38,8 @@ Partial Public Module Lay_Rga5ten   'RGA
                 BpadCini = (LP.blk - 1)
             Else ' tutto lo spettro di ascisse
                 iCini = 0
-                iCend = oStm.oLay.Block(LP.blk).Bend - oStm.oLay.Block(LP.blk).Bini - 1
-                BpadCini = (LP.blk - 1) * iCend
+                iCend = oStm.oLay.Block(LP.blk).Bend - oStm.oLay.Block(LP.blk).Bini - 2
+                BpadCini = (LP.blk - 1) * (iCend + 1)
             End If
 
             ' The row bound is inclusive, so BER and BERs need ValuesRN + 1 rows.
