@@ -370,8 +370,8 @@ Partial Public Module Lay_Rga5ten
                                     ' 12 is 2, so wFirst is -2 and three periods are summed. A
                                     ' fiscal year shifts the year start by AsyFY * NrCycle / 12
                                     ' periods, and the start is kept no earlier than -lagcumul.
-                                    wFirst = CInt(-((Int(lagcumul / lag - oStm.oDtb.AsyFY * NrCycle / 12) Mod _
-                                            NrCycle)))
+                                    wFirst = CInt(-(((Int(lagcumul / lag - oStm.oDtb.AsyFY * NrCycle / 12) Mod _
+                                            NrCycle) + NrCycle) Mod NrCycle))
                                     If wFirst < -lagcumul Then
                                         wFirst = CInt(-lagcumul)
                                     End If
