@@ -248,7 +248,7 @@ Public Module CLST_VISIBLE_CommonTypes
         For Each akey As String In oSlave.ClusteredDBs.Keys
           TypesMaster.KLMverGetFromThisPath(BoardPathExtendedGet(BoardSharedStructures.ServerSettings.Default.BoardPath) & "\Database\" & akey & ".hbmp\", oSlave.ClusteredDBs(akey).TodayNr, oSlave.ClusteredDBs(akey).DLCounter)
         Next
-      Else
+      ElseIf Not IsNothing(oSlave.ClusteredDBs) Then
         ' In every other case the counters are set to -1.
         For Each akey As String In oSlave.ClusteredDBs.Keys
           Dim path_KLM As String = BoardSharedStructures.ServerSettings.Default.BoardPath & "Board\Database\" & akey & ".hbmp\"
