@@ -235,16 +235,15 @@ Partial Public Module Lay_Rga5ten
                     cnt = 0
                     Dim x As UInt64
                     x = jarrTENi(jI \ K_JARR)(jI Mod K_JARR)
-                    ' The slot is marked used before any check. A slot that fails, or that the
-                    ' Exit For below cuts off, stays UInt64.MaxValue and is never read as a member
-                    ' index again.
+                    ' The slot is marked used before any check. A slot that fails stays
+                    ' UInt64.MaxValue and is never read as a member index again.
                     jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = UInt64.MaxValue 'orice instat nu-l mai folosesc
                     wJwr = x
 
                     If BlkNEB.NEBini(oDDvDims.nrd_H + 1) + wJwr > BlkNEB.NEBend(oDDvDims.nrd_H + 1) Then
-                        ' This leaves the whole scan, not just this slot. Later slots from this
-                        ' point on keep their raw values and are not marked.
-                        Exit For 'terminat de verificat ce e mai optim
+                        ' This skips only this slot, which stays UInt64.MaxValue; the scan goes
+                        ' on with the next slot.
+                        Continue For 'terminat de verificat ce e mai optim
                     Else
                         If BlkNEB.NEB(BlkNEB.NEBini(oDDvDims.nrd_H + 1) + wJwr) >= 0 Then 'am atatea elem ca sa nu mai parcurgem celelalte
                             cnt += 1
@@ -410,8 +409,8 @@ Partial Public Module Lay_Rga5ten
                             Jwm1 = arr0(wDims)
                             Dim pDims As Short = wDims + oDDvDims.nrd_H + 1
                             ' A failing member skips only this slot, which stays UInt64.MaxValue;
-                            ' the scan goes on with the next slot. The bounds check in InstatJ_T1D
-                            ' ends the scan instead.
+                            ' the scan goes on with the next slot, as with the bounds check in
+                            ' InstatJ_T1D.
                             If BlkNEB.NEBini(pDims) + Jwm1 > BlkNEB.NEBend(pDims) OrElse BlkNEB.NEB(BlkNEB.NEBini(pDims) + Jwm1) < 0 Then GoTo SkipJ0
                             DJpar = DJpar + BlkNEB.NEB(BlkNEB.NEBini(pDims) + Jwm1)
                         Next
@@ -419,6 +418,7 @@ Partial Public Module Lay_Rga5ten
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ0:
+                DJpar = 0
                 Next
             ElseIf LP.ROWmode(wBlk) = 3 Then
                 For wJcnt = 1 To LP.h_FLD_NR
@@ -439,6 +439,7 @@ SkipJ0:
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ3:
+                DJpar = 0
                 Next
             End If
 
@@ -469,6 +470,7 @@ SkipJ3:
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ0:
+                DJpar = 0
                 Next
             ElseIf LP.ROWmode(wBlk) = 3 Then
                 For wJcnt = 1 To LP.h_FLD_NR
@@ -489,6 +491,7 @@ SkipJ0:
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ3:
+                DJpar = 0
                 Next
             End If
 
@@ -519,6 +522,7 @@ SkipJ3:
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ0:
+                DJpar = 0
                 Next
             ElseIf LP.ROWmode(wBlk) = 3 Then
                 For wJcnt = 1 To LP.h_FLD_NR
@@ -539,6 +543,7 @@ SkipJ0:
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ3:
+                DJpar = 0
                 Next
             End If
 
@@ -569,6 +574,7 @@ SkipJ3:
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ0:
+                DJpar = 0
                 Next
             ElseIf LP.ROWmode(wBlk) = 3 Then
                 For wJcnt = 1 To LP.h_FLD_NR
@@ -589,6 +595,7 @@ SkipJ0:
                         jarrTENi(jI \ K_JARR)(jI Mod K_JARR) = DJpar
                     End If
 SkipJ3:
+                DJpar = 0
                 Next
             End If
 
