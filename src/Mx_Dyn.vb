@@ -336,9 +336,9 @@ NotAnyEnt:
                 ' 45 becomes 55 and then 50, 5 becomes 10, and 0 becomes 10.
                 If Int(Math.Log10(y)) <= 1 Then   ' ie: y=1.......99 ===> 100
                     y += 10
-                    base10Fact = 10 ^ Int(Math.Log10(y))
+                    base10Fact = 10
 
-                    cyphersFact = Int(y / (10 ^ Int(Math.Log10(y)))) + 1
+                    cyphersFact = Int(y / base10Fact) + 1
                     If (base10Fact * cyphersFact) > y Then
                         c = -10
                     Else
