@@ -119,6 +119,7 @@ Public NotInheritable Class NChkLayCls
 
                     Dim w_DDvFirst As Short = 0
                     Dim w_DDvLast As Short = 0
+                    Array.Clear(DDvOk, 0, DDvOk.Length)
                     'DDvAsk1
                     If SessionDTB.oJob.JOBsummarizing And block = 1 Then
                         'summarizing, DDv was forced on biggest fact
@@ -232,7 +233,7 @@ Public NotInheritable Class NChkLayCls
                 If oLay.Block(block).DDv > 0 Then
                     'DDvAsk
 
-                    If oLay.Block(block).UseIt > 1 Then
+                    If oLay.Block(block).UseIt > 1 AndAlso oLay.Semaforo > 1 Then
                         oLay.Semaforo = 2
                     End If
                     If oLay.Block(block).UseIt <= 2 Then ky3 = -1
@@ -1218,7 +1219,7 @@ L2:
             End If
             wTotBy = (Not String.IsNullOrEmpty(oLay.Block(b).TotalByLst))
             If wTotBy Then
-                ReDim wTotByDDe(oDtb.DDv(DDv).Dims.nrd)
+                ReDim wTotByDDe(Len(oLay.Block(b).TotalByLst) \ 7)
                 'change here has to be applied also to serverside
                 nTot = Len(oLay.Block(b).TotalByLst) \ 7
                 For t = 1 To nTot

@@ -33,6 +33,17 @@ Public Class LayoutTests
         Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube", lay).ErrorCode)
     End Sub
 
+    ' Job 3: a block on a missing cube keeps the layout unservable even when a later block fits its cube.
+    <Fact>
+    Public Sub MissingCubeBeforeAFittingBlockAnswers3001()
+        TestEngine.SalesDatabase("A2NoCube2")
+        Dim lay = SalesLayout("A2NoCube2")
+        CType(lay.Blocks.Values(0), InfocubeBlock).CubeName = "V009"
+        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 1, .CubeName = "V001"}
+        lay.Blocks.Add(b.ID, b)
+        Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube2", lay).ErrorCode)
+    End Sub
+
     ' Job 5: a selection based on a cube keeps the members that have data in it.
     <Fact>
     Public Sub SelectionBasedOnACubeKeepsTheMembersWithData()
