@@ -323,6 +323,7 @@ Public Module NetBeam
             If Not IsNothing(Ts.ForecastValues) Then
                 Select Case WriteTo
                     Case BeamOutputType.Forecasts
+                        If Ts.TotalAbsObserved <> 0 Then Continue For
                         For Each dbl In Ts.ObservedValues
                             Ts.TotalAbsObserved += Math.Abs(dbl)
                         Next
@@ -1227,6 +1228,7 @@ Public Module NetBeam
             If oStm.oLay.ValuesROW(ValuesROWidx).RowOk = 0 OrElse oStm.oLay.ValuesROW(ValuesROWidx).sIdx = 0 Then Continue For
             Dim ValuesNrow As Integer = oStm.oLay.ValuesROW(ValuesROWidx).Vrow
 
+            SyncLock BtsL
             BtsL.IDcounterTS += 1
             ' Progress is reported every 1000 series.
             If BtsL.IDcounterTS Mod 1000 = 0 Then
@@ -1300,6 +1302,7 @@ Public Module NetBeam
                 End Select
 
             Next
+            End SyncLock
 lblGoAhead:
         Next
 
@@ -1539,10 +1542,10 @@ lblGoAhead:
             ResultsClusteringSet(oStm, BeamClustering, LabelingFailed)
 
         Catch ex As Exception
-
+            Return Nothing
         Finally
-            ' Indexes of both entities are rebuilt even when clustering failed. Earlier errors are
-            ' swallowed and the response is still returned.
+            ' Indexes of both entities are rebuilt even when clustering failed. A failed run
+            ' returns Nothing.
             Try
                 ENTindex(oStm, ClusteringSourceENT)
                 ENTindex(oStm, ClusteringDestinationENT)
@@ -1832,9 +1835,10 @@ lblGoAhead:
                 oStm.oDtb.ENT(DDeSource).B_RelMoreSet(oStm, ENTrifDest, To00)
             End If
         Next
-        ' The entity is saved once if any relation changed. The function then ends without a
-        ' Return, so the caller always sees False and keeps BeamFirstStep True.
+        ' The entity is saved once if any relation changed. The function then returns True, so
+        ' the caller clears BeamFirstStep.
         If ToModify Then oStm.oDtb.ENT(DDeSource).ENT5saveBook(oStm, False)
+        Return True
 
     End Function
     ''' <summary>
