@@ -566,10 +566,11 @@ Public Module NetBeamToCSVfiles
 
                                         toWrite.Add(line)
                                     Else
-                                        ' This branch writes every column from 2 to ValuesCN
-                                        ' without checking ColHide. It drops the whole row if any
-                                        ' value is Nothing.
+                                        ' This branch writes every visible column from 2 to
+                                        ' ValuesCN, skipping hidden blocks as the header does. It
+                                        ' drops the whole row if any visible value is Nothing.
                                         For Col As Integer = 2 To oStm.oLay.ValuesCN
+                                            If oStm.oLay.Block(Col - 1).ColHide <> 0 Then Continue For
                                             If Not IsNothing(oStm.oLay.ValuesN(Row, Col)) Then
                                                 line &= vbTab & oStm.oLay.ValuesN(Row, Col).ToString()
                                             Else
