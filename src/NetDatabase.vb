@@ -184,8 +184,9 @@ Module NetDatabase
             Dim PreviousNrofItems As New Dictionary(Of Short, Integer)
             Dim repUpdate As New List(Of Integer)
 
-            ' -1 leaves the cut-off untouched, and 0 is stored as 1000. The header is rewritten at
-            ' the end only if the value actually changed.
+            ' -1 leaves the cut-off untouched, and 0 is stored as 1000. The header is rewritten
+            ' only if the value actually changed, at once, because removing an entity below
+            ' reloads the header from its file.
             If CutOff <> -1 Then
                 oStm.oDtb.AsyCutOffNr = 0
                 oStm.oDtb.AsyCutOffNr = CutOff
@@ -195,6 +196,7 @@ Module NetDatabase
                 If oStm.oDtb.BeXmlHDR.EntCutOff <> oStm.oDtb.AsyCutOffNr Then
                     isO = True
                     oStm.oDtb.BeXmlHDR.EntCutOff = oStm.oDtb.AsyCutOffNr
+                    oStm.oDtb.BeDDheaderSerialize()
                 End If
             End If
 
@@ -314,7 +316,7 @@ Module NetDatabase
                             '' Rilevare se ancora un gruppo replicate o un replicato resta nel database
                             '' se no attivare la release della configurazione sorgente
                             oStm.oDtb.HasReplication = CheckReplication(oStm) OrElse CheckReplication(oStm.oDtb)
-                            isO = Not oStm.oDtb.HasReplication
+                            isO = isO OrElse Not oStm.oDtb.HasReplication
                         End If
                     Case BoardUtilities.DBActionEnum.Clear
                         res = True
@@ -1382,7 +1384,7 @@ Fine:
             ' An expression with the same description (case-insensitive) is overwritten rather
             ' than duplicated.
             For Each expFind As BEng.TYPES_DB.ExpType In oStm.oDtb.ExpressionsList.Values
-                If expFind.est.ToLower = expDescription.ToLower Then
+                If Trim(expFind.est).ToLower = expDescription.ToLower Then
                     exp = expFind
                     Exit For
                 End If
@@ -1667,12 +1669,12 @@ Fine:
                     DTBs(Dtbnam1h) = Nothing
 
                 Catch ex As Exception
-
+                    unloaded = False
                 Finally
 
                     Try
-                        ' The entry is removed whatever happened above. Only a failure here, or
-                        ' outside the loop, makes the result False.
+                        ' The entry is removed whatever happened above. A failure of the final
+                        ' save above, here, or outside the loop makes the result False.
                         DTBs.Remove(Dtbnam1h)
                     Catch ex As Exception
                         unloaded = False

@@ -98,6 +98,21 @@ Public Class CubeTests
         Assert.Contains("Region [R]", names)
     End Sub
 
+    ' A batch that sets the cut-off and removes a replica while another replica stays keeps the
+    ' new cut-off, read back after a reload.
+    <Fact>
+    Public Sub CutOffSetWithTheRemovalOfOneReplicaIsSaved()
+        MakeDb("URepCut", "")
+        Dim r = Net_Database.DTB_Replicate(Req("URepCut"), Cust)
+        Dim replica = r.DD.Entities.Values.Single(Function(e) e.CoreEntity.Description.Trim = "Customer [R]").CoreEntity
+        Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+        ents.Add(replica, DBActionEnum.Remove)
+        Net_Database.DTB_EntitiesDefinitionSet(Req("URepCut"), Nothing, ents, 500, False)
+        Assert.True(Net_Database.DTB_Unload(Req("URepCut"), True))
+        Net_Database.DTB_OpenByName(Req("URepCut"))
+        Assert.Equal(500, BEng_DB.DTBs("URepCut").BeXmlHDR.EntCutOff)
+    End Sub
+
     ' Time entities are never replicated, and an entity that has a replica gets no second one.
     <Fact>
     Public Sub MultipleReplicateSkipsTimeEntitiesAndEntitiesAlreadyReplicated()
