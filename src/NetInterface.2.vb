@@ -573,7 +573,7 @@ Partial Friend Module NetInterface
                                 ' column. Only non-empty source values are passed on.
                                 If Not SL.Block(LTV).tot Then
                                     If SL.SpreadRatLng(3, iRow) = 1 Then bSuggest = False
-                                    If (SL.DwnTot And dep = SR - Scor) Then LTV = 0
+                                    If (SL.DwnTot And dep = SR - Scor) Then bSuggest = False
                                     If InStr("TG", SL.ValuesCOL(iVal).LTVG) > 0 Or (AcrOn And iVal = SL.Block(n).Bend And iVal > SL.Block(n).Bini + 1) Then bSuggest = False
                                 End If
                                 If bSuggest Then
@@ -601,21 +601,29 @@ Partial Friend Module NetInterface
             ' Each merged kind-0 row leaves one grid row unused at the bottom, so the last Scor
             ' rows are cut off.
             If Scor > 0 Then
-                ReDim Preserve SS(SR - Scor, (SL.SpreadCN))
+                Dim SSCut(SR - Scor, UBound(SS, 2)) As Object
+                For k = 0 To SR - Scor
+                    For n = 0 To UBound(SS, 2)
+                        SSCut(k, n) = SS(k, n)
+                    Next
+                Next
+                SS = SSCut
             End If
             ' With a single spread data row and no down entities, the value is turned into text
             ' and its heading cell is cleared.
             If SL.SpreadRN = 2 And SL.EntsDwnNr = 0 Then
                 If SL.TotPos = 2 Then
                     j = TotCorrC + 1
-                    SS(2 + RowCorr2, j) = SS(2 + RowCorr2, j).ToString
+                    If Not IsNothing(SS(2 + RowCorr2, j)) Then
+                        SS(2 + RowCorr2, j) = SS(2 + RowCorr2, j).ToString
+                    End If
                     SS(1 + RowCorr2, j) = Nothing
                 Else
                     j = 1
-                    If Not IsNothing(SS(2 + RowCorr2, 0)) Then
-                        SS(2 + RowCorr2, 0) = SS(2 + RowCorr2, 0).ToString
+                    If Not IsNothing(SS(2 + RowCorr2, j)) Then
+                        SS(2 + RowCorr2, j) = SS(2 + RowCorr2, j).ToString
                     End If
-                    SS(1 + RowCorr2, 0) = Nothing
+                    SS(1 + RowCorr2, j) = Nothing
                 End If
             End If
 
