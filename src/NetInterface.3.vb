@@ -164,6 +164,14 @@ Partial Module NetInterface
 
             Next
 
+            If LayIsRef Then
+                SelectModule.SelPark(oStm, NewSel, "Pop", False)
+            End If
+
+            If d Is Nothing Then
+                Throw New BoardSharedStructures.BoardServerException(BoardSharedStructures.BoardErrorCodes.CantBuildSetOfElements)
+            End If
+
             DimN = d.GetUpperBound(1)
             DimC = d.GetUpperBound(0)
             ' Transposes the stacked array back, so the returned Values have the stacked blocks on
