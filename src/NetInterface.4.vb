@@ -195,7 +195,7 @@ Errexit:
                 Call RGA_01.DoEntrySave(oStm, False, True, Nothing, True, Nothing)
                 Return True
             Catch ex As Exception
-                Return False
+                Throw
             Finally 'restore
                 ThisCellChanged = CellChanged_Backup
                 oStm.oLay = Basedon_SpreadLayout_err
