@@ -384,14 +384,14 @@ Partial Module NetInterface
           iCoordinate = Trim(oStm.oDtb.DDe(wDDe).est) & "=" & DescValues
           If DDSearchDo(oStm, CoordGet(1), DescValues, DDeMin, DDeMax, wDDe, wSidxTo) Then
             iCoordinate &= ":" & DescValues
-            ' Both ends are included: members 5 to 8 give IndiceRange 4.
-            IndiceRange = wSidxTo - wSidx + 1
+            ' Both ends are included, in either order: members 5 to 8, or 8 to 5, give IndiceRange 4.
+            IndiceRange = Math.Abs(wSidxTo - wSidx) + 1
             ReDim Preserve oCel.CellSelSet(oCel.CellSelSetNr + IndiceRange)
             oCel.CellSelSetCur += 1S
 
             Dim j As Integer = 1
             Dim g As Integer = oCel.CellSelSetNr
-            For e = wSidx To wSidxTo
+            For e = Math.Min(wSidx, wSidxTo) To Math.Max(wSidx, wSidxTo)
               g += 1
               oCel.CellSelSet(g).SelNr = oCel.CellSelSetCur
               oCel.CellSelSet(g).ENT = wDDe
@@ -447,7 +447,7 @@ ExitPointDDfindNORES:
       End If
       BEng_DD.ENTindex(oStm, d)
     Next
-    iCoordinate = "Warning! <" & iCoordinate & "> Not Found"
+    iCoordinate = "Warning! <" & uCoordinate & "> Not Found"
 
   End Function
   Private Sub SetTotPos(ByVal oStm As oStmType, SL As TYPES_Layout.LayoutType, ByRef Forza As Boolean, Optional ByRef TotXEnt() As Integer = Nothing)

@@ -266,6 +266,18 @@ Public Class EntryTests
         Assert.Equal("160;45.5;8;0;213.5", Stores("NBCube", 13))
     End Sub
 
+    ' A script's range of members, given first to last or last to first, selects the members
+    ' between its ends.
+    <Fact>
+    Public Sub ScriptRangeSelectsItsMembersInEitherOrder()
+        TestEngine.RevenueDatabase("NRange")
+        For Each crd In {"Store=ROM:TUR", "Store=TUR:ROM"}
+            Dim f = Net_Interface.XLS_GetFiltersFromScript(TestEngine.Request("NRange"), {crd}).Single()
+            Assert.Equal(11, f.EntityIdx)
+            Assert.Equal({1, 2, 3}, f.ElementsList.Select(Function(e) CInt(e.ElementIdx)))
+        Next
+    End Sub
+
     ' On the ~Security database XLS_BCube writes a user's Users Disabled and Users Profile (a Text
     ' cube); the lookups of the security map hold them once the map reloads (here as a profile is
     ' deleted), and the profile saved by SEC_ProfilesSave is there.
