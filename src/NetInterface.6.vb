@@ -132,6 +132,7 @@ Partial Module NetInterface
         If IsNothing(CurrentDynaBar) = False Then
             For Each layent In CurrentDynaBar
                 Dim DDe As Short = 0
+                currentAggregatedEntElements = Nothing
                 ' Comparing EntityIdx to Nothing compares it to 0, so an entry with index 0 keeps
                 ' DDe at 0.
                 If layent.EntityIdx <> Nothing Then
