@@ -131,7 +131,7 @@ Partial Module NetInterface
                 bLay.nam = String.Empty
                 bLay.alg = wBlockAlgorithm.Algorithm
                 If LTrim(bLay.alg).StartsWith("=") Then
-                    bLay.alg = bLay.alg.Remove(0, 1).TrimStart
+                    bLay.alg = LTrim(bLay.alg).Remove(0, 1).TrimStart
                 End If
                 bLay.AlgTyp = wBlockAlgorithm.AlgorithmType
                 If bLay.hdn = "" Then
@@ -586,13 +586,13 @@ err_:
                             End If
                         Next s
                         If tmpTitle Then
-                            tmpTxt = Left(tmpTxt, Len(tmpTxt) - 2) & "; "
+                            tmpTxt = Left(tmpTxt, Len(tmpTxt) - 1) & "; "
                         End If
                     End If
                 Next d
 
                 ' Removes the final two-character separator from the combined text.
-                If Not String.IsNullOrEmpty(tmpTxt) Then
+                If Not String.IsNullOrEmpty(tmpTxt) AndAlso tmpTxt.EndsWith("; ") Then
                     tmpTxt = Left(tmpTxt, Len(tmpTxt) - 2)
                 End If
                 If tmpTxt = "" Then

@@ -197,6 +197,15 @@ Public Class LayoutBlockTests
         Assert.Contains("1;ROM Store ROM;150;25", Grid(Render("LRowShow", l)))
     End Sub
 
+    ' A formula typed with blanks before its "=" loses the sign and the blanks: its column holds
+    ' the formula's values under its text.
+    <Fact>
+    Public Sub FormulaWithBlanksBeforeItsEqualsSignIsComputed()
+        TestEngine.RevenueDatabase("LEquals")
+        Dim g = Grid(Render("LEquals", Lay("LEquals", Cube(), Alg("  =a*2"))))
+        Assert.Contains(";L title;Revenue;a*2" & vbLf & "1;Store ROM;150;300" & vbLf, g)
+    End Sub
+
     ' A formula names blocks by letter, across an entity block; a hidden block's column is left out
     ' even when every column is shown; the total row sums formulas and counts the entity's members.
     <Fact>
