@@ -281,7 +281,7 @@ Partial Module NetInterface
                                     If Not _dic4Park.ContainsKey(ddeCell) Then
                                         idxCell = .SpreadRatLng(1, r1)
                                         _dic4Park.Add(ddeCell, idxCell)
-                                        If _dic4Park.Count = oDDv.Dims.nrd Then Exit For
+                                        If dim1.TrueForAll(Function(x) _dic4Park.ContainsKey(x)) Then Exit For
                                     End If
 
                                 End If
