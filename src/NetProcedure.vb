@@ -116,6 +116,7 @@ Public NotInheritable Class NetProcedure
                                 FLWExtractCube(oStm, Request, String.Empty, 0, False, destPathFiles, True, True, True)
                                 DataMartsList.Add(DataMartName)
                             Catch ex As Exception
+                                Throw
 
                             Finally
                                 Call SelPush(oStm, "Pop")
@@ -181,6 +182,11 @@ Public NotInheritable Class NetProcedure
                             DataMartName = Request.DbName & " " & DataMartName
 
 
+                            If UseDatamartPath Then
+                                DataMartPath = pathBASE & "\Datamart\" & DataMartName & "\" & Request.DbName
+                            Else
+                                DataMartPath = pathBASE & "\Database\" & DataMartName
+                            End If
                             Dim destPathFiles As String
                             destPathFiles = pathBASE & "\Dataset\" & DataMartName
                             MkFolder(destPathFiles)
@@ -211,6 +217,7 @@ Public NotInheritable Class NetProcedure
                             FLWExtractCube(oStm, Request, String.Empty, 0, False, destPathFiles, True, True, True)
                             DataMartsList.Add(DataMartName)
                         Catch ex As Exception
+                            Throw
 
 
                         Finally
@@ -319,8 +326,11 @@ Public NotInheritable Class NetProcedure
 
         SavingModality = BoardSharedStructures.ServerSettings.Default.SavingPolicy
         BoardSharedStructures.ServerSettings.Default.SavingPolicy = BoardUtilities.SavingPolicyEnum.FullInMemory
-        FLWallCubesReload(oStm, DataMartName, ProcedureName, ServerSideProcedureUserName, DatasetPath, DbReplace, True, False)
-        BoardSharedStructures.ServerSettings.Default.SavingPolicy = SavingModality
+        Try
+            FLWallCubesReload(oStm, DataMartName, ProcedureName, ServerSideProcedureUserName, DatasetPath, DbReplace, True, False)
+        Finally
+            BoardSharedStructures.ServerSettings.Default.SavingPolicy = SavingModality
+        End Try
         Call FileKill(DatasetPath & "\All\Cubes", "*.*")
 
 
@@ -884,7 +894,7 @@ Public NotInheritable Class NetProcedure
         ' in <EntityName>.txt, nello stesso ordine con cui cioè l’utente è mette un nuovo valore in gerarchia.
         If IsNothing(NetBeamToCSVfiles.BeamParams) Then NetBeamToCSVfiles.BeamParams = New NetBeamToCSVfiles.BeamParamsType
         Try
-            Dim wHier() As Short
+            Dim wHier(0) As Short
             Dim wOffs() As Short
             Dim wDesc As String
             Dim wRiga As Integer
@@ -1016,7 +1026,7 @@ Public NotInheritable Class NetProcedure
 
             ' Creating .Cfg file 
             If InStr(wFile, ".", CompareMethod.Binary) > 0 And Not NetBeamToCSVfiles.BeamParams.BeamCalling Then
-                Dim fileCfg As String = Microsoft.VisualBasic.Left(wFile, InStr(wFile, ".", CompareMethod.Binary)) & "Cfg"
+                Dim fileCfg As String = Microsoft.VisualBasic.Left(wFile, InStrRev(wFile, ".", -1, CompareMethod.Binary)) & "Cfg"
                 Call FileKill(fileCfg)
                 Using sw As System.IO.StreamWriter = New System.IO.StreamWriter(System.IO.File.OpenWrite(fileCfg), New UTF8Encoding(False))
 
@@ -1144,7 +1154,7 @@ Public NotInheritable Class NetProcedure
 
         Catch
             FLWExtractTreeDo = False
-            Exit Try
+            Throw
         Finally
             For iDDe As Short = 1 To oStm.oDtb.DDeNr
                 Call BEng_DD.ENTindex(oStm, iDDe)
@@ -1901,6 +1911,8 @@ Public NotInheritable Class NetProcedure
 
             Return Response
         End If
+        Call Z_Users.ServerResponseFinalize(Response, oStm.oUsr)
+        Return Response
     End Function
 
 

@@ -72,6 +72,15 @@ Public Class ProcedureTests
         Assert.True(File.Exists(Path.Combine(DatasetFolder("C2Ext"), "C2cust.Cfg")))
     End Sub
 
+    ' An entity with no parent entity is extracted as a tree of its own members.
+    <Fact>
+    Public Sub ExtractTreeOfAnEntityWithNoParentWritesItsMembers()
+        MakeDb("C2TreeExt")
+        Net_Procedure.FLW_ExtractTree(Req("C2TreeExt"), "P", "", Cust, "C2tree.txt", True)
+        Dim lines = File.ReadAllLines(Path.Combine(DatasetFolder("C2TreeExt"), "C2tree.txt"))
+        Assert.Equal({"Customer" & vbTab & "Customer", "C1" & vbTab & "Cust 1", "C2" & vbTab & "Cust 2", "C3" & vbTab & "Cust 3"}, lines)
+    End Sub
+
     <Fact>
     Public Sub AllTreesExtractWritesEachEntityUnderItsInternalName()
         MakeDb("C2Round")
