@@ -425,9 +425,10 @@ Public Module NetSecurity
     Dim isLoaded As Boolean
     Dim oStm As COMMON_TYPES_NET.oStmType
 
-    ' This is cleared up front, so any early exit or failure leaves no per-user entity data from
-    ' an earlier run.
+    ' These are cleared up front, so any early exit or failure leaves no per-user entity or cube
+    ' data from an earlier run.
     oDtbTrue.SctUsrEntsDic = Nothing
+    oDtbTrue.SctUsrCubesDic = Nothing
 
     If IsNothing(DtbList) OrElse DtbList.Count = 0 Then Exit Sub
 
@@ -684,9 +685,9 @@ Public Module NetSecurity
                 ' Val turns blank or non-numeric text into 0, which counts as not set.
                 If Not IsNothing(oStm.oLay.ValuesN(h, k)) AndAlso Val(oStm.oLay.ValuesN(h, k)) <> 0 Then
                   If c_de = 1 Then
-                    cubesValue &= oStm.oLay.ValuesCOL(k).edes.Substring(0, 4)
+                    cubesValue &= Microsoft.VisualBasic.Left(oStm.oLay.ValuesCOL(k).edes, 4)
                   Else
-                    If Not cubesValue.Contains(oStm.oLay.ValuesCOL(k).edes.Substring(0, 4)) Then cubesValue &= oStm.oLay.ValuesCOL(k).edes.Substring(0, 4).ToLower
+                    If Not cubesValue.Contains(Microsoft.VisualBasic.Left(oStm.oLay.ValuesCOL(k).edes, 4)) Then cubesValue &= Microsoft.VisualBasic.Left(oStm.oLay.ValuesCOL(k).edes, 4).ToLower
                   End If
                 End If
               Next
@@ -815,8 +816,9 @@ Public Module NetSecurity
         oStm.oDtb.DtbVerSet(0, True)
 
       Catch ex As Exception
-        ' On failure the per-user entity map is dropped rather than left half built.
+        ' On failure the per-user entity and cube maps are dropped rather than left half built.
         oDtbTrue.SctUsrEntsDic = Nothing
+        oDtbTrue.SctUsrCubesDic = Nothing
       Finally
         If Not isLoaded Then
           NetDatabase.DTBUnload(UName, True)
@@ -1043,8 +1045,9 @@ Public Module NetSecurity
           With oStm.oLay
 
             ' Block order fixes the meaning of blockIdx in the result loop: 1 profile, 2
-            ' language, 3 disabled, 4 folder profiles. Block 4 spreads the folder profile list
-            ' across columns.
+            ' language, 3 disabled, 4 folder profiles, or 3 folder profiles where the disabled
+            ' cube is absent. The folder profile block spreads the folder profile list across
+            ' columns.
             .BlockNr = 4
             ReDim .Block(4)
             .Block(1).Initialize()
@@ -1087,9 +1090,11 @@ Public Module NetSecurity
               .pyear = 0
               .BlockFunction = 0
               .FiscalYear = 0
-              .nam = oENTDisabledDDv.nam
-              .DDv = oENTDisabledDDv.iDDv
-              .UseIt = 1
+              If Not IsNothing(oENTDisabledDDv) Then
+                .nam = oENTDisabledDDv.nam
+                .DDv = oENTDisabledDDv.iDDv
+                .UseIt = 1
+              End If
               .RowTot = False
               .tot = 0
             End With
@@ -1101,13 +1106,23 @@ Public Module NetSecurity
               .pyear = 0
               .BlockFunction = 0
               .FiscalYear = 0
-              .nam = oENTFolderProfileAssignedDDv.nam
-              .DDv = oENTFolderProfileAssignedDDv.iDDv
-              .UseIt = 1
+              If Not IsNothing(oENTFolderProfileAssignedDDv) Then
+                .nam = oENTFolderProfileAssignedDDv.nam
+                .DDv = oENTFolderProfileAssignedDDv.iDDv
+                .UseIt = 1
+              End If
               .AcrDDe = folderProfileAssignedIdx
               .RowTot = False
               .tot = 0
             End With
+
+            ' The disabled and folder profile cubes are optional: an absent one leaves its block
+            ' out, and the folder profile block then moves up to block 3.
+            If IsNothing(oENTFolderProfileAssignedDDv) Then .BlockNr = 3
+            If IsNothing(oENTDisabledDDv) Then
+              .Block(3) = .Block(4)
+              .BlockNr -= 1S
+            End If
 
 
             .EntsNr = 1
@@ -1143,7 +1158,9 @@ Public Module NetSecurity
             For blockIdx As Short = 1 To oStm.oLay.BlockNr
               For colIdx = oStm.oLay.Block(blockIdx).Bini + 1 To oStm.oLay.Block(blockIdx).Bend
                 If Not IsNothing(oStm.oLay.ValuesN(rowNum, colIdx)) Then
-                  Select Case blockIdx
+                  Dim blockKind As Short = blockIdx
+                  If blockIdx >= 3 AndAlso IsNothing(oENTDisabledDDv) Then blockKind += 1S
+                  Select Case blockKind
                     Case 1
                       If String.IsNullOrEmpty(oStm.oLay.ValuesN(rowNum, colIdx).ToString) = False Then
                         DTBsSecurity(oStm.oLay.SpreadRatStr(rowNum)) = oStm.oLay.ValuesN(rowNum, colIdx).ToString

@@ -85,15 +85,16 @@ Public Class SecurityMapTests
         End Try
     End Sub
 
-    ''' <summary>Reads lines "user;profile;disabled" into Users Profile (1) and Users Disabled (3) of ~Security.</summary>
-    Private Shared Sub ReadUsers(csv As String)
+    ''' <summary>Reads lines "user;profile;disabled" into Users Profile (1) and Users Disabled (3) of ~Security,
+    ''' or lines "user;profile" into Users Profile alone where withDisabled is False.</summary>
+    Private Shared Sub ReadUsers(csv As String, Optional withDisabled As Boolean = True)
         Dim dir = Path.Combine(TestEngine.BoardFolder, "YMapFiles")
         Directory.CreateDirectory(dir)
         File.WriteAllText(Path.Combine(dir, "users.csv"), csv.Replace("|", vbCrLf) & vbCrLf)
         Dim p As New AsciiDataReadProtocol With {.Title = "users", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
         p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 20, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = 11})
         p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 20, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
-        p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 4, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 3})
+        If withDisabled Then p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 4, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 3})
         Dim idx = Net_DataRead.RED_SetAsciiProtocol(Req("~Security"), p, New List(Of DB_Group))
         Net_Procedure.FLW_DataRead(Req("~Security"), "P", "", idx, DataReadProtocolType.Text, "all", False, False, False)
     End Sub
@@ -126,6 +127,24 @@ Public Class SecurityMapTests
                 Assert.Contains("(*) YMapGone", descs)
                 Assert.DoesNotContain("(*) (*) YMapGone", descs)
                 Assert.Contains("YMapAnn", descs)
+            End Sub)
+    End Sub
+
+    ' The Users Disabled cube is optional: without it the reload still maps each user's profile,
+    ' and no user is disabled.
+    <Fact>
+    Public Sub SecurityDatabaseWithoutTheDisabledCubeStillMapsTheProfiles()
+        WithMap({"~Security"}, {"YMapAnn"}, {"YMapProf"},
+            Sub()
+                MakeDb("~Security", {"Users", "Profiles", "Languages", "Folder Profile List"},
+                       Cb("Users Profile", DataTypeEnum.Text, 11), Cb("Users Language", DataTypeEnum.Alfanumeric, 11),
+                       Cb("Assigned Folders Profiles", DataTypeEnum.BinaryBoolean, 11, 14))
+                Net_Security.SEC_ModifyUser(Req, New BoardUser("YMapAnn"))
+                Z_Users.DtbListLoad()
+                Net_Security.SEC_CreateUserProfile(Req, New BoardSecurityProfile With {.ProfileName = "YMapProf"})
+                ReadUsers("YMapAnn;YMapProf", False)
+                Assert.Equal("YMapProf", BEng_DB.DTBsSecurity("YMapAnn"))
+                Assert.Empty(BEng_DB.DTBsDisabled)
             End Sub)
     End Sub
 
