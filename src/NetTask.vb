@@ -24,9 +24,14 @@ Public NotInheritable Class NetTask
             ' A caller on a different thread would read its own guid, so it always gets False and
             ' no lookup is made.
             If (Not DifferentThread) Then
-                ' Throws KeyNotFoundException when the current task is no longer in the list, for
+                ' Returns True when the current task is no longer in the list, for
                 ' example after TaskRemove or TaskKill.
-                IsBreakASAP = BoardTaskList.Item(CurrentTaskGuid).IsStopRequested()
+                Dim CurTask As BoardTaskInfo = Nothing
+                If BoardTaskList.TryGetValue(CurrentTaskGuid, CurTask) Then
+                    IsBreakASAP = CurTask.IsStopRequested()
+                Else
+                    IsBreakASAP = True
+                End If
             End If
         End Get
     End Property
