@@ -215,6 +215,8 @@ Module NetValetActions
                 Dim coltypeOld = OldUsrParams.ColsParams(i).ColType
                 Dim coltypeNew = NewUsrParams.ColsParams(i).ColType
                 OldUsrParams.ColsParams(i).ColType = NewUsrParams.ColsParams(i).ColType
+                OldUsrParams.ColsParams(i).idx = 0
+                OldUsrParams.ColsParams(i).ColTypeTime = 0
 
                 If NewUsrParams.ColsParams(i).ColIgnore = True Then
                     Continue For
@@ -266,13 +268,13 @@ Module NetValetActions
                     If OldUsrParams.ColsParams(i).ColType = TYPES_VLT.ColTypeEnum.ColEnt OrElse OldUsrParams.ColsParams(i).ColType = TYPES_VLT.ColTypeEnum.ColDesc Then
                         If (OldUsrParams.ColsParams(i).ColIDcode <> NewUsrParams.ColsParams(i).ColIDcode) OrElse (OldUsrParams.ColsParams(i).ColIDdesc <> NewUsrParams.ColsParams(i).ColIDdesc) Then
                             If OldUsrParams.ColsParams(i).ColIDcode > 0 AndAlso OldUsrParams.ColsParams(i).ColIDdesc > 0 Then
-                                Dim strConcat As String = "|" + OldUsrParams.ColsParams(i).SourceName + "|" + OldUsrParams.ColsParams(i).SourceName + "|"
+                                Dim strConcat As String = "|" + OldUsrParams.ColsParams(OldUsrParams.ColsParams(i).ColIDcode).SourceName + "|" + OldUsrParams.ColsParams(OldUsrParams.ColsParams(i).ColIDdesc).SourceName + "|"
                                 If oStm.oUsr.UserValetFilters.CodeAndDesc.Contains(strConcat) Then
                                     oStm.oUsr.UserValetFilters.CodeAndDesc.Remove(strConcat)
                                 End If
                             Else
                                 If NewUsrParams.ColsParams(i).ColIDcode > 0 AndAlso NewUsrParams.ColsParams(i).ColIDdesc > 0 Then
-                                    Dim strConcat As String = "|" + NewUsrParams.ColsParams(i).SourceName + "|" + NewUsrParams.ColsParams(i).SourceName + "|"
+                                    Dim strConcat As String = "|" + NewUsrParams.ColsParams(NewUsrParams.ColsParams(i).ColIDcode).SourceName + "|" + NewUsrParams.ColsParams(NewUsrParams.ColsParams(i).ColIDdesc).SourceName + "|"
                                     If oStm.oUsr.UserValetFilters.CodeAndDesc.Contains(strConcat) Then
                                         oStm.oUsr.UserValetFilters.CodeAndDesc.Remove(strConcat)
                                     End If
@@ -560,6 +562,8 @@ Module NetValetActions
                     ExistsTime = True
                     Exit For
                 ElseIf (ThisValetParams.ColsParams(i).ColSeemsTime = True AndAlso ThisValetParams.ColsParams(i).ColSeemsNumeric2 = True) OrElse (ThisValetParams.ColsParams(i).ColForced = True AndAlso ThisValetParams.ColsParams(i).ColType = TYPES_VLT.ColTypeEnum.ColCube) Then
+                    ' Four-character years take ColTypeTimeMONTH and six-character yyyyMM codes
+                    ' ColTypeTimeYEAR, the kinds DtbBlend puts on the year (6) and month (1) slots.
                     Select Case ThisValetParams.ColsParams(i).ItemMinLength
                         Case 4
                             ThisValetParams.ColsParams(i).ColType = TYPES_VLT.ColTypeEnum.ColCube
@@ -823,7 +827,7 @@ TimeChecked:
             ' In flat mode, column 0 is the source of a link to each non-ignored entity or
             ' description column.
             If ThisValetParams.ValetDtbStandardParams.FlatMode Then
-                For j As Integer = 1 To ThisValetParams.Cmax - 1
+                For j As Integer = 1 To ThisValetParams.Cmax
                     If ThisValetParams.ColsParams(j).ColIgnore Then
                         Continue For
                     End If
@@ -1423,6 +1427,7 @@ TimeChecked:
                     BEng_DD.DD_Reset(oStm, True, False, False, False, True, Nothing)
                 End If
             Catch ex As Exception
+                Throw
             Finally
                 ' Runs even when any step above failed.
                 oStm.oDtb.DtbVerSet(0, True)

@@ -69,6 +69,17 @@ Public Class ValetBeamTests
         Assert.Equal(2, Cells("V1Year", 1))
     End Sub
 
+    ' A column whose name gives no time kind is classed by its values: four-digit years land on
+    ' the year entity.
+    <Fact>
+    Public Sub AColumnOfFourDigitYearsLandsOnTheYearEntity()
+        NewDb("V1YearVal")
+        Share("V1yearval.csv", "Stamp;Region;Units" & vbLf & "2021;North;1" & vbLf & "2022;South;2" & vbLf)
+        Blend("V1YearVal", "V1yearval.csv")
+        Assert.Equal(6, BEng_DB.DTBs("V1YearVal").DDv(1).time)
+        Assert.Equal(2, Cells("V1YearVal", 1))
+    End Sub
+
     <Fact>
     Public Sub DetectAndBlendTakesNoPresetNameAsTheDatabaseDefaults()
         NewDb("V1NoName")
