@@ -308,7 +308,7 @@ Public NotInheritable Class Net_Capsules
             End If
         End If
 
-        If DB10params.ProcedureModificationLogEvents Then
+        If DB10params.ProcedureModificationLogEvents AndAlso UserName <> String.Empty Then
             BoardUtilities.BoardAsyncLogger.Log(pathBASE + "\Dataset\Log\DbProcedureModification.log", _
                                                 "Database Procedure Saved" + vbTab + _
                                                 "Database: " + DatabaseName + vbTab + _
