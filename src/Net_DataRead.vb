@@ -236,6 +236,7 @@ Public NotInheritable Class Net_DataRead
             LicenseLevelCheck(oStm.oUsr, 0)
 
             DataReadParams.REDTheobaldSaveConnection(oStm, TheoConn, False)
+            RED_TheobaldRemoveConnection = True
         Finally
             PreStreamOUT(Request, oStm, _InnedModeEnum)
         End Try
