@@ -451,7 +451,7 @@ NON_DOWNLOADING_SLAVE:
 
 		If CLST_VISIBLE_CommonTypes.IamMaster Then
 			KLM_DownLoader.Start()
-			KLM_NextDownLoadTime_ms = CInt((GetTickCount() + CLST_VISIBLE_CommonTypes.MasterParams.DownloadInterval_min * 60000) Mod 86400000.0F)
+			KLM_NextDownLoadTime_ms = CInt((((GetTickCount() Mod 86400000) + 86400000) Mod 86400000 + CLST_VISIBLE_CommonTypes.MasterParams.DownloadInterval_min * 60000) Mod 86400000.0F)
 			GC.KeepAlive(KLM_DownLoader)
 		End If
 		If CLST_VISIBLE_CommonTypes.IamSlaveAny OrElse CLST_VISIBLE_CommonTypes.IamMaster Then
@@ -1520,6 +1520,7 @@ NON_DOWNLOADING_SLAVE:
 					End If
 				End If
 			Catch
+				Throw
 			End Try
 			SelParkedOut.Dispose()
 
@@ -1635,7 +1636,7 @@ NON_DOWNLOADING_SLAVE:
 				oStm.oUsr.ElapsedPreStreamOut = GetTickCount() - ElapsedThisStarting
 				If ElapsedLayoutRequestCount > 5 Then ElapsedPreStreamOut = Math.Max(ElapsedPreStreamOut, oStm.oUsr.ElapsedPreStreamOut)
 
-				If DB10params.ShowElapsedTime AndAlso Not IsNothing(Response.Values) AndAlso DirectCast(Response.Values, Object(,)).Length > 2 Then
+				If DB10params.ShowElapsedTime AndAlso Not IsNothing(Response) AndAlso Not IsNothing(Response.Values) AndAlso DirectCast(Response.Values, Object(,)).Length > 2 Then
 					Dim Dump As String = "Users:" & Linq.Enumerable.Count(Linq.Enumerable.Skip(NetTask.oUsrList, 0)).ToString & "  Tasks:" & Linq.Enumerable.Count(Linq.Enumerable.Skip(NetTask.BoardTaskList, 0)).ToString & vbCrLf
 					Dump &= "OverAllElapsed:" & (oStm.oUsr.ElapsedPreStreamOut / 1000).ToString("#,##0.000") & "  MDEngine:" & Trim(DirectCast(Response.Values, Object(,))(1, 1)) & vbCrLf
 					DirectCast(Response.Values, Object(,))(1, 1) = Dump & "ConnectionsNR in:" & ConnectIN.ToString & " ok:" & ConnectOK.ToString & "  LastElapsed:" & (oStm.oUsr.ElapsedConnection / 1000).ToString("#,##0.0")
@@ -2064,6 +2065,7 @@ NON_DOWNLOADING_SLAVE:
 				PresentationManager.SaveScenario(oStm.UserNameAuthenticated, scenarioFileInfo)
 			End If
 		Catch
+			Throw
 		End Try
 	End Sub
 
