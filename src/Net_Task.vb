@@ -9,8 +9,12 @@ Public NotInheritable Class Net_Task
     Public Shared Sub TSK_TaskStop(ByVal Request As BoardSharedStructures.ClientRequest, ByVal TaskGuid As System.Guid)
 
         Dim TaskInfo As BoardSharedStructures.BoardTaskInfo
+        Dim oU As COMMON_TYPES_NET.oUsrType
         Dim TaskFound As Boolean = BoardTaskList.TryGetValue(TaskGuid, TaskInfo)
-        If TaskFound Then
+        Dim Allowed As Boolean = TaskFound AndAlso PreStreamIN(oU) = InnedModeEnum.Authorized AndAlso Not IsNothing(oU) AndAlso (oU.SecProfile.IsAdmin Or (UCase(TaskInfo.UserName) = UCase(oU.UserName)))
+        ' PreStreamIN stopped the idle timer; it counts again from this request.
+        If TaskFound AndAlso Not IsNothing(TimerBoardIdle) Then TimerBoardIdle.Start()
+        If Allowed Then
             If (oUsrList.ContainsKey(TaskInfo.UserName)) Then
                 If Not IsNothing(TaskInfo.FullMethodName) Then
 
@@ -32,8 +36,11 @@ Public NotInheritable Class Net_Task
     ''' </summary>
     Public Shared Function TSK_GetTask(ByVal Request As BoardSharedStructures.ClientRequest, ByVal TaskGuid As System.Guid) As BoardSharedStructures.BoardTaskInfo
         Dim taskInfo As BoardSharedStructures.BoardTaskInfo
+        Dim oU As COMMON_TYPES_NET.oUsrType
         Dim TaskFound As Boolean = BoardTaskList.TryGetValue(TaskGuid, taskInfo)
-        If (TaskFound) Then
+        Dim Allowed As Boolean = TaskFound AndAlso PreStreamIN(oU) = InnedModeEnum.Authorized AndAlso Not IsNothing(oU) AndAlso (oU.SecProfile.IsAdmin Or (UCase(taskInfo.UserName) = UCase(oU.UserName)))
+        If TaskFound AndAlso Not IsNothing(TimerBoardIdle) Then TimerBoardIdle.Start()
+        If Allowed Then
             Return taskInfo
         Else
             Return Nothing

@@ -298,6 +298,25 @@ Public Class SessionTests
         End Try
     End Sub
 
+    ' A user who is no administrator neither sees nor stops the task of another signed-in user.
+    <Fact>
+    Public Sub TaskOfAnotherSignedInUserIsHiddenAndKeptFromANonAdministrator()
+        Dim other = AddTask("A1Peer", "BEng.Net_Interface.CLOUD_ListFiles")
+        NetTask.oUsrList("A1Peer") = New COMMON_TYPES_NET.oUsrType With {.UserName = "A1Peer", .IsActive = True, .FirstLogin = Now, .LastActivityTime = Now}
+        Dim u = NetTask.oUsrList(TestEngine.TestUser)
+        u.SecProfile.IsAdmin = False
+        Try
+            Assert.Null(Net_Task.TSK_GetTask(Plain(), other.TaskGuid))
+            Net_Task.TSK_TaskStop(Plain(), other.TaskGuid)
+            Assert.False(other.IsStopRequested)
+        Finally
+            u.SecProfile.IsAdmin = True
+            NetTask.TaskRemove(other.TaskGuid)
+            Dim gone As COMMON_TYPES_NET.oUsrType = Nothing
+            NetTask.oUsrList.TryRemove("A1Peer", gone)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TaskStopFlagsSoftKillMethodsAndKillsTheOthers()
         Dim soft = AddTask(TestEngine.TestUser, "BEng.Net_Interface.CLOUD_ListFiles")
