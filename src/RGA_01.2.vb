@@ -36,7 +36,7 @@ Partial Module RGA_01
 
 
         ' BLOBfi is incremented before each attachment is written, so the first saved file carries
-        ' the number 0000000001.
+        ' the number after the highest one already saved for this tbl, 0000000001 in an empty folder.
         Dim BLOBfi As Int32
 
         Dim j1 As Int16
@@ -65,10 +65,6 @@ Partial Module RGA_01
 
         Dim br As IO.BinaryReader
 
-        ' The reader is opened with FileShare.ReadWrite, so other handles may keep writing the
-        ' measure file while the export reads it.
-        br = oDDv.GetBR(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
-
         If IsNothing(oDDv) Then Exit Sub
 
 
@@ -80,15 +76,23 @@ Partial Module RGA_01
             BLOBfName = pathBASE & "\Dataset\" & oStm.oDtb.DbNam & "\BLOBs\"
             BLOBext = oDDv.BLOBExtension
             BLOBfi = 0
+            For Each BLOBf As String In IO.Directory.GetFiles(BLOBfName, oDDv.tbl & "_??????????" & BLOBext)
+                Dim BLOBn As Int32
+                If Int32.TryParse(Mid(IO.Path.GetFileName(BLOBf), Len(oDDv.tbl) + 2, 10), BLOBn) AndAlso BLOBn > BLOBfi Then BLOBfi = BLOBn
+            Next
             ' The counter is padded to ten digits, so every attachment path has this same length
             ' while BLOBfi stays below 10^10. For example, a 40-character folder, tbl "T1", the
             ' underscore, ten digits and ".pdf" give 40 + 2 + 1 + 10 + 4 = 57.
             wth2 = Len(BLOBfName & oDDv.tbl & "_" & Format(BLOBfi, "0000000000") & BLOBext)
         End If
 
-        ' Every exception in this block is swallowed by the empty Catch at its end. The export
-        ' just stops, possibly leaving a partial data file and no layout file, and the caller gets
-        ' no signal. An Exit Sub inside the block still runs the Finally.
+        ' The reader is opened with FileShare.ReadWrite, so other handles may keep writing the
+        ' measure file while the export reads it.
+        br = oDDv.GetBR(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+
+        ' Every exception in this block is passed on to the caller by the Catch at its end, after
+        ' the Finally has run. The export stops, possibly leaving a partial data file and no
+        ' layout file. An Exit Sub inside the block still runs the Finally.
         Try
 
             ' Fill DDe for calc layout
@@ -179,12 +183,12 @@ Partial Module RGA_01
                 ' A block is marked 1 when any position in its range holds 0 or more, otherwise
                 ' -2. Records of blocks not marked 1 are skipped without being read. The jarray is
                 ' chunked: position j sits in chunk j \ K_JARR at offset j Mod K_JARR. Here the
-                ' block width is h_FLD_NR, also for typ 10.
+                ' block width is h_FLD_NR, or 16384 for typ 10.
                 For k = 0 To oLay.JarrModNr
 
                     oLay.JarrMod(k) = -2
 
-                    For j = k * oLay.h_FLD_NR To (k + 1) * oLay.h_FLD_NR - 1
+                    For j = k * If(Integer_Number, 16384, oLay.h_FLD_NR) To (k + 1) * If(Integer_Number, 16384, oLay.h_FLD_NR) - 1
 
                         If oLay.jarr128(j \ COMMON_GEN.K_JARR)(j Mod COMMON_GEN.K_JARR) > -1 Then
                             oLay.JarrMod(k) = 1
@@ -609,10 +613,10 @@ Partial Module RGA_01
 
                                                             Using MemStreamEx As IO.Stream = COMMON_GEN.GetThisBLOB(oStm.oDtb.DbNam, RExt(0))
 
-                                                                ' Numbering restarts at 1 for each export.
-                                                                ' FileMode.Create overwrites same-named files from
-                                                                ' an earlier export of the same tbl in the shared
-                                                                ' BLOBs folder.
+                                                                ' Numbering continues above the highest number
+                                                                ' already saved for this tbl in the shared BLOBs
+                                                                ' folder, so files of an earlier export are not
+                                                                ' overwritten.
                                                                 BLOBfi += 1
 
                                                                 RetVal = (BLOBfName & oDDv.tbl & "_" & Format(BLOBfi, "0000000000") & BLOBext)
@@ -1167,11 +1171,11 @@ Partial Module RGA_01
                     FnfA(j1) = FnfA(j1) & oDDv.nam & oDDv.est
                 End If
 
-                ' The name is cut at the first dot anywhere in the path, folder names included:
-                ' "C:\out\sales.txt" gives "C:\out\sales.Cfg". With no dot, no layout file is
-                ' written.
-                If InStr(AsciiFileName, ".") > 0 Then
-                    suf1 = Left(AsciiFileName, InStr(AsciiFileName, "."))
+                ' The name is cut at the first dot of the file name, folder names excluded:
+                ' "C:\out\sales.txt" gives "C:\out\sales.Cfg". With no dot in the file name, no
+                ' layout file is written.
+                If InStr(IO.Path.GetFileName(AsciiFileName), ".") > 0 Then
+                    suf1 = Left(AsciiFileName, Len(AsciiFileName) - Len(IO.Path.GetFileName(AsciiFileName)) + InStr(IO.Path.GetFileName(AsciiFileName), "."))
 
                     ' ASCII to CFG file
                     Dim AsciiFileNCfg As String = suf1 & "Cfg"
@@ -1189,6 +1193,7 @@ Partial Module RGA_01
 
 
         Catch
+            Throw
 
         Finally
 
