@@ -122,7 +122,7 @@ Partial Module RGA_01
                         wVdec = Format(wVal, "0.00000")
                     End If
                     ' Numbers are right-aligned in a 20-character field. The layout file declares
-                    ' width 20 for every non-string value.
+                    ' width 20 for every value that is neither a string nor a note.
                     If (Len(wVdec) < 20) Then
                         AddStr = New String(" ", CInt(20 - Len(wVdec)))
                         wVstr = AddStr & wVdec
@@ -222,6 +222,8 @@ Partial Module RGA_01
                 Else
                     If oDDv.typ = TYPES_DB.DDvTypEnum.STR Then
                         wLen = oDDv.StrLen
+                    ElseIf oDDv.typ = TYPES_DB.DDvTypEnum.NOTE Then
+                        wLen = 100
                     Else
                         ' This must stay equal to the 20-character numeric field in
                         ' aaAsciiVrbAddRow.
@@ -230,10 +232,11 @@ Partial Module RGA_01
                     wArrCFG(wNrd) = "    " & Format(wLenInt + 1, "00000") & Format(wLen, "00000")
                     wArrCFG(wNrd) &= oDDv.nam & oDDv.est
                 End If
-                If InStr(AsciiFileName, ".") > 0 Then
+                If InStr(IO.Path.GetFileName(AsciiFileName), ".") > 0 Then
                     ' The name is cut at the first dot, not the last. "out.txt" gives "out.Cfg",
                     ' and "a.b.txt" gives "a.Cfg". A name with no dot gets no layout file.
-                    Dim wFileCfg As String = Left(AsciiFileName, InStr(AsciiFileName, ".")) & "Cfg"
+                    Dim wFileName As String = IO.Path.GetFileName(AsciiFileName)
+                    Dim wFileCfg As String = Left(AsciiFileName, Len(AsciiFileName) - Len(wFileName) + InStr(wFileName, ".")) & "Cfg"
                     FileKill(wFileCfg)
                     Using wIOS As New IO.StreamWriter(IO.File.OpenWrite(wFileCfg), New UTF8Encoding(False))
                         For i = 1 To wNrd
@@ -244,9 +247,10 @@ Partial Module RGA_01
             End If
 
         Catch ex As Exception
-            ' Errors are swallowed: the caller sees only that the data file is missing. A layout
-            ' file already written is not removed here.
+            ' The data file is removed and the error passed on to the caller. A layout file
+            ' already written is not removed here.
             FileKill(AsciiFileName)
+            Throw
         End Try
 
     End Sub

@@ -58,6 +58,20 @@ Public Class TensorTests
         Assert.Equal({"202101 C001 10", "202102 C001 2", "202102 C002 5"}, Extract("T4Read"))
     End Sub
 
+    ' An extract into a folder whose name holds a dot: the layout file takes the data file's name
+    ' and lies beside it, one line a dimension and one for the value.
+    <Fact>
+    Public Sub ExtractIntoAFolderWithADotWritesItsCfgBesideTheFile()
+        MakeDb("T4Dot", {Month, Cust}, "202101;C001;10")
+        Dim dir = Path.Combine(TestEngine.BoardFolder, "T4Dot.out")
+        Directory.CreateDirectory(dir)
+        Net_Procedure.FLW_ExtractCube(Req("T4Dot"), "P", "", "V001", 1, dir & "\cells.txt", True, False, Nothing)
+        Assert.Equal("202101C001                  10", File.ReadAllLines(Path.Combine(dir, "cells.txt")).Single())
+        Dim cfg = File.ReadAllLines(Path.Combine(dir, "cells.Cfg"))
+        Assert.Equal(3, cfg.Length)
+        Assert.EndsWith("Tensor", cfg(2))
+    End Sub
+
     ' Rules of the tensor read: rows of one cell add up, wherever they stand in the file; a row whose
     ' period is no member of the time entity is dropped (the tensor read converts no dates).
     ' An Integer cube keeps its values in the Single pages.
