@@ -313,7 +313,7 @@ Partial Module RGA_01
     ''' </summary>
     Private Sub NBuf_JwrTraslaDo128(oStm As COMMON_TYPES_NET.oStmType, oDDv As TYPES_DB.DDvType, ByRef wrecX() As Object, ByRef wTrasla() As Integer, ByRef boolX() As Boolean, ByRef wtyp As Short, NpgJ As Integer, NpgH As Decimal, ByRef wTraslaAvanti As Short)
 
-        Dim wpage As Double, ix As Short, ixBuff As Integer, conibeg As Integer, conifin As Integer, okK() As Boolean
+        Dim wpage As Decimal, ix As Short, ixBuff As Integer, conibeg As Integer, conifin As Integer, okK() As Boolean
 
         conibeg = oStm.oDtb.DDe(oStm.oDtb.DDv(oStm.SessionDTB.oJob.JOBtargetDDv).time).xMin
         conifin = oStm.oDtb.DDe(oStm.oDtb.DDv(oStm.SessionDTB.oJob.JOBtargetDDv).time).xMax
