@@ -557,6 +557,7 @@ Partial Module RGA_01
                 oLD.EntrySaving = False
                 Return True
             Catch exw As Exception
+                oLD.EntrySaving = False
                 If AnyDataTrasposable Then
                     ChiudiVRB(oStm)
                 End If
