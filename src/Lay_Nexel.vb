@@ -992,12 +992,14 @@ Public Module Lay_Nexel
                             DDv.SLK_WRITING_COUNTER += 1
                         End SyncLock
 
-                        RGA_01.DoEntrySaveDoFis(oStm, DDv, Idxs, ElementValue, False, IsAlreadyParsed, False)
-
-                        SyncLock DDv.SLK_DDV_COUNTERS
-                            DDv.SLK_WRITING_COUNTER = Math.Max(0, DDv.SLK_WRITING_COUNTER - 1)
-                            If DDv.SLK_WRITING_COUNTER = 0 Then DDv.SLK_WRITING.Set()
-                        End SyncLock
+                        Try
+                            RGA_01.DoEntrySaveDoFis(oStm, DDv, Idxs, ElementValue, False, IsAlreadyParsed, False)
+                        Finally
+                            SyncLock DDv.SLK_DDV_COUNTERS
+                                DDv.SLK_WRITING_COUNTER = Math.Max(0, DDv.SLK_WRITING_COUNTER - 1)
+                                If DDv.SLK_WRITING_COUNTER = 0 Then DDv.SLK_WRITING.Set()
+                            End SyncLock
+                        End Try
                         ThisChanged = True
                     Else
 

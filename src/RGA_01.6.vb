@@ -172,7 +172,7 @@ Partial Module RGA_01
                                 If vVidx(I) = 0 Then
 
                                     For J = 1 To Enr
-                                        If vEidx(J) > 0 AndAlso vSidx(J) > 0 Then
+                                        If vVidx(I) = 0 AndAlso vEidx(J) > 0 AndAlso vSidx(J) > 0 Then
 
                                             Dim PRDe As Int16 = .Dims.DDe(I)
                                             With oStm.oDtb
@@ -205,17 +205,20 @@ Partial Module RGA_01
                         If .prot = 0 Then
                             With oStm.oDtb.DDv(wDDv)
                                 ' SLK_WRITING stays reset while any write on this cube is in
-                                ' progress. Both DoEntrySaveDoFis paths swallow their exceptions,
-                                ' so the decrement below always runs. Math.Max keeps the counter
+                                ' progress. The decrement runs in a Finally block, so it always
+                                ' runs even when the save throws. Math.Max keeps the counter
                                 ' from going below zero.
                                 SyncLock .SLK_DDV_COUNTERS
                                     .SLK_WRITING.Reset() : .SLK_WRITING_COUNTER += 1
                                 End SyncLock
-                                DoEntrySaveDoFis(oStm, oStm.oDtb.DDv(wDDv), vVidx, NewVal, False, Jchanged, False)
-                                SyncLock .SLK_DDV_COUNTERS
-                                    .SLK_WRITING_COUNTER = Math.Max(0, .SLK_WRITING_COUNTER - 1)
-                                    If .SLK_WRITING_COUNTER = 0 Then .SLK_WRITING.Set()
-                                End SyncLock
+                                Try
+                                    DoEntrySaveDoFis(oStm, oStm.oDtb.DDv(wDDv), vVidx, NewVal, False, Jchanged, False)
+                                Finally
+                                    SyncLock .SLK_DDV_COUNTERS
+                                        .SLK_WRITING_COUNTER = Math.Max(0, .SLK_WRITING_COUNTER - 1)
+                                        If .SLK_WRITING_COUNTER = 0 Then .SLK_WRITING.Set()
+                                    End SyncLock
+                                End Try
                             End With
                         Else
                             Dim RGT As New Lay_Rga2.RGT(oStm, Z_Users.Clone(oStm.oLay.LayProps), New Lay_Rga3.NEBtype, wDDv, False, False, False, 0, Nothing, Nothing)
@@ -363,8 +366,8 @@ Partial Module RGA_01
                 ' Mixed-radix key built from zero-based indices, e.g. dmk(2)=1, dmk(3)=12 with
                 ' indices 5 and 3 give 4 + 24 = 28. Decimal keeps large keys exact.
                 SummaryLST = oDDv.Dims.dmk(1) * CDec(vVidx(1) - 1)
-                ' A value beyond Int32 throws here. The Catch below swallows it, so the cell is
-                ' not saved.
+                ' A value beyond Int32 throws here. The Catch below passes it on, so the cell is
+                ' not saved and the caller is told.
                 myR4id = SummaryLST
                 For [DIM] = 2 To oDDv.Dims.nrd
                     SummaryKey += oDDv.Dims.dmk([DIM]) * CDec(vVidx([DIM]) - 1)
@@ -452,6 +455,7 @@ Partial Module RGA_01
                 End With
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -642,6 +646,7 @@ Partial Module RGA_01
             If oDDv.InRAMok OrElse PageWrite Then oDDv.BAR5saveBook(oStm, False, True, IsDataEntryAsync)
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
