@@ -115,6 +115,7 @@ Partial Module RGA_01
                     End If
 
                 Catch ex As Exception
+                    rc = False
                 Finally
                     oStm.oLay = oSavLay
                     oStm.SessionDTB.oJob.JOBrunning = False
@@ -166,15 +167,17 @@ Partial Module RGA_01
                         oDDv.SLK_WRITING_COUNTER += 1
                     End SyncLock
 
-                    DoEntrySaveDoFis(oStm, oDDv, dmk, NewVal, False, bCNJ2Save, False)
-
-                    SyncLock oDDv.SLK_DDV_COUNTERS
-                        ' Math.Max keeps the counter from going below 0.
-                        oDDv.SLK_WRITING_COUNTER = Math.Max(0, oDDv.SLK_WRITING_COUNTER - 1)
-                        If oDDv.SLK_WRITING_COUNTER = 0 Then
-                            oDDv.SLK_WRITING.Set()
-                        End If
-                    End SyncLock
+                    Try
+                        DoEntrySaveDoFis(oStm, oDDv, dmk, NewVal, False, bCNJ2Save, False)
+                    Finally
+                        SyncLock oDDv.SLK_DDV_COUNTERS
+                            ' Math.Max keeps the counter from going below 0.
+                            oDDv.SLK_WRITING_COUNTER = Math.Max(0, oDDv.SLK_WRITING_COUNTER - 1)
+                            If oDDv.SLK_WRITING_COUNTER = 0 Then
+                                oDDv.SLK_WRITING.Set()
+                            End If
+                        End SyncLock
+                    End Try
 
                     rc = True
                 End If
@@ -200,7 +203,6 @@ EndFx:
             ' This is cleared on every path that does not throw.
             oStm.oLay.Block(BLK).DirtyValues = False
 
-            rc = True
         Catch ex As Exception
             rc = False
         End Try
