@@ -298,8 +298,8 @@ Module RGB_00
 			oLay.Ents(e).XParent = False
 		Next e
 
-		For d = 1 To oLay.EntsNr
-			For f = 1 To oLay.EntsNr
+		For d = 1 To 32
+			For f = 1 To 32
 				For b = 1 To oDtb.DDrNr
 					Dim xi As Boolean = oDtb.DDr(b).idxm = oLay.Ents(d).idx And oDtb.DDr(b).idxl = oLay.Ents(f).idx
 					' A row/column entity normally stops being primary when one of its children is
@@ -311,8 +311,8 @@ Module RGB_00
 			Next f
 		Next d
 
-		For d = 1 To oLay.EntsNr
-			If oLay.Ents(d).prim Then oLay.EntsNrPrim = oLay.EntsNrPrim + 1
+		For d = 1 To 32
+			If oLay.Ents(d).idx <> 0 And oLay.Ents(d).prim Then oLay.EntsNrPrim = oLay.EntsNrPrim + 1
 		Next d
 
 		' predispone ordinamento
