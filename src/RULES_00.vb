@@ -307,6 +307,7 @@ Public Module RULES_00
             If IsNothing(oStm.oDtb.BeXmlRules) Then Exit Sub
 
             For Each IR As RecordRul In oStm.oDtb.BeXmlRules.Records
+              Try
                 RulIdx = IR.RulIdx
                 'VERY strange: sometimes a same rulidx gets loaded twice
                 'so this snippet trap this cases and avoid it
@@ -342,9 +343,12 @@ Public Module RULES_00
                         oStm.oDtb.Rules(-oRulx.RulIdx) = oRulx
                     End If
                 End If
+              Catch recEx As Exception When Not (ChkCodes AndAlso TypeOf recEx Is BoardServerException)
+                ' A failing record is skipped and the later records are still loaded.
+              End Try
             Next
         Catch ex As Exception
-            ' Other failures are swallowed, and any record after the failing one is not loaded.
+            ' Failures outside the record loop are swallowed.
             ' When ChkCodes is set, an invalid-code error reaches the caller.
             If ChkCodes AndAlso TypeOf ex Is BoardServerException Then
                 Throw ex
@@ -726,7 +730,7 @@ Public Module RULES_00
                     oStm.oDtb.ENT(wDDe).BIdxSeek(oStm, .ValuesROW(c2).sIdx)
                     If oStm.SessionDTB.oEnt(wDDe).NoMatch Then Continue For
 
-                    FatherIdx(c2) = oStm.oDtb.ENT(oStm.oLay.Ents(1).DDe).B_CodeGet(oStm)
+                    FatherIdx(c2) = oStm.oDtb.ENT(wDDe).B_CodeGet(oStm)
                     toClean(c2) = 1
                 Next
 
@@ -820,7 +824,7 @@ Public Module RULES_00
                 oStm.oDtb.ENT(wDDe).BIdxSeek(oStm, .ValuesROW(c2).sIdx)
                 If oStm.SessionDTB.oEnt(wDDe).NoMatch Then Continue For
 
-                FatherIdx(c2) = oStm.oDtb.ENT(oStm.oLay.Ents(1).DDe).B_CodeGet(oStm)
+                FatherIdx(c2) = oStm.oDtb.ENT(wDDe).B_CodeGet(oStm)
                 toClean(c2) = 1
             Next
 
@@ -1215,13 +1219,15 @@ L0:
                                                 tLayScn.SLK_WRITING_COUNTER += 1
                                             End SyncLock
 
-                                            RGA_01.DoEntrySaveDoFis(oStm, tLayScn, idxs, rec.NewValue, False, DB1save, False)
+                                            Try
+                                                RGA_01.DoEntrySaveDoFis(oStm, tLayScn, idxs, rec.NewValue, False, DB1save, False)
+                                            Finally
+                                                SyncLock tLayScn.SLK_DDV_COUNTERS
+                                                    tLayScn.SLK_WRITING_COUNTER = Math.Max(0, tLayScn.SLK_WRITING_COUNTER - 1)
 
-                                            SyncLock tLayScn.SLK_DDV_COUNTERS
-                                                tLayScn.SLK_WRITING_COUNTER = Math.Max(0, tLayScn.SLK_WRITING_COUNTER - 1)
-
-                                                If tLayScn.SLK_WRITING_COUNTER = 0 Then tLayScn.SLK_WRITING.Set()
-                                            End SyncLock
+                                                    If tLayScn.SLK_WRITING_COUNTER = 0 Then tLayScn.SLK_WRITING.Set()
+                                                End SyncLock
+                                            End Try
 
                                             Ritorno = True
                                         End If
@@ -1273,8 +1279,8 @@ L0:
             ws1 = DoRulesFormulaWild(oRul, ws1)
         End If
 
-        ' Stops when no bracket pair is left or when no known code remains. Unknown codes stay
-        ' bracketed, and the ChkCodes check relies on this.
+        ' Stops when no bracket pair is left or when the first bracketed code is not known. Unknown
+        ' codes stay bracketed, and the ChkCodes check relies on this.
         Do While Len(Trim(ws1)) > 1 And InStr(ws1, oRul.OPN) > 0 And InStr(ws1, oRul.CLO) > 0
             isP1 = CShort(InStr(ws1, oRul.OPN))
             isP2 = CShort(InStr(ws1, oRul.CLO))
@@ -1306,10 +1312,11 @@ L0:
             Dim CellCodes As String = UCase(ws1)
             Dim c As String
 
-            ' Codes are searched in row order, and one replacement is made per pass of the outer
-            ' loop.
+            ' The first bracketed code is matched against the codes, and one replacement is made
+            ' per pass of the outer loop.
             For m = 1 To TenR
-                Dim pos As Integer = InStr(CellCodes, oRul.Codes(m))
+                Dim pos As Integer = 0
+                If UCase(cod) = oRul.Codes(m) Then pos = isP1
                 If pos > 0 Then
                     ws2A = Left(CellCodes, pos - 1)
                     c = Mid(CellCodes, pos + Len(oRul.Codes(m)))

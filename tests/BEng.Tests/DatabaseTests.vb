@@ -169,6 +169,18 @@ Public Class DatabaseTests
         Assert.Equal("A1*0.5", rule.RuleElement.Single(Function(e) e.ElementIdx = 2).Formula.Trim)
     End Sub
 
+    ' A lag belongs to the code it is written on: the first code's lag goes to no other code.
+    <Fact>
+    Public Sub RuleFormulaGivesEachCodeItsOwnLag()
+        NewDb("BRulLag")
+        Dim acc = AddEntity("BRulLag", "Account")
+        SetElements("BRulLag", acc, DBActionEnum.Insert, New Element(0, "A1", "Sales"), New Element(0, "A2", "Costs"), New Element(0, "A3", "Margin"))
+        Dim rules As New RulesXmlList
+        rules.Records.Add(New RecordRule With {.RuleIdx = 1, .Title = "Lagged", .EntityIdx = acc, .RuleElement = {New RuleElementType With {.ElementIdx = 3, .Formula = "[.A2]+[A1]"}}})
+        Net_Database.DTB_RulesSave(TestEngine.Request("BRulLag"), rules)
+        Assert.Equal("B2+A1", BEng_DB.DTBs("BRulLag").Rules(1).RuleText(3))
+    End Sub
+
     ' J9
     <Fact>
     Public Sub SecurityProfilesAreSavedAndLoadedBack()
