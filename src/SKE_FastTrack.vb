@@ -1660,8 +1660,8 @@ Public Module SKE_FastTrack
               If f.mode = "Append" Then
 
                 For Each f2 As DReadField In ReadXML.Records(readGl).Field
-                  If f.tipo = "Desc" Then
-                    If SortedEidx(f.name) = EidxAppendThis Then
+                  If f2.tipo = "Desc" Then
+                    If SortedEidx(f2.name) = EidxAppendThis Then
 
                       If Not ResultList.ContainsKey(EidxAppendThis) Then
 
@@ -1863,10 +1863,10 @@ Public Module SKE_FastTrack
                   UpperValEidx = CType(oStm.oDtb.ENT(dsi_Lower).XCDR.dicCX_Get(TmpVal), Integer)
                 End If
 
-                ' A child item met again with the same parent value marks the pair unusable and
+                ' A child item met again with a different parent value marks the pair unusable and
                 ' stops the read. Otherwise the slot takes the latest parent value.
                 If SparseMatrix(LowerValEidx) <> 0 Then
-                  If SparseMatrix(LowerValEidx) = UpperValEidx Then
+                  If SparseMatrix(LowerValEidx) <> UpperValEidx Then
                     DataOK = False
                     Exit Do
                   End If
@@ -1956,6 +1956,9 @@ Public Module SKE_FastTrack
             End If
           End If
           oStm.SessionDTB.oCon.ODBCquery = String.Empty
+          If Not IsNothing(oStm.SessionDTB.oCon.NCON) Then
+            oStm.SessionDTB.oCon.NCON.Close()
+          End If
         End If
         ' The session connection object is replaced after every scan, so the next use starts with
         ' a new connection object.
