@@ -123,9 +123,10 @@ Namespace Global.BoardSharedStructures
         Unspecified = 0
     End Enum
 
+    ' A block's Function as src/Lay_Rga2.6.vb, .7.vb and .9.vb switch on it: 6 the latest period found, 100 the moving average.
     Public Enum TimeSeriesSpecialFunction
-        BySum = 1
-        ByMovingAverage = 2
+        BySum = 6
+        ByMovingAverage = 100
     End Enum
 
     ' DDv.typ as NBuffer_3for (src/Lay_Rga2.8.vb) switches on it: bool the S list (1), dec D (2), int I (3), dbl C (4), str T1 (5), dtm G (7), lng T3 (8).
