@@ -3774,7 +3774,7 @@ Module BLK_00
     Dim ArrayRedo As Boolean
     Dim rubberCube As Boolean
     Dim LTotRedo, StringSortOfBlk As Boolean
-    Dim Formule, AnyAlgYES, AnyDecYES, CUMUnonRIF, ENT_Released, CatRatDone As Boolean
+    Dim Formule, AnyAlgYES, AnyDecYES, CUMUnonRIF, CatRatDone As Boolean
 
     Dim OriginalParksSdd As Dictionary(Of Short, DDvTypeDims)
     Dim OriginalParksPD As Dictionary(Of Short, DDvTypeDims)

@@ -640,7 +640,6 @@ Partial Public Module JOB_02
             Sub()
                 Dim HereIdx As New List(Of UInt32())
                 Dim HereJdxList As New List(Of List(Of Double()))
-LHh:
 
                 HereIdx.Clear()
                 HereJdxList.Clear()

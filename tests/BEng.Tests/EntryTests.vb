@@ -166,6 +166,20 @@ Public Class EntryTests
         Return Values(Net_Interface.NET_LayoutToSpread(RevReq(Db, "NFresh" & Guid.NewGuid.ToString("N"), Month), RevLay(Db), Guid.NewGuid))
     End Function
 
+    ''' <summary>Makes Db with an attachment cube by month and store, writes "ROM invoice" through
+    ''' ROM's cell of a layout on month 13, and opens Db again.</summary>
+    Private Shared Sub WriteAttachment(Db As String)
+        TestEngine.RevenueDatabase(Db)
+        Dim cube As New Cube With {.Idx = -1, .Name = "Docs", .Extended = "Docs", .DataType = DataTypeEnum.Attachment}
+        cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
+        Net_Database.DTB_CubeDefine(TestEngine.Request(Db), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Net_Interface.NET_SetBLOBtoDatabase(New BLOBFileWriteInfo With {.Request = RevReq(Db, "NCache", 13), .Layout = RevLay(Db, "V002"),
+            .Cell = New SpreadCellChangedClass(2, 2, 1, 0), .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("ROM invoice"))})
+        Reopen(Db)
+    End Sub
+
     ''' <summary>Saves the pending changes, unloads Db and opens it again.</summary>
     Private Shared Sub Reopen(Db As String)
         Assert.True(Net_Interface.NET_SavePendingChanges(True))
@@ -334,15 +348,7 @@ Public Class EntryTests
     ' is read back by NET_GetBLOBfromDatabase from the place that the cell then shows.
     <Fact>
     Public Sub AttachmentWrittenThroughACellIsReadBack()
-        TestEngine.RevenueDatabase("NBlob")
-        Dim cube As New Cube With {.Idx = -1, .Name = "Docs", .Extended = "Docs", .DataType = DataTypeEnum.Attachment}
-        cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
-        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
-        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
-        Net_Database.DTB_CubeDefine(TestEngine.Request("NBlob"), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
-        Net_Interface.NET_SetBLOBtoDatabase(New BLOBFileWriteInfo With {.Request = RevReq("NBlob", "NCache", 13), .Layout = RevLay("NBlob", "V002"),
-            .Cell = New SpreadCellChangedClass(2, 2, 1, 0), .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("ROM invoice"))})
-        Reopen("NBlob")
+        WriteAttachment("NBlob")
         Dim cell = Net_Interface.NET_LayoutToSpread(RevReq("NBlob", "NCache2", 13), RevLay("NBlob", "V002"), Guid.NewGuid).Values(2, 2)
         Dim f = Net_Interface.NET_GetBLOBfromDatabase(New BLOBFileRequest With {.DbName = "NBlob", .BlobFileAttributes = CType(cell, List(Of BLOBType)).Single})
         Assert.Equal("ROM invoice", New StreamReader(f.Stream).ReadToEnd)
@@ -352,15 +358,7 @@ Public Class EntryTests
     ' attachment of that period, read back like a plain cell's.
     <Fact>
     Public Sub LatestPeriodOfAnAttachmentCubeShowsTheAttachment()
-        TestEngine.RevenueDatabase("NBlobLast")
-        Dim cube As New Cube With {.Idx = -1, .Name = "Docs", .Extended = "Docs", .DataType = DataTypeEnum.Attachment}
-        cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
-        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
-        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
-        Net_Database.DTB_CubeDefine(TestEngine.Request("NBlobLast"), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
-        Net_Interface.NET_SetBLOBtoDatabase(New BLOBFileWriteInfo With {.Request = RevReq("NBlobLast", "NCache", 13), .Layout = RevLay("NBlobLast", "V002"),
-            .Cell = New SpreadCellChangedClass(2, 2, 1, 0), .Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes("ROM invoice"))})
-        Reopen("NBlobLast")
+        WriteAttachment("NBlobLast")
         Dim l = RevLay("NBlobLast", "V002")
         CType(l.Blocks.Values.First(), InfocubeBlock).Function = 6
         Dim cell = Net_Interface.NET_LayoutToSpread(RevReq("NBlobLast", "NCache2"), l, Guid.NewGuid).Values(2, 2)
