@@ -1418,7 +1418,7 @@ XMLCubeTableReady:
             Dim wConnect As String
             Dim conMessage As String
 
-            Select Case RdbCONNECT_NCON(oStm, ASRparams.ConnectionName, conMessage, wConnect)
+            Select Case RdbCONNECT_NCON(oStm, ASRparams.ConnectionName, wConnect, conMessage)
                 Case True
                 Case Else
                     DtbStr = "KO" & cN
@@ -1698,7 +1698,7 @@ XMLCubeTableReady:
                         If aliasTableset = String.Empty Then
                             xRes = fRdbTabNam
                         Else
-                            xRes = aliasTableset & "." & fRdbTabNam
+                            xRes = aliasTableset & fRdbTabNam
                         End If
 
                     Case Else
@@ -1970,7 +1970,7 @@ ExitFunction:
                     ' 
                     '   ODBC CONNECT
                     '
-                    Select Case RdbCONNECT_NCON(oStm, Protocol.conName, fMessage, fConnect)
+                    Select Case RdbCONNECT_NCON(oStm, Protocol.conName, fConnect, fMessage)
                         Case True
 
                             Dim FiltriARR() As String
@@ -2218,6 +2218,7 @@ ExitFunction:
         Next
 
         HFLDnr = fldNR + 1
+        If Err.Number <> 0 Then Exit Function
         GetRdbCubeParams = True
     End Function
 #End Region
@@ -2325,6 +2326,7 @@ ExitFunction:
         '   type inference
         ' 
         Dim dTable As New DataTable
+        Err.Clear()
 
         If oStm.SessionDTB.oCon.conDisableSampling Then
             HFLDnr = 0
@@ -2334,6 +2336,7 @@ ExitFunction:
         Else
             dTable = BoardDBConnection.FactoryRDBMS.GetFirstNRows(oStm.SessionDTB.oCon.NFCT, oStm.SessionDTB.oCon.NCON, "SELECT * FROM " & RdbTabSql, oStm.SessionDTB.oCon.RDBMStype, dNR)
         End If
+        If Err.Number <> 0 AndAlso dTable.Columns.Count = 0 Then Exit Function
 
         HFLDnr = dTable.Columns.Count
         ReDim HFLD(HFLDnr)
@@ -2379,9 +2382,9 @@ ExitFunction:
                     HFLD(j).SizeAct = 0
                     HFLD(j).FldValue = String.Empty
                 ElseIf dTable.Rows.Count > 0 Then
-                    If Not IsDBNull(xColumn) And HFLD(j).SizeDef < 256 Then
-                        HFLD(j).FldValue = xColumn.ToString
-                        HFLD(j).SizeAct = Len(xColumn.ToString)
+                    If Not IsDBNull(dTable.Rows(dTable.Rows.Count - 1)(xColumn)) And Len(dTable.Rows(dTable.Rows.Count - 1)(xColumn).ToString) < 256 Then
+                        HFLD(j).FldValue = dTable.Rows(dTable.Rows.Count - 1)(xColumn).ToString
+                        HFLD(j).SizeAct = Len(dTable.Rows(dTable.Rows.Count - 1)(xColumn).ToString)
                     End If
                 End If
                 j += 1

@@ -266,4 +266,17 @@ Public Class SqlTests
         Assert.Equal(4.0, rows.Where(Function(r) r(0) = "VY1").Sum(Function(r) CDbl(r(2))))
     End Sub
 
+    ' A null, or a value of 256 characters or more, in the last sampled row gives no sampled value.
+    <Fact>
+    Public Sub TableFieldsGiveNoSampledValueForANullOrALongValue()
+        Sql("DROP TABLE IF EXISTS s_nulls")
+        Sql("CREATE TABLE s_nulls (note TEXT, amount DOUBLE)")
+        Sql("INSERT INTO s_nulls VALUES (?, NULL)", New String("x"c, 300))
+        Connect("SNulls")
+        NewDb("SNulls")
+        Dim lines = Net_DataRead.RED_GetSqlTableFields(TestEngine.Request("SNulls"), "SNulls", {"s_nulls"})
+        Assert.EndsWith("00002String", lines(1).TrimEnd())
+        Assert.EndsWith("00001Double", lines(2).TrimEnd())
+    End Sub
+
 End Class
