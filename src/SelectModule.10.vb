@@ -214,6 +214,7 @@ Partial Module SelectModule
                 End If
             End SyncLock
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
