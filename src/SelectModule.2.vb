@@ -49,7 +49,7 @@ Partial Module SelectModule
                 End If
             End With
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -126,7 +126,7 @@ Partial Module SelectModule
         ' Row arrives zero-based and is made one-based.
         Row = Row + 1
         If RowsNeeded = 0 Then
-            RowsNeeded = oStm.SessionDTB.oEnt(wDDe).Instat
+            RowsNeeded = oStm.SessionDTB.oEnt(wDDe).Instat - Row + 1
         ElseIf Row + RowsNeeded > oStm.SessionDTB.oEnt(wDDe).Instat + 1 Then
             RowsNeeded = oStm.SessionDTB.oEnt(wDDe).Instat - Row + 1
         End If

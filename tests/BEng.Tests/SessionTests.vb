@@ -340,4 +340,11 @@ Public Class SessionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub EntityElementsWithoutACountGivesTheRestFromTheRow()
+        Dim r = Net_Interface.NET_EntityElements(Sel(Year2021), 1, 10, 0, BoardUtilities.SearchOption.Contains, "", False, False)
+        Assert.Equal("202111,202112", Codes(r.Elements))
+        Assert.Equal(-1, r.ArrayPosition)
+    End Sub
+
 End Class
