@@ -335,8 +335,8 @@ Partial Module SelectModule
 
     ''' <summary>
     ''' Derives the selections implied on linked cubes by the selection of entity
-    ''' CrossSparsityEntityIdx. It returns Nothing for indexes of 10 or less but an empty list on an
-    ''' exception, so callers must handle both.
+    ''' CrossSparsityEntityIdx. It returns Nothing for indexes of 10 or less and passes any
+    ''' exception on to the caller.
     ''' </summary>
     Public Function CnjSelection(oStm As COMMON_TYPES_NET.oStmType, CrossSparsityEntityIdx As Integer) As List(Of BoardSharedStructures.UserSelection)
         Dim selList As New List(Of BoardSharedStructures.UserSelection)
@@ -439,10 +439,10 @@ msOnce:
                     End If
             End Select
         Catch ex As Exception
-            ' Partial results are discarded, so a failure yields an empty list, never a partial
-            ' one.
+            ' Partial results are discarded and the error is passed on to the caller, so a
+            ' failure never yields a partial or empty list.
             selList.Clear()
-            Return selList
+            Throw
         End Try
     End Function
 #End Region
