@@ -148,7 +148,7 @@ Partial Module SelectModule
 						For v = 1 To oDDj.IdxsMax(i)
 							jdx = oDDj.JAR5T3Ds(i).HshOf(v)
 							Dim Nxt0 As Boolean = True
-							Dim Valuz() As Integer = oDDj.JAR5T2Ds(0).SidxsOf(jdx)
+							Dim Valuz() As Integer = oDDj.JAR5T3Ds(0).SidxsOf(jdx)
 							For d = Dim1 To 1 Step -1
 								e = Eordr(d)
 								Vordr(d) = oStm.oDtb.DDe(e).SelIni - oStm.oDtb.DDe(e).xMin + 1 + Valuz(d - 1)
@@ -167,7 +167,7 @@ Partial Module SelectModule
 						For v = 1 To oDDj.IdxsMax(i)
 							jdx = oDDj.JAR5T4Ds(i).HshOf(v)
 							Dim Nxt0 As Boolean = True
-							Dim Valuz() As Integer = oDDj.JAR5T2Ds(0).SidxsOf(jdx)
+							Dim Valuz() As Integer = oDDj.JAR5T4Ds(0).SidxsOf(jdx)
 							For d = Dim1 To 1 Step -1
 								e = Eordr(d)
 								Vordr(d) = oStm.oDtb.DDe(e).SelIni - oStm.oDtb.DDe(e).xMin + 1 + Valuz(d - 1)
