@@ -473,6 +473,9 @@ Partial Module SelectModule
                                 WTxtSwap = NEXList(i2)
                                 NEXList(i2) = NEXList(iNext)
                                 NEXList(iNext) = WTxtSwap
+                                Dim WOffSwap As Integer = oNEXoffs(i2)
+                                oNEXoffs(i2) = oNEXoffs(iNext)
+                                oNEXoffs(iNext) = WOffSwap
                                 bDid = False
                             End If
 
@@ -529,6 +532,7 @@ Partial Module SelectModule
                     End Select
 
                     ' The child's range now covers the whole nested block, parent rows included.
+                    nePN = conta
                     oStm.oLay.Ents(Prec).LstEnd = nePN
 
                 End If
