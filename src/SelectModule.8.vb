@@ -541,7 +541,7 @@ Fase2:
                             End If
                         Next
                     Next Index2
-                    If ((condrep) OrElse (((st <> 1S) And (tr = -7S)) OrElse ((st = -7S) And (tr <> 1S)))) Then
+                    If ((condrep) OrElse (((st <> 1S) And (st <> -7S) And (tr = -7S)) OrElse ((st = -7S) And (tr <> 1S) And (tr <> -7S)))) Then
                         oStm.oDtb.HasReplication = True
                         For va = Index1 To oStm.oDtb.DDvNr
                             If (var <> oStm.oDtb.DDv(va).nam) Then Exit For
