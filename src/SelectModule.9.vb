@@ -441,7 +441,7 @@ ErrEnd:
                 j = 0
                 ReDim oStm.SessionDTB.oSel.SelList(j)
             Else
-                ReDim oStm.SessionDTB.oSel.SelList(oStm.oDtb.DDe(e).xMax)
+                ReDim oStm.SessionDTB.oSel.SelList(oStm.oDtb.DDe(e).xMax - oStm.oDtb.DDe(e).xMin + 1)
                 For i = oStm.oDtb.DDe(e).xMin To oStm.oDtb.DDe(e).xMax
                     ' Items are listed only when they are selected and exist in the database.
                     ' SelList(0) is unused.
