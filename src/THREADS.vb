@@ -190,8 +190,10 @@ Public Module THREADS
 
             Using BR As New BinaryReader(File.Open(Me.FileNames(iMap0), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
                 jmax = BR.ReadInt32
-                ' The count stored in the file replaces IdxMax.
-                Me.oDDj.IdxMax = jmax
+                ' The count stored in the file replaces this map's IdxsMax entry, and the total
+                ' IdxMax is adjusted by the difference.
+                Me.oDDj.IdxMax += jmax - Me.oDDj.IdxsMax(iMap0)
+                Me.oDDj.IdxsMax(iMap0) = jmax
 
                 Select Case Me.oDDj.EngineBit
                     Case EngineBit.DimEng1T1
@@ -342,17 +344,20 @@ Public Module THREADS
                         Me.oDDj.IdxMax = jmax
                         Me.oDDj.IdxsMax = jmaxs
                     Catch ex As Exception
+                        Me.oDDj.Dirty = True
+                        Throw
                     Finally
                         Me.oDDj.Saving = False
                     End Try
-                    ' Cleared even when the catalog update failed, because that Catch swallows the
-                    ' error.
+                    ' Cleared only after the catalog update succeeded; a failed update keeps the
+                    ' entry dirty and passes the error on.
                     Me.oDDj.Dirty = False
                 Finally
                     Me.oDDj.Saving = False
                 End Try
 
             Catch
+                Throw
             End Try
 
         End Sub
@@ -458,12 +463,12 @@ Public Module THREADS
                                 ' jarrNr is taken from the catalog's DDj entry at iDDj.
                                 DDj.jarrNr = Me.oStm.oDtb.DDj(Me.oDDj.iDDj).IdxMax
                                 oStm.oDtb.BeXmlDDjSerialize()
+                                Me.oDDj.Dirty = False
                             Catch ex As Exception
-
+                                Me.oDDj.Dirty = True
                             Finally
                                 Me.oDDj.Saving = False
                             End Try
-                            Me.oDDj.Dirty = False
 
                             ' Success ends the retries. A failed catalog update inside does not
                             ' cause a retry.
@@ -843,7 +848,8 @@ Public Module THREADS
                                         Dim nn As Int32 = -1
 
                                         ' Each set flag bit owns the next stored value, in order.
-                                        ' A value is kept only when SelJ marks its bit; the others
+                                        ' A value is kept only when SelJ marks its bit, or when no
+                                        ' modification list exists; the others
                                         ' are read and dropped, and their slot keeps its default.
                                         ' With bits set at 0, 2 and 5 and only bit 2 selected,
                                         ' vals(1) is filled while vals(0) and vals(2) stay empty.
@@ -852,7 +858,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadSingle()
                                                 Else
                                                     BR.ReadSingle()
@@ -901,7 +907,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadDouble()
                                                 Else
                                                     BR.ReadDouble()
@@ -944,7 +950,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadInt16()
                                                 Else
                                                     BR.ReadInt16()
@@ -989,7 +995,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadDouble()
                                                 Else
                                                     BR.ReadDouble()
@@ -1030,7 +1036,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadString()
                                                     oDDv.StrLen = Math.Max(oDDv.StrLen, Len(valueS.vals(nn)))
                                                 Else
@@ -1074,7 +1080,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = DateTime.FromOADate(BR.ReadDouble())
                                                 Else
                                                     BR.ReadDouble()
@@ -1301,7 +1307,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadSingle()
                                                 Else
                                                     BR.ReadSingle()
@@ -1346,7 +1352,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadDouble()
                                                 Else
                                                     BR.ReadDouble()
@@ -1389,7 +1395,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadInt16()
                                                 Else
                                                     BR.ReadInt16()
@@ -1434,7 +1440,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadDouble()
                                                 Else
                                                     BR.ReadDouble()
@@ -1475,7 +1481,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = BR.ReadString()
                                                     oDDv.StrLen = Math.Max(oDDv.StrLen, Len(valueS.vals(nn)))
                                                 Else
@@ -1519,7 +1525,7 @@ Public Module THREADS
                                         For ii1 As Int32 = 0 To oDDv.h_FLD_UB
                                             If bArr1(ii1) Then
                                                 nn += 1
-                                                If oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
+                                                If IsNothing(oDDv.Profile_JarrModList) OrElse oDDv.Profile_JarrModList(skey.First).SelJ(ii1) = 1 Then
                                                     valueS.vals(nn) = DateTime.FromOADate(BR.ReadDouble())
                                                 Else
                                                     BR.ReadDouble()
@@ -2019,6 +2025,8 @@ Public Module THREADS
                         SyncLock Me.oDtb.SLK_HDDv
                             Me.oDtb.HDDVLoadedPeriods(Me.oDDv.idx) = New BoardSharedStructures.CubesLoadedPeriodsType(Me.oDDv.iDDv, Me.oDDv.ver, Time, xzTMin, XzTMax)
                         End SyncLock
+
+                        Return ret
 
                     Catch ex As Exception
 
