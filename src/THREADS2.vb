@@ -47,6 +47,7 @@ Module THREADS2
                         ' FileShare.ReadWrite lets the file be opened even while it is held open
                         ' for writing.
                         Dim rd As IO.BinaryReader = .GetBR(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+                        Try
                         Select Case .EngineBit
                             Case BoardSharedStructures.EngineBit.J00
                                 TotVal = .BAR5TEN.GetTotalJ00 / DIV
@@ -188,9 +189,11 @@ Module THREADS2
                         ' is added for i.
                         TotLst.Add(i, TotVal)
 
+                        Finally
                         If Not IsNothing(rd) Then
                             rd.Dispose()
                         End If
+                        End Try
                     End SyncLock
                 Finally
                     ' Runs even when summing throws, so a caller waiting on the event is always
