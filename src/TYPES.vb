@@ -784,10 +784,10 @@ Namespace VISIBLE_CLASSES
             Dim path As String = BEng_DB.pathBASE + "\Dataset\" + "ConnectionsFilter.xml"
             If Z_Users.FileExists(path) Then
                 Dim oFormat As New System.Xml.Serialization.XmlSerializer(GetType(BoardUtilities.GenericSerializableHashtable(Of String, ConnFilters)))
-                Dim oStream As New System.IO.FileStream(path, System.IO.FileMode.Open)
-                COMMON_GEN.ConnFilter = New ConnFilterType
-                COMMON_GEN.ConnFilter.Users = oFormat.Deserialize(oStream)
-                oStream.Close()
+                Using oStream As New System.IO.FileStream(path, System.IO.FileMode.Open)
+                    COMMON_GEN.ConnFilter = New ConnFilterType
+                    COMMON_GEN.ConnFilter.Users = oFormat.Deserialize(oStream)
+                End Using
             Else
                 COMMON_GEN.ConnFilter = New ConnFilterType(True)
                 COMMON_GEN.ConnFilter.Save()
@@ -802,6 +802,7 @@ Namespace VISIBLE_CLASSES
                         COMMON_GEN.ConnFilter = New ConnFilterType
                         COMMON_GEN.ConnFilter.Users = oFormat.Deserialize(oStream)
                     End Using
+                    Return True
                 Catch ex As Exception
                     COMMON_GEN.ConnFilter = New ConnFilterType(True)
                     COMMON_GEN.ConnFilter.Save()
@@ -809,6 +810,7 @@ Namespace VISIBLE_CLASSES
             Else
                 COMMON_GEN.ConnFilter = Nothing
             End If
+            Return False
         End Function
 
         Public Shared Function Allowed(UserName As String, ConnName As String) As Boolean
@@ -961,7 +963,7 @@ Namespace VISIBLE_CLASSES
             TimeEnd = Now
             Dim Diff As TimeSpan
             Diff = TimeEnd - TimeIni
-            Elapsed = Diff.Hours.ToString & ":" & Diff.Minutes.ToString("00") & ":" & Diff.Seconds.ToString("00")
+            Elapsed = CLng(Math.Floor(Diff.TotalHours)).ToString & ":" & Diff.Minutes.ToString("00") & ":" & Diff.Seconds.ToString("00")
 
         End Sub
 
@@ -992,7 +994,7 @@ Namespace VISIBLE_CLASSES
             TimeEnd = Now
             Dim Diff As TimeSpan
             Diff = TimeEnd - TimeIni
-            Elapsed = Diff.Hours.ToString & ":" & Diff.Minutes.ToString("00") & ":" & Diff.Seconds.ToString("00")
+            Elapsed = CLng(Math.Floor(Diff.TotalHours)).ToString & ":" & Diff.Minutes.ToString("00") & ":" & Diff.Seconds.ToString("00")
         End Sub
 
     End Class
