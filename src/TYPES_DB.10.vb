@@ -142,7 +142,14 @@ Partial Public Module TYPES_DB
         ' A reload happens only on first load or when the RAM/disk mode changes. Any earlier load
         ' is dropped by a fresh BAR5TEN.
         If Not .BAR5Loaded OrElse Not newInRAM = .InRAMok Then
-          If .BAR5Loaded = True Then .BAR5TEN = New BAR5TENtype(Me.oDDv)
+          If .BAR5Loaded = True Then
+            .BAR5TEN = New BAR5TENtype(Me.oDDv)
+            .BAR5TEN.InitializePhase1()
+            If .ver = 1 AndAlso Not .IsVirtual AndAlso .Dims.nrd > 1 AndAlso .tenVarianceList.Count > 0 Then .BAR5TEN.InitializeVariances()
+            .BAR5Loaded = False
+            .BAR5TEN.Load(ForceInRAM)
+            Exit Sub
+          End If
 
 
           ' The mode is recorded before the empty check, so an empty database keeps BAR5Loaded
