@@ -430,6 +430,8 @@ Partial Public Module TYPES_DB
               .BAR5TEN.tenDICS_VAR(iMap0)(VarianceMode).Add(arr3, maxHBMPsnrDELTA)
               .BAR5TEN.tenHBMP_S_VAR(iMap0)(VarianceMode).Add(hbmpDELTA)
             End If
+          ElseIf deltaHasRTVchanged Then
+            .BAR5TEN.tenHBMP_S_VAR(iMap0)(VarianceMode)(CInt(.BAR5TEN.tenDICS_VAR(iMap0)(VarianceMode)(arr3))) = .BAR5TEN.MAPSlist(iMap0).VarGetClone_hbmp_S(hbmpNEW)
           Else
             Dim maxHBMPsnrDELTA As UInt32 = CUInt(.BAR5TEN.tenDICS_VAR(iMap0)(VarianceMode).Count)
             .BAR5TEN.tenDICS_VAR(iMap0)(VarianceMode).Add(arr3, maxHBMPsnrDELTA)

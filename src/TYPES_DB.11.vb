@@ -51,13 +51,18 @@ Partial Public Module TYPES_DB
                         oDDv.BAR5TEN.tenHBMP_D_VAR(iMap0)(varMode).Add(hbmpDELTA)
                     End If
                 Else
-                    Dim ChapNew As UInt32 = CType(oDDv.BAR5TEN.tenDICS_VAR(iMap0)(varMode).Count, UInt32)
-                    oDDv.BAR5TEN.tenDICS_VAR(iMap0)(varMode).Add(arr3, ChapNew)
-                    oDDv.BAR5TEN.tenHBMP_D_VAR(iMap0)(varMode).Add(oDDv.BAR5TEN.MAPSlist(iMap0).VarGetClone_hbmp_D(hbmpNEW))
+                    If trovato Then
+                        Dim pag As Int32 = CInt(oDDv.BAR5TEN.tenDICS_VAR(iMap0)(varMode).Item(arr3))
+                        oDDv.BAR5TEN.tenHBMP_D_VAR(iMap0)(varMode).Item(pag) = oDDv.BAR5TEN.MAPSlist(iMap0).VarGetClone_hbmp_D(hbmpNEW)
+                    Else
+                        Dim ChapNew As UInt32 = CType(oDDv.BAR5TEN.tenDICS_VAR(iMap0)(varMode).Count, UInt32)
+                        oDDv.BAR5TEN.tenDICS_VAR(iMap0)(varMode).Add(arr3, ChapNew)
+                        oDDv.BAR5TEN.tenHBMP_D_VAR(iMap0)(varMode).Add(oDDv.BAR5TEN.MAPSlist(iMap0).VarGetClone_hbmp_D(hbmpNEW))
+                    End If
                 End If
             Next
-            ' Nothing converted to Boolean is False, so every path of this function returns False.
-            Return Nothing
+            ' All pages are recorded, so the function returns True.
+            Return True
         End Function
 
         ''' <summary>
