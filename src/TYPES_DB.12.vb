@@ -137,12 +137,17 @@ Partial Public Module TYPES_DB
             End SyncLock
         End Sub
         Public Sub Remove(ByVal tp As TypedPairFast(Of Integer, Double))
-            tps(tp.First Mod K_MOD).Remove(tp)
-            Count -= 1
+            SyncLock (SLK_TPKEYS_RESET)
+                If (tps(tp.First Mod K_MOD).Remove(tp)) Then
+                    Count -= 1
+                End If
+            End SyncLock
         End Sub
         Public Sub Clear()
             SyncLock (SLK_TPKEYS_RESET)
-                tps.Clear()
+                For Each iDic In tps
+                    iDic.Clear()
+                Next
                 tpKeys.Clear()
                 Count = 0
             End SyncLock
@@ -355,6 +360,10 @@ Partial Public Module TYPES_DB
                             End If
                         Case 2
                             Me.Dims.nrd = oDDvVer1.Dims.nrd - 2
+                            oRnkVarType = oDDvVer1.Dims.nrd - If(oDDvVer1.time = 0, 0, 1)
+                            If (oDDvVer1.tenRuledEidx > 0 AndAlso oRnkVarType <= 2) Then
+                                Me.Dims.nrd = oDDvVer1.Dims.nrd - 1
+                            End If
                             Me.Dims.nrd_J = 0
                     End Select
 
