@@ -143,7 +143,7 @@ Partial Public Module TYPES_DB
                                     Dim b As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = ClusterModule.GetMyBitsAndValues(oStm, Me, TP, Nothing)
                                     If IsNothing(Profile_JarrModList) OrElse Profile_JarrModList(TP.First).InStatus OrElse Not ProfileInstatH(TP.Second) Then
                                         For fld As Integer = 0 To h_FLD_UB
-                                            If Profile_JarrModList(TP.First).SelJ(fld) = 1 Then
+                                            If IsNothing(Profile_JarrModList) OrElse Profile_JarrModList(TP.First).SelJ(fld) = 1 Then
                                                 b.Bits(fld) = True
                                                 b.wrecX(fld) = Nothing
                                             End If
@@ -156,7 +156,7 @@ Partial Public Module TYPES_DB
                                     Dim b As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = ClusterModule.GetMyBitsAndValues(oStm, Me, TP, Nothing)
                                     If IsNothing(Profile_JarrModList) OrElse Profile_JarrModList(TP.First).InStatus OrElse Not ProfileInstatH(TP.Second) Then
                                         For fld As Integer = 0 To h_FLD_UB
-                                            If Profile_JarrModList(TP.First).SelJ(fld) = 1 Then
+                                            If IsNothing(Profile_JarrModList) OrElse Profile_JarrModList(TP.First).SelJ(fld) = 1 Then
                                                 b.Bits(fld) = True
                                                 b.wrecX(fld) = Nothing
                                             End If
@@ -188,10 +188,10 @@ Partial Public Module TYPES_DB
                                     tmpCubes.iDDv064(iDDv).Add(tp, New WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType(h_FLD_UB, True))
                                 Else
                                     If tenMode > 0 Then
-                                        tmpCubes.iDDvTEN(iDDv) = New Dictionary(Of Short, Dictionary(Of UInt32(), Dictionary(Of Integer, WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType)))
                                         Dim eIDs As UInt32() = {}
                                         For iMap0 As Short = 0 To oDtb.MAPSnr0
-                                            tmpCubes.iDDvTEN(iDDv)(iMap0).Add(eIDs, Nothing)
+                                            tmpCubes.iDDvTEN(iMap0)(iDDv) = New Dictionary(Of UInt32(), Dictionary(Of Integer, WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType))
+                                            tmpCubes.iDDvTEN(iMap0)(iDDv).Add(eIDs, New Dictionary(Of Integer, WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType))
                                         Next
                                     End If
                                 End If
