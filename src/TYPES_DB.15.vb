@@ -195,7 +195,10 @@ Partial Public Module TYPES_DB
                         Case Declarations.e_LASTpageBAR5type.DTtype
                             Dim pt As New BAR5typeG(CType(h_FLD_UB_bytes, Int16))
                             For j = 0 To h_FLD_UB
-                                ' DateTime.MinValue marks an empty date and gets no slot.
+                                ' A Double is read as an OLE Automation date serial and written
+                                ' back into wrecX. DateTime.MinValue marks an empty date and gets
+                                ' no slot.
+                                If boolX(j) AndAlso TypeOf wrecX(j) Is Double Then wrecX(j) = Date.FromOADate(CDbl(wrecX(j)))
                                 bitX(j) = CBool(boolX(j) And (CDate(wrecX(j)) <> DateTime.MinValue))
                                 i_n -= CInt(bitX(j))
                             Next
@@ -217,7 +220,7 @@ Partial Public Module TYPES_DB
                                 ' A T3 page stores only bits plus a pagIdx that names its zip
                                 ' entries. Under MxDynRunning a non-empty string also counts as
                                 ' present.
-                                bitX(j) = CBool(boolX(j) And (CBool(wrecX(j)) OrElse (MxDynRunning AndAlso Not (String.IsNullOrEmpty(CStr(wrecX(j)))))))
+                                bitX(j) = CBool(boolX(j) And ((MxDynRunning AndAlso Not (String.IsNullOrEmpty(CStr(wrecX(j))))) OrElse CBool(wrecX(j))))
                                 i_n -= CInt(bitX(j))
                             Next
                             If i_n = -1 Then Exit Sub
@@ -557,7 +560,7 @@ Partial Public Module TYPES_DB
                                                 bitX(j) = False : i_n -= 1
                                             End If
                                         End If
-                                    ElseIf CBool(boolX(j) And (CBool(wrecX(j)) OrElse (MxDynRunning AndAlso Not (String.IsNullOrEmpty(CStr(wrecX(j))))))) Then
+                                    ElseIf CBool(boolX(j) And ((MxDynRunning AndAlso Not (String.IsNullOrEmpty(CStr(wrecX(j))))) OrElse CBool(wrecX(j)))) Then
                                         bitX(j) = True : i_n += 1
                                         If MxDynRunning Then
                                             Try
@@ -580,6 +583,9 @@ Partial Public Module TYPES_DB
                                         If CBool(boolX(j)) Then bitX(j) = True
                                     Next
                                 End If
+                                For j = 0 To h_FLD_UB_LNG
+                                    i_n -= CInt(bitX(j))
+                                Next
                                 bitX.CopyTo(bits.bits, 0) : BAR5lstBit.Item(CInt(o)) = bits
                         End Select
 
