@@ -47,7 +47,8 @@ Partial Public Module TYPES_DB
                     ' with wrecX(h) set to Nothing marks cell h as changed with no value.
                     Dim oDeltaCubeData As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType = GetMyBitsAndValues(oStm, Me, tp, Nothing)
                     If Me.Profiled Then
-                        ' In a profiled view, only columns whose SelJ is never get marked. This
+                        ' In a profiled view, only columns whose SelJ is never get marked, or every
+                        ' column when there is no profile list. This
                         ' happens only when the row is in status or its second key part fails
                         ' ProfileInstatH; other profiled rows produce no marks.
                         If IsNothing(Me.Profile_JarrModList) OrElse Me.Profile_JarrModList(tp.First).InStatus OrElse Not ProfileInstatH(tp.Second) Then
@@ -55,7 +56,7 @@ Partial Public Module TYPES_DB
                             ' The loop runs from 0 to h_FLD_UB inclusive, which covers every
                             ' column because h_FLD_UB is the length minus one.
                             For h = 0 To Me.h_FLD_UB
-                                If Me.Profile_JarrModList(tp.First).SelJ(h) = DdvsS.never Then
+                                If IsNothing(Me.Profile_JarrModList) OrElse Me.Profile_JarrModList(tp.First).SelJ(h) = DdvsS.never Then
                                     oDeltaCubeData.Bits(h) = True : oDeltaCubeData.wrecX(h) = Nothing
                                 End If
                             Next
@@ -101,7 +102,7 @@ Partial Public Module TYPES_DB
                         If IsNothing(Me.Profile_JarrModList) OrElse Me.Profile_JarrModList(tp.First).InStatus OrElse Not ProfileInstatH(tp.Second) Then
                             Dim h As Integer
                             For h = 0 To Me.h_FLD_UB
-                                If Me.Profile_JarrModList(tp.First).SelJ(h) = DdvsS.never Then
+                                If IsNothing(Me.Profile_JarrModList) OrElse Me.Profile_JarrModList(tp.First).SelJ(h) = DdvsS.never Then
                                     oDeltaCubeData.Bits(h) = True : oDeltaCubeData.wrecX(h) = Nothing
                                 End If
                             Next
@@ -318,6 +319,7 @@ Partial Public Module TYPES_DB
             IdxsMax = 0
             If Not IsNothing(Me.Dic5) Then
                 Me.Dic5.Clear() : Me.Dic5.Add(New Dictionary(Of UInt32, UInt32))
+                Me.lstCur = 0
                 Me.Dic5(0).Add(0, 0) 'added to set 0 as 'undefined' (and added to set 0 as in Build)
             End If
             If Not IsNothing(Me.Arr5) Then Me.Arr5.Clear()
@@ -472,6 +474,7 @@ Partial Public Module TYPES_DB
             IdxsMax = 0
             If Not IsNothing(Me.Dic5) Then
                 Me.Dic5.Clear() : Me.Dic5.Add(New Dictionary(Of UInt64, UInt32))
+                Me.lstCur = 0
                 Me.Dic5(0).Add(0UL, 0)
             End If
 
@@ -629,6 +632,7 @@ Partial Public Module TYPES_DB
             IdxsMax = 0
             If Not IsNothing(Me.Dic5) Then
                 Me.Dic5.Clear() : Me.Dic5.Add(New Dictionary(Of UInt64, UInt32))
+                Me.lstCur = 0
                 Me.Dic5(0).Add(0UL, 0)
             End If
             If Not IsNothing(Me.Arr5) Then Me.Arr5.Clear()
