@@ -89,6 +89,7 @@ Partial Public Module TYPES_DB
 			If Not IsNothing(Dic5) Then
 
 				Dic5.Clear()
+				lstCur = 0
 				Dic5.Add(New Dictionary(Of ULong, UInteger))
 				' The sentinel is put back so index 0 stays reserved after clearing.
 				Dic5(0).Add(0UL, 0UI) '0 is illegal both for Hash And Jdx
@@ -242,8 +243,8 @@ Partial Public Module TYPES_DB
 								' ULong here, so it must fit that range or the conversion throws.
 								Dim res = KLS_GetNewCnjIdx(oDtb.DbNam, .iDDj, CType(HshJ, ULong), IsDataEntryPhisical, 0)
 
-								IdxMax = res.IdxMax
 								If res.IdxMax = -1 Then Throw New BoardServerException(BoardErrorCodes.CannotManageSparsity, "Unable to manage sparsity - try later")
+								IdxMax = res.IdxMax
 
 								'NB: Si puo' sparare il NEW Sparse se si e' in Stato USABLE (se la connessione e' ON-LINE ovviamente
 
@@ -267,6 +268,7 @@ Partial Public Module TYPES_DB
 							' The hash is then neither stored in Dic5 nor merged into any delta.
 							If .KLS_Booked Then
 
+								IdxMax -= 1
 								Return -1
 
 							Else
@@ -520,8 +522,8 @@ Partial Public Module TYPES_DB
 								' it must fit that range.
 								Dim res = KLS_GetNewCnjIdx(oDtb.DbNam, .iDDj, CType(HshJ, ULong), IsDataEntryPhisical, 0)
 
-								IdxMax = res.IdxMax
 								If res.IdxMax = -1 Then Throw New BoardServerException(BoardErrorCodes.CannotManageSparsity, "Unable to manage sparsity - try later")
+								IdxMax = res.IdxMax
 
 								'NB: Si puo' sparare il NEW Sparse se si e' in Stato USABLE (se la connessione e' ON-LINE ovviamente
 
@@ -545,6 +547,7 @@ Partial Public Module TYPES_DB
 							' nothing is stored.
 							If .KLS_Booked Then
 
+								IdxMax -= 1
 								Return -1
 
 							Else
