@@ -509,10 +509,12 @@ Partial Module TYPES_DB
         End Sub
 
         Public Sub Remove(ByVal tp As TypedPairFast(Of Integer, Decimal))
-            ' Count drops even when the key was absent, so only keys known to be present should be
-            ' removed. This runs without the lock.
-            tps(tp.First Mod K_MOD).Remove(tp)
-            Count -= 1
+            ' Count drops only when the key was stored. This runs under the same lock as Add.
+            SyncLock SLK_TPKEYS_RESET
+                If tps(tp.First Mod K_MOD).Remove(tp) Then
+                    Count -= 1
+                End If
+            End SyncLock
         End Sub
 
         Public Sub Clear()
