@@ -448,7 +448,7 @@ Partial Public Module TYPES_DB
                         End Select
 
                         'idx=-1; figure our start of page by sequentially reading in the _H file
-                        DskPagPos = New Dictionary(Of Integer, Long)
+                        Dim DskPagPos As New Dictionary(Of Integer, Long)
 
                         'v.0.8.9
                         Dim i As Int32 = -1
@@ -512,7 +512,7 @@ Partial Public Module TYPES_DB
         ''' </summary>
         Public Sub VarZeratorDo(ByVal VarMode As BoardSharedStructures.VarianceModeEnum)
             If oDDv.tenVarianceList.Contains(VarMode) Then
-                If oDDv.BAR5TEN.tenDICS_VAR(iMap0)(VarMode).Count <> 0 Then
+                If Not IsNothing(oDDv.BAR5TEN.tenDICS_VAR(iMap0)(VarMode)) AndAlso oDDv.BAR5TEN.tenDICS_VAR(iMap0)(VarMode).Count <> 0 Then
                     'zeroe/blank variance databases
                     oDDv.BAR5TEN.tenDICS_VAR(iMap0)(VarMode).Clear()
 
