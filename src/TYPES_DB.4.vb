@@ -190,6 +190,7 @@ Partial Public Class BAR5TENtypeMAP
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(1))
 
                                                             Case Else
+                                                                Continue For
                                                         End Select
 
                                                         d_p3Ds(oDDvi.iDDv).EvoAdd(_Arr, R)
@@ -293,6 +294,7 @@ Partial Public Class BAR5TENtypeMAP
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(1))
 
                                                             Case Else
+                                                                Continue For
                                                         End Select
 
                                                         d_p2D(oDDvi.iDDv).EvoAdd(_Arr, R)
@@ -402,6 +404,7 @@ Partial Public Class BAR5TENtypeMAP
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(1))
 
                                                             Case Else
+                                                                Continue For
                                                         End Select
 
                                                         d_p1D(oDDvi.iDDv).EvoAdd(_Arr, R)
@@ -519,6 +522,8 @@ Partial Public Class BAR5TENtypeMAP
 
                                                             Case VERsDIMs.WFP5TBSp
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(2))
+                                                            Case Else
+                                                                Continue For
                                                         End Select
 
                                                         d_p3Ds(oDDvi.iDDv).EvoAdd(_Arr, R)
@@ -639,6 +644,8 @@ Partial Public Class BAR5TENtypeMAP
 
                                                             Case VERsDIMs.WFP5TBSp
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(2))
+                                                            Case Else
+                                                                Continue For
                                                         End Select
                                                         d_p2D(oDDvi.iDDv).EvoAdd(_Arr, R)
 
@@ -752,6 +759,8 @@ Partial Public Class BAR5TENtypeMAP
 
                                                             Case VERsDIMs.WFP5TBSp
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(2))
+                                                            Case Else
+                                                                Continue For
                                                         End Select
 
                                                         d_p1D(oDDvi.iDDv).EvoAdd(_Arr, R)
@@ -889,6 +898,7 @@ Partial Public Class BAR5TENtypeMAP
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(3))
 
                                                             Case Else
+                                                                Continue For
                                                         End Select
 
                                                         DirectCast(d_p3Ds(oDDvi.iDDv), BAR5TENpageTypeS).EvoAdd(_Arr, R)
@@ -987,6 +997,7 @@ Partial Public Class BAR5TENtypeMAP
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(3))
 
                                                             Case Else
+                                                                Continue For
                                                         End Select
 
                                                         DirectCast(d_p2D(oDDvi.iDDv), BAR5TENpageTypeD).EvoAdd(_Arr, R)
@@ -1091,6 +1102,7 @@ Partial Public Class BAR5TENtypeMAP
                                                                 _Arr = DDj.JAR5T1Ds(iMap0).IdxOfSet(Coo(3))
 
                                                             Case Else
+                                                                Continue For
                                                         End Select
 
                                                         DirectCast(d_p1D(oDDvi.iDDv), BAR5TENpageTypeI).EvoAdd(_Arr, R)
