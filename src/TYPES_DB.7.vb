@@ -188,6 +188,7 @@ Partial Public Module TYPES_DB
                 ' vals is packed: it holds values only for set bits, so str counts the set bits
                 ' seen in this chapter.
                 str += 1
+                sel = True
                 For i As Int16 = oDDv.Dims.nrd_H + 1 To oDDv.Dims.nrd
                   ' Sdis supplies the members of dimensions nrd_H+1 to nrd, in order from offset
                   ' 0.
@@ -244,6 +245,7 @@ Partial Public Module TYPES_DB
                 Dim ba As BitArray = ch.bits
                 For fld As Int32 = 0 To oDDv.h_FLD_UB
                   If ba(fld) Then
+                    sel = True
                     Dim i0 As Int32 = en * oDDv.h_FLD_NR + fld
                     Dim Sdis() As Int32
                     Select Case tenDDj.EngineBit
@@ -278,6 +280,7 @@ Partial Public Module TYPES_DB
                 Dim ba As BitArray = ch.bits
                 For fld As Int32 = 0 To oDDv.h_FLD_UB
                   If ba(fld) Then
+                    sel = True
                     Dim i0 As Int32 = en * oDDv.h_FLD_NR + fld
                     Dim Sdis() As Int32
                     Select Case tenDDj.EngineBit
@@ -319,6 +322,7 @@ Partial Public Module TYPES_DB
                 Dim ba As BitArray = ch.bits
                 For fld As Int32 = 0 To oDDv.h_FLD_UB
                   If ba(fld) Then
+                    sel = True
                     Dim i0 As Int32 = en * oDDv.h_FLD_NR + fld
                     Dim Sdis() As Int32
                     Select Case tenDDj.EngineBit
@@ -410,6 +414,7 @@ Partial Public Module TYPES_DB
             Dim ba As BitArray = ch.bits
             For fld As Int32 = 0 To oDDv.h_FLD_UB
               If ba(fld) Then
+                sel = True
                 Dim i0 As Int32 = en * oDDv.h_FLD_NR + fld
                 Dim Sdis() As Int32
                 Select Case tenDDj.EngineBit

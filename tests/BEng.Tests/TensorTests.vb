@@ -107,4 +107,22 @@ Public Class TensorTests
         Assert.Equal({1, 3}, s.ElementsList.Select(Function(e) e.ElementIdx).OrderBy(Function(x) x).ToArray())
     End Sub
 
+    ''' <summary>The lines of an extract of db, a tensor cube of the given type with C001 to C009 in 202101,
+    ''' under a selection of C009 alone: C001 and C009 lie in one page of the same map, C001 first.</summary>
+    Private Shared Function ExtractOfC009Only(db As String, type As DataTypeEnum) As String()
+        MakeDb(db, {Month, Cust}, String.Join("|", Enumerable.Range(1, 9).Select(Function(i) "202101;C00" & i & ";" & i)), type)
+        Dim rq = Req(db)
+        rq.ClientFilters = New ClientFilters
+        rq.ClientFilters.Selections(db) = New List(Of UserSelection) From {New UserSelection With {.EntityIdx = Cust, .ElementsList = New List(Of UserSelectionElement) From {New UserSelectionElement(9)}}}
+        Net_Procedure.FLW_ExtractCube(rq, "P", "", "V001", 1, db & ".txt", True, True, Nothing)
+        Return File.ReadAllLines(Path.Combine(TestEngine.BoardFolder, "Dataset", db, db & ".txt")).Skip(1).ToArray()
+    End Function
+
+    ' A cell left out by the selection drops none of the selected cells after it in its page (an
+    ' Alfanumeric cube keeps its cells in the Single pages).
+    <Fact>
+    Public Sub ExtractOfAnAlfanumericCubeUnderASelectionKeepsTheCellsAfterAnUnselectedOne()
+        Assert.Equal({"202101" & vbTab & "C009" & vbTab & "9"}, ExtractOfC009Only("T7Sel", DataTypeEnum.Alfanumeric))
+    End Sub
+
 End Class
