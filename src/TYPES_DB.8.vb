@@ -79,6 +79,7 @@ Partial Public Module TYPES_DB
                         Dim DbvChap As BitArray = oChap_D.bits
                         For iFld As Int32 = 0 To oDDv.h_FLD_UB
                             If DbvChap(iFld) Then
+                                SelStatusOK = True
                                 ' Flat slot number across chapters, which is then split into a
                                 ' block and an offset. For example, chapter 3 with h_FLD_NR 64 and
                                 ' field 5 gives 197, read as Arr5(197 \ K_JARR)(197 Mod K_JARR).
@@ -219,6 +220,7 @@ Partial Public Module TYPES_DB
                         Dim DbvChap As BitArray = oChap_I.bits
                         For iFld As Int32 = 0 To oDDv.h_FLD_UB
                             If DbvChap(iFld) Then
+                                SelStatusOK = True
                                 Dim oPtr As Int32 = CInt(oPagChapIdx * oDDv.h_FLD_NR + iFld)
                                 Dim TenSbsX As Int32()
                                 Select Case DDj.EngineBit
@@ -344,6 +346,7 @@ Partial Public Module TYPES_DB
                         Dim DbvChap As BitArray = oChap_T1.bits
                         For iFld As Int32 = 0 To oDDv.h_FLD_UB
                             If DbvChap(iFld) Then
+                                SelStatusOK = True
                                 Dim oPtr As Int32 = CInt(oPagChapIdx * oDDv.h_FLD_NR + iFld)
                                 Dim TenSbsX As Int32()
                                 Select Case DDj.EngineBit
@@ -469,6 +472,7 @@ Partial Public Module TYPES_DB
                         Dim DbvChap As BitArray = oChap_G.bits
                         For iFld As Int32 = 0 To oDDv.h_FLD_UB
                             If DbvChap(iFld) Then
+                                SelStatusOK = True
                                 Dim oPtr As Int32 = CInt(oPagChapIdx * oDDv.h_FLD_NR + iFld)
                                 Dim TenSbsX As Int32()
                                 Select Case DDj.EngineBit

@@ -125,4 +125,10 @@ Public Class TensorTests
         Assert.Equal({"202101" & vbTab & "C009" & vbTab & "9"}, ExtractOfC009Only("T7Sel", DataTypeEnum.Alfanumeric))
     End Sub
 
+    ' The same in a Floating cube, whose cells lie in the Double pages.
+    <Fact>
+    Public Sub ExtractOfAFloatingCubeUnderASelectionKeepsTheCellsAfterAnUnselectedOne()
+        Assert.Equal({"202101" & vbTab & "C009" & vbTab & "9"}, ExtractOfC009Only("T8Sel", DataTypeEnum.Floating))
+    End Sub
+
 End Class
