@@ -300,7 +300,7 @@ Partial Public Module TYPES_DB
           ' DskPagPos holds one start offset per page plus a closing end offset, so Count - 2 is
           ' the last page index on disk.
           maxHBMPsnr = .BAR5TEN.MAPSlist(iMap0).DskPagPos.Count - 2
-          Dim nrCptr As Int32 = hbmp.cptr.Count
+          Dim nrCptr As Int32 = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
           If pagf > maxHBMPsnr Then
             Using bwZ As New BinaryWriter(File.Open(.MAPSfilenameH(iMap0), FileMode.Append, FileAccess.Write, FileShare.ReadWrite))
 
@@ -462,7 +462,7 @@ Partial Public Module TYPES_DB
           Dim hbmpOLDsize, hbmpNEWsize As Int32
 
           maxHBMPsnr = .BAR5TEN.MAPSlist(iMap0).DskPagPos.Count - 2
-          Dim nrCptr As Int32 = hbmp.cptr.Count
+          Dim nrCptr As Int32 = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
           If pagf > maxHBMPsnr Then
             Using bwZ As New BinaryWriter(File.Open(.MAPSfilenameH(iMap0), FileMode.Append, FileAccess.Write, FileShare.ReadWrite))
 

@@ -82,7 +82,7 @@ Partial Public Module TYPES_DB
                     Return True
                 End If
             Else
-                Dim [REC] As Integer = hbmp.cptr.Count
+                Dim [REC] As Integer = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
                 ' DskPagPos has one entry more than there are pages. Entry p is where page p
                 ' starts and the last entry is the end of the data, so Count - 2 is the last
                 ' existing page.
@@ -183,7 +183,7 @@ Partial Public Module TYPES_DB
                     Return True
                 End If
             Else
-                Dim [REC] As Integer = hbmp.cptr.Count
+                Dim [REC] As Integer = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
                 If pagf <= oDDv.BAR5TEN.MAPSlist(iMap0).DskPagPos.Count - 2 Then
                     Dim PagSiz As Integer
                     ' Each record takes 4 + 4 + h_FLD_NR_bytes bytes, plus 4 per page, plus the
@@ -257,7 +257,7 @@ Partial Public Module TYPES_DB
                     Return True
                 End If
             Else
-                Dim [REC] As Integer = hbmp.cptr.Count
+                Dim [REC] As Integer = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
                 If pagf <= oDDv.BAR5TEN.MAPSlist(iMap0).DskPagPos.Count - 2 Then
                     Dim PagSiz As Integer
                     ' Each record takes 4 + 4 + h_FLD_NR_bytes bytes, plus 4 per page and 8 bytes

@@ -271,7 +271,7 @@ Partial Module TYPES_DB
     Private Sub PageSave_S(ByVal oDDv As DDvType, ByRef BW_H As BinaryWriter, ByVal hbmp As BAR5TENpageTypeS)
 
 
-        Dim chaptersNR As Int32 = hbmp.cptr.Count
+        Dim chaptersNR As Int32 = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
         BW_H.Write(chaptersNR)
 
         For Each kp As KeyValuePair(Of Integer, BAR5TENchapterTypeS) In hbmp.cptr
@@ -303,7 +303,7 @@ Partial Module TYPES_DB
     Private Sub PageSave_D(ByVal oDDv As DDvType, ByRef BW_H As BinaryWriter, ByVal hbmp As BAR5TENpageTypeD)
 
 
-        Dim chaptersNR As Int32 = hbmp.cptr.Count
+        Dim chaptersNR As Int32 = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
         BW_H.Write(chaptersNR)
 
         For Each kp As KeyValuePair(Of Integer, BAR5TENchapterTypeD) In hbmp.cptr
@@ -328,7 +328,7 @@ Partial Module TYPES_DB
     Private Sub PageSave_I(ByVal oDDv As DDvType, ByRef BW_H As BinaryWriter, ByVal hbmp As BAR5TENpageTypeI)
 
 
-        Dim chaptersNR As Int32 = hbmp.cptr.Count
+        Dim chaptersNR As Int32 = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
         BW_H.Write(chaptersNR)
 
         For Each kp As KeyValuePair(Of Integer, BAR5TENchapterTypeI) In hbmp.cptr
@@ -353,7 +353,7 @@ Partial Module TYPES_DB
     Private Sub PageSave_T1(ByVal oDDv As DDvType, ByRef BW_H As BinaryWriter, ByVal hbmp As BAR5TENpageTypeT1)
 
 
-        Dim chaptersNR As Int32 = hbmp.cptr.Count
+        Dim chaptersNR As Int32 = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
         BW_H.Write(chaptersNR)
 
         For Each kp As KeyValuePair(Of Integer, BAR5TENchapterTypeT1) In hbmp.cptr
@@ -380,7 +380,7 @@ Partial Module TYPES_DB
     Private Sub PageSave_G(ByVal oDDv As DDvType, ByRef BW_H As BinaryWriter, ByVal hbmp As BAR5TENpageTypeG)
 
 
-        Dim chaptersNR As Int32 = hbmp.cptr.Count
+        Dim chaptersNR As Int32 = Enumerable.Count(hbmp.cptr, Function(c) c.Value.vals.Count > 0)
         BW_H.Write(chaptersNR)
 
         For Each kp As KeyValuePair(Of Integer, BAR5TENchapterTypeG) In hbmp.cptr
