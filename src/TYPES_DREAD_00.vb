@@ -187,9 +187,9 @@ Public NotInheritable Class CommonXMLtype
         ''questo serve?
         If oStm.oDtb.iSlave = False AndAlso FileExists(oStm.oDtb.pathDbNam & "bm1Common.xml") Then
             Dim ser As New System.Xml.Serialization.XmlSerializer(GetType(CommonXMLtype))
-            Dim nfs As New FileStream(oStm.oDtb.pathDbNam & "bm1Common.xml", FileMode.Open, FileAccess.Read)
-            CommonXmlLoad = DirectCast(ser.Deserialize(nfs), CommonXMLtype)
-            nfs.Close()
+            Using nfs As New FileStream(oStm.oDtb.pathDbNam & "bm1Common.xml", FileMode.Open, FileAccess.Read)
+                CommonXmlLoad = DirectCast(ser.Deserialize(nfs), CommonXMLtype)
+            End Using
         Else
             CommonXmlLoad = New CommonXMLtype
         End If
@@ -209,10 +209,10 @@ Public NotInheritable Class CommonXMLtype
             If oStm.oDtb.KLSsharedStorage = False Then
                 Dim ser As New System.Xml.Serialization.XmlSerializer(GetType(CommonXMLtype))
                 Z_Users.FileKill(oStm.oDtb.pathDbNam & "bm1Common.xml")
-                Dim nfs As New FileStream(oStm.oDtb.pathDbNam & "bm1Common.xml", FileMode.Create)
-                ' The whole table, every protocol, is rewritten each time.
-                ser.Serialize(nfs, Me)
-                nfs.Close()
+                Using nfs As New FileStream(oStm.oDtb.pathDbNam & "bm1Common.xml", FileMode.Create)
+                    ' The whole table, every protocol, is rewritten each time.
+                    ser.Serialize(nfs, Me)
+                End Using
             End If
 
             Return True
