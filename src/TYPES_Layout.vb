@@ -214,7 +214,10 @@ Public Module TYPES_Layout
                     ' slots 101..199 pass and slot 200 throws.
                     If fpos Mod K_PAGES = 0 Then
                         If fpos > RowsLimit Then
-                            If Not _IgnoreRowsLimit Then Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
+                            If Not _IgnoreRowsLimit Then
+                                _Pointer(blk) -= 1 : _RowPtr(blk, Row) = 0
+                                Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
+                            End If
                         End If
                         If _BlkIsDbl(blk) Then
                             _ValuesJdbl(blk).Add(fpos \ K_PAGES, Nothing)
@@ -267,7 +270,7 @@ Public Module TYPES_Layout
                     fpos = _Pointer(blk)
                     If fpos Mod K_PAGES = 0 Then
                         If fpos > RowsLimit Then
-                            If Not _IgnoreRowsLimit Then Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
+                            If Not _IgnoreRowsLimit Then _Pointer(blk) -= 1 : _RowPtr(blk, Row) = 0 : Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
                         End If
                         _ValuesJdbl(blk).Add(fpos \ K_PAGES, Nothing)
                         ReDim _ValuesJdbl(blk)(fpos \ K_PAGES)(K_PAGES - 1, _ColNrBlk(blk))
@@ -305,7 +308,7 @@ Public Module TYPES_Layout
                 fpos = _Pointer(blk)
                 If fpos Mod K_PAGES = 0 Then
                     If fpos > RowsLimit Then
-                        If Not _IgnoreRowsLimit Then Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
+                        If Not _IgnoreRowsLimit Then _Pointer(blk) -= 1 : _RowPtr(blk, Row) = 0 : Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
                     End If
                     _ValuesJdbl(blk).Add(fpos \ K_PAGES, Nothing)
                     ReDim _ValuesJdbl(blk)(fpos \ K_PAGES)(K_PAGES - 1, _ColNrBlk(blk))
@@ -328,7 +331,7 @@ Public Module TYPES_Layout
                 fpos = _Pointer(blk)
                 If fpos Mod K_PAGES = 0 Then
                     If fpos > RowsLimit Then
-                        If Not _IgnoreRowsLimit Then Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
+                        If Not _IgnoreRowsLimit Then _Pointer(blk) -= 1 : _RowPtr(blk, Row1) = 0 : Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
                     End If
                     _ValuesJdbl(blk).Add(fpos \ K_PAGES, Nothing)
                     ReDim _ValuesJdbl(blk)(fpos \ K_PAGES)(K_PAGES - 1, _ColNrBlk(blk))
@@ -362,7 +365,7 @@ Public Module TYPES_Layout
                     fpos = _Pointer(blk)
                     If fpos Mod K_PAGES = 0 Then
                         If fpos > RowsLimit Then
-                            If Not _IgnoreRowsLimit Then Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
+                            If Not _IgnoreRowsLimit Then _Pointer(blk) -= 1 : _RowPtr(blk, Row1) = 0 : Throw New BoardServerException(BoardErrorCodes.DBSizeWillOverPass)
                         End If
                         _ValuesJdbl(blk).Add(fpos \ K_PAGES, Nothing)
                         ReDim _ValuesJdbl(blk)(fpos \ K_PAGES)(K_PAGES - 1, _ColNrBlk(blk))
