@@ -12,6 +12,8 @@ Public Module TypesMaster
         TodayNR = oDtb.KLMTodayNr
         DLCounter = oDtb.KLMDLCounter
 
+        Return True
+
     End Function
     ''' <summary>
     ''' Header file layout shared with KLMverSetToThisPath: TodayNR as a 4-byte Integer at byte 1,
@@ -24,6 +26,7 @@ Public Module TypesMaster
                                           ByRef DLCounter As Long) As Boolean
 
         Dim fileName As String
+        Dim tmpFile As Short = 0
 
         TodayNR = 0
         DLCounter = 0
@@ -34,7 +37,7 @@ Public Module TypesMaster
             If FileExists(fileName) Then
 
                 'apertura files binari 
-                Dim tmpFile As Short = FreeFile()
+                tmpFile = FreeFile()
 
                 tmpFile = FreeFile()
                 ' Shared read access lets this run while the file is open elsewhere.
@@ -58,6 +61,7 @@ Public Module TypesMaster
             End If
 
         Catch ex As Exception
+            If tmpFile <> 0 Then FileClose(tmpFile)
             TodayNR = 0
             DLCounter = 0
             Return False
@@ -84,20 +88,21 @@ Public Module TypesMaster
     ''' <summary>
     ''' Writes the header that KLMverGetFromThisPath reads, so changing the type or order of the two
     ''' values breaks existing files. Binary mode creates the file when it is missing. Errors end in
-    ''' the empty Catch, so the caller carries on whether or not the header was written.
+    ''' the Catch, so the caller carries on whether or not the header was written.
     ''' </summary>
     Public Sub KLMverSetToThisPath(ByVal FilePath As String,
                                    ByVal TodayNR As Integer,
                                    ByVal DLCounter As Long)
 
         Dim fileName As String
+        Dim tmpFile As Short = 0
 
         Try
 
             fileName = FilePath & "Bdb.klm"
 
             'apertura files binari 
-            Dim tmpFile As Short = FreeFile()
+            tmpFile = FreeFile()
 
             FileOpen(tmpFile, fileName, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.Shared)
 
@@ -108,6 +113,7 @@ Public Module TypesMaster
             FileClose(tmpFile)
 
         Catch ex As Exception
+            If tmpFile <> 0 Then FileClose(tmpFile)
         End Try
 
     End Sub
