@@ -112,14 +112,14 @@ Friend Module TypesSlave
                         Else
                             ' in teoria potrebbe non essere l'unica volta, ma si presume che una volta aperto blocco coerente, Slave predisposto per ricezione comando
                             ' in ogni caso verifica è fatta sulla totale separatezza degli array delle sparsità 
-                            Dim delta128 As Generic.Dictionary(Of Decimal, Integer)
+                            Dim delta128 As Generic.Dictionary(Of Decimal, Integer) = Nothing
                             If (IsNothing(oDtb.KLSdeltaJarrs.Jarr128) = False) AndAlso oDtb.KLSdeltaJarrs.Jarr128.ContainsKey(j.iDDj) AndAlso IsNothing(oDtb.KLSdeltaJarrs.Jarr128(j.iDDj)) = False AndAlso oDtb.KLSdeltaJarrs.Jarr128(j.iDDj).Count > 0 Then
                                 delta128 = oDtb.KLSdeltaJarrs.Jarr128(j.iDDj)
                                 oDtb.DDj(j.iDDj).KLSlastUploadJarrsCount = delta128.Count
                                 oDtb.KLSdeltaJarrs.Jarr128(j.iDDj) = New Generic.Dictionary(Of Decimal, Integer)
                             End If
                             '
-                            Dim delta064 As Generic.Dictionary(Of Double, Integer)
+                            Dim delta064 As Generic.Dictionary(Of Double, Integer) = Nothing
                             If (IsNothing(oDtb.KLSdeltaJarrs.Jarr064) = False) AndAlso oDtb.KLSdeltaJarrs.Jarr064.ContainsKey(j.iDDj) AndAlso IsNothing(oDtb.KLSdeltaJarrs.Jarr064(j.iDDj)) = False AndAlso oDtb.KLSdeltaJarrs.Jarr064(j.iDDj).Count > 0 Then
                                 delta064 = oDtb.KLSdeltaJarrs.Jarr064(j.iDDj)
                                 oDtb.DDj(j.iDDj).KLSlastUploadJarrsCount = delta064.Count
