@@ -43,12 +43,12 @@ Namespace VISIBLE_CLASSES
             TimeEnd = Now
             Dim ts As TimeSpan = TimeEnd - TimeIni
             ' Hours are not padded but minutes and seconds are: 1 h 5 min 3 s gives "1:05:03".
-            Elapsed = ts.Hours.ToString & ":" & ts.Minutes.ToString("00") & ":" & ts.Seconds.ToString("00")
+            Elapsed = Math.Floor(ts.TotalHours).ToString & ":" & ts.Minutes.ToString("00") & ":" & ts.Seconds.ToString("00")
         End Sub
 
         Sub SaveLog(ByVal oDtb As COMMON_TYPES_D.oDtbType)
             Dim fs As System.IO.FileStream
-            Dim pathFilename As String = BEng_DB.pathBASE & "\Dataset\Log\" & "HBMP_" & Trim(oDtb.DbNam) & "_Federator_" & Format(Now, "yyyyMMss") & ".xml"
+            Dim pathFilename As String = BEng_DB.pathBASE & "\Dataset\Log\" & "HBMP_" & Trim(oDtb.DbNam) & "_Federator_" & Format(Now, "yyyyMMddHHmmss") & ".xml"
             Dim xs As New Xml.Serialization.XmlSerializer(GetType(FederatorLogClass))
             ' Any earlier log with the same name is removed before writing.
             Z_Users.FileKill(pathFilename)
