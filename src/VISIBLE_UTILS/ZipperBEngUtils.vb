@@ -30,7 +30,7 @@ Namespace VISIBLE_UTILS
                 ' Entries that resolve outside the destination, for example through "..", are
                 ' skipped without error.
                 If Not targetPath.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase) Then Continue For
-                Using f As FileStream = File.OpenWrite(targetPath)
+                Using f As FileStream = File.Create(targetPath)
                     Using zipped As Stream = Zipper.ReadFromZip(ZipFileFullName, enty)
                         zipped.CopyTo(f)
                         f.Flush()

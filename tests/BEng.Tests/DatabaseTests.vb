@@ -540,4 +540,18 @@ Public Class DatabaseTests
         Assert.Equal(1S, BEng_DB.DTBs("EBig").DDv(1).tenMode)
     End Sub
 
+    ' J10: an image unpacked over a longer file of the database replaces it whole.
+    <Fact>
+    Public Sub DatabaseImageOverALongerFileLeavesNoneOfItsOldBytes()
+        NewDb("BTrcSrc")
+        NewDb("BTrcDst")
+        Net_Database.DTB_SaveDatabaseFederator(TestEngine.Request("BTrcSrc"), "<fed>one</fed>")
+        Net_Database.DTB_SaveDatabaseFederator(TestEngine.Request("BTrcDst"), "<fed>" & New String("x"c, 5000) & "</fed>")
+        Dim img = Net_Database.TRP_DbImageGet(New DatabaseFileRequest With {.Database = "BTrcSrc", .Files = New List(Of String) From {"Federator.dat"}})
+        img.DatabaseName = "BTrcDst"
+        img.MoreActions = New List(Of String)
+        Net_Database.TRP_DbImageSet(img)
+        Assert.Equal("<fed>one</fed>", Net_Database.DTB_LoadDatabaseFederator(TestEngine.Request("BTrcDst")))
+    End Sub
+
 End Class
