@@ -234,7 +234,7 @@ Public NotInheritable Class BoardClusterServiceImplementation
                 KLMmergeDeltas(oDtb, 0, Nothing, Request.KLSdeltaEnts, Request.KLSdeltaCubes, Nothing)
 
             Catch ex As Exception
-
+                Throw
             End Try
 
 
