@@ -100,12 +100,15 @@ Namespace WCF_ImplementsSender
             Dim tickCount As Integer = GetTickCount()
 
             Using factory As ChannelFactory(Of IBoardClusterService) = GetClusterFactory()
-                Dim oClusterService As IBoardClusterService = factory.CreateChannel()
+                Dim oClusterService As IBoardClusterService
                 Do
+                    oClusterService = factory.CreateChannel()
                     Try
                         Return oClusterService.KLS_HereIam(Request)
                     Catch ex As Exception
                         If ((TypeOf ex Is EndpointNotFoundException) AndAlso ex.Message.ToLower.Contains("time span") AndAlso (Math.Abs(GetTickCount() - tickCount) < TimeSpanInterval)) Then
+                            CType(oClusterService, ICommunicationObject).Abort()
+                            Threading.Thread.Sleep(1000)
 
                         Else
                             Exit Do
