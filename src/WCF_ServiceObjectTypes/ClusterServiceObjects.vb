@@ -298,6 +298,7 @@ Namespace WCF_ServiceObjectTypes
             ByVal _KLMdeltaJarrs As KLSdeltaJarrsType, _
             ByVal _KLMdeltaEnts As KLSdeltaEntsType)
 
+            DbNam = _DbNam
             Dim oDtb As oDtbType = DTBs(_DbNam)
             KLMdeltaCubes = KLMgetCubesCompact(oDtb, _KLMdeltaCubes)
             KLMdeltaJarrs = _KLMdeltaJarrs
