@@ -19,8 +19,12 @@ Module Z_Common
   ''' <returns></returns>
   ''' <remarks></remarks>
   Public Function FilenameIsOK(FileName As String) As Boolean
-    Return (Not Path.GetFileName(FileName).Intersect(Path.GetInvalidFileNameChars()).Any AndAlso
-            Not Path.GetDirectoryName(FileName).Intersect(Path.GetInvalidPathChars()).Any())
+    Try
+      Return (Not Path.GetFileName(FileName).Intersect(Path.GetInvalidFileNameChars()).Any AndAlso
+              Not Path.GetDirectoryName(FileName).Intersect(Path.GetInvalidPathChars()).Any())
+    Catch ex As ArgumentException
+      Return False
+    End Try
   End Function
 
 
