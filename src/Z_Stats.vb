@@ -732,7 +732,7 @@ Public Module Z_Stats
 
                     Dim yReg(PeriodsLenght - 1) As Double
                     For i = 0 To PeriodsLenght - 1
-                        yReg(i) = reg.ValueAt(i + Y.Length + 1)
+                        yReg(i) = reg.ValueAt(i + yrg.Length + 1)
                     Next
                     Return yReg
                 Catch ex As Exception
