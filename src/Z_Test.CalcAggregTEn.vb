@@ -1400,7 +1400,7 @@ Public Module Z_Test
         Dim vals(oDDv_h_FLD_UB) As Date
         cptr(idx0) = New BAR5TENchapterTypeG(bits, vals)
       End If
-      cptr(idx0).vals(hoCurtNo) = (cptr(idx0).vals(hoCurtNo) & _Value)
+      cptr(idx0).vals(hoCurtNo) = _Value
     End Sub
 
     Public Sub EvoCompact()
