@@ -62,7 +62,7 @@ Public Module Z_TestUtils
             ' Punctuation becomes spaces so Split yields bare tokens; words itself is split only
             ' on spaces.
             phrase = phrase.Replace("-", " ").Replace(":", " ").Replace(";", " ").Replace(".", " ") _
-                           .Replace("(", " ").Replace(")", " ").Replace(vbTab, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace("  ", "")
+                           .Replace("(", " ").Replace(")", " ").Replace(vbTab, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace("  ", " ")
             ' Rejoins "A B" in the phrase into "A+B" around the first "+" in words, so such a term
             ' can match as one token. A "+" at either end of words throws and yields 1000.
             If words.Contains("+") Then

@@ -123,6 +123,14 @@ Public Class MaintenanceTests
         Assert.Equal(BoardErrorCodes.TEN_INVALID_SELECTION_ON_ELEMENTS, ex.ErrorCode)
     End Sub
 
+    ' A word after a full stop and a space in a description is found as a word of its own.
+    <Fact>
+    Public Sub CutIronOnDescriptionFindsAWordAfterAFullStop()
+        MakeDb("M7Desc")
+        Net_Database.ATO_ElementDescritionSave(Req("M7Desc"), Cust, 2, "Sud. Nord")
+        Assert.Equal({2}, Codes(Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Desc"), False, "P", "", Cust, True, "nord", 0, False, False), "M7Desc"))
+    End Sub
+
     ' Only a tensor cube with cells can be cut; an empty one or a plain cube gives the selection error.
     <Fact>
     Public Sub CutIronOnCubeWithoutTensorCellsGivesTheSelectionError()
