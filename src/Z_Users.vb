@@ -255,7 +255,7 @@ Module Z_Users
             End If
 
             If UsrFoundByLanguageOrSecurityOrFolders AndAlso Not IsNothing(oUsr.SecProfile) Then
-                If DTBsLanguage.ContainsKey(UsrNoDomain) Then oUsr.SecProfile.CapsuleLanguage = DTBsLanguage(UsrNoDomain)
+                If Not IsNothing(DTBsLanguage) AndAlso DTBsLanguage.ContainsKey(UsrNoDomain) Then oUsr.SecProfile.CapsuleLanguage = DTBsLanguage(UsrNoDomain)
             End If
 
             If IsNothing(oUsr.SecProfile) AndAlso InstallingBoard Then
@@ -267,8 +267,10 @@ Module Z_Users
             ' saved, but only while the group licence check finds a free seat.
             If FromGroup Then
                 If Not IsNothing(oUsr.SecProfile) AndAlso IsLicAvailable_Group(oUsr.SecProfile) Then
-                    MasterAuthenticationObjects.Add(UsrNoDomain, AuthObj)
-                    SECAuthenticationObjectsSave()
+                    SyncLock (SLK_SECURITY_SAVING)
+                        MasterAuthenticationObjects.Add(UsrNoDomain, AuthObj)
+                        SECAuthenticationObjectsSave()
+                    End SyncLock
                 Else
                     Throw New BoardSecurityException(BoardErrorCodes.CapsuleManagerLicenceExhausted)
                 End If
@@ -388,8 +390,8 @@ Module Z_Users
                 And Not TypeOf (Threading.Thread.CurrentPrincipal.Identity) Is System.Security.Principal.WindowsIdentity Then
                     ErrorFound = New BoardSecurityException(BoardErrorCodes.InvalidIdentityType)
                     ErrorFound.Username = Threading.Thread.CurrentPrincipal.Identity.Name
-                    ErrorFound.ExtraMessage = "Identity Type: " & Threading.Thread.CurrentPrincipal.Identity.GetType.FullName & "\r\nAuthentication Type: " &
-                    Threading.Thread.CurrentPrincipal.Identity.AuthenticationType & "\r\nIsAuthenticated: " &
+                    ErrorFound.ExtraMessage = "Identity Type: " & Threading.Thread.CurrentPrincipal.Identity.GetType.FullName & vbCrLf & "Authentication Type: " &
+                    Threading.Thread.CurrentPrincipal.Identity.AuthenticationType & vbCrLf & "IsAuthenticated: " &
                     Threading.Thread.CurrentPrincipal.Identity.IsAuthenticated
                     Throw ErrorFound
                 End If
