@@ -73,7 +73,7 @@ Partial Public Module BEng_DB
                     dt.Rows.Add(ro)
                     If FlatRow > 0 Then
                         For i = 0 To MDXfrx.FieldNr - 1
-                            ro(i) = MDXfrx.FieldValue(i).ToString
+                            ro(i) = Convert.ToString(MDXfrx.FieldValue(i))
                         Next
                     End If
                 Next

@@ -265,7 +265,7 @@ Partial Public Module FRX_00
                             If .ODBCmode Then
                                 ix = .Vals(I).sVal
                                 If s.RDBMStype > 50 Then
-                                    .Vals(I).VarVal = RTrim(.FlatMDX.FieldValue(ix - 1).ToString)
+                                    .Vals(I).VarVal = RTrim(Convert.ToString(.FlatMDX.FieldValue(ix - 1)))
                                 Else
                                     .Vals(I).VarVal = RTrim(s.NDST.GetValue(ix - 1).ToString)
                                 End If

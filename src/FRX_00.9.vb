@@ -297,7 +297,7 @@ L1:
                         ' fixed-width mode it is the start position for Mid.
                         o = CShort(oFrx.Vals(r).sVal)
                         If oCon.RDBMStype > 50 Then
-                            oFrx.Vals(r).VarVal = RTrim(oFrx.FlatMDX.FieldValue(o - 1).ToString())
+                            oFrx.Vals(r).VarVal = RTrim(Convert.ToString(oFrx.FlatMDX.FieldValue(o - 1)))
                         Else
                             oFrx.Vals(r).VarVal = RTrim(oCon.NDST.GetValue(o - 1).ToString())
                         End If

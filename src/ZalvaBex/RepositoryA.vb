@@ -71,6 +71,7 @@ Namespace Global.BEng
                 If A.Positions.Count = 0 Then Repeat = True : Exit While
             End While
         End While
+        GetNextChunk = True
     End Function
 
     ''' <summary>
@@ -119,7 +120,7 @@ Namespace Global.BEng
                 If A(z) > SKE_Main.MAX_CHUNK_SIZE Then
                     For y = 1 To mySizeVctY
                         If y <> z Then
-                            If SizeVctXProduct = 0 OrElse b(z) > b(SizeVctXProduct) Then SizeVctXProduct = y
+                            If SizeVctXProduct = 0 OrElse b(y) > b(SizeVctXProduct) Then SizeVctXProduct = y
                         End If
                     Next
                     Exit For
@@ -161,7 +162,7 @@ Restart:
             End If
             pPtr(j).p = 0
             If j = 0 Then
-                If CHUNKcur = CHUNKnr Then bEndOfVoid = True : Exit For
+                If CHUNKcur >= CHUNKnr Then bEndOfVoid = True : Exit For
                 GetNextChunk(oStm)
                 ResetMDcounters()
                 GoTo Restart
@@ -255,17 +256,16 @@ Restart:
                 Case MDXfldTypeEnum.CubeTxt
                     Select Case HereCELL.Axes.Count
                         Case 1
-                            Me.FieldValue(v) = HereCELL.Item(CInt(c)).Value.ToString
+                            Me.FieldValue(v) = Convert.ToString(HereCELL.Item(CInt(c)).Value)
                         Case 2
-                            Me.FieldValue(v) = HereCELL.Item(0, CInt(c)).Value.ToString
+                            Me.FieldValue(v) = Convert.ToString(HereCELL.Item(0, CInt(c)).Value)
                     End Select
             End Select
 
-            If String.IsNullOrEmpty(Me.FieldValue(v).ToString) = False Then bAtLeastOneNotNULL = True
+            If String.IsNullOrEmpty(Convert.ToString(Me.FieldValue(v))) = False Then bAtLeastOneNotNULL = True
 
         Next v
 
-        nrrec += 1
         If bAtLeastOneNotNULL = False Then
             FlatRow = -1
         Else
@@ -284,7 +284,7 @@ Restart:
         FlatRowReversed = -2
 
         c += 1
-        If c > cX Then Exit Function
+        If c > rx Then Exit Function
 
         nrrec += 1
         j = -1
@@ -317,17 +317,16 @@ Restart:
                 Case MDXfldTypeEnum.CubeTxt
                     Select Case HereCELL.Axes.Count
                         Case 1
-                            Me.FieldValue(v) = HereCELL.Item(CInt(c)).Value.ToString
+                            Me.FieldValue(v) = Convert.ToString(HereCELL.Item(CInt(c)).Value)
                         Case 2
-                            Me.FieldValue(v) = HereCELL.Item(CInt(c), 0).Value.ToString
+                            Me.FieldValue(v) = Convert.ToString(HereCELL.Item(CInt(c), 0).Value)
                     End Select
             End Select
 
-            If String.IsNullOrEmpty(Me.FieldValue(v).ToString) = False Then bAtLeastOneNotNULL = True
+            If String.IsNullOrEmpty(Convert.ToString(Me.FieldValue(v))) = False Then bAtLeastOneNotNULL = True
 
         Next v
 
-        nrrec += 1
         If bAtLeastOneNotNULL = False Then
             FlatRowReversed = -1
         Else
