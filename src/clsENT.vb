@@ -347,7 +347,7 @@ Public NotInheritable Class clsENT
                 ' All files of the entity are removed before rewriting, so a save that writes
                 ' fewer files leaves no stale one behind. For example, the .des file is not
                 ' written when there are no descriptions.
-                Z_Users.FileKill(oDtb.pathDbNam & "Vectors\E_" & Strings.Format(eIdx, "000000") & ".*")
+                Z_Users.FileKill(oDtb.pathDbNam & "Vectors\E_" & Strings.Format(PD_eidx, "000000") & ".*")
             Catch ex As Exception
                 'nop
             End Try
@@ -596,10 +596,11 @@ Public NotInheritable Class clsENT
 
                         Select Case iSrt
                             Case TYPES_DB.EntSortEnum.Idx
-                                ' For index sort no .ptr file is written on this path.
+                                ' For index sort the .ptr file is written only when the pointer list is kept.
                                 If XCDR.ChunkNR0 <> 0 Then Exit Sub
-                                RelList.AddRange(XCDR.XRELS_Keys)
-                                Return
+                                For Each T As Integer In XCDR.XRELS_Keys
+                                    If T2MskVect(T) = 1 Then RelList.Add(T)
+                                Next
                             Case TYPES_DB.EntSortEnum.Cod
                                 For Each T As Integer In XCDR.XRELS_Keys
                                     If T2MskVect(T) = 1 Then tpsList.Add(New TypedPairFast(Of String, Integer)(XCDR.lstCOD_Get(T), T))
@@ -612,7 +613,7 @@ Public NotInheritable Class clsENT
 
                         ' LINQ OrderBy is stable, so members with equal keys keep their XRELS_Keys
                         ' order.
-                        RelList = tpsList.OrderBy(Function(e) e.First).Select(Function(x) x.Second).ToList
+                        If iSrt <> TYPES_DB.EntSortEnum.Idx Then RelList = tpsList.OrderBy(Function(e) e.First).Select(Function(x) x.Second).ToList
 
                         Dim strempe As Stream
 
@@ -1578,7 +1579,7 @@ Public NotInheritable Class clsENT
             ' Each code is merged with an empty description.
             tplist.Add(New TypedPairFast(Of String, String)(it, String.Empty))
         Next
-        BCodMergeList(oStm, tplist, SaveImmediately)
+        Return BCodMergeList(oStm, tplist, SaveImmediately)
 
     End Function
 

@@ -204,4 +204,13 @@ Public Class MaintenanceTests
         Assert.True(r.DD.Entities.ContainsKey(Region))
     End Sub
 
+    ' A data mart copies Customer (sorted by index) with its pointer file, so its one member can be walked.
+    <Fact>
+    Public Sub DataMartEntityKeepsItsMemberForAWalk()
+        MakeDb("M8Walk")
+        Net_Procedure.FLW_DataMartCreate(Req("M8Walk"), "P", "", "", Cust, Nothing, "", 2020, 2022, True, False)
+        Net_Procedure.FLW_ExtractEntity(Req("M8Walk C002"), "P", "", Cust, "w.txt", True)
+        Assert.Equal({"Customer" & vbTab & "Customer", "C002" & vbTab}, File.ReadAllLines(Path.Combine(TestEngine.BoardFolder, "Dataset", "M8Walk C002", "w.txt")))
+    End Sub
+
 End Class
