@@ -331,14 +331,14 @@ Public NotInheritable Class XCDRtype
 
     Public Sub dicCX_Add(s As String, Sidx As Integer)
         If dicCX(dicCX.Count - 1).Count = K_ENTS_CHUNK Then
-            dicCX.Add(New Dictionary(Of String, Integer))
+            dicCX.Add(New Dictionary(Of String, Integer)(StringComparer.InvariantCultureIgnoreCase))
         End If
         dicCX(dicCX.Count - 1).Add(s, Sidx)
     End Sub
 
     Public Sub dicDX_Add(s As String, Sidx As Integer)
         If dicDX(dicDX.Count - 1).Count = K_ENTS_CHUNK Then
-            dicDX.Add(New Dictionary(Of String, Integer))
+            dicDX.Add(New Dictionary(Of String, Integer)(StringComparer.InvariantCultureIgnoreCase))
         End If
         dicDX(dicDX.Count - 1).Add(s, Sidx)
     End Sub
@@ -402,7 +402,7 @@ Public NotInheritable Class XCDRtype
         If ChunkNR0 = 0 Then
             dicCX(0).Remove(Cod)
         Else
-            For iC = 0 To ChunkNR0
+            For iC = 0 To dicCX.Count - 1
                 If dicCX(iC).ContainsKey(Cod) Then
                     dicCX(iC).Remove(Cod)
                     Exit For
