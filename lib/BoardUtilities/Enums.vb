@@ -117,7 +117,7 @@ Namespace Global.BoardUtilities
         OnDataEntryFinish = 14
         ''' <summary>As StmEnd: entities are booked on the session and saved when its read ends.</summary>
         FaultTolerant = StmEnd
-        ''' <summary>As Hourly: FLWdataMartCreateDo (src/NetProcedure.vb) reloads a mart under it, and BAR5saveBook (src/TYPES_DB.14.vb) keeps the data only in the save-at-once branch.</summary>
+        ''' <summary>As Hourly: FLWdataMartCreateDo (src/NetProcedure.vb) reloads a mart under it, and BAR5saveBook (src/TYPES_DB.DDvBAR5LoadSave.vb) keeps the data only in the save-at-once branch.</summary>
         FullInMemory = Immediate
         DBsOnDisk = 17
         KLSonRAM = 18

@@ -81,7 +81,7 @@ Namespace Global.BoardSharedStructures
         normal = 0
         Delta = 1
         Previous = 2
-        ''' <summary>The cube's main store: the plain mode of a block (DDvType.IsEmpty and GetNrRec, src/TYPES_DB.13.vb, read the main store only for BaseLine).</summary>
+        ''' <summary>The cube's main store: the plain mode of a block (DDvType.IsEmpty and GetNrRec, src/TYPES_DB.DDvBAR5Access.vb, read the main store only for BaseLine).</summary>
         BaseLine = 0
         RealBase = 4
         MasterBase = 5

@@ -24,7 +24,7 @@ Namespace Global.BoardSharedStructures
         BIT064 = 1 ' reads the 64-bit BAR5064/JAR5064
         BMP = 11 ' THREADS2: tenHBMP totals
         BP5128 = 2 ' reads the 128-bit BAR5128/JAR5128
-        BUDGET = 12 ' TYPES_DB.4 reads JAR5T1Ds..T4Ds
+        BUDGET = 12 ' TYPES_DB.MapAlign reads JAR5T1Ds..T4Ds
         Bit096 = 34
         Bit1024 = 11 ' JOB_02.4 reads JAR5T1Ds..T4Ds
         Bit128 = 2 ' reads the 128-bit BAR5128/JAR5128
@@ -37,7 +37,7 @@ Namespace Global.BoardSharedStructures
         BtDM = 43
         C64 = 1 ' reads the 64-bit BAR5064/JAR5064
         CNJsDPY = 45
-        COSTS = 11 ' TYPES_DB.4 reads JAR5T1Ds..T4Ds
+        COSTS = 11 ' TYPES_DB.MapAlign reads JAR5T1Ds..T4Ds
         DB128 = 12 ' RGA_01.6 reads JAR5T1Ds..T4Ds
         DEN064 = 1 ' reads the 64-bit BAR5064/JAR5064
         DEN128 = 2 ' reads the 128-bit BAR5128/JAR5128
@@ -51,12 +51,12 @@ Namespace Global.BoardSharedStructures
         DimEng1T3 = JAR5T3
         DimEng1T4 = JAR5T4
         DimEng32 = HUGE
-        DoubleRot = 12 ' TYPES_DB.12 tenSetDDvEngine: nrd_J 1 to 4
+        DoubleRot = 12 ' TYPES_DB.BAR5064DDvType tenSetDDvEngine: nrd_J 1 to 4
         E128 = 2 ' reads the 128-bit BAR5128/JAR5128
-        E4 = 11 ' TYPES_DB.17 reads JAR5T1Ds..T4Ds
-        E5 = 12 ' TYPES_DB.17 reads JAR5T1Ds..T4Ds
-        E6 = 13 ' TYPES_DB.17 reads JAR5T1Ds..T4Ds
-        E7 = 14 ' TYPES_DB.17 reads JAR5T1Ds..T4Ds
+        E4 = 11 ' TYPES_DB.JAR5DDjTypes reads JAR5T1Ds..T4Ds
+        E5 = 12 ' TYPES_DB.JAR5DDjTypes reads JAR5T1Ds..T4Ds
+        E6 = 13 ' TYPES_DB.JAR5DDjTypes reads JAR5T1Ds..T4Ds
+        E7 = 14 ' TYPES_DB.JAR5DDjTypes reads JAR5T1Ds..T4Ds
         EB1 = 1 ' BEng_DB: under H_ENG_064
         EB2 = 2 ' reads the 128-bit BAR5128/JAR5128
         EB3 = 3 ' BEng_DB: over H_ENG_128, as X3
@@ -106,10 +106,10 @@ Namespace Global.BoardSharedStructures
         JEngine2 = 12 ' JOB_02 builds BoxEqualityComparerJ1..J4
         JEngine3 = 13 ' JOB_02 builds BoxEqualityComparerJ1..J4
         JEngine4 = 14 ' JOB_02 builds BoxEqualityComparerJ1..J4
-        JR1 = 11 ' TYPES_DB.3 reads JAR5T1Ds..T4Ds
-        JR2 = 12 ' TYPES_DB.3 reads JAR5T1Ds..T4Ds
-        JR3 = 13 ' TYPES_DB.3 reads JAR5T1Ds..T4Ds
-        JR4 = 14 ' TYPES_DB.3 reads JAR5T1Ds..T4Ds
+        JR1 = 11 ' TYPES_DB.MapLoadSave reads JAR5T1Ds..T4Ds
+        JR2 = 12 ' TYPES_DB.MapLoadSave reads JAR5T1Ds..T4Ds
+        JR3 = 13 ' TYPES_DB.MapLoadSave reads JAR5T1Ds..T4Ds
+        JR4 = 14 ' TYPES_DB.MapLoadSave reads JAR5T1Ds..T4Ds
         JTB1 = 11 ' JOB_02.13 reads JAR5T1Ds..T4Ds
         JTB2 = 12 ' JOB_02.13 reads JAR5T1Ds..T4Ds
         JTB2_MAIN_VIEW = 2 ' reads the 128-bit BAR5128/JAR5128
@@ -119,8 +119,8 @@ Namespace Global.BoardSharedStructures
         KO = 120
         LGP = 2 ' reads the 128-bit BAR5128/JAR5128
         Large64 = 1
-        LockStatic = 10 ' TYPES_DB.12 tenSetDDvEngine: nrd_J 0, sparse as ENG_SPARSE
-        Locks2vars = 14 ' TYPES_DB.12 tenSetDDvEngine: nrd_J 1 to 4
+        LockStatic = 10 ' TYPES_DB.BAR5064DDvType tenSetDDvEngine: nrd_J 0, sparse as ENG_SPARSE
+        Locks2vars = 14 ' TYPES_DB.BAR5064DDvType tenSetDDvEngine: nrd_J 1 to 4
         M128 = 2 ' reads the 128-bit BAR5128/JAR5128
         M64 = 1 ' reads the 64-bit BAR5064/JAR5064
         MAP05TIMEL = 11 ' JOB_02_Align reads JAR5T1Ds..T4Ds
@@ -161,10 +161,10 @@ Namespace Global.BoardSharedStructures
         Ten2 = 12 ' Lay_Rga4 reads JAR5T1Ds..T4Ds
         Ten3 = 13 ' Lay_Rga4 reads JAR5T1Ds..T4Ds
         Ten4 = 14 ' Lay_Rga4 reads JAR5T1Ds..T4Ds
-        TripleRot = 13 ' TYPES_DB.12 tenSetDDvEngine: nrd_J 1 to 4
+        TripleRot = 13 ' TYPES_DB.BAR5064DDvType tenSetDDvEngine: nrd_J 1 to 4
         TwoEngine = 2 ' reads the 128-bit BAR5128/JAR5128
-        WFP_ACT = 13 ' TYPES_DB.4 reads JAR5T1Ds..T4Ds
-        WFP_PLAN = 14 ' TYPES_DB.4 reads JAR5T1Ds..T4Ds
+        WFP_ACT = 13 ' TYPES_DB.MapAlign reads JAR5T1Ds..T4Ds
+        WFP_PLAN = 14 ' TYPES_DB.MapAlign reads JAR5T1Ds..T4Ds
         X1 = 1
         X2 = 2
         X3 = 3
@@ -193,7 +193,7 @@ Namespace Global.BoardSharedStructures
         onekme1_13 = 190
         reg32k = 2 ' reads the 128-bit BAR5128/JAR5128
         reg64k = 1 ' reads the 64-bit BAR5064/JAR5064
-        singleRot = 11 ' TYPES_DB.12 tenSetDDvEngine: nrd_J 1 to 4
+        singleRot = 11 ' TYPES_DB.BAR5064DDvType tenSetDDvEngine: nrd_J 1 to 4
     End Enum
 
 End Namespace

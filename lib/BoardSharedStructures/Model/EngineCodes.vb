@@ -68,7 +68,7 @@ Namespace Global.BoardSharedStructures
         PD_TypeC = 4
     End Enum
 
-    ''' <summary>DDv.typ by the list it fills: 1 S, 2 D, 3 I, 4 C, 5 T1, 7 G, 8 T3, 10 Bit (src/TYPES_DB.13.vb, THREADS.vb).</summary>
+    ''' <summary>DDv.typ by the list it fills: 1 S, 2 D, 3 I, 4 C, 5 T1, 7 G, 8 T3, 10 Bit (src/TYPES_DB.DDvBAR5Access.vb, THREADS.vb).</summary>
     Public Enum DDvBAR
         TS = 1
         TD = 2
@@ -84,7 +84,7 @@ Namespace Global.BoardSharedStructures
         never = 0
     End Enum
 
-    ''' <summary>DDv.typ by the tensor pages AlignDoTENiMap (src/JOB_02_Align.vb) reads: S pages for 1, D pages for 2 and 4, I pages for 3 (ALF_float, ALF_bool, ALF_short, ALF_int in src/TYPES.vb, TYPES_DB.9.vb).</summary>
+    ''' <summary>DDv.typ by the tensor pages AlignDoTENiMap (src/JOB_02_Align.vb) reads: S pages for 1, D pages for 2 and 4, I pages for 3 (ALF_float, ALF_bool, ALF_short, ALF_int in src/TYPES.vb, TYPES_DB.BAR5TENtypeInit.vb).</summary>
     Public Enum DIMtype
         MANY_DVT2 = 1
         MANY_DVT4 = 2
@@ -152,7 +152,7 @@ Namespace Global.BoardSharedStructures
         RecursionCase = -1
     End Enum
 
-    ''' <summary>DDv.typ by the list GetMembersBasedOn and MxDyn (src/JOB_02.17.vb) read: S 1, D 2, I 3, C 4, T1 5 and 6, G 7, T3 8, Bit 10 (src/TYPES_DB.13.vb); i_HI, not allowed there, takes no list's code.</summary>
+    ''' <summary>DDv.typ by the list GetMembersBasedOn and MxDyn (src/JOB_02.17.vb) read: S 1, D 2, I 3, C 4, T1 5 and 6, G 7, T3 8, Bit 10 (src/TYPES_DB.DDvBAR5Access.vb); i_HI, not allowed there, takes no list's code.</summary>
     Public Enum TipBD
         i_BIT = 1
         i_INT = 3

@@ -140,7 +140,7 @@ Namespace Global.BoardSharedStructures
         dtm = 7
     End Enum
 
-    ' DDv.typ as TYPES_DB.2 (BAR5TENtypeMAP) switches on it: nbr 1 Single, dbl 2, int 3, dec 4 (Double store), bul 5 text, dat 7 date.
+    ' DDv.typ as TYPES_DB.BAR5Types (BAR5TENtypeMAP) switches on it: nbr 1 Single, dbl 2, int 3, dec 4 (Double store), bul 5 text, dat 7 date.
     Public Enum BoardTypes
         nbr = 1
         int = 3
