@@ -132,7 +132,7 @@ Namespace Global.BoardSharedStructures
         MODULAR_TENMONTHLY = 14 ' JOB_00: the BAR5TEN engines
         MODULAR_WEEKLY = 12 ' JOB_00: the BAR5TEN engines
         NUMdouble = 135
-        NotApplicable = 0 ' BEng_DB.4 SetDDvEngineCNJ classifies a new structure, whose EngineBit is 0
+        NotApplicable = 0 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ classifies a new structure, whose EngineBit is 0
         OneTwentyEight_bit = 2 ' reads the 128-bit BAR5128/JAR5128
         Other = 138
         Quadruple128 = 2 ' reads the 128-bit BAR5128/JAR5128
@@ -141,14 +141,14 @@ Namespace Global.BoardSharedStructures
         SIMD64 = 1 ' reads the 64-bit BAR5064/JAR5064
         SessionADO = 143
         SessionTSL = 144
-        T1 = 11 ' BEng_DB.4 SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
+        T1 = 11 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
         T128 = 2 ' reads the 128-bit BAR5128/JAR5128
         T1D = 11
-        T2 = 12 ' BEng_DB.4 SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
+        T2 = 12 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
         T2D = 12
-        T3 = 13 ' BEng_DB.4 SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
+        T3 = 13 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
         T3D = 13
-        T4 = 14 ' BEng_DB.4 SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
+        T4 = 14 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
         T4D = 14
         TEN0 = 10 ' Lay_Rga5ten.3 reads tenVals
         TEN012 = 11 ' JOB_02.21 reads JAR5T1Ds..T4Ds
