@@ -2,7 +2,7 @@ Namespace Global.BoardSharedStructures
 
     ''' <summary>
     ''' Storage engine of a cube version, stored with the cube (RecordDDv.EngineBit). 0 is the
-    ''' plain database engine, 1 the 64-bit one (Large64, X1), 2 the 128-bit aligned one (HUGE, X2) (JOB_02.19 tests EngineBit = 2 before
+    ''' plain database engine, 1 the 64-bit one (Large64, X1), 2 the 128-bit aligned one (HUGE, X2) (JOB_02.JLayAlign tests EngineBit = 2 before
     ''' AlignDo128), and 11 to 14 the one- to four-dimension tensor engines (BEng_FRX4ten reads
     ''' JAR5T1Ds to JAR5T4Ds for them), 10 the sparse one (tenVals, K_MAX_ITEMS_NOT_SPARSE). The
     ''' engine names each of these under many names; every name takes the value of the store its
@@ -15,23 +15,23 @@ Namespace Global.BoardSharedStructures
         B12 = 12 ' ClusterModule reads JAR5T1Ds..T4Ds
         B13 = 13 ' ClusterModule reads JAR5T1Ds..T4Ds
         B14 = 14 ' ClusterModule reads JAR5T1Ds..T4Ds
-        BAR5064 = 12 ' JOB_02.5 reads JAR5T1Ds..T4Ds
-        BAR5064_INT = 11 ' JOB_02.5 reads JAR5T1Ds..T4Ds
+        BAR5064 = 12 ' JOB_02.JoinConstructors reads JAR5T1Ds..T4Ds
+        BAR5064_INT = 11 ' JOB_02.JoinConstructors reads JAR5T1Ds..T4Ds
         BAR5128 = 2
-        BAR5128_DEC = 13 ' JOB_02.5 reads JAR5T1Ds..T4Ds
-        BAR5128_INT = 14 ' JOB_02.5 reads JAR5T1Ds..T4Ds
+        BAR5128_DEC = 13 ' JOB_02.JoinConstructors reads JAR5T1Ds..T4Ds
+        BAR5128_INT = 14 ' JOB_02.JoinConstructors reads JAR5T1Ds..T4Ds
         BEng = 2 ' reads the 128-bit BAR5128/JAR5128
         BIT064 = 1 ' reads the 64-bit BAR5064/JAR5064
         BMP = 11 ' THREADS2: tenHBMP totals
         BP5128 = 2 ' reads the 128-bit BAR5128/JAR5128
         BUDGET = 12 ' TYPES_DB.MapAlign reads JAR5T1Ds..T4Ds
         Bit096 = 34
-        Bit1024 = 11 ' JOB_02.4 reads JAR5T1Ds..T4Ds
+        Bit1024 = 11 ' JOB_02.JLayConstructors reads JAR5T1Ds..T4Ds
         Bit128 = 2 ' reads the 128-bit BAR5128/JAR5128
-        Bit16384 = 14 ' JOB_02.4 reads JAR5T1Ds..T4Ds
-        Bit2048 = 12 ' JOB_02.4 reads JAR5T1Ds..T4Ds
+        Bit16384 = 14 ' JOB_02.JLayConstructors reads JAR5T1Ds..T4Ds
+        Bit2048 = 12 ' JOB_02.JLayConstructors reads JAR5T1Ds..T4Ds
         Bit256 = 39
-        Bit4096 = 13 ' JOB_02.4 reads JAR5T1Ds..T4Ds
+        Bit4096 = 13 ' JOB_02.JLayConstructors reads JAR5T1Ds..T4Ds
         Bit512 = 41
         Bmd64_128 = 2 ' reads the 128-bit BAR5128/JAR5128
         BtDM = 43
@@ -63,11 +63,11 @@ Namespace Global.BoardSharedStructures
         ENG200 = 68
         Eng128 = 2 ' reads the 128-bit BAR5128/JAR5128
         Engine128 = 2 ' reads the 128-bit BAR5128/JAR5128
-        Engine16bit = 11 ' JOB_02.26 reads JAR5T1Ds..T4Ds
-        Engine32bit = 12 ' JOB_02.26 reads JAR5T1Ds..T4Ds
-        Engine48bit = 13 ' JOB_02.26 reads JAR5T1Ds..T4Ds
+        Engine16bit = 11 ' JOB_02.SelAForecastTypes reads JAR5T1Ds..T4Ds
+        Engine32bit = 12 ' JOB_02.SelAForecastTypes reads JAR5T1Ds..T4Ds
+        Engine48bit = 13 ' JOB_02.SelAForecastTypes reads JAR5T1Ds..T4Ds
         Engine64_Ref = 2 ' reads the 128-bit BAR5128/JAR5128
-        Engine64bit = 14 ' JOB_02.26 reads JAR5T1Ds..T4Ds
+        Engine64bit = 14 ' JOB_02.SelAForecastTypes reads JAR5T1Ds..T4Ds
         EngineBit128 = 2 ' reads the 128-bit BAR5128/JAR5128
         Engine_Empty = 77
         Engine_JARR064 = 1 ' reads the 64-bit BAR5064/JAR5064
@@ -110,11 +110,11 @@ Namespace Global.BoardSharedStructures
         JR2 = 12 ' TYPES_DB.MapLoadSave reads JAR5T1Ds..T4Ds
         JR3 = 13 ' TYPES_DB.MapLoadSave reads JAR5T1Ds..T4Ds
         JR4 = 14 ' TYPES_DB.MapLoadSave reads JAR5T1Ds..T4Ds
-        JTB1 = 11 ' JOB_02.13 reads JAR5T1Ds..T4Ds
-        JTB2 = 12 ' JOB_02.13 reads JAR5T1Ds..T4Ds
+        JTB1 = 11 ' JOB_02.TenAndDblCalc reads JAR5T1Ds..T4Ds
+        JTB2 = 12 ' JOB_02.TenAndDblCalc reads JAR5T1Ds..T4Ds
         JTB2_MAIN_VIEW = 2 ' reads the 128-bit BAR5128/JAR5128
-        JTB3 = 13 ' JOB_02.13 reads JAR5T1Ds..T4Ds
-        JTB4 = 14 ' JOB_02.13 reads JAR5T1Ds..T4Ds
+        JTB3 = 13 ' JOB_02.TenAndDblCalc reads JAR5T1Ds..T4Ds
+        JTB4 = 14 ' JOB_02.TenAndDblCalc reads JAR5T1Ds..T4Ds
         Jarr128 = 2 ' reads the 128-bit BAR5128/JAR5128
         KO = 120
         LGP = 2 ' reads the 128-bit BAR5128/JAR5128
@@ -151,10 +151,10 @@ Namespace Global.BoardSharedStructures
         T4 = 14 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
         T4D = 14
         TEN0 = 10 ' Lay_Rga5ten.3 reads tenVals
-        TEN012 = 11 ' JOB_02.21 reads JAR5T1Ds..T4Ds
-        TEN016 = 12 ' JOB_02.21 reads JAR5T1Ds..T4Ds
-        TEN032 = 13 ' JOB_02.21 reads JAR5T1Ds..T4Ds
-        TEN064 = 14 ' JOB_02.21 reads JAR5T1Ds..T4Ds
+        TEN012 = 11 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
+        TEN016 = 12 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
+        TEN032 = 13 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
+        TEN064 = 14 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
         TR128 = 13 ' RGA_01.6 reads JAR5T1Ds..T4Ds
         Ten = 156
         Ten1 = 11 ' Lay_Rga4 reads JAR5T1Ds..T4Ds
@@ -175,16 +175,16 @@ Namespace Global.BoardSharedStructures
         _101_4D = 14 ' Lay_Rga5ten.2 reads JAR5T1Ds..T4Ds
         _128 = 2 ' reads the 128-bit BAR5128/JAR5128
         b_128 = 2 ' reads the 128-bit BAR5128/JAR5128
-        c1024 = 12 ' JOB_02.3 reads JAR5T1Ds..T4Ds
-        c2048 = 13 ' JOB_02.3 reads JAR5T1Ds..T4Ds
-        c4096 = 14 ' JOB_02.3 reads JAR5T1Ds..T4Ds
-        c960 = 11 ' JOB_02.3 reads JAR5T1Ds..T4Ds
+        c1024 = 12 ' JOB_02.JLayFields reads JAR5T1Ds..T4Ds
+        c2048 = 13 ' JOB_02.JLayFields reads JAR5T1Ds..T4Ds
+        c4096 = 14 ' JOB_02.JLayFields reads JAR5T1Ds..T4Ds
+        c960 = 11 ' JOB_02.JLayFields reads JAR5T1Ds..T4Ds
         dayONEup_35 = 179
         decimal128 = 2 ' reads the 128-bit BAR5128/JAR5128
-        eBit128 = 13 ' JOB_02.8 reads JAR5T1Ds..T4Ds
-        eBit256 = 14 ' JOB_02.8 reads JAR5T1Ds..T4Ds
-        eBit32 = 11 ' JOB_02.8 reads JAR5T1Ds..T4Ds
-        eBit64 = 12 ' JOB_02.8 reads JAR5T1Ds..T4Ds
+        eBit128 = 13 ' JOB_02.InstatHelpers reads JAR5T1Ds..T4Ds
+        eBit256 = 14 ' JOB_02.InstatHelpers reads JAR5T1Ds..T4Ds
+        eBit32 = 11 ' JOB_02.InstatHelpers reads JAR5T1Ds..T4Ds
+        eBit64 = 12 ' JOB_02.InstatHelpers reads JAR5T1Ds..T4Ds
         ent2D = 12 ' SelectModule.4 reads JAR5T2Ds..T4Ds
         ent3D = 13 ' SelectModule.4 reads JAR5T2Ds..T4Ds
         ent4D = 14 ' SelectModule.4 reads JAR5T2Ds..T4Ds

@@ -60,7 +60,7 @@ Namespace Global.BoardSharedStructures
         JOLLY4 = 14
     End Enum
 
-    ''' <summary>DDv.typ by the list it fills: DBL_Save128 and DBL_Save064 (src/JOB_02.23.vb) switch it on BAR5lstS, D, I, C (1 to 4).</summary>
+    ''' <summary>DDv.typ by the list it fills: DBL_Save128 and DBL_Save064 (src/JOB_02.DblSave.vb) switch it on BAR5lstS, D, I, C (1 to 4).</summary>
     Public Enum DDC_TypeS
         PD_TypeS = 1
         PD_TypeD = 2
@@ -152,7 +152,7 @@ Namespace Global.BoardSharedStructures
         RecursionCase = -1
     End Enum
 
-    ''' <summary>DDv.typ by the list GetMembersBasedOn and MxDyn (src/JOB_02.17.vb) read: S 1, D 2, I 3, C 4, T1 5 and 6, G 7, T3 8, Bit 10 (src/TYPES_DB.DDvBAR5Access.vb); i_HI, not allowed there, takes no list's code.</summary>
+    ''' <summary>DDv.typ by the list GetMembersBasedOn and MxDyn (src/JOB_02.MembersAndMxDyn.vb) read: S 1, D 2, I 3, C 4, T1 5 and 6, G 7, T3 8, Bit 10 (src/TYPES_DB.DDvBAR5Access.vb); i_HI, not allowed there, takes no list's code.</summary>
     Public Enum TipBD
         i_BIT = 1
         i_INT = 3
