@@ -186,7 +186,7 @@ Namespace Global.BoardSharedStructures
         WFP5TBMlcf = 7
     End Enum
 
-    ''' <summary>Row record of a protocol read (FRX_00.3 declares arrays of it).</summary>
+    ''' <summary>Row record of a protocol read (FRX_00.ReadGo2ReplaceTEN declares arrays of it).</summary>
     <Serializable()>
     Public Class UtiRecType
     End Class
