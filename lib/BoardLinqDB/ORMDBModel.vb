@@ -1,6 +1,6 @@
 Namespace Global.BoardLinqDB.ORMDBModel
 
-    ''' <summary>State of a join row in a layout read (JarrMod); 1 is changed, the mark the jobs write (src/JOB_02.JoinExecSTD.vb, RGA_01.2.vb).</summary>
+    ''' <summary>State of a join row in a layout read (JarrMod); 1 is changed, the mark the jobs write (src/JOB_02.JoinExecSTD.vb, RGA_01.AsciiExportStd.vb).</summary>
     Public Enum enuMod As Short
         Changed = 1
     End Enum

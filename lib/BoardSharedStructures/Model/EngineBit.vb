@@ -38,7 +38,7 @@ Namespace Global.BoardSharedStructures
         C64 = 1 ' reads the 64-bit BAR5064/JAR5064
         CNJsDPY = 45
         COSTS = 11 ' TYPES_DB.MapAlign reads JAR5T1Ds..T4Ds
-        DB128 = 12 ' RGA_01.6 reads JAR5T1Ds..T4Ds
+        DB128 = 12 ' RGA_01.DoEntrySaveDo reads JAR5T1Ds..T4Ds
         DEN064 = 1 ' reads the 64-bit BAR5064/JAR5064
         DEN128 = 2 ' reads the 128-bit BAR5128/JAR5128
         DTB = 0
@@ -76,7 +76,7 @@ Namespace Global.BoardSharedStructures
         Engine_JARR_TEN_MFSU = 13 ' Lay_Rga2: the ten engines
         Engine_JARR_TEN_SFMU = 12 ' Lay_Rga2: the ten engines
         Engine_JARR_TEN_SFSU = 11 ' Lay_Rga2: the ten engines
-        FO128 = 14 ' RGA_01.6 reads JAR5T1Ds..T4Ds
+        FO128 = 14 ' RGA_01.DoEntrySaveDo reads JAR5T1Ds..T4Ds
         HBME = 13 ' THREADS2: tenHBMP totals
         HBMP = 12 ' THREADS2: tenHBMP totals
         HBMT = 14 ' THREADS2: tenHBMP totals
@@ -136,7 +136,7 @@ Namespace Global.BoardSharedStructures
         OneTwentyEight_bit = 2 ' reads the 128-bit BAR5128/JAR5128
         Other = 138
         Quadruple128 = 2 ' reads the 128-bit BAR5128/JAR5128
-        SG128 = 11 ' RGA_01.6 reads JAR5T1Ds..T4Ds
+        SG128 = 11 ' RGA_01.DoEntrySaveDo reads JAR5T1Ds..T4Ds
         SIMD128 = 2 ' reads the 128-bit BAR5128/JAR5128
         SIMD64 = 1 ' reads the 64-bit BAR5064/JAR5064
         SessionADO = 143
@@ -155,7 +155,7 @@ Namespace Global.BoardSharedStructures
         TEN016 = 12 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
         TEN032 = 13 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
         TEN064 = 14 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
-        TR128 = 13 ' RGA_01.6 reads JAR5T1Ds..T4Ds
+        TR128 = 13 ' RGA_01.DoEntrySaveDo reads JAR5T1Ds..T4Ds
         Ten = 156
         Ten1 = 11 ' Lay_Rga4 reads JAR5T1Ds..T4Ds
         Ten2 = 12 ' Lay_Rga4 reads JAR5T1Ds..T4Ds
