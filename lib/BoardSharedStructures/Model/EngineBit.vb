@@ -185,9 +185,9 @@ Namespace Global.BoardSharedStructures
         eBit256 = 14 ' JOB_02.InstatHelpers reads JAR5T1Ds..T4Ds
         eBit32 = 11 ' JOB_02.InstatHelpers reads JAR5T1Ds..T4Ds
         eBit64 = 12 ' JOB_02.InstatHelpers reads JAR5T1Ds..T4Ds
-        ent2D = 12 ' SelectModule.4 reads JAR5T2Ds..T4Ds
-        ent3D = 13 ' SelectModule.4 reads JAR5T2Ds..T4Ds
-        ent4D = 14 ' SelectModule.4 reads JAR5T2Ds..T4Ds
+        ent2D = 12 ' SelectModule.SelectionCube reads JAR5T2Ds..T4Ds
+        ent3D = 13 ' SelectModule.SelectionCube reads JAR5T2Ds..T4Ds
+        ent4D = 14 ' SelectModule.SelectionCube reads JAR5T2Ds..T4Ds
         once32 = 188
         onekme1Wmth3_16 = 189
         onekme1_13 = 190
