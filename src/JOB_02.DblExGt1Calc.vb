@@ -413,7 +413,7 @@ Partial Public Module JOB_02
             Dim typ As Int32 = oDDvTgt.typ
             ' Type 4 results are stored scaled by 10000, so a formula value of 1.25 is stored as
             ' 12500.
-            If typ = 4 Then f = 10000
+            If typ = eVarType.Tlt Then f = 10000
 
             If oDDvTgt.EngineBit = EngineBit.BEng Then
                 For Each cursor In BAR5128_GT1.Keys

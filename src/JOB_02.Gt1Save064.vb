@@ -63,7 +63,7 @@ Partial Public Module JOB_02
                         iTot = -1
 
                         Select Case oDDvTgt.typ
-                            Case 1 'BtStruc
+                            Case TYPES_DB.DDtype.Snp 'BtStruc
                                 Dim lstBtCol As New BAR5typeS(lUbfld)
                                 For ifld = 0 To oDDvTgt.h_FLD_UB
                                     BitArr(ifld) = (amf(ifld) AndAlso aDvals(ifld) <> 0)
@@ -102,7 +102,7 @@ Partial Public Module JOB_02
                                     oDDvTgt.BAR5064.Add(tPc, lstBtCol.pos)
                                 End If
 
-                            Case 2 'BtDoub
+                            Case TYPES_DB.DDtype.Dbl 'BtDoub
                                 Dim lstBtCol As New BAR5typeD(lUbfld)
                                 For ifld = 0 To oDDvTgt.h_FLD_UB
                                     BitArr(ifld) = (amf(ifld) AndAlso aDvals(ifld) <> 0)
@@ -129,7 +129,7 @@ Partial Public Module JOB_02
                                     oDDvTgt.BAR5064.Add(tPc, lstBtCol.pos)
                                 End If
 
-                            Case 3 'BtBtIntg, BtIntgr saves %
+                            Case TYPES_DB.DDtype.Int 'BtBtIntg, BtIntgr saves %
                                 Dim lstBtCol As New BAR5typeI(lUbfld)
                                 For ifld = 0 To oDDvTgt.h_FLD_UB
                                     BitArr(ifld) = (amf(ifld) AndAlso aDvals(ifld) <> 0)
@@ -159,7 +159,7 @@ Partial Public Module JOB_02
                                     oDDvTgt.BAR5064.Add(tPc, lstBtCol.pos)
                                 End If
 
-                            Case 4 'BtCol
+                            Case TYPES_DB.DDtype.Chr 'BtCol
                                 Dim lstBtCol As New BAR5typeC(lUbfld)
                                 For ifld = 0 To oDDvTgt.h_FLD_UB
                                     BitArr(ifld) = (amf(ifld) AndAlso aDvals(ifld) <> 0)
@@ -198,7 +198,7 @@ Partial Public Module JOB_02
                     ' iTot walks the packed vals in step with the set bits, so every write and
                     ' insert lands at the position that matches the field order.
                     Select Case oDDvTgt.typ    'but here, the best to have in the same order as the original!!
-                        Case 1 'BtStruc
+                        Case TYPES_DB.DDtype.Snp 'BtStruc
                             Dim lPos As Long = oDDvTgt.BAR5064(tPc)
                             Dim lstBtCol As BAR5typeS = oDDvTgt.BAR5lstS(lPos)
                             Dim BitArr As BitArray = lstBtCol.BitArr
@@ -241,7 +241,7 @@ Partial Public Module JOB_02
                             ' updated bits even if the item type is a value type.
                             oDDvTgt.BAR5lstS(lPos) = lstBtCol
 
-                        Case 2 'BtDoub
+                        Case TYPES_DB.DDtype.Dbl 'BtDoub
                             Dim lPos As Long = oDDvTgt.BAR5064(tPc)
                             Dim lstBtCol As BAR5typeD = oDDvTgt.BAR5lstD(lPos)
                             Dim BitArr As BitArray = lstBtCol.BitArr
@@ -273,7 +273,7 @@ Partial Public Module JOB_02
                             lstBtCol.BitArr = BitArr
                             oDDvTgt.BAR5lstD(lPos) = lstBtCol
 
-                        Case 3 'BtBtIntg, BtIntgr saves %
+                        Case TYPES_DB.DDtype.Int 'BtBtIntg, BtIntgr saves %
                             Dim lPos As Long = oDDvTgt.BAR5064(tPc)
                             Dim lstBtCol As BAR5typeI = oDDvTgt.BAR5lstI(lPos)
                             ' New BitArray builds its own copy of lstBtCol.bits. Changes to bits
@@ -311,7 +311,7 @@ Partial Public Module JOB_02
                             bits.CopyTo(lstBtCol.bits, 0)
                             oDDvTgt.BAR5lstI(lPos) = lstBtCol
 
-                        Case 4 'BtCol
+                        Case TYPES_DB.DDtype.Chr 'BtCol
                             Dim lPos As Long = oDDvTgt.BAR5064(tPc)
                             Dim lstBtCol As BAR5typeC = oDDvTgt.BAR5lstC(lPos)
                             Dim BitArr As BitArray = lstBtCol.BitArr

@@ -362,11 +362,11 @@ Partial Public Module TYPES_DB
             ' typ 2 and 4 share the Double path. Any typ not listed converts nothing, but the
             ' engine wrap below still runs.
             Select Case Me.oDDv.typ
-                Case 1 : Me.ConvertToHBMPdo_S(oStm, DataReadMode)
-                Case 2, 4 : Me.ConvertToHBMPdo_D(oStm, DataReadMode)
-                Case 3 : Me.ConvertToHBMPdo_I(oStm, DataReadMode)
-                Case 5 : Me.ConvertToHBMPdo_T1(oStm)
-                Case 7 : Me.ConvertToHBMPdo_G(oStm)
+                Case BAR5TEN.DataTypeEnum.iSingle : Me.ConvertToHBMPdo_S(oStm, DataReadMode)
+                Case BAR5TEN.DataTypeEnum.iDouble, BAR5TEN.DataTypeEnum.dDuration : Me.ConvertToHBMPdo_D(oStm, DataReadMode)
+                Case BAR5TEN.DataTypeEnum.iInteger : Me.ConvertToHBMPdo_I(oStm, DataReadMode)
+                Case BAR5TEN.DataTypeEnum.iText : Me.ConvertToHBMPdo_T1(oStm)
+                Case BAR5TEN.DataTypeEnum.iLastEntryWins : Me.ConvertToHBMPdo_G(oStm)
             End Select
 
             ' Runs after the conversion, for whichever jolly engine is set, sized by IdxMaxRounded
