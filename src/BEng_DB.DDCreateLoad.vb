@@ -40,9 +40,9 @@ Partial Public Module BEng_DB
 
         ' These are the same version values that BeDD_Load upgrades to, so a newly created
         ' dictionary is not upgraded on its first load.
-        wHdr.DtbFirstVer = 740
-        wHdr.DtbLastVer = 740
-        wHdr.DtbLastUpdate = 6
+        wHdr.DtbFirstVer = bm1Version
+        wHdr.DtbLastVer = bm1Version
+        wHdr.DtbLastUpdate = DTB_LAST_UPDATE
         ' Today's date is stored as an OLE Automation day number.
         wHdr.DtbFirstDateLng = CInt(System.DateTime.Today.ToOADate)
         wHdr.BoardLogo = GetBoardLogo()
@@ -398,13 +398,13 @@ Partial Public Module BEng_DB
         End If
 
 
-        If oStm.oDtb.BeXmlHDR.DtbLastUpdate < 6 _
+        If oStm.oDtb.BeXmlHDR.DtbLastUpdate < DTB_LAST_UPDATE _
                  Or UpdateEngineVRB Then
 
-            oStm.oDtb.BeXmlHDR.DtbLastUpdate = 6
-            oStm.oDtb.BeXmlHDR.DtbLastVer = 740
+            oStm.oDtb.BeXmlHDR.DtbLastUpdate = DTB_LAST_UPDATE
+            oStm.oDtb.BeXmlHDR.DtbLastVer = bm1Version
             oStm.oDtb.BeDDheaderSerialize()
-            oStm.oDtb.BeXmlHDRstory.AddNewEvent(oStm, True, 1, "DbUpdate", "BeDD_Load", "DbVersion", CShort(6).ToString)
+            oStm.oDtb.BeXmlHDRstory.AddNewEvent(oStm, True, 1, "DbUpdate", "BeDD_Load", "DbVersion", DTB_LAST_UPDATE.ToString)
         End If
         Call GetWinLanguage(oStm)
 
