@@ -86,7 +86,7 @@ Partial Module NetInterface
           ' With no down entities and more than one block, internal columns are one ahead of
           ' spread columns; every loop that maps cells repeats this shift.
           If (SL.EntsDwnNr = 0) AndAlso SL.BlockNr > 1 Then ColChanged += 1
-          RowNew = SL.SpreadRatLng(8, RowChanged)
+          RowNew = SL.SpreadRatLng(oSpreadlng.RowInValues, RowChanged)
           ColNew = SL.SpreadCat(ColChanged)
           SL.ValNew(RowNew, ColNew) = CellChanged(uu).NewValue
           BlockNr = SL.ValuesCOL(ColNew).blk
@@ -113,7 +113,7 @@ Partial Module NetInterface
         RowChanged = CellChanged(uu).Row
         ColChanged = CellChanged(uu).Col
         If (SL.EntsDwnNr = 0) AndAlso SL.BlockNr > 1 Then ColChanged += 1
-        RowNew = SL.SpreadRatLng(8, RowChanged)
+        RowNew = SL.SpreadRatLng(oSpreadlng.RowInValues, RowChanged)
         ColNew = SL.SpreadCat(ColChanged)
         SL.ValuesN(RowNew, ColNew) = CellChanged(uu).NewValue
 
@@ -224,7 +224,7 @@ Partial Module NetInterface
       RowChanged = CellChanged(uu).Row
       ColChanged = CellChanged(uu).Col
       If (SL.EntsDwnNr = 0) AndAlso SL.BlockNr > 1 Then ColChanged += 1
-      RowNew = SL.SpreadRatLng(8, RowChanged)
+      RowNew = SL.SpreadRatLng(oSpreadlng.RowInValues, RowChanged)
       ColNew = SL.SpreadCat(ColChanged)
       SL.ValNew(RowNew, ColNew) = CellChanged(uu).NewValue
       BlockNr = SL.ValuesCOL(ColNew).blk

@@ -413,12 +413,12 @@ Partial Friend Module NetInterface
                 ' label in its level column and row 4 puts its values beside it.
                 dep = iRow + RowCorr2 - Scor
                 oTXT = String.Empty
-                If SL.SpreadRatLng(6, iRow) > 0 Then oTXT = CStr(SL.SpreadRatLng(6, iRow))
+                If SL.SpreadRatLng(oSpreadlng.BreakVert, iRow) > 0 Then oTXT = CStr(SL.SpreadRatLng(oSpreadlng.BreakVert, iRow))
                 SS(dep, 0) = oTXT
                 If SL.ClpsMode = 2 Then
-                    Select Case SL.SpreadRatLng(3, iRow)
+                    Select Case SL.SpreadRatLng(oSpreadlng.Type, iRow)
                         Case 0
-                            j = SL.SpreadRatLng(5, iRow)
+                            j = SL.SpreadRatLng(oSpreadlng.EpoA, iRow)
                             SS(dep, ColPos(1) - 1 + j) = SL.SpreadRatStr(iRow)
                         Case 2
                             SS(dep, ColPos(1) + RowCorr) = SL.SpreadRatStr(iRow)
@@ -429,16 +429,16 @@ Partial Friend Module NetInterface
                     SS(dep, ColPos(1) + RowCorr) = SL.SpreadRatStr(iRow)
                 End If
 
-                Select Case SL.SpreadRatLng(3, iRow)
+                Select Case SL.SpreadRatLng(oSpreadlng.Type, iRow)
                     Case 0
-                        j = SL.SpreadRatLng(5, iRow) - 1
+                        j = SL.SpreadRatLng(oSpreadlng.EpoA, iRow) - 1
                     Case 1
-                        j = SL.SpreadRatLng(5, iRow)
+                        j = SL.SpreadRatLng(oSpreadlng.EpoA, iRow)
                     Case 2
                         j = SL.EntsDwnNr - 1
                 End Select
 
-                iRat = SL.SpreadRatLng(8, iRow)
+                iRat = SL.SpreadRatLng(oSpreadlng.RowInValues, iRow)
 
                 numMax = 0
                 LastEdx = 0
@@ -446,7 +446,7 @@ Partial Friend Module NetInterface
 
                 ' Value cells are filled only for rows of kind above 0 that point at a ValuesN
                 ' row.
-                If SL.SpreadRatLng(3, iRow) > 0 AndAlso iRat > 0 Then
+                If SL.SpreadRatLng(oSpreadlng.Type, iRow) > 0 AndAlso iRat > 0 Then
                     For iCol = 2 To SL.SpreadCN
                         iVal = SL.SpreadCat(iCol)
                         TotCorrR = RowCorr
@@ -466,7 +466,7 @@ Partial Friend Module NetInterface
                         ElseIf SL.Block(n).ChkBox = 1 Then
                             ' Check boxes stay empty on kind-1 rows and on the final down-total
                             ' row unless the block is a total.
-                            If (SL.SpreadRatLng(3, iRow) = 1 And Not SL.Block(n).tot) Then
+                            If (SL.SpreadRatLng(oSpreadlng.Type, iRow) = 1 And Not SL.Block(n).tot) Then
                                 k = dep
                                 j = ColPos(iCol) + TotCorrR
                                 SS(k, j) = Nothing
@@ -519,7 +519,7 @@ Partial Friend Module NetInterface
                                 ' block's Bend column when across is on and Bend is beyond Bini +
                                 ' 1.
                                 If Not SL.Block(mem).tot Then
-                                    If SL.SpreadRatLng(3, iRow) = 1 Then ao = True
+                                    If SL.SpreadRatLng(oSpreadlng.Type, iRow) = 1 Then ao = True
                                     If (SL.DwnTot And dep = SR - Scor) Then ao = True
                                     If InStr("TG", SL.ValuesCOL(iVal).LTVG) > 0 Or (AcrOn And iVal = SL.Block(n).Bend And iVal > SL.Block(n).Bini + 1) Then ao = True
                                 End If
@@ -541,7 +541,7 @@ Partial Friend Module NetInterface
                                     ' one down entity, and only if DBL flags the matching value in
                                     ' the locking block.
                                     If SL.DwnTot Then
-                                        If SL.SpreadRatLng(3, iRow) = 1 Then
+                                        If SL.SpreadRatLng(oSpreadlng.Type, iRow) = 1 Then
                                             If SL.ValuesN.DBL(iRat, iVal + (SL.Block(mem).Bini - SL.Block(n).Bini)) Then ao = True
                                         ElseIf SL.EntsDwnNr = 1 AndAlso dep = SR - Scor Then
                                             If SL.ValuesN.DBL(iRat, iVal + (SL.Block(mem).Bini - SL.Block(n).Bini)) Then ao = True
@@ -572,7 +572,7 @@ Partial Friend Module NetInterface
                                 ' Suggestions skip kind-1 rows, T and G columns and the across end
                                 ' column. Only non-empty source values are passed on.
                                 If Not SL.Block(LTV).tot Then
-                                    If SL.SpreadRatLng(3, iRow) = 1 Then bSuggest = False
+                                    If SL.SpreadRatLng(oSpreadlng.Type, iRow) = 1 Then bSuggest = False
                                     If (SL.DwnTot And dep = SR - Scor) Then bSuggest = False
                                     If InStr("TG", SL.ValuesCOL(iVal).LTVG) > 0 Or (AcrOn And iVal = SL.Block(n).Bend And iVal > SL.Block(n).Bini + 1) Then bSuggest = False
                                 End If
@@ -589,12 +589,12 @@ Partial Friend Module NetInterface
                     Next iCol
                 End If
                 n = 1
-                If SL.SpreadRatLng(4, iRow) > 1 Then
+                If SL.SpreadRatLng(oSpreadlng.EpoB, iRow) > 1 Then
                     tpRow = 0
                 Else
                     tpRow += 1
                 End If
-                If SL.ClpsMode = 2 AndAlso SL.SpreadRatLng(3, iRow) = 0 Then
+                If SL.ClpsMode = 2 AndAlso SL.SpreadRatLng(oSpreadlng.Type, iRow) = 0 Then
                     Scor += 1
                 End If
             Next iRow

@@ -375,21 +375,21 @@ Partial Module NetInterface
 
             For i = j To iDim2
                 y = ""
-                If oLay.SpreadRatLng(6, i) > 0 Then
-                    y = oLay.SpreadRatLng(6, i)
+                If oLay.SpreadRatLng(oSpreadlng.BreakVert, i) > 0 Then
+                    y = oLay.SpreadRatLng(oSpreadlng.BreakVert, i)
                 End If
                 d((0), (i + iDim1)) = String.Empty
 
                 d((1 + xP), (i + iDim1)) = oLay.SpreadRatStr(i)
 
-                ' SpreadRatLng(8, i) is the ValuesN row behind spread row i. A value of 0 leaves
+                ' SpreadRatLng(oSpreadlng.RowInValues, i) is the ValuesN row behind spread row i. A value of 0 leaves
                 ' the row with only its label. Columns of tipo 2 blocks with AlgTyp 3 are always
                 ' left empty.
-                NewProtRNR = oLay.SpreadRatLng(8, i)
+                NewProtRNR = oLay.SpreadRatLng(oSpreadlng.RowInValues, i)
                 If NewProtRNR > 0 Then
                     For r = 2 To oLay.SpreadCN
                         s = oLay.SpreadCat(r)
-                        b1 = oLay.SpreadRatLng(3, i)
+                        b1 = oLay.SpreadRatLng(oSpreadlng.Type, i)
                         If Not IsNothing(oLay.ValuesN(NewProtRNR, s)) Then
                             blk = oLay.ValuesCOL(s).blk
                             If Not (oLay.Block(blk).tipo = 2 And oLay.Block(blk).AlgTyp = 3) Then

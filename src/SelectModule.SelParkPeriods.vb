@@ -375,7 +375,7 @@ Partial Module SelectModule
             col = ThisCellChanged.Col
             ' ir rows; col columns
             If ir >= 0 Then
-                m2 = oStm.oLay.SpreadRatLng(8, ir)      ' xDim_Col
+                m2 = oStm.oLay.SpreadRatLng(oSpreadlng.RowInValues, ir)      ' xDim_Col
             Else
                 ' A negative row is a NED row whose ValuesROW index is -ir.
                 m2 = -ir
@@ -410,7 +410,7 @@ Partial Module SelectModule
 
                 If .EntsDwnNr > 0 Then
                     If ir >= 0 Then
-                        SelKeep(oStm, .SpreadRatLng(2, ir), .SpreadRatLng(1, ir))
+                        SelKeep(oStm, .SpreadRatLng(oSpreadlng.AcrossDDeidx, ir), .SpreadRatLng(oSpreadlng.AcrossEidx, ir))
                     Else '( NED case
                         Dim ipil, ientity As Integer
                         ipil = .ValuesROW(m2).rife
