@@ -228,8 +228,8 @@ Partial Public Module FRX_00
                     HasTen = True
                     If ddvj.ver = 1 Then
                         ddvj.BAR5TEN.InitializeVariancesTMP()
-                        If ddvj.tenVarianceList.Contains(CType(1, VarianceModeEnum)) Then
-                            ddvj.BAR5TEN.VarZerator(CType(1, VarianceModeEnum))
+                        If ddvj.tenVarianceList.Contains(VarianceModeEnum.Delta) Then
+                            ddvj.BAR5TEN.VarZerator(VarianceModeEnum.Delta)
                         End If
                     End If
                 End If

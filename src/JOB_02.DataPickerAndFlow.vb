@@ -165,10 +165,10 @@ Partial Public Module JOB_02
                             Next
 
 
-                            SelKeepList(oStm, dmd, keepentIdx, CType(1, UserSelectionMode))
+                            SelKeepList(oStm, dmd, keepentIdx, UserSelectionMode.Single)
 
                         Else
-                            SelKeepList(oStm, dmd, SelectKeepEntityMembers(dmd).ToArray, CType(1, UserSelectionMode))
+                            SelKeepList(oStm, dmd, SelectKeepEntityMembers(dmd).ToArray, UserSelectionMode.Single)
                         End If
 
                     Next
