@@ -540,7 +540,7 @@ L10:
 
                     .BAR5064.Add(bar5key, lBAR5Bit.pos)
                 Else
-                    Dim ixBAR5 As Long = CLng(.BAR5064(bar5key))
+                    Dim ixBAR5 As Long = .BAR5064(bar5key)
                     Dim lBAR5Bit = .BAR5lstBit.Item(CInt(ixBAR5))
                     ' Existing bits are ORed with the buffered page, so a flush only ever adds
                     ' presence flags and never clears them.

@@ -294,7 +294,6 @@ Partial Public Module JOB_02
 
             '            ADD to AlignDo to align with end join in THREADS
 
-            Dim BUF_LEN As Integer = JOB_02.JLayClass.BUF_LEN
             ' EngineBit 2 means Decimal keys. Only one dictionary is created, and the save loop
             ' below makes the same test, so the other one stays Nothing.
             If oDDvTgt.EngineBit = 2 Then

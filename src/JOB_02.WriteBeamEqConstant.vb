@@ -107,15 +107,13 @@ Partial Public Module JOB_02
             If oDDvTgt.EngineBit = oBoard128 Then
                 For Each sKey As TypedPairFast(Of Integer, Decimal) In Buf.Keys
                     With Buf(sKey)
-                        Dim wUbt As New TypedPairFast(Of Integer, Double)()
-                        oDDvTgt.BAR5savePage(oStm, wUbt, sKey, .boolX, .wrecX, True, False, False)
+                        oDDvTgt.BAR5savePage(oStm, New TypedPairFast(Of Integer, Double)(), sKey, .boolX, .wrecX, True, False, False)
                     End With
                 Next
             Else
                 For Each sKey As TypedPairFast(Of Integer, Double) In Buf64.Keys
                     With Buf64(sKey)
-                        Dim wKei As New TypedPairFast(Of Integer, Decimal)()
-                        oDDvTgt.BAR5savePage(oStm, sKey, wKei, .boolX, .wrecX, True, False, False)
+                        oDDvTgt.BAR5savePage(oStm, sKey, New TypedPairFast(Of Integer, Decimal)(), .boolX, .wrecX, True, False, False)
                     End With
                 Next
             End If

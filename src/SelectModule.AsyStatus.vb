@@ -450,7 +450,7 @@ Partial Module SelectModule
                 ok = False
             End If
             If ok Then
-                LP.jarr128(i \ K_JARR)(i Mod K_JARR) = CType(i, Decimal)
+                LP.jarr128(i \ K_JARR)(i Mod K_JARR) = i
             Else
                 LP.jarr128(i \ K_JARR)(i Mod K_JARR) = -1
             End If

@@ -357,7 +357,7 @@ Partial Public Module TYPES_DB
                     PagsNr += 1
                     PagSiz = CInt(oDDv.BAR5TEN.MAPSlist(iMap0).DskPagPos(DskPagKEY + 1) - oDDv.BAR5TEN.MAPSlist(iMap0).DskPagPos(DskPagKEY))
                     NewDskPagPos.Add(PagsNr, NewDskPagPosVal)
-                    NewDskPagPosVal += CInt(PagSiz)
+                    NewDskPagPosVal += PagSiz
                 End If
                 If oDDv.BAR5TEN.MAPSlist(iMap0).DskPagPos.ContainsKey(DskPagKEY + 2) Then Continue For Else Exit For
             Next
