@@ -473,7 +473,7 @@ ErrorHandler:
         Dim wCheckSpars As Boolean
         Dim wDDvsparse As New RecordDDv
         Dim wDDi As String
-        Dim NIquidSimboh As Short
+        Dim wDmsNr As Short
 
         CheckIfOK = True
 
@@ -547,18 +547,18 @@ ErrorHandler:
                             .hidden = oStm.oDtb.DDv(wDDv).hidden
                             .StrLen = oStm.oDtb.DDv(wDDv).StrLen
                             Array.Clear(.dms, 0, .dms.Length)
-                            NIquidSimboh = 0
+                            wDmsNr = 0
                             ' Dimensions are re-listed in DspEnt order, keeping their sign. Dims
                             ' (5, -3) with DspEnt order 3, 5 become (-3, 5), and a dimension
                             ' missing from DspEnt is dropped.
                             For wDDvrX = 1 To oStm.oDtb.DspEntNr
                                 For wDDriX = 1 To .nrd
                                     If Math.Abs(oStm.oDtb.DDv(wDDv).Dims.dms(wDDriX)) = oStm.oDtb.DspEnt(wDDvrX).idx Then
-                                        NIquidSimboh += 1
+                                        wDmsNr += 1
                                         If oStm.oDtb.DDv(wDDv).Dims.dms(wDDriX) > 0 Then
-                                            .dms(NIquidSimboh - 1) = oStm.oDtb.DspEnt(wDDvrX).idx
+                                            .dms(wDmsNr - 1) = oStm.oDtb.DspEnt(wDDvrX).idx
                                         Else
-                                            .dms(NIquidSimboh - 1) = -oStm.oDtb.DspEnt(wDDvrX).idx
+                                            .dms(wDmsNr - 1) = -oStm.oDtb.DspEnt(wDDvrX).idx
                                         End If
                                     End If
                                 Next wDDriX

@@ -1146,8 +1146,8 @@ Public Module COMMON_TYPES_D
             If DB10params.CubesOnDemand.Unloading AndAlso DB10params.CubesOnDemand.MemoryCollectorEnabled Then
                 If (New Microsoft.VisualBasic.Devices.ComputerInfo().AvailablePhysicalMemory / 1073741824) <= DB10params.CubesOnDemand.MemoryLowBoundary_GB Then
                     SyncLock oStm.oDtb.SLK_HDDv_ON_DEMAND
-                        For Each oDtY As Integer In HDDvLoadedOnDemand
-                            For Each oDDv As DDvType In HDDv(oDtY)
+                        For Each iHDDv As Integer In HDDvLoadedOnDemand
+                            For Each oDDv As DDvType In HDDv(iHDDv)
                                 oDDv.BAR5Reload(oStm, True)
                             Next
                         Next

@@ -1572,7 +1572,7 @@ lblGoAhead:
 
         Dim MultiThreader As New List(Of AutoResetEvent)
 
-        Dim Entfra As Int32 = 0
+        Dim Features As Int32 = 0
 
         Dim CycleCount As Integer = -1
 
@@ -1645,7 +1645,7 @@ lblGoAhead:
 
                 If AA Then
                     CycleCount += 1
-                    If ExecLayoutToClusterDoDo(oStm, BeamClustering, BeamFirstStep, DDeSource, DDeTarget, DDrTarget, DDeTargetDic, Entfra, LabelingBlock, PagingDistinctMode, CycleCount, LabelingFailed) Then
+                    If ExecLayoutToClusterDoDo(oStm, BeamClustering, BeamFirstStep, DDeSource, DDeTarget, DDrTarget, DDeTargetDic, Features, LabelingBlock, PagingDistinctMode, CycleCount, LabelingFailed) Then
                         BeamFirstStep = False
                     End If
                 End If

@@ -1578,7 +1578,7 @@ Fine:
     ''' entities give False.
     ''' </summary>
     Public Function DtbCodeExists(oStm As oStmType, EntityIdx As Integer, ElementIdx As Integer, ElementCode As String) As Boolean
-        Dim orblx1 As Boolean
+        Dim bExists As Boolean
 
         Dim i1x As Integer = oStm.oDtb.EntTbl(EntityIdx)
         If i1x <> 0 Then
@@ -1591,18 +1591,18 @@ Fine:
                 oStm.oDtb.ENT(i1x).BCodSeekIdx(oStm, ElementCode, cod_key)
 
                 If oStm.SessionDTB.oEnt(i1x).NoMatch = True Then
-                    orblx1 = False
+                    bExists = False
                 Else
                     If oStm.SessionDTB.oEnt(i1x).Sidx = ElementIdx Then
-                        orblx1 = False
+                        bExists = False
                     Else
-                        orblx1 = True
+                        bExists = True
                     End If
                 End If
 
                 ' Restores the entity's index after the code seek.
                 BEng_DD.ENTindex(oStm, i1x)
-                Return orblx1
+                Return bExists
             End If
         End If
     End Function

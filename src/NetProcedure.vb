@@ -1338,23 +1338,23 @@ Public NotInheritable Class NetProcedure
             If Not ItemIsCorrectlySelected Then Throw New BoardServerException(BoardErrorCodes.TEN_INVALID_SELECTION_ON_ELEMENTS)
 
             For iDim As Short = 1 To DDv.Dims.nrd
-                Dim ENTÌdx As Integer = DDv.Dims.dmh(iDim)
-                If EntityIdx <= 0 OrElse EntityIdx = ENTÌdx Then
+                Dim ENTidx As Integer = DDv.Dims.dmh(iDim)
+                If EntityIdx <= 0 OrElse EntityIdx = ENTidx Then
 
                     Dim getUS As New UserSelection
                     'Entity is NOT selected If dimension has no selections
-                    If CtrlIron(ENTÌdx).Count = 0 Then
-                        If Not oStm.SessionDTB.BasedOnInstatZeroDDe.Contains(oStm.oDtb.EntTbl(ENTÌdx)) Then oStm.SessionDTB.BasedOnInstatZeroDDe.Add(oStm.oDtb.EntTbl(ENTÌdx))
+                    If CtrlIron(ENTidx).Count = 0 Then
+                        If Not oStm.SessionDTB.BasedOnInstatZeroDDe.Contains(oStm.oDtb.EntTbl(ENTidx)) Then oStm.SessionDTB.BasedOnInstatZeroDDe.Add(oStm.oDtb.EntTbl(ENTidx))
 
-                        getUS.EntityIdx = ENTÌdx
+                        getUS.EntityIdx = ENTidx
                         getUS.Mode = UserSelectionMode.All
                         Dim astElems As New UserSelectionElement
                         astElems.ElementIdx = 0
                         getUS.ElementsList.Add(astElems)
                     Else
-                        getUS.EntityIdx = ENTÌdx
+                        getUS.EntityIdx = ENTidx
                         getUS.Mode = UserSelectionMode.Partial
-                        For Each selInt In CtrlIron(ENTÌdx).Keys
+                        For Each selInt In CtrlIron(ENTidx).Keys
                             Dim elm As New UserSelectionElement
                             elm.ElementIdx = selInt
                             getUS.ElementsList.Add(elm)

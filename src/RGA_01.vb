@@ -133,7 +133,7 @@ Partial Module RGA_01
             Dim RtoIdx(wNrd) As Integer
             Dim DmkTgt() As Decimal
             Dim DmkWrk() As Double
-            Dim desentxizeWrk(wNrK) As Boolean
+            Dim IsRto(wNrK) As Boolean
             wNrRto = 0
             Hmerge = 0
             Dim HmergeWork128() As Decimal
@@ -158,12 +158,12 @@ Partial Module RGA_01
                         End If
 
                         ' DmkTgt takes the store's stride only for dimensions that are equal by
-                        ' dmh. desentxizeWrk flags the store dimensions that are referred.
+                        ' dmh. IsRto flags the store dimensions that are referred.
                         For jK = 1 To wNrK
                             If oStm.oDtb.DDj(ThisJ).Dims.dmh(jRto) = oStm.oDtb.DDj(oStm.SessionDTB.oJob.JOBcnj).Dims.dmh(jK) Then
                                 DmkTgt(jRto) = oStm.oDtb.DDj(oStm.SessionDTB.oJob.JOBcnj).Dims.dmk(jK)
                                 If RtoIdx(jRto) > 0 Then
-                                    desentxizeWrk(jK) = True
+                                    IsRto(jK) = True
                                 Else
                                     Exit For
                                 End If
@@ -192,7 +192,7 @@ Partial Module RGA_01
                             If oStm.oDtb.DDj(ThisJ).Dims.dmh(jRto) = oStm.oDtb.DDj(oStm.SessionDTB.oJob.JOBcnj).Dims.dmh(jK) Then
                                 DmkWrk(jRto) = oStm.oDtb.DDj(oStm.SessionDTB.oJob.JOBcnj).Dims.dmk(jK)
                                 If RtoIdx(jRto) > 0 Then
-                                    desentxizeWrk(jK) = True
+                                    IsRto(jK) = True
                                 Else
                                     Exit For
                                 End If
@@ -225,7 +225,7 @@ Partial Module RGA_01
             If Hmerge <> 0 Then
                 wJrga = Nothing
                 For wK = 1 To wNrK
-                    If desentxizeWrk(wK) Then
+                    If IsRto(wK) Then
                         wJrga = wK
                         Exit For
                     End If
@@ -237,9 +237,9 @@ Partial Module RGA_01
                     KeySta = False
 
                     If oStm.oDtb.DDj(ThisJ).EngineBit = EngineBit.decimal128 Then
-                        SelectModule.aamDoMergeLoop128(oStm, wJrga, Nothing, Hmerge, KeySta, desentxizeWrk, HmergeWork128)
+                        SelectModule.aamDoMergeLoop128(oStm, wJrga, Nothing, Hmerge, KeySta, IsRto, HmergeWork128)
                     Else
-                        SelectModule.aamDoMergeLoop064(oStm, wJrga, Nothing, Hmerge, KeySta, desentxizeWrk, HmergeWork64)
+                        SelectModule.aamDoMergeLoop064(oStm, wJrga, Nothing, Hmerge, KeySta, IsRto, HmergeWork64)
                     End If
                     RGB_00.ChiudiCNJ(oStm, oStm.SessionDTB.oJob.JOBcnj)
                 End If

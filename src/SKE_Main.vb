@@ -1313,9 +1313,9 @@ XMLCubeTableReady:
             Dim CntOK As Short = 0
             '   Check Vers-Dims against EntsList2
             '
-            For Each m1163 As PlatoDimType In EntsList2
+            For Each p As PlatoDimType In EntsList2
                 For j As Integer = 1 To oStm.oDtb.DDv(i).Dims.nrd
-                    If oStm.oDtb.DDv(i).Dims.dms(j) = m1163.EntityIdx Then
+                    If oStm.oDtb.DDv(i).Dims.dms(j) = p.EntityIdx Then
                         CntOK += 1
                         Exit For
                     End If
@@ -2581,12 +2581,12 @@ ConnectERR:
     End Function
 
     Private Sub SetColDesWidth(ByRef p As PlatoDimType, ByVal HCEL As CellSet, ByVal ScanForWidthFew As Integer, ByVal CodeDescWidthIncrement As Short, ByVal iMember As Short)
-        Dim SDEceLUI As Integer
+        Dim PosNr As Integer
         For Each Pos As Position In HCEL.Axes(1).Positions
-            SDEceLUI += 1
+            PosNr += 1
             p.CodeWidth = Math.Max(p.CodeWidth, Len(Pos.Members(iMember).UniqueName))
             p.DescWidth = Math.Max(p.DescWidth, Len(Pos.Members(iMember).Caption))
-            If ScanForWidthFew > 0 And SDEceLUI >= ScanForWidthFew Then Exit For
+            If ScanForWidthFew > 0 And PosNr >= ScanForWidthFew Then Exit For
         Next
         p.CodeWidth = p.CodeWidth + CodeDescWidthIncrement
         p.DescWidth = p.DescWidth + CodeDescWidthIncrement
