@@ -14,7 +14,7 @@ Partial Public Module TYPES_DB
             Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeD) = oDDv.BAR5TEN.tenHBMP_D(iMap0)
             ' This is the last existing page index, or -1 when there are no pages, in which case
             ' every page with read data is created new.
-            Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_D(iMap0).Count - 1
+            Dim iLastPage As Integer = oDDv.BAR5TEN.tenHBMP_D(iMap0).Count - 1
             Dim wrecPageClone As Z_Test.BAR5TENpageTypeD
             Dim wrecTmpPage As Z_Test.BAR5TENpageTypeD
             Dim iMap32Nr As UInt32()
@@ -24,7 +24,7 @@ Partial Public Module TYPES_DB
             ' typContainer is never touched.
             Dim bAddToHistoricDelta As Boolean = oStm.oDtb.iSlave AndAlso CLST_VISIBLE_CommonTypes.iSlaveData.DataProvider AndAlso oDDv.iBiggest AndAlso oDDv.tmpLocalCube = False
             Dim iPreviousPage As Integer = -1
-            Dim iPreviousDesiDn As Integer = -1
+            Dim iPreviousBlock As Integer = -1
             ' Only Merge mode asks AddLast to merge with existing values; Replace and the other
             ' modes pass False.
             Dim iMergeFlag As Boolean = (DataReadMode = DataReadModeEnum.Merge)
@@ -41,7 +41,7 @@ Partial Public Module TYPES_DB
                     Dim bVarianceMergeNeeded As Boolean = False
                     ' A page index beyond the last stored page gets a fresh page sized h_FLD_NR;
                     ' only existing pages have an old state to compare for variances.
-                    If iFldN > iZiZeX Then
+                    If iFldN > iLastPage Then
                         'new page
                         bVarianceMergeNeeded = False
                         wrecTmpPage = New Z_Test.BAR5TENpageTypeD(oDDv.h_FLD_NR)
@@ -67,13 +67,13 @@ Partial Public Module TYPES_DB
                             ' so with h_FLD_NR = 10 key 37 is block 3, slot 7. iPreviousPage
                             ' starts at -1, so the first key of every page always fetches a
                             ' container before slot 7 is written.
-                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousDesiDn Then
+                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousBlock Then
                                 typContainer = ClusterModule.GetMyBitsAndValues(oStm, oDDv, iMap0, wrecVarARR32(iFldN), KvP_In.Key \ oDDv.h_FLD_NR, Nothing)
                             End If
                             typContainer.Bits(KvP_In.Key Mod oDDv.h_FLD_NR) = True
                             typContainer.wrecX(KvP_In.Key Mod oDDv.h_FLD_NR) = KvP_In.Value
                             iPreviousPage = iFldN
-                            iPreviousDesiDn = KvP_In.Key \ oDDv.h_FLD_NR
+                            iPreviousBlock = KvP_In.Key \ oDDv.h_FLD_NR
                         End If
                     Next
 
@@ -170,13 +170,13 @@ Partial Public Module TYPES_DB
         Private Sub ConvertToHBMPdo_I(ByVal oStm As oStmType, ByVal DataReadMode As DataReadModeEnum)
             Dim iMapReadContainerTMP As List(Of List(Of Z_Test.tenKeyValPair(Of Int16))) = oDDv.BAR5TEN.tmpREAD_I(iMap0)
             Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeI) = oDDv.BAR5TEN.tenHBMP_I(iMap0)
-            Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_I(iMap0).Count - 1
+            Dim iLastPage As Integer = oDDv.BAR5TEN.tenHBMP_I(iMap0).Count - 1
             Dim wrecTmpPage As Z_Test.BAR5TENpageTypeI
             Dim wrecVarARR32 As Dictionary(Of UInt32, UInt32())
             Dim typContainer As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType
             Dim bAddToHistoricDelta As Boolean = (oStm.oDtb.iSlave AndAlso CLST_VISIBLE_CommonTypes.iSlaveData.DataProvider AndAlso oDDv.iBiggest AndAlso oDDv.tmpLocalCube = False)
             Dim iPreviousPage As Integer = -1
-            Dim iPreviousDesiDn As Integer = -1
+            Dim iPreviousBlock As Integer = -1
             Dim iMergeFlag As Boolean = (DataReadMode = DataReadModeEnum.Merge)
 
             If bAddToHistoricDelta Then
@@ -185,7 +185,7 @@ Partial Public Module TYPES_DB
 
             For iFldN As Integer = 0 To iMapReadContainerTMP.Count - 1
                 If iMapReadContainerTMP(iFldN).Count Then
-                    If iFldN > iZiZeX Then
+                    If iFldN > iLastPage Then
                         wrecTmpPage = New Z_Test.BAR5TENpageTypeI(oDDv.h_FLD_NR)
                     Else
                         wrecTmpPage = oDDv.BAR5TEN.PageGet_I(iMap0, iFldN)
@@ -195,13 +195,13 @@ Partial Public Module TYPES_DB
                     For Each KvP_In In wrecPageType
                         wrecTmpPage.AddLast(KvP_In.Key, KvP_In.Value, iMergeFlag)
                         If bAddToHistoricDelta Then
-                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousDesiDn Then
+                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousBlock Then
                                 typContainer = ClusterModule.GetMyBitsAndValues(oStm, oDDv, iMap0, wrecVarARR32(iFldN), KvP_In.Key \ oDDv.h_FLD_NR, Nothing)
                             End If
                             typContainer.Bits(KvP_In.Key Mod oDDv.h_FLD_NR) = True
                             typContainer.wrecX(KvP_In.Key Mod oDDv.h_FLD_NR) = KvP_In.Value
                             iPreviousPage = iFldN
-                            iPreviousDesiDn = KvP_In.Key \ oDDv.h_FLD_NR
+                            iPreviousBlock = KvP_In.Key \ oDDv.h_FLD_NR
                         End If
                     Next
 
@@ -222,13 +222,13 @@ Partial Public Module TYPES_DB
         Private Sub ConvertToHBMPdo_T1(ByVal oStm As oStmType)
             Dim iMapReadContainerTMP As List(Of List(Of Z_Test.tenKeyValPair(Of String))) = oDDv.BAR5TEN.tmpREAD_T1(iMap0)
             Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeT1) = oDDv.BAR5TEN.tenHBMP_T1(iMap0)
-            Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_T1(iMap0).Count - 1
+            Dim iLastPage As Integer = oDDv.BAR5TEN.tenHBMP_T1(iMap0).Count - 1
             Dim wrecTmpPage As Z_Test.BAR5TENpageTypeT1
             Dim wrecVarARR32 As Dictionary(Of UInt32, UInt32())
             Dim typContainer As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType
             Dim bAddToHistoricDelta As Boolean = oStm.oDtb.iSlave AndAlso CLST_VISIBLE_CommonTypes.iSlaveData.DataProvider AndAlso oDDv.iBiggest AndAlso oDDv.tmpLocalCube = False
             Dim iPreviousPage As Integer = -1
-            Dim iPreviousDesiDn As Integer = -1
+            Dim iPreviousBlock As Integer = -1
 
             If bAddToHistoricDelta Then
                 wrecVarARR32 = VARtenDICSreversedGet()
@@ -236,7 +236,7 @@ Partial Public Module TYPES_DB
 
             For iFldN As Integer = 0 To iMapReadContainerTMP.Count - 1
                 If iMapReadContainerTMP(iFldN).Count Then
-                    If iFldN > iZiZeX Then
+                    If iFldN > iLastPage Then
                         wrecTmpPage = New Z_Test.BAR5TENpageTypeT1(oDDv.h_FLD_NR)
                     Else
                         wrecTmpPage = oDDv.BAR5TEN.PageGet_T1(iMap0, iFldN)
@@ -246,13 +246,13 @@ Partial Public Module TYPES_DB
                     For Each KvP_In In wrecPageType
                         wrecTmpPage.AddLast(KvP_In.Key, KvP_In.Value)
                         If bAddToHistoricDelta Then
-                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousDesiDn Then
+                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousBlock Then
                                 typContainer = ClusterModule.GetMyBitsAndValues(oStm, oDDv, iMap0, wrecVarARR32(iFldN), KvP_In.Key \ oDDv.h_FLD_NR, Nothing)
                             End If
                             typContainer.Bits(KvP_In.Key Mod oDDv.h_FLD_NR) = True
                             typContainer.wrecX(KvP_In.Key Mod oDDv.h_FLD_NR) = KvP_In.Value
                             iPreviousPage = iFldN
-                            iPreviousDesiDn = KvP_In.Key \ oDDv.h_FLD_NR
+                            iPreviousBlock = KvP_In.Key \ oDDv.h_FLD_NR
                         End If
                     Next
                     'set new/merged
@@ -271,13 +271,13 @@ Partial Public Module TYPES_DB
         Private Sub ConvertToHBMPdo_G(ByVal oStm As oStmType)
             Dim iMapReadContainerTMP As List(Of List(Of Z_Test.tenKeyValPair(Of Date))) = oDDv.BAR5TEN.tmpREAD_G(iMap0)
             Dim wrecPage As List(Of Z_Test.BAR5TENpageTypeG) = oDDv.BAR5TEN.tenHBMP_G(iMap0)
-            Dim iZiZeX As Integer = oDDv.BAR5TEN.tenHBMP_G(iMap0).Count - 1
+            Dim iLastPage As Integer = oDDv.BAR5TEN.tenHBMP_G(iMap0).Count - 1
             Dim wrecTmpPage As Z_Test.BAR5TENpageTypeG
             Dim wrecVarARR32 As Dictionary(Of UInt32, UInt32())
             Dim typContainer As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType
             Dim bAddToHistoricDelta As Boolean = oStm.oDtb.iSlave AndAlso CLST_VISIBLE_CommonTypes.iSlaveData.DataProvider AndAlso oDDv.iBiggest AndAlso oDDv.tmpLocalCube = False
             Dim iPreviousPage As Integer = -1
-            Dim iPreviousDesiDn As Integer = -1
+            Dim iPreviousBlock As Integer = -1
 
             If bAddToHistoricDelta Then
                 wrecVarARR32 = VARtenDICSreversedGet()
@@ -285,7 +285,7 @@ Partial Public Module TYPES_DB
 
             For iFldN As Integer = 0 To iMapReadContainerTMP.Count - 1
                 If iMapReadContainerTMP(iFldN).Count Then
-                    If iFldN > iZiZeX Then
+                    If iFldN > iLastPage Then
                         wrecTmpPage = New Z_Test.BAR5TENpageTypeG(oDDv.h_FLD_NR)
                     Else
                         wrecTmpPage = oDDv.BAR5TEN.PageGet_G(iMap0, iFldN)
@@ -295,13 +295,13 @@ Partial Public Module TYPES_DB
                     For Each KvP_In In wrecPageType
                         wrecTmpPage.AddLast(KvP_In.Key, KvP_In.Value)
                         If bAddToHistoricDelta Then
-                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousDesiDn Then
+                            If iFldN <> iPreviousPage OrElse KvP_In.Key \ oDDv.h_FLD_NR <> iPreviousBlock Then
                                 typContainer = ClusterModule.GetMyBitsAndValues(oStm, oDDv, iMap0, wrecVarARR32(iFldN), KvP_In.Key \ oDDv.h_FLD_NR, Nothing)
                             End If
                             typContainer.Bits(KvP_In.Key Mod oDDv.h_FLD_NR) = True
                             typContainer.wrecX(KvP_In.Key Mod oDDv.h_FLD_NR) = KvP_In.Value
                             iPreviousPage = iFldN
-                            iPreviousDesiDn = KvP_In.Key \ oDDv.h_FLD_NR
+                            iPreviousBlock = KvP_In.Key \ oDDv.h_FLD_NR
                         End If
                     Next
                     'set new/merged
