@@ -641,12 +641,12 @@ Public Module NetBeam
 
         AnswerSel(oStm, oClientRequest, Nothing, Nothing, True, 0)
 
-        Dim iDDe2al05 As Short = 0
-        GetMyLayoutForBeam(oStm, iDDvRefEnd, TimeMin, BeamScenario, iDDe2al05)
+        Dim OBSblk As Short = 0
+        GetMyLayoutForBeam(oStm, iDDvRefEnd, TimeMin, BeamScenario, OBSblk)
 
-        Dim iDDe2teOBService As Short = GetBiggestDDvByNam(oStm.oDtb, oStm.oLay.Block(iDDe2al05).nam)
+        Dim OBSdDv As Short = GetBiggestDDvByNam(oStm.oDtb, oStm.oLay.Block(OBSblk).nam)
 
-        With oStm.oDtb.DDv(iDDe2teOBService)
+        With oStm.oDtb.DDv(OBSdDv)
 
             Dim iDDe As Int32 = .idx
             Dim FltLoadedPeriods As Int32 = oStm.oDtb.HDDVLoadedPeriods(iDDe).FirstLoadedPeriod
@@ -752,7 +752,7 @@ Public Module NetBeam
                     OBStimeType = TsSamplingEnum.NotDefined
             End Select
 
-            oStm.BtsL = New BtsLearningCls(FltLoadedPeriods, FltLastLoadedPeriods, HistoryPeriodsNr, HorizonPeriods, BeamForecastOnlyForecasts, iDDe2al05, iDDe2teOBService, TimeMin, OBStimeType, BtsGlobalMethod, oStm.oDtb.pathDTB & "\Beam\Predictive\" & FileNameGetValidChars(BeamScenario.Name) & ".xml", BeamNegativeOverYearMode)
+            oStm.BtsL = New BtsLearningCls(FltLoadedPeriods, FltLastLoadedPeriods, HistoryPeriodsNr, HorizonPeriods, BeamForecastOnlyForecasts, OBSblk, OBSdDv, TimeMin, OBStimeType, BtsGlobalMethod, oStm.oDtb.pathDTB & "\Beam\Predictive\" & FileNameGetValidChars(BeamScenario.Name) & ".xml", BeamNegativeOverYearMode)
             With oStm.BtsL
                 .ResultFileName = oStm.oDtb.pathDTB & "\Beam\Predictive\" & FileNameGetValidChars(BeamScenario.Name)
                 ' The model .xml is kept on forecast-update runs and deleted otherwise.
@@ -1316,7 +1316,7 @@ lblGoAhead:
     ''' </summary>
     Public Function ExecLayoutToCluster(oStm As oStmType, Request As ClientRequestWithFilters, BeamClustering As BeamClusteringModel) As ActionResponse
 
-        Dim iDDe2al05 As Integer = 0
+        Dim LabelingBlock As Integer = 0
 
         Dim LabelingFailed As Boolean = False
         Dim ClusteringGroupModeNrow, ClusteringGroupModeRij As Boolean
@@ -1369,16 +1369,16 @@ lblGoAhead:
 
             oStm.SessionDTB.oScr.Initialize()
 
-            iDDe2al05 = 0
-            GetMyLayoutForCluster(oStm, ClusteringSourceENT, BeamClustering, iDDe2al05)
+            LabelingBlock = 0
+            GetMyLayoutForCluster(oStm, ClusteringSourceENT, BeamClustering, LabelingBlock)
 
-            If iDDe2al05 = 0 Then
+            If LabelingBlock = 0 Then
                 For BlkIdx As Int16 = 1 To oStm.oLay.BlockNr
-                    If oStm.oLay.Block(BlkIdx).BeamBlock.BlockType = BeamBlockType.Labeling Then iDDe2al05 = BlkIdx : Exit For
+                    If oStm.oLay.Block(BlkIdx).BeamBlock.BlockType = BeamBlockType.Labeling Then LabelingBlock = BlkIdx : Exit For
 
                 Next
             End If
-            If iDDe2al05 = 0 Then Return Nothing
+            If LabelingBlock = 0 Then Return Nothing
 
 
             AnswerSel(oStm, Request, Nothing, Nothing, True, 0)
@@ -1494,7 +1494,7 @@ lblGoAhead:
             RGB_00.NSetEntsG3(oStm)
 
             ExecLayoutToClusterDo(oStm, BeamClustering, EidxLooping, ClusteringSourceENT, ClusteringDestinationENT, _
-                ClusteringDestinationDDr, ENTidxMappingFriend, iDDe2al05, PagingDistinctMode, LabelingFailed)
+                ClusteringDestinationDDr, ENTidxMappingFriend, LabelingBlock, PagingDistinctMode, LabelingFailed)
 
             'Find the entities 
             If ClusteringGroupModeRij Then

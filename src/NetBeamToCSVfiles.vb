@@ -27,7 +27,7 @@ Public Module NetBeamToCSVfiles
                                          NodeName As String, iDDvRoot As Short, OBStime As Integer,
                                          EidxLooping As List(Of Integer), MembersByIdx As Boolean) As Boolean
         Dim CSVfile As String
-        Dim iPopUpName As Short
+        Dim OBSblk As Short
 
         oStm.SessionDTB.oJob.JOBrunning = False
         oStm.LayMax = 1
@@ -59,11 +59,11 @@ Public Module NetBeamToCSVfiles
         SelectModule.AnswerSel(oStm, RequestForBeam, Nothing, Nothing, True, 0)
 
         'memorizzo input dati per scrittura su file
-        iPopUpName = 0
+        OBSblk = 0
 
-        GetMyLayoutForBeam(oStm, iDDvRoot, OBStime, BeamScenario, iPopUpName)
+        GetMyLayoutForBeam(oStm, iDDvRoot, OBStime, BeamScenario, OBSblk)
 
-        Dim iDDv As Short = GetBiggestDDvByNam(oStm.oDtb, oStm.oLay.Block(iPopUpName).nam)
+        Dim iDDv As Short = GetBiggestDDvByNam(oStm.oDtb, oStm.oLay.Block(OBSblk).nam)
         Dim iDDvIdx As Integer = oStm.oDtb.DDv(iDDv).idx
 
         CSVfile = System.IO.Path.Combine(BEng_DB.pathBASE, "Analytics")
@@ -340,7 +340,7 @@ Public Module NetBeamToCSVfiles
                                           NodeName As String, iDDvRoot As Short, OBStime As Integer,
                                           EidxLooping As List(Of Integer), MembersByIdx As Boolean) As Boolean
         Dim CSVfile As String
-        Dim iPopUpName As Short
+        Dim OBSblk As Short
 
         oStm.SessionDTB.oJob.JOBrunning = False
         oStm.LayMax = 1
@@ -373,11 +373,11 @@ Public Module NetBeamToCSVfiles
         SelectModule.AnswerSel(oStm, Request, Nothing, Nothing, True, 0)
 
         'memorizzo input dati per scrittura su file
-        iPopUpName = 0
+        OBSblk = 0
 
-        GetMyLayoutForBeam(oStm, iDDvRoot, OBStime, BeamScenario, iPopUpName)
+        GetMyLayoutForBeam(oStm, iDDvRoot, OBStime, BeamScenario, OBSblk)
 
-        Dim iDDv As Short = GetBiggestDDvByNam(oStm.oDtb, oStm.oLay.Block(iPopUpName).nam)
+        Dim iDDv As Short = GetBiggestDDvByNam(oStm.oDtb, oStm.oLay.Block(OBSblk).nam)
         Dim iDDvIdx As Integer = oStm.oDtb.DDv(iDDv).idx
 
         CSVfile = System.IO.Path.Combine(BEng_DB.pathBASE, "Analytics")

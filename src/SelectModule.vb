@@ -351,9 +351,9 @@ Partial Module SelectModule
                     For Each usx As UserSelection In QuestionClientSelection
                         Dim found As Boolean = False
                         For Each uscnj As UserSelection In cnjs
-                            Dim nadaSortIdx As SortByEnum = CType(oStm.oDtb.EntTbl(uscnj.EntityIdx), SortByEnum)
-                            Dim DDenada As Short = oStm.oDtb.DDe(nadaSortIdx).Tree
-                            If oStm.oDtb.DDe(oStm.oDtb.EntTbl(usx.EntityIdx)).Tree = DDenada Then
+                            Dim iDDeCnj As Short = oStm.oDtb.EntTbl(uscnj.EntityIdx)
+                            Dim CnjTree As Short = oStm.oDtb.DDe(iDDeCnj).Tree
+                            If oStm.oDtb.DDe(oStm.oDtb.EntTbl(usx.EntityIdx)).Tree = CnjTree Then
                                 found = True
                                 Exit For
                             End If
