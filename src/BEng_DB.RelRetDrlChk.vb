@@ -582,8 +582,8 @@ TheEnd:
                 Dim memberSet As String = Members_arr(Choosen_One) & ".Members"
                 Dim idx As Short = IDEnt_arr(Choosen_One)
                 ' The query text, the chosen entity's ".Members" set and a set holding only that
-                ' entity's first code are passed to URLencode. The result becomes the query.
-                sqlSel_tmp = COMMON_GEN.URLencode(sqlSel_tmp, memberSet, "{" & oStm.oDtb.ENT(idx).XCDR.lstCOD_Get(1) & "}", False)
+                ' entity's first code are passed to ReplaceNoCase. The result becomes the query.
+                sqlSel_tmp = COMMON_GEN.ReplaceNoCase(sqlSel_tmp, memberSet, "{" & oStm.oDtb.ENT(idx).XCDR.lstCOD_Get(1) & "}", False)
 
             End If
 

@@ -622,20 +622,20 @@ Module BEng_Time
                 Else
                     newinfo = String.Empty
                     If InStr(NewTime.WeekMask, "NN") > 0 Then
-                        newinfo = URLencode(NewTime.WeekMask, "NN", NN, False)
+                        newinfo = ReplaceNoCase(NewTime.WeekMask, "NN", NN, False)
                     ElseIf InStr(NewTime.WeekMask, "nn") > 0 Then
-                        newinfo = URLencode(NewTime.WeekMask, "nn", NN, False)
+                        newinfo = ReplaceNoCase(NewTime.WeekMask, "nn", NN, False)
                     End If
 
                     'xe "Mask"
                     If InStr(newinfo, "YYYY") > 0 Then
-                        newinfo = URLencode(newinfo, "YYYY", YYYY, False)
+                        newinfo = ReplaceNoCase(newinfo, "YYYY", YYYY, False)
                     ElseIf InStr(newinfo, "yyyy") > 0 Then
-                        newinfo = URLencode(newinfo, "yyyy", YYYY, False)
+                        newinfo = ReplaceNoCase(newinfo, "yyyy", YYYY, False)
                     ElseIf InStr(newinfo, "YY") > 0 Then
-                        newinfo = URLencode(newinfo, "YY", YY, False)
+                        newinfo = ReplaceNoCase(newinfo, "YY", YY, False)
                     ElseIf InStr(newinfo, "yy") > 0 Then
-                        newinfo = URLencode(newinfo, "yy", YY, False)
+                        newinfo = ReplaceNoCase(newinfo, "yy", YY, False)
                     End If
                     NewString(TimeEnts.Week) = Trim(newinfo)
                 End If
@@ -648,17 +648,17 @@ Module BEng_Time
                 ' YY/YYYY the end year, and only the first token of each pair is filled. The
                 ' default "yy-YY" with k 3 gives "03-04" for March 2004.
                 If InStr(NewTime.FiscalYearMask, "yyyy") > 0 Then
-                    newinfo = URLencodeCase(NewTime.FiscalYearMask, "yyyy", FyBeginYYYY)
+                    newinfo = ReplaceCase(NewTime.FiscalYearMask, "yyyy", FyBeginYYYY)
                 ElseIf InStr(NewTime.FiscalYearMask, "yy") > 0 Then
-                    newinfo = URLencodeCase(NewTime.FiscalYearMask, "yy", FyBeginYY)
+                    newinfo = ReplaceCase(NewTime.FiscalYearMask, "yy", FyBeginYY)
                 End If
                 If newinfo = String.Empty Then
                     newinfo = NewTime.FiscalYearMask
                 End If
                 If InStr(newinfo, "YYYY") > 0 Then
-                    newinfo = URLencodeCase(newinfo, "YYYY", FyEndYYYY)
+                    newinfo = ReplaceCase(newinfo, "YYYY", FyEndYYYY)
                 ElseIf InStr(newinfo, "YY") > 0 Then
-                    newinfo = URLencodeCase(newinfo, "YY", FyEndYY)
+                    newinfo = ReplaceCase(newinfo, "YY", FyEndYY)
                 End If
                 ' An empty result falls back to the numeric end-year code.
                 If newinfo = String.Empty Then
@@ -702,31 +702,31 @@ Module BEng_Time
                 If InStr(UCase(NewTime.QuarterMask), "NN") > 0 Then
                     'xe "Mask"
                     'xe "Quarter"
-                    newinfo = URLencode(NewTime.QuarterMask, "NN", NN, False)
+                    newinfo = ReplaceNoCase(NewTime.QuarterMask, "NN", NN, False)
                 ElseIf InStr(UCase(NewTime.QuarterMask), "N") > 0 Then
-                    newinfo = URLencode(NewTime.QuarterMask, "N", NN, False)
+                    newinfo = ReplaceNoCase(NewTime.QuarterMask, "N", NN, False)
                 End If
                 If newinfo = String.Empty Then
                     newinfo = NewTime.QuarterMask
                 End If
                 If Not NewTime.QuarterReferredToFiscalYear Then
                     If InStr(UCase(newinfo), "YYYY") > 0 Then
-                        newinfo = URLencode(newinfo, "YYYY", Trim(NewString(TimeEnts.Year)), False)
+                        newinfo = ReplaceNoCase(newinfo, "YYYY", Trim(NewString(TimeEnts.Year)), False)
                     ElseIf InStr(UCase(newinfo), "YY") > 0 Then
-                        newinfo = URLencode(newinfo, "YY", Right(Trim(NewString(TimeEnts.Year)), 2), False)
+                        newinfo = ReplaceNoCase(newinfo, "YY", Right(Trim(NewString(TimeEnts.Year)), 2), False)
                     End If
                 Else
 
                     If InStr(newinfo, "yyyy") > 0 Then
-                        newinfo = URLencodeCase(newinfo, "yyyy", FyBeginYYYY)
+                        newinfo = ReplaceCase(newinfo, "yyyy", FyBeginYYYY)
                     ElseIf InStr(newinfo, "yy") > 0 Then
-                        newinfo = URLencodeCase(newinfo, "yy", FyBeginYY)
+                        newinfo = ReplaceCase(newinfo, "yy", FyBeginYY)
                     End If
 
                     If InStr(newinfo, "YYYY") > 0 Then
-                        newinfo = URLencodeCase(newinfo, "YYYY", FyEndYYYY)
+                        newinfo = ReplaceCase(newinfo, "YYYY", FyEndYYYY)
                     ElseIf InStr(newinfo, "YY") > 0 Then
-                        newinfo = URLencodeCase(newinfo, "YY", FyEndYY)
+                        newinfo = ReplaceCase(newinfo, "YY", FyEndYY)
                     End If
 
 

@@ -665,7 +665,7 @@ Module COMMON_GEN '05/04/2014
     ''' Replaces every wAnte with wPost, matching case exactly, with no escaping. "a b c" with " "
     ''' and %20 gives a%20b%20c.
     ''' </summary>
-    Public Function URLencodeCase(ByVal wURL As String, _
+    Public Function ReplaceCase(ByVal wText As String, _
                                   ByVal wAnte As String, _
                                   ByRef wPost As String _
                                   ) As String '15/10/2014
@@ -675,18 +675,18 @@ Module COMMON_GEN '05/04/2014
         '
         wl = Len(wAnte)
         wTmp = String.Empty
-        wix = InStr(wURL, wAnte)
+        wix = InStr(wText, wAnte)
         Do While wix > 0
-            wStr = Left(wURL, wix - 1)
-            wURL = Mid(wURL, wix + wl)
+            wStr = Left(wText, wix - 1)
+            wText = Mid(wText, wix + wl)
             wTmp = "" & wTmp & wStr & wPost
-            wix = InStr(wURL, wAnte)
+            wix = InStr(wText, wAnte)
         Loop
-        wTmp = wTmp + wURL
+        wTmp = wTmp + wText
         Return wTmp
     End Function
 
-    Public Function URLencode(ByVal wURL As String, _
+    Public Function ReplaceNoCase(ByVal wText As String, _
                               ByVal wAnte As String, _
                               ByVal wPost As String, _
                               Optional ByVal AddCommas As Boolean = False _
@@ -698,30 +698,30 @@ Module COMMON_GEN '05/04/2014
         Try
             ' Matching here and in the loop ignores case. With no match the input comes back
             ' unchanged.
-            If InStr(wURL.ToLower, wAnte.ToLower) = Nothing Then
-                Return wURL
+            If InStr(wText.ToLower, wAnte.ToLower) = Nothing Then
+                Return wText
             End If
             wl = Len(wAnte)
             wAnte = LCase(wAnte) '24/10/2012
             ' An empty wAnte passes the test above because InStr finds it at 1; this returns the
             ' input instead.
             If wl = Nothing Then
-                Return wURL
+                Return wText
             End If
             If AddCommas Then wPost = """" & wPost & """" '29/11/2012
             wTmp = String.Empty
-            wix = InStr(LCase(wURL), wAnte)
+            wix = InStr(LCase(wText), wAnte)
             Do While wix > Nothing
-                wStr = Left(wURL, wix - 1)
-                wURL = Mid(wURL, wix + wl)
+                wStr = Left(wText, wix - 1)
+                wText = Mid(wText, wix + wl)
                 wTmp = "" & wTmp & wStr & wPost
-                wix = InStr(LCase(wURL), wAnte)
+                wix = InStr(LCase(wText), wAnte)
             Loop
-            wTmp = wTmp + wURL
+            wTmp = wTmp + wText
             Return wTmp
         Catch ex As Exception
             ' Any error returns the input unchanged.
-            Return wURL
+            Return wText
         End Try
     End Function
 

@@ -172,7 +172,7 @@ Partial Public Module FRX_00
                 oStm.SessionDTB.oCon.ODBCquery = Trim(.ReaderProt.sqlSelect)
 
                 'get rid of newlines
-                oStm.SessionDTB.oCon.ODBCquery = URLencode(oStm.SessionDTB.oCon.ODBCquery, vbCrLf, " ")
+                oStm.SessionDTB.oCon.ODBCquery = ReplaceNoCase(oStm.SessionDTB.oCon.ODBCquery, vbCrLf, " ")
 
                 ' Mid$ from character 8 drops the first seven characters, so the query must begin
                 ' with "select ". For example, "select a from t" with 100 becomes "select top 100

@@ -485,11 +485,11 @@ Partial Module Lay_Rga2
 
                                 If IsRubberCube Then
                                     ' DRILL HANDLING NEW VERSION
-                                    EzStr1 = URLencode(EzStr1, oStm.oDtb.DDe(cDims(XDx)).BUniqueName & ".Members", EWhereStr(XDx), False)
+                                    EzStr1 = ReplaceNoCase(EzStr1, oStm.oDtb.DDe(cDims(XDx)).BUniqueName & ".Members", EWhereStr(XDx), False)
                                 Else
                                     ' DRILL HANDLING NEW VERSION
                                     ' call with filtering level of dim
-                                    EzStr1 = URLencode(EzStr1, oStm.SessionDTB.oCon.ReadProt.Field(XDx2(XDx)).sqlexpB & ".Members", EWhereStr(XDx), False)
+                                    EzStr1 = ReplaceNoCase(EzStr1, oStm.SessionDTB.oCon.ReadProt.Field(XDx2(XDx)).sqlexpB & ".Members", EWhereStr(XDx), False)
                                 End If
 
                             End If

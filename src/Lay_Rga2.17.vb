@@ -328,7 +328,7 @@ Partial Module Lay_Rga2
                 ' it removes exactly the rows the scan would have read.
                 sDate = "DELETE " & Mid(HEREquery, posSQLnameFrom)
                 oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, sDate)
-                sDate = URLencode(sDate, vbCrLf, " ", False)
+                sDate = ReplaceNoCase(sDate, vbCrLf, " ", False)
                 Using db As DbCommand = oStm.SessionDTB.oCon.NFCT.Command
                     If oStm.SessionDTB.oCon.RDBMStype = eRDBMS.Oracle Then
                         GC.Collect()
@@ -341,7 +341,7 @@ Partial Module Lay_Rga2
                 End Using
             End If
             oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, HEREquery)
-            HEREquery = URLencode(HEREquery, vbCrLf, " ", False)
+            HEREquery = ReplaceNoCase(HEREquery, vbCrLf, " ", False)
             oPager = New TransactionalDataSetPager(oStm.SessionDTB.oCon.NCON, oStm.SessionDTB.oCon.NTRA, HEREquery, oStm.SessionDTB.oCon.RDBMStype, oStm.SessionDTB.oCon.conUserName, oStm.SessionDTB.oCon.conPassword)
             Try
                 Dim bDo As Boolean

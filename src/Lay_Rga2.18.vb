@@ -84,9 +84,9 @@ Partial Module Lay_Rga2
                 End If
 
                 oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, w1)
-                w1 = URLencode(w1, vbCrLf, " ", False)
-                w1 = URLencode(w1, vbLf, " ", False)
-                w1 = URLencode(w1, vbCr, " ", False)
+                w1 = ReplaceNoCase(w1, vbCrLf, " ", False)
+                w1 = ReplaceNoCase(w1, vbLf, " ", False)
+                w1 = ReplaceNoCase(w1, vbCr, " ", False)
                 Dim cmd As New Microsoft.AnalysisServices.AdomdClient.AdomdCommand
 
                 cmd = oStm.SessionDTB.oCon.NCAT.CreateCommand
@@ -356,9 +356,9 @@ Partial Module Lay_Rga2
                 w2 &= ")"
                 w0sql &= wf
                 oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, w0sql)
-                w0sql = URLencode(w0sql, vbCrLf, " ", False)
-                w0sql = URLencode(w0sql, vbLf, " ", False)
-                w0sql = URLencode(w0sql, vbCr, " ", False)
+                w0sql = ReplaceNoCase(w0sql, vbCrLf, " ", False)
+                w0sql = ReplaceNoCase(w0sql, vbLf, " ", False)
+                w0sql = ReplaceNoCase(w0sql, vbCr, " ", False)
 
 
                 rs = New TransactionalDataSetPager(oStm.SessionDTB.oCon.NCON, oStm.SessionDTB.oCon.NTRA, w0sql, oStm.SessionDTB.oCon.RDBMStype, oStm.SessionDTB.oCon.conUserName, oStm.SessionDTB.oCon.conPassword)
@@ -369,12 +369,12 @@ Partial Module Lay_Rga2
                 If SameKey Then
                     ' insert
                     oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, w2)
-                    w2 = URLencode(w2, vbCrLf, " ", False)
+                    w2 = ReplaceNoCase(w2, vbCrLf, " ", False)
                     cmd.CommandText = w2
                 Else
                     ' update
                     oStm.oUsr.AddQueryMessage(oStm.SessionDTB.oSct, w3)
-                    w3 = URLencode(w3, vbCrLf, " ", False)
+                    w3 = ReplaceNoCase(w3, vbCrLf, " ", False)
 
 
                     cmd.CommandText = w3
@@ -423,8 +423,8 @@ Partial Module Lay_Rga2
                 If InStr(UCase(WhereLines), "=") = 0 Then GoTo exit_function
 
                 w0 = Replace(WhereLines, vbCrLf, " ") & vbCrLf
-                w0 = URLencode(w0, " WHERE ", " ", False)
-                w0 = URLencode(w0, " AND ", vbCrLf, False)
+                w0 = ReplaceNoCase(w0, " WHERE ", " ", False)
+                w0 = ReplaceNoCase(w0, " AND ", vbCrLf, False)
                 e = String.Empty : e1 = String.Empty
                 Do While True
                     pe = 0

@@ -155,11 +155,11 @@ ERR_RTN:
             ' @DateTime must be replaced before @Date, and @UserName before @User. Otherwise the
             ' shorter keyword would match the start of the longer one and leave "Time" or "Name"
             ' behind.
-            wStr = COMMON_GEN.URLencode(wStr, "@DateTime", Format(Now(), "General Date") & EndOfLine, AddCommas)
+            wStr = COMMON_GEN.ReplaceNoCase(wStr, "@DateTime", Format(Now(), "General Date") & EndOfLine, AddCommas)
 
-            wStr = COMMON_GEN.URLencode(wStr, "@Date", Format(Now(), "Short Date") & EndOfLine, AddCommas)
+            wStr = COMMON_GEN.ReplaceNoCase(wStr, "@Date", Format(Now(), "Short Date") & EndOfLine, AddCommas)
 
-            wStr = COMMON_GEN.URLencode(wStr, "@Time", Format(Now(), "Medium Time") & EndOfLine, AddCommas)
+            wStr = COMMON_GEN.ReplaceNoCase(wStr, "@Time", Format(Now(), "Medium Time") & EndOfLine, AddCommas)
 
             Dim wUsrStr As String = Trim(oStm.oUsr.UserName)
             ' Drops a domain or prefix part, e.g. "DOMAIN\jsmith" becomes "jsmith".
@@ -169,16 +169,16 @@ ERR_RTN:
             If InStr(wUsrStr, "/") Then
                 wUsrStr = Trim(Mid(wUsrStr, InStr(wUsrStr, "/") + 1))
             End If
-            wStr = COMMON_GEN.URLencode(wStr, "@UserName", Trim(wUsrStr) & EndOfLine, AddCommas)
-            wStr = COMMON_GEN.URLencode(wStr, "@User", Trim(wUsrStr) & EndOfLine, AddCommas)
+            wStr = COMMON_GEN.ReplaceNoCase(wStr, "@UserName", Trim(wUsrStr) & EndOfLine, AddCommas)
+            wStr = COMMON_GEN.ReplaceNoCase(wStr, "@User", Trim(wUsrStr) & EndOfLine, AddCommas)
 
-            wStr = COMMON_GEN.URLencode(wStr, "@Database", Trim(oStm.oDtb.DbNam) & EndOfLine, AddCommas)
-            wStr = COMMON_GEN.URLencode(wStr, "@DTB", Trim(oStm.oDtb.DbNam) & EndOfLine, AddCommas)
+            wStr = COMMON_GEN.ReplaceNoCase(wStr, "@Database", Trim(oStm.oDtb.DbNam) & EndOfLine, AddCommas)
+            wStr = COMMON_GEN.ReplaceNoCase(wStr, "@DTB", Trim(oStm.oDtb.DbNam) & EndOfLine, AddCommas)
 
             ' GetSelectionAll runs only when the keyword is present, checked case-insensitively.
             If InStr(LCase(wStr), "@selection") > 0 Then
                 wStr2 = GetSelectionAll(oStm, "All")
-                wStr = COMMON_GEN.URLencode(wStr, "@Selection", Trim(wStr2) & EndOfLine, AddCommas)
+                wStr = COMMON_GEN.ReplaceNoCase(wStr, "@Selection", Trim(wStr2) & EndOfLine, AddCommas)
             End If
             ' Controllo se uno dei parametri standard
             If InStr(wStr, "@") <> 0 Then
@@ -198,7 +198,7 @@ ERR_RTN:
                 If wDDe > 0 Then
                     If InStr(UCase(wStr), "@" & UCase(Trim(oStm.oDtb.DDe(wDDe).est))) > 0 Then
                         wStr2 = GetSelectionDDe(oStm, wDDe) & EndOfLine
-                        wStr = COMMON_GEN.URLencode(wStr, "@" & UCase(Trim(oStm.oDtb.DDe(wDDe).est)), wStr2, AddCommas)
+                        wStr = COMMON_GEN.ReplaceNoCase(wStr, "@" & UCase(Trim(oStm.oDtb.DDe(wDDe).est)), wStr2, AddCommas)
                     End If
                 End If
             End If

@@ -138,8 +138,8 @@ Module NetWebServerPages
         'Hide |
         If InStr(Elaborato, "|") > 0 Then Elaborato = Replace(Elaborato, "|", vbCrLf)
         'Hide special strings not allowed to be used in query
-        Elaborato = URLencode(Elaborato, "END TABLE", "END_TABLE", False)
-        Elaborato = URLencode(Elaborato, "END SELECT", "END_SELECT", False)
+        Elaborato = ReplaceNoCase(Elaborato, "END TABLE", "END_TABLE", False)
+        Elaborato = ReplaceNoCase(Elaborato, "END SELECT", "END_SELECT", False)
         ' The trailing line break lets the split loop pick up the last row too; without it that
         ' row would be lost.
         If Right(Elaborato, Len(vbCrLf)) <> vbCrLf Then

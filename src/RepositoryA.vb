@@ -58,7 +58,7 @@ Namespace Global.BEng
             If CHUNKnr = 1 Then
                 QUERY.CommandText = oStm.SessionDTB.oCon.ODBCquery
             Else
-                QUERY.CommandText = COMMON_GEN.URLencode(oStm.SessionDTB.oCon.ODBCquery, SqlExpB_toReplace, "{" & oStm.oDtb.ENT(SqlExpB_DDe).XCDR.lstCOD_Get(CHUNKcur) & "}", False)
+                QUERY.CommandText = COMMON_GEN.ReplaceNoCase(oStm.SessionDTB.oCon.ODBCquery, SqlExpB_toReplace, "{" & oStm.oDtb.ENT(SqlExpB_DDe).XCDR.lstCOD_Get(CHUNKcur) & "}", False)
             End If
             QUERY.Connection = oStm.SessionDTB.oCon.NCAT
 
