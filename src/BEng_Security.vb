@@ -370,7 +370,6 @@ Public Module BEng_Security
         End Try
     End Function
 
-    'J105
     Public Sub SctSelRetrieve(oStm As COMMON_TYPES_NET.oStmType)
         If oStm.ProcedureRunning AndAlso oStm.oUsr.JOBselAsAdmin Then Exit Sub
         SelectModule.SelResetAll(oStm, True)

@@ -2319,7 +2319,7 @@ Module BLK_00
 
       If wFase = 0 OrElse wFase = 3 Then
 
-        ' ********* riga primo tot #F160810
+        ' ********* riga primo tot
         If Not IsTheFirstIndeed_DoDivide Then
           ' On a redo the grand total row is emptied first, since the upward walk only adds into
           ' it. Cumulative blocks (tipo 3) keep their values.
@@ -2345,7 +2345,7 @@ Module BLK_00
               ' row not cut by the filter so it can be rebuilt.
               If .Block(q_second).Bend - .Block(q_second).Bini > 1 Then
                 c = .Block(q_second).Bend
-                ' #66/216/220312-1lus possibile problema
+                ' possibile problema
                 If .Block(q_second).AsDbl Then
                   For r = 2 To .ValuesRN
                     wRw = .ValuesROW(r).Vrow
@@ -2447,7 +2447,6 @@ Module BLK_00
                           ' for positions rIni to NexTOT, which are all the column totals
                           ' enclosing this cell.
                           If bolNotMatchTOT Then
-                            ' #37/166/120412-2
                             For rCntl = rIni To NexTOT
                               If DwnPos(rCntl) > 1 Then
                                 ValuesJ.AddRowCol(wRw, DwnPos(rCntl), wRw, c)
@@ -2465,7 +2464,6 @@ Module BLK_00
                             End If
 
                             If bolNotMatchTOT Then
-                              ' #37/166/120412-2
                               For rCntl = rIni To NexTOT
                                 If DwnPos(rCntl) > 1 Then
                                   RGA_01.SetValueDate(ValuesJ(wRw, DwnPos(rCntl)), ValuesJ(wRw, c))
@@ -2479,7 +2477,6 @@ Module BLK_00
                             bolNotMatchTOT = Not ValuesJ(wRw, c) = wValue(q_third)
 
                             If bolNotMatchTOT Then
-                              ' #37/166/120412-2
                               For rCntl = rIni To NexTOT
                                 If DwnPos(rCntl) > 1 Then
                                   ValuesJ.AddRowCol(wRw, DwnPos(rCntl), wRw, c)
@@ -3338,7 +3335,7 @@ Module BLK_00
           Else
             For x = pIni(ep) To pEnd(ep)
 
-              Col += 1 ' #29/209/280512-2
+              Col += 1
               .ValuesCOL(Col).blk = .LayProps.blk
               .ValuesCOL(Col).hdn = Trim(.Block(.LayProps.blk).hdn)
               .ValuesCOL(Col).DDe = .Ents(Epos(ep)).DDe
@@ -3422,7 +3419,7 @@ Module BLK_00
           r = 1
 
           If sompyRow Then HdnROWdoLoop(oStm.oLay, CntRow, r, Row_Ini, Row_End, CoupleEpos, False)
-          ' Valuer + 1 #23/203/200512
+          ' Valuer + 1
 
           rTot = r + 1
 
@@ -3553,7 +3550,7 @@ Module BLK_00
 
         Dim RowCount As Integer = 1
         If sompyRow Then HdnROWdoMayLoop(oStm.oLay, CntRow, RowCount, RowALL, Row_Ini, Row_End, CoupleEpos, False)
-        ' Valuer + 1 #23/203/200512
+        ' Valuer + 1
         rTot = RowCount + 1
         ' Example: 8000 counted rows give an initial capacity of 100, capped at 100000. MAPSnr is
         ' the concurrency level.
@@ -3992,7 +3989,6 @@ Module BLK_00
             If oStm.oLay.EntsDwnNr = 0 Then oStm.oLay.AllowLogicEntry = 0
           End If
 
-          ' #28/208/280512
           If HdnSelBlk Then LancioHdnBlockSelection(oStm)
 
         End If

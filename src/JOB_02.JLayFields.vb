@@ -313,7 +313,6 @@ Partial Public Module JOB_02
         Private JarrModNr As Integer
         Private DDE_PropagThroughRelRunning As Boolean
 
-        'Issue 7.1.0.3637
         Private DDJ_AllDimsFound_Or_Forced_LetOpenSparsity As Boolean
 
         Public PatternTimeHorizon As HashSet(Of Integer)

@@ -299,7 +299,6 @@ Module NetDatabase
                                         ' Removing a replica leaves the original alive but
                                         ' unlinked, both in DDe and in the XML records.
                                         If originalOrdinal > 0 Then
-                                            '' Fix BEH-3259
                                             oStm.oDtb.DDe(originalOrdinal).idxReplicated = 0
                                             For Each rdd As RecordDDe In oStm.oDtb.BeXmlDDe.Records
                                                 If rdd.idx = oStm.oDtb.DDe(originalOrdinal).idx Then rdd.idxReplicated = 0
@@ -386,7 +385,6 @@ Module NetDatabase
             Next k
 
             If PreviousNrofItems.Count > 0 Then
-                '' FIX BEH-5262
                 Mx_Dyn.MxDynGo(oStm, 1.1F, PreviousNrofItems, True, False, Nothing)
             End If
 
@@ -682,7 +680,7 @@ Module NetDatabase
         '' Time as it is can always go in the first position
         If lx(0) <= 10 Then i2x = 1 Else i2x = 0
 
-        '' 19/06/2015 elaborate dimensions from contribution - Fix for BEH-6503
+        '' 19/06/2015 elaborate dimensions from contribution
         If lx(0) = 7 Then lx(0) = 1
 
         ' j1x only records which levels were already generated, so each block below runs at most

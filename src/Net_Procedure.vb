@@ -1272,7 +1272,6 @@ Public NotInheritable Class Net_Procedure
         Return Response
 
     End Function
-    'US5987, US5988, TA5990
     Public Shared Function FLW_ExtractTree(ByVal Request As ClientRequestWithFilters, ProcedureName As String, ServerSideProcedureUserName As String, EntityIdx As Integer, OutputFileName As String, TabDelimited As Boolean) As BoardSharedStructures.ActionResponse
 
         Dim Response As BoardSharedStructures.ActionResponse
@@ -1324,7 +1323,6 @@ Public NotInheritable Class Net_Procedure
 
     End Function
 
-    'US5989, US5991, TA5993
     Public Shared Function FLW_AllTreesExtract(ByVal Request As ClientRequestWithFilters, ProcedureName As String, ServerSideProcedureUserName As String, OutputFileName As String, ReplaceAllFiles As Boolean) As BoardSharedStructures.ActionResponse
 
         Dim Response As BoardSharedStructures.ActionResponse
@@ -1388,7 +1386,6 @@ Public NotInheritable Class Net_Procedure
 
     End Function
 
-    'US5992, US5994, TA5996
     Public Shared Function FLW_AllCubesReload(ByVal Request As ClientRequest, ProcedureName As String, ServerSideProcedureUserName As String, OutputFileName As String, EachClearedBefore As Boolean, DeleteASCIIfiles As Boolean) As BoardSharedStructures.ActionResponse
 
         Dim Response As BoardSharedStructures.ActionResponse
@@ -1418,7 +1415,6 @@ Public NotInheritable Class Net_Procedure
 
     End Function
 
-    'US5985
     Public Shared Function FLW_AllCubesExtract(ByVal Request As ClientRequestWithFilters, ProcedureName As String, ServerSideProcedureUserName As String, OutputFileName As String, FloatingPoint As Boolean, AllCubeVersions As Boolean) As BoardSharedStructures.ActionResponse
 
 
