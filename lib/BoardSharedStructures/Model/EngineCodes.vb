@@ -98,7 +98,7 @@ Namespace Global.BoardSharedStructures
         PeriodoSuFact = 7
     End Enum
 
-    ''' <summary>DDv.typ as NBuffer_1aWrite (src/Lay_Rga2.5.vb) switches it: DB_Simple, DB_Double, DB_Integer, DB_Coeffs100, DB_datetime.</summary>
+    ''' <summary>DDv.typ as NBuffer_1aWrite (src/Lay_Rga2.NBuffer_1aWrite.vb) switches it: DB_Simple, DB_Double, DB_Integer, DB_Coeffs100, DB_datetime.</summary>
     Public Enum FFsT
         alfa = 1
         Number = 2

@@ -43,7 +43,7 @@ Namespace Global.BoardSharedStructures
     ''' 1 sum, 2 average, 3 standard deviation, 4 max, 5 min); the analytical kinds follow.
     ''' </summary>
     Public Enum BlockFunctionEnum
-        Statistical = 100 ' Lay_Rga2.9, Lay_Rga2.11 and Lay_Rga5ten.7 test BlockFunction = 100
+        Statistical = 100 ' Lay_Rga2.NBuffer_3for064, Lay_Rga2.NBuf_ALL and Lay_Rga5ten.7 test BlockFunction = 100
         ' The time-series IDs (15000 to 15300) are forecast by Frcst_Do_IdsiARX, which runs only for
         ' BlockFunction 200 (src/Lay_Fct.vb:213, 1349; BLK_00.vb:3921).
         Trend = 200
@@ -123,13 +123,13 @@ Namespace Global.BoardSharedStructures
         Unspecified = 0
     End Enum
 
-    ' A block's Function as src/Lay_Rga2.6.vb, .7.vb and .9.vb switch on it: 6 the latest period found, 100 the moving average.
+    ' A block's Function as src/Lay_Rga2.NBuffer_3_128.vb, Lay_Rga2.NBuffer_3_064.vb and Lay_Rga2.NBuffer_3for064.vb switch on it: 6 the latest period found, 100 the moving average.
     Public Enum TimeSeriesSpecialFunction
         BySum = 6
         ByMovingAverage = 100
     End Enum
 
-    ' DDv.typ as NBuffer_3for (src/Lay_Rga2.8.vb) switches on it: bool the S list (1), dec D (2), int I (3), dbl C (4), str T1 (5), dtm G (7), lng T3 (8).
+    ' DDv.typ as NBuffer_3for (src/Lay_Rga2.NBuffer_3for128.vb) switches on it: bool the S list (1), dec D (2), int I (3), dbl C (4), str T1 (5), dtm G (7), lng T3 (8).
     Public Enum BasicType
         str = 5
         int = 3
