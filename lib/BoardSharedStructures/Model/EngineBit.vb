@@ -150,7 +150,7 @@ Namespace Global.BoardSharedStructures
         T3D = 13
         T4 = 14 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ: ten structures of 1 to 4 dimensions
         T4D = 14
-        TEN0 = 10 ' Lay_Rga5ten.3 reads tenVals
+        TEN0 = 10 ' Lay_Rga5ten.NBuf_MAY_TEN reads tenVals
         TEN012 = 11 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
         TEN016 = 12 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
         TEN032 = 13 ' JOB_02.Clear reads JAR5T1Ds..T4Ds
@@ -169,10 +169,10 @@ Namespace Global.BoardSharedStructures
         X2 = 2
         X3 = 3
         X4 = 168
-        _101_1D = 11 ' Lay_Rga5ten.2 reads JAR5T1Ds..T4Ds
-        _101_2D = 12 ' Lay_Rga5ten.2 reads JAR5T1Ds..T4Ds
-        _101_3D = 13 ' Lay_Rga5ten.2 reads JAR5T1Ds..T4Ds
-        _101_4D = 14 ' Lay_Rga5ten.2 reads JAR5T1Ds..T4Ds
+        _101_1D = 11 ' Lay_Rga5ten.NBuf_CNJ_TEN reads JAR5T1Ds..T4Ds
+        _101_2D = 12 ' Lay_Rga5ten.NBuf_CNJ_TEN reads JAR5T1Ds..T4Ds
+        _101_3D = 13 ' Lay_Rga5ten.NBuf_CNJ_TEN reads JAR5T1Ds..T4Ds
+        _101_4D = 14 ' Lay_Rga5ten.NBuf_CNJ_TEN reads JAR5T1Ds..T4Ds
         _128 = 2 ' reads the 128-bit BAR5128/JAR5128
         b_128 = 2 ' reads the 128-bit BAR5128/JAR5128
         c1024 = 12 ' JOB_02.JLayFields reads JAR5T1Ds..T4Ds

@@ -43,7 +43,7 @@ Namespace Global.BoardSharedStructures
     ''' 1 sum, 2 average, 3 standard deviation, 4 max, 5 min); the analytical kinds follow.
     ''' </summary>
     Public Enum BlockFunctionEnum
-        Statistical = 100 ' Lay_Rga2.NBuffer_3for064, Lay_Rga2.NBuf_ALL and Lay_Rga5ten.7 test BlockFunction = 100
+        Statistical = 100 ' Lay_Rga2.NBuffer_3for064, Lay_Rga2.NBuf_ALL and Lay_Rga5ten.NBuffer_3 test BlockFunction = 100
         ' The time-series IDs (15000 to 15300) are forecast by Frcst_Do_IdsiARX, which runs only for
         ' BlockFunction 200 (src/Lay_Fct.vb:213, 1349; BLK_00.vb:3921).
         Trend = 200
@@ -150,7 +150,7 @@ Namespace Global.BoardSharedStructures
         dat = 7
     End Enum
 
-    ' DDv.typ as Lay_Rga5ten.3 switches on it: STR tenVals_S (1), DBL and S64 tenVals_D (2, 4), INT tenVals_I (3), T1 (5), BIT tenVals_G (7).
+    ' DDv.typ as Lay_Rga5ten.NBuf_MAY_TEN switches on it: STR tenVals_S (1), DBL and S64 tenVals_D (2, 4), INT tenVals_I (3), T1 (5), BIT tenVals_G (7).
     Public Enum TypeEnum
         INT = 3
         DBL = 2
