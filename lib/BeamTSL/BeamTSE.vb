@@ -136,7 +136,7 @@ Namespace Global.BeamTSL.BtsLearning
                 If String.IsNullOrEmpty(FileName) OrElse Not IO.File.Exists(FileName) Then Return Result
                 Try
                     For Each Series As XElement In XDocument.Load(FileName).Root.Elements("Series")
-                        Result(CStr(Series.@Key)) = Series
+                        Result(Series.@Key) = Series
                     Next
                 Catch ex As Xml.XmlException
                 End Try
@@ -150,7 +150,7 @@ Namespace Global.BeamTSL.BtsLearning
                 Dim Document As New XDocument(New XElement("BeamModels",
                                                             New XAttribute("Scenario", If(BtsL.ScenarioName, String.Empty)),
                                                             New XAttribute("Created", Date.Now.ToString("s")),
-                                                            Models.OrderBy(Function(x) CStr(x.@Key), StringComparer.Ordinal)))
+                                                            Models.OrderBy(Function(x) x.@Key, StringComparer.Ordinal)))
                 Document.Save(BtsL.ModelFileName)
             End Sub
 

@@ -346,9 +346,8 @@ Namespace Global.BoardCapsuleManager
         End Function
 
         Public Shared Sub SaveScreen(ByVal screenFile As Global.BoardSharedStructures.ScreenFileInfo, ByVal SecProfile As BoardSecurityProfile)
-            Dim screenGuid As Guid = screenFile.ScreenGuid
             Dim full As String = ExistingCapsuleFile(screenFile.CapsulePath, SecProfile)
-            Zipper.WriteInZip(ToMemory(screenFile.Stream), full, ScreenEntry(screenGuid), True)
+            Zipper.WriteInZip(ToMemory(screenFile.Stream), full, ScreenEntry(screenFile.ScreenGuid), True)
         End Sub
 
         ''' <summary>Removes the screen's entry; the capsule definition is the client's to update.</summary>

@@ -185,7 +185,7 @@ Namespace Global.BoardDBConnection
         ''' <summary>A column name as SQL text: quoted only when it is not a plain name.</summary>
         Private Function Identifier(ByVal Name As String) As String
             If Regex.IsMatch(Name, "^[A-Za-z_][A-Za-z0-9_]*$") Then Return Name
-            If _RDBMStype = CByte(RDBMSType.MySql) Then Return "`" & Name.Replace("`", "``") & "`"
+            If _RDBMStype = RDBMSType.MySql Then Return "`" & Name.Replace("`", "``") & "`"
             Return """" & Name.Replace("""", """""") & """"
         End Function
 

@@ -33,8 +33,7 @@ Namespace Global.BoardUtilities
 
         Public Shared Function DeserializeFromBinaryFile(ByVal path As String) As Object
             Using fs As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Dim bf As New BinaryFormatter()
-                Return bf.Deserialize(fs)
+                Return New BinaryFormatter().Deserialize(fs)
             End Using
         End Function
 
@@ -127,8 +126,7 @@ Namespace Global.BoardUtilities
                 End Using
             End If
             Using ms As New MemoryStream(bytes)
-                Dim bf As New BinaryFormatter()
-                Return bf.Deserialize(ms)
+                Return New BinaryFormatter().Deserialize(ms)
             End Using
         End Function
 

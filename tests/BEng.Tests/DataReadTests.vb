@@ -83,7 +83,7 @@ Public Class DataReadTests
         Assert.Equal(1, Net_DataRead.RED_SetDTProtocol(TestEngine.Request("C1Numbers"), New DrillThroughDataReadProtocol With {.Title = "dt"}, Group(0)))
         Assert.Equal("odbc", Net_DataRead.RED_GetOdbcProtocol(TestEngine.Request("C1Numbers"), 1).Title)
         Dim rolap = Net_DataRead.RED_GetRolapProtocol(TestEngine.Request("C1Numbers"), 1)
-        Assert.Equal(7, CType(rolap, ROLAPDataReadProtocol).SqlBuffer)
+        Assert.Equal(7, rolap.SqlBuffer)
         Assert.Equal("dt", Net_DataRead.RED_GetDTProtocol(TestEngine.Request("C1Numbers"), 1).Title)
         ' The list leaves ROLAP out; drill-through only lists that range alone.
         Dim all = Net_DataRead.RED_GetProtocols(TestEngine.Request("C1Numbers"), False)

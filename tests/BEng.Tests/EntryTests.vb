@@ -288,7 +288,7 @@ Public Class EntryTests
         For Each crd In {"Store=ROM:TUR", "Store=TUR:ROM"}
             Dim f = Net_Interface.XLS_GetFiltersFromScript(TestEngine.Request("NRange"), {crd}).Single()
             Assert.Equal(11, f.EntityIdx)
-            Assert.Equal({1, 2, 3}, f.ElementsList.Select(Function(e) CInt(e.ElementIdx)))
+            Assert.Equal({1, 2, 3}, f.ElementsList.Select(Function(e) e.ElementIdx))
         Next
     End Sub
 

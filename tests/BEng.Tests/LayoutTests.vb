@@ -49,9 +49,9 @@ Public Class LayoutTests
     Public Sub SelectionBasedOnACubeKeepsTheMembersWithData()
         TestEngine.RevenueDatabase("A2Based")
         Dim s = Net_Interface.NET_GetElementsBasedOn(TestEngine.Request("A2Based"), 11, "V001", False)
-        Assert.Equal({1, 2, 3}, s.ElementsList.Select(Function(e) CInt(e.ElementIdx)))
+        Assert.Equal({1, 2, 3}, s.ElementsList.Select(Function(e) e.ElementIdx))
         Dim rq = Net_Interface.NET_GetRequestBasedOn(TestEngine.Request("A2Based"), 11, "V001", False)
-        Assert.Equal({1, 2, 3}, rq.ClientFilters.Selections("A2Based").Single(Function(x) x.EntityIdx = 11).ElementsList.Select(Function(e) CInt(e.ElementIdx)))
+        Assert.Equal({1, 2, 3}, rq.ClientFilters.Selections("A2Based").Single(Function(x) x.EntityIdx = 11).ElementsList.Select(Function(e) e.ElementIdx))
     End Sub
 
     ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.

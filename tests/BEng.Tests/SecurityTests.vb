@@ -229,9 +229,9 @@ Public Class SecurityTests
         AsDbManager("D3Sel",
             Sub(r)
                 Dim got = Net_Security.SEC_GetDbProfile(r, "D3s").UserSelection
-                Assert.Equal({3, 5, 3}, got.Select(Function(s) CInt(s.EntityIdx)))
-                Assert.Equal({1, 2}, got(0).ElementsList.Select(Function(e) CInt(e.ElementIdx)))
-                Assert.Equal({4}, got(2).ElementsList.Select(Function(e) CInt(e.ElementIdx)))
+                Assert.Equal({3, 5, 3}, got.Select(Function(s) s.EntityIdx))
+                Assert.Equal({1, 2}, got(0).ElementsList.Select(Function(e) e.ElementIdx))
+                Assert.Equal({4}, got(2).ElementsList.Select(Function(e) e.ElementIdx))
             End Sub)
     End Sub
 

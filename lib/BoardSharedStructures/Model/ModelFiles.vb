@@ -21,8 +21,7 @@ Namespace Global.BoardSharedStructures
 
         Friend Function Load(Of T As Class)(FilePath As String) As T
             Using fs As New FileStream(FilePath, FileMode.Open, FileAccess.Read, FileShare.Read)
-                Dim bf As New BinaryFormatter
-                Return TryCast(bf.Deserialize(fs), T)
+                Return TryCast(New BinaryFormatter().Deserialize(fs), T)
             End Using
         End Function
 

@@ -20,8 +20,7 @@ Namespace Global.BoardSharedStructures
         End Sub
 
         Private Shared Function FileIn(ByVal Folder As String, ByVal FileName As String) As String
-            Dim dir As String = If(Folder, String.Empty).Replace("\"c, Path.DirectorySeparatorChar).Replace("/"c, Path.DirectorySeparatorChar)
-            Return Path.Combine(dir, FileName)
+            Return Path.Combine(If(Folder, String.Empty).Replace("\"c, Path.DirectorySeparatorChar).Replace("/"c, Path.DirectorySeparatorChar), FileName)
         End Function
 
         ''' <summary>
