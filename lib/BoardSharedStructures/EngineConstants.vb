@@ -49,7 +49,7 @@ Namespace Global.BoardSharedStructures
         ' The sparse engine keeps its values in the tenVals lists (EngineBit 10, as the engine's
         ' K_MAX_ITEMS_NOT_SPARSE); the point engines keep pages in tenHBMP and find a cell through
         ' the join's JAR5T1Ds to JAR5T4Ds (EngineBit 11 to 14, one to four trailing indexes).
-        Public Const ENG_SPARSE As EngineBit = CType(10, EngineBit)
+        Public Const ENG_SPARSE As EngineBit = EngineBit.LockStatic
         Public Const ENG_SPARSE_Y As EngineBit = EngineBit.LockStatic
         Public Const ENG_POINT As EngineBit = EngineBit.JAR5T1
         Public Const ENG_POINT_SNGL As EngineBit = EngineBit.JAR5T2
