@@ -7,7 +7,7 @@ Imports BoardUtilities
 ''' relation scans, codes and the ATO element calls.</summary>
 Public Class CubeTests
 
-    Private Const Month As Integer = 1
+    Private Const Month As Integer = TimeEnts.Month
     Private Const Cust As Integer = 11
     Private Const Region As Integer = 12
 
@@ -54,9 +54,9 @@ Public Class CubeTests
 
     Private Shared Function ExpressionLayout(db As String, label As String, ByRef id As Guid) As CoreLayout
         Dim lay As New CoreLayout With {.DatabaseName = db}
-        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
+        Dim b As New InfocubeBlock With {.BlockType = T_INFOCUBE, .Position = 0, .CubeName = "V001"}
         lay.Blocks.Add(b.ID, b)
-        Dim a As New AlgorithmBlock With {.BlockType = 2, .Position = 1, .Algorithm = "a*2", .Label = label}
+        Dim a As New AlgorithmBlock With {.BlockType = T_ALGO, .Position = 1, .Algorithm = "a*2", .Label = label}
         lay.Blocks.Add(a.ID, a)
         id = a.ID
         Return lay

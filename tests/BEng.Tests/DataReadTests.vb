@@ -6,7 +6,7 @@ Imports BoardUtilities
 Public Class DataReadTests
 
     Private Const Customer As Integer = 11
-    Private Const Month As Integer = 1
+    Private Const Month As Integer = TimeEnts.Month
 
     ''' <summary>A database with the entity Customer (11) and the cube V001 (Month x Customer).</summary>
     Private Shared Function NewDb(name As String) As ClientRequestWithFilters

@@ -128,7 +128,7 @@ Public Class DatabaseTests
     Private Shared Function DefineCube(Db As String, Description As String, ParamArray Dims As Integer()) As ServerResponse
         Dim c As New Cube With {.Idx = -1, .Extended = Description, .DataType = DataTypeEnum.Amount}
         c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = Dims.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
-        Return Net_Database.DTB_CubeDefine(TestEngine.Request(Db), c, CType(0, CubeVersionsCreationMode), New List(Of DB_Group), False, False)
+        Return Net_Database.DTB_CubeDefine(TestEngine.Request(Db), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
     End Function
 
     ' J7
@@ -469,13 +469,13 @@ Public Class DatabaseTests
         NewDb("PRead")
         Dim cust = AddEntity("PRead", "Customer")
         Dim c As New Cube With {.Idx = -1, .Extended = "Amount", .DataType = DataTypeEnum.Floating}
-        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {1, cust}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {TimeEnts.Month, cust}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
         Net_Database.DTB_CubeDefine(TestEngine.Request("PRead"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
         Dim dir = Path.Combine(TestEngine.BoardFolder, "PReadFiles")
         Directory.CreateDirectory(dir)
         File.WriteAllText(Path.Combine(dir, "s.csv"), "20210115;C01;10" & vbCrLf & "20210220;C02;5" & vbCrLf & "20210220;C01;2" & vbCrLf)
         Dim p As New AsciiDataReadProtocol With {.Title = "s", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
-        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = 1})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = TimeEnts.Month})
         p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 6, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = cust, .Mode = DBManagerReadTypeEnum.APPEND})
         p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 10, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
         Dim idx = Net_DataRead.RED_SetAsciiProtocol(TestEngine.Request("PRead"), p, New List(Of DB_Group))
@@ -532,10 +532,10 @@ Public Class DatabaseTests
         NewDb("EBig")
         Dim c As New Cube With {.Idx = -1, .Extended = "Big", .DataType = DataTypeEnum.Floating, .BigDataMode = 1,
                                 .SparsityLevel = CubeSparsityLevel.TopBottom, .VersioningLevel = CubeVersioningLevel.VarOff}
-        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {1, AddEntity("EBig", "Customer"), AddEntity("EBig", "Product")}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
-        Dim back = Net_Database.DTB_CubeDefine(TestEngine.Request("EBig"), c, CType(0, CubeVersionsCreationMode), New List(Of DB_Group), False, False).DD.Cubes.Single()
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {TimeEnts.Month, AddEntity("EBig", "Customer"), AddEntity("EBig", "Product")}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
+        Dim back = Net_Database.DTB_CubeDefine(TestEngine.Request("EBig"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False).DD.Cubes.Single()
         Assert.Equal(CubeSparsityLevel.Partial, back.SparsityLevel)
-        back = Net_Database.DTB_CubeDefine(TestEngine.Request("EBig"), back, CType(0, CubeVersionsCreationMode), New List(Of DB_Group), False, False).DD.Cubes.Single()
+        back = Net_Database.DTB_CubeDefine(TestEngine.Request("EBig"), back, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False).DD.Cubes.Single()
         Assert.Equal(1, back.BigDataMode)
         Assert.Equal(1S, BEng_DB.DTBs("EBig").DDv(1).tenMode)
     End Sub

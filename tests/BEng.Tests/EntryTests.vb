@@ -149,7 +149,7 @@ Public Class EntryTests
         Dim rq = Req(Db, CacheID)
         rq.ClientFilters = New ClientFilters
         If Month > 0 Then
-            Dim sel As New UserSelection(1, UserSelectionMode.Keep)
+            Dim sel As New UserSelection(TimeEnts.Month, UserSelectionMode.Keep)
             sel.ElementsList.Add(New UserSelectionElement With {.ElementIdx = Month})
             rq.ClientFilters.Selections(Db) = New List(Of UserSelection) From {sel}
         End If
@@ -172,7 +172,7 @@ Public Class EntryTests
         TestEngine.RevenueDatabase(Db)
         Dim cube As New Cube With {.Idx = -1, .Name = "Docs", .Extended = "Docs", .DataType = DataTypeEnum.Attachment}
         cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
-        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
         cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
         Net_Database.DTB_CubeDefine(TestEngine.Request(Db), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
         Net_Interface.NET_SetBLOBtoDatabase(New BLOBFileWriteInfo With {.Request = RevReq(Db, "NCache", 13), .Layout = RevLay(Db, "V002"),
@@ -373,7 +373,7 @@ Public Class EntryTests
         TestEngine.RevenueDatabase("NDateLast")
         Dim cube As New Cube With {.Idx = -1, .Name = "Due", .Extended = "Due", .DataType = DataTypeEnum.Date}
         cube.Version.Add(New CubeVersion With {.VersionNumber = 1})
-        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
         cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
         Net_Database.DTB_CubeDefine(TestEngine.Request("NDateLast"), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
         For Each m In {Tuple.Create(13, #2021-01-20#), Tuple.Create(14, #2021-02-20#)}

@@ -20,7 +20,7 @@ Public Class ImpactTests
             Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request(Name), Nothing, ents, -1, False)
             Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
             Dim v As New CubeVersion With {.VersionNumber = 1}
-            v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+            v.Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
             v.Dimensions.Add(New Dimension With {.EntityIdx = 11})
             cube.Version.Add(v)
             Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False)

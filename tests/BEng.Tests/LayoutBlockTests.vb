@@ -109,7 +109,7 @@ Public Class LayoutBlockTests
         Directory.CreateDirectory(dir)
         IO.File.WriteAllText(Path.Combine(dir, "sales.csv"), "20200115;C1;120" & vbCrLf & "20200215;C1;30" & vbCrLf)
         Dim p As New AsciiDataReadProtocol With {.Title = "sales", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
-        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = 1})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = TimeEnts.Month})
         p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 6, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = 11})
         p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 10, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
         Net_Procedure.FLW_DataRead(TestEngine.Request("LFcst"), "", "", Net_DataRead.RED_SetAsciiProtocol(TestEngine.Request("LFcst"), p, New List(Of DB_Group)), DataReadProtocolType.Text, "all", False, True, False)

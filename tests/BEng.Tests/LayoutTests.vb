@@ -10,7 +10,7 @@ Public Class LayoutTests
 
     Private Shared Function SalesLayout(Db As String) As CoreLayout
         Dim lay As New CoreLayout With {.Title = "Sales by customer", .DatabaseName = Db}
-        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
+        Dim b As New InfocubeBlock With {.BlockType = T_INFOCUBE, .Position = 0, .CubeName = "V001"}
         lay.Blocks.Add(b.ID, b)
         lay.Entities.Add(New LayoutEntity With {.EntityIdx = 11, .Group = EntityGroup.Row})
         lay.ByRowIdx.Add(11)
@@ -39,7 +39,7 @@ Public Class LayoutTests
         TestEngine.SalesDatabase("A2NoCube2")
         Dim lay = SalesLayout("A2NoCube2")
         CType(lay.Blocks.Values(0), InfocubeBlock).CubeName = "V009"
-        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 1, .CubeName = "V001"}
+        Dim b As New InfocubeBlock With {.BlockType = T_INFOCUBE, .Position = 1, .CubeName = "V001"}
         lay.Blocks.Add(b.ID, b)
         Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube2", lay).ErrorCode)
     End Sub

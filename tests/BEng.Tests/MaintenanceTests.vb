@@ -6,7 +6,7 @@ Imports BoardUtilities
 ''' selections on entities and cubes; extract, reload and data marts; restore.</summary>
 Public Class MaintenanceTests
 
-    Private Const Month As Integer = 1
+    Private Const Month As Integer = TimeEnts.Month
     Private Const Cust As Integer = 11
     Private Const Region As Integer = 12
 
@@ -155,9 +155,9 @@ Public Class MaintenanceTests
     Public Sub LayoutToPivotTableGivesARowPerCustomerAndNeedsRows()
         MakeDb("M7Pivot")
         Dim lay As New CoreLayout With {.DatabaseName = "M7Pivot"}
-        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
+        Dim b As New InfocubeBlock With {.BlockType = T_INFOCUBE, .Position = 0, .CubeName = "V001"}
         lay.Blocks.Add(b.ID, b)
-        Dim a As New AlgorithmBlock With {.BlockType = 2, .Position = 1, .Algorithm = "1+2"}
+        Dim a As New AlgorithmBlock With {.BlockType = T_ALGO, .Position = 1, .Algorithm = "1+2"}
         lay.Blocks.Add(a.ID, a)
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_LayoutToPivotTable(Req("M7Pivot"), lay, "P", ""))
         Assert.Equal(BoardErrorCodes.PvtLayoutNoVertItems, ex.ErrorCode)

@@ -44,7 +44,7 @@ Public Class SessionTests
         Return String.Join(",", l.Select(Function(e) e.Code))
     End Function
 
-    Private Shared ReadOnly Year2021 As Integer() = {6, 2}
+    Private Shared ReadOnly Year2021 As Integer() = {TimeEnts.Year, 2}
 
     ' ---- Job 1: start / stop -------------------------------------------------------------
 
@@ -236,7 +236,7 @@ Public Class SessionTests
         EnsureDb()
         Dim c As New Cube With {.Idx = -1, .Extended = "A1Sales", .DataType = DataTypeEnum.Floating}
         c.Version.Add(New CubeVersion)
-        c.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        c.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
         If BEng_DB.DTBs(Db).HDDv Is Nothing OrElse Not BEng_DB.DTBs(Db).HDDv.Values.Any(Function(v) v(0).est = "A1Sales") Then
             Net_Database.DTB_CubeDefine(TestEngine.Request(Db), c, Nothing, New List(Of DBManagement.DB_Group), False, False)
         End If

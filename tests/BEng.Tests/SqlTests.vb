@@ -13,9 +13,9 @@ Public Class SqlTests
     Private Const Source As String = "DSN=BEngTest"
     Private Const DbUser As String = "beng"
     Private Const DbPassword As String = "beng_test_pw"
-    Private Const MySql As Byte = 7
-    Private Const Month As Integer = 1
-    Private Const Day As Integer = 7
+    Private Const MySql As Byte = RDBMSType.MySql
+    Private Const Month As Integer = TimeEnts.Month
+    Private Const Day As Integer = TimeEnts.Day
     Private Const Customer As Integer = 11
 
     ''' <summary>Saves the connection Name to the test source.</summary>

@@ -6,8 +6,8 @@ Imports BoardUtilities
 ''' selections on their cells.</summary>
 Public Class TensorTests
 
-    Private Const Month As Integer = 1
-    Private Const Year As Integer = 6
+    Private Const Month As Integer = TimeEnts.Month
+    Private Const Year As Integer = TimeEnts.Year
     Private Const Cust As Integer = 11
 
     Private Shared Function Req(db As String) As ClientRequestWithFilters

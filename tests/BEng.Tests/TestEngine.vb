@@ -97,7 +97,7 @@ Friend Module TestEngine
         Dim cust = dd.Entities.Values.First(Function(e) e.CoreEntity.Description = "Customer").Idx
         Dim cube As New Cube With {.Idx = -1, .Extended = "Sales", .DataType = DataTypeEnum.Num}
         Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
         v.Dimensions.Add(New Dimension With {.EntityIdx = cust})
         cube.Version.Add(v)
         dd = Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, Nothing, False, False).DD
@@ -126,7 +126,7 @@ Friend Module TestEngine
         Net_Database.DTB_EntityElementsSet(TestEngine.Request(Name), store, els)
         Dim cube As New Cube With {.Idx = -1, .Name = "Revenue", .Extended = "Revenue", .DataType = DataTypeEnum.Floating}
         Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
         v.Dimensions.Add(New Dimension With {.EntityIdx = store})
         cube.Version.Add(v)
         Net_Database.DTB_CubeDefine(TestEngine.Request(Name), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
@@ -134,7 +134,7 @@ Friend Module TestEngine
         Directory.CreateDirectory(dir)
         IO.File.WriteAllText(Path.Combine(dir, "revenue.csv"), "20210115;ROM;120" & vbCrLf & "20210215;ROM;30" & vbCrLf & "20210115;MIL;45.5" & vbCrLf & "20210115;TUR;8" & vbCrLf)
         Dim p As New AsciiDataReadProtocol With {.Title = "revenue", .Path = dir, .Pattern = "*.csv", .CSVMode = True, .CSVDelimiter = ";", .URL = "", .Encoding = ""}
-        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = 1})
+        p.Fields.Add(New AsciiDataReadField With {.Start = 1, .Width = 8, .Type = DBManagerDataReaderFieldTypeEnum.BRDDT, .EntityIdx = TimeEnts.Month})
         p.Fields.Add(New AsciiDataReadField With {.Start = 2, .Width = 6, .Type = DBManagerDataReaderFieldTypeEnum.BRDCD, .EntityIdx = store})
         p.Fields.Add(New AsciiDataReadField With {.Start = 3, .Width = 10, .Type = DBManagerDataReaderFieldTypeEnum.BRDHY, .HyperCubeIdx = 1})
         Dim idx = Net_DataRead.RED_SetAsciiProtocol(TestEngine.Request(Name), p, New List(Of DB_Group))

@@ -125,7 +125,7 @@ Public Class ValetBeamTests
         Net_Database.DTB_EntitiesDefinitionSet(Req("V2Sparse"), New List(Of DB_Group), ents, -1, False)
         Dim c As New Cube With {.Idx = -1, .Name = "S", .Extended = "S", .DataType = DataTypeEnum.Floating}
         Dim v As New CubeVersion With {.VersionNumber = 1}
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
         v.Dimensions.Add(New Dimension With {.EntityIdx = Cust, .IsSparse = True})
         c.Version.Add(v)
         Net_Database.DTB_CubeDefine(Req("V2Sparse"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
@@ -303,7 +303,7 @@ Public Class ValetBeamTests
         Share(db & ".csv", "Month;Customer;Sales" & vbLf & String.Join(vbLf, rows) & vbLf)
         Blend(db, db & ".csv")
         Dim lay As New CoreLayout With {.Title = db, .DatabaseName = db}
-        Dim b As New InfocubeBlock With {.BlockType = 1, .Position = 0, .CubeName = "V001"}
+        Dim b As New InfocubeBlock With {.BlockType = T_INFOCUBE, .Position = 0, .CubeName = "V001"}
         lay.Blocks.Add(b.ID, b)
         lay.Entities.Add(New LayoutEntity With {.EntityIdx = Cust, .Group = EntityGroup.Row})
         lay.ByRowIdx.Add(Cust)
@@ -323,7 +323,7 @@ Public Class ValetBeamTests
         Dim c As New Cube With {.Idx = -1, .Name = "WFcst", .Extended = "WFcst", .DataType = DataTypeEnum.Floating}
         Dim v As New CubeVersion With {.VersionNumber = 1}
         v.Dimensions.Add(New Dimension With {.EntityIdx = Cust})
-        v.Dimensions.Add(New Dimension With {.EntityIdx = 1})
+        v.Dimensions.Add(New Dimension With {.EntityIdx = TimeEnts.Month})
         c.Version.Add(v)
         Net_Database.DTB_CubeDefine(Req("WBeam"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
         Dim s As New BeamScenarioModel With {.Name = "Wf", .ClientFilters = New ClientFilters, .TargetCubeIdx = 2, .Horizon = 3, .CoreLayout = lay}
