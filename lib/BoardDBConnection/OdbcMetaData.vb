@@ -37,8 +37,8 @@ Namespace Global.BoardDBConnection
 
         ''' <summary>The collections, with their restrictions (catalog, schema, table, column).</summary>
         Private Shared Function Description() As Stream
-            Dim Set1 As New DataSet("MetaData")
-            Dim Collections As DataTable = Set1.Tables.Add("MetaDataCollections")
+            Dim MetaData As New DataSet("MetaData")
+            Dim Collections As DataTable = MetaData.Tables.Add("MetaDataCollections")
             Collections.Columns.Add("CollectionName", GetType(String))
             Collections.Columns.Add("NumberOfRestrictions", GetType(Integer))
             Collections.Columns.Add("NumberOfIdentifierParts", GetType(Integer))
@@ -49,7 +49,7 @@ Namespace Global.BoardDBConnection
             Collections.Rows.Add("Tables", 3, 3, "PrepareCollection", Nothing)
             Collections.Rows.Add("Views", 3, 3, "PrepareCollection", Nothing)
             Collections.Rows.Add("Columns", 4, 4, "PrepareCollection", Nothing)
-            Dim Restrictions As DataTable = Set1.Tables.Add("Restrictions")
+            Dim Restrictions As DataTable = MetaData.Tables.Add("Restrictions")
             Restrictions.Columns.Add("CollectionName", GetType(String))
             Restrictions.Columns.Add("RestrictionName", GetType(String))
             Restrictions.Columns.Add("RestrictionDefault", GetType(String))
@@ -61,7 +61,7 @@ Namespace Global.BoardDBConnection
             Next
             Restrictions.Rows.Add("Columns", "Column", "COLUMN_NAME", 4)
             Dim Xml As New MemoryStream
-            Set1.WriteXml(Xml, XmlWriteMode.WriteSchema)
+            MetaData.WriteXml(Xml, XmlWriteMode.WriteSchema)
             Xml.Position = 0
             Return Xml
         End Function

@@ -52,7 +52,7 @@ Public Class MaintenanceTests
         Return If(dv.BAR5064 Is Nothing, 0, dv.BAR5064.Count)
     End Function
 
-    Private Shared Function Codes(r As ActionResponse, db As String) As Integer()
+    Private Shared Function SelectedIdx(r As ActionResponse, db As String) As Integer()
         Return r.ClientFilters.Selections(db).Single(Function(x) x.EntityIdx = Cust).ElementsList.Select(Function(e) e.ElementIdx).OrderBy(Function(x) x).ToArray()
     End Function
 
@@ -117,8 +117,8 @@ Public Class MaintenanceTests
     <Fact>
     Public Sub CutIronOnEntitySelectsTheCodeOrItsNeighbours()
         MakeDb("M7Ent", "20210115;C001;1|20210115;C002;1|20210115;D003;1")
-        Assert.Equal({1}, Codes(Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Ent"), False, "P", "", Cust, False, "c001", 0, False, False), "M7Ent"))
-        Assert.Equal({1, 2}, Codes(Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Ent"), False, "P", "", Cust, False, "C001", 1, False, False), "M7Ent"))
+        Assert.Equal({1}, SelectedIdx(Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Ent"), False, "P", "", Cust, False, "c001", 0, False, False), "M7Ent"))
+        Assert.Equal({1, 2}, SelectedIdx(Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Ent"), False, "P", "", Cust, False, "C001", 1, False, False), "M7Ent"))
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Ent"), False, "P", "", Cust, False, "X999", 1, False, False))
         Assert.Equal(BoardErrorCodes.TEN_INVALID_SELECTION_ON_ELEMENTS, ex.ErrorCode)
     End Sub
@@ -128,7 +128,7 @@ Public Class MaintenanceTests
     Public Sub CutIronOnDescriptionFindsAWordAfterAFullStop()
         MakeDb("M7Desc")
         Net_Database.ATO_ElementDescritionSave(Req("M7Desc"), Cust, 2, "Sud. Nord")
-        Assert.Equal({2}, Codes(Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Desc"), False, "P", "", Cust, True, "nord", 0, False, False), "M7Desc"))
+        Assert.Equal({2}, SelectedIdx(Net_Procedure.FLW_SelectCutIronOnEntity(Req("M7Desc"), False, "P", "", Cust, True, "nord", 0, False, False), "M7Desc"))
     End Sub
 
     ' Only a tensor cube with cells can be cut; an empty one or a plain cube gives the selection error.
@@ -145,7 +145,7 @@ Public Class MaintenanceTests
     <Fact>
     Public Sub SelectBasedOnCubeKeepsTheMembersWithData()
         MakeDb("M7Based", "20210115;C001;1|20210115;C002;0|20210115;C003;4")
-        Assert.Equal({1, 3}, Codes(Net_Procedure.FLW_SelectBasedOnCube(Req("M7Based"), False, "P", "", Cust, "V001", False), "M7Based"))
+        Assert.Equal({1, 3}, SelectedIdx(Net_Procedure.FLW_SelectBasedOnCube(Req("M7Based"), False, "P", "", Cust, "V001", False), "M7Based"))
         MakeDb("M7Bare", "")
         Dim ex = Assert.Throws(Of BoardServerException)(Function() Net_Procedure.FLW_SelectBasedOnCube(Req("M7Bare"), False, "P", "", Cust, "V001", False))
         Assert.Equal(BoardErrorCodes.TEN_INVALID_SELECTION_ON_ELEMENTS, ex.ErrorCode)

@@ -27,13 +27,13 @@ Public Class ValetBeamTests
         End Try
     End Function
 
-    Private Shared Function Shared_(file As String) As String
+    Private Shared Function SharedFile(file As String) As String
         Return Path.Combine(TestEngine.BoardFolder, "Dataset", "FastTrack", file)
     End Function
 
     ''' <summary>Writes a file into the shared Valet folder and lists the folder as a client does at connect.</summary>
     Private Shared Sub Share(file As String, text As String)
-        IO.File.WriteAllText(Shared_(file), text)
+        IO.File.WriteAllText(SharedFile(file), text)
         Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
     End Sub
 
@@ -104,7 +104,7 @@ Public Class ValetBeamTests
         Dim p As New ODBCDataReadProtocol With {.Title = "q", .SqlSelect = "select 1"}
         p.ProtocolConnection.ConName = "V1NoConn"
         Assert.Null(WithValet(Function() Net_Valet.VLT_SQLtoCSV(Req(""), p, "V1table", False, False)))
-        Assert.False(File.Exists(Shared_("V1table.csv~")))
+        Assert.False(File.Exists(SharedFile("V1table.csv~")))
     End Sub
 
     ' J13 predictive scenarios and clustering
@@ -165,7 +165,7 @@ Public Class ValetBeamTests
     <Fact>
     Public Sub AnXlsxSharedFileIsReadAndItsColumnsDetected()
         NewDb("WXlsx")
-        Xlsx(Shared_("Wsales.xlsx"), {"Month", "Customer", "Sales"}, {202101, "C1", 10.5}, {202102, "C2", 5}, {202102, "C1", 2})
+        Xlsx(SharedFile("Wsales.xlsx"), {"Month", "Customer", "Sales"}, {202101, "C1", 10.5}, {202102, "C2", 5}, {202102, "C1", 2})
         Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
         Dim v = Manage("WXlsx", "Wsales.xlsx")
         Assert.Equal(2, v.Params.Cmax)
@@ -179,7 +179,7 @@ Public Class ValetBeamTests
     Public Sub APackagedWorkbookIsReadThroughTheWorkbookItHolds()
         NewDb("WTwbx")
         Dim inner = Xlsx(Path.Combine(TestEngine.BaseFolder, "Wdata.xlsx"), {"Month", "Region", "Units"}, {202101, "N", 1}, {202102, "S", 2})
-        Dim pkg = Shared_("Wbook.twbx")
+        Dim pkg = SharedFile("Wbook.twbx")
         Using z = IO.Compression.ZipFile.Open(pkg, IO.Compression.ZipArchiveMode.Create)
             IO.Compression.ZipFileExtensions.CreateEntryFromFile(z, inner, "Data/Extracts/Wdata.xlsx")
         End Using
@@ -247,7 +247,7 @@ Public Class ValetBeamTests
             row.GetCell(0).CellStyle = st
             row.CreateCell(1).SetCellValue("C" & r) : row.CreateCell(2).SetCellValue(r)
         Next
-        Using fs = IO.File.Create(Shared_("Wdate.xlsx"))
+        Using fs = IO.File.Create(SharedFile("Wdate.xlsx"))
             wb.Write(fs)
         End Using
         Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
@@ -270,7 +270,7 @@ Public Class ValetBeamTests
     <Fact>
     Public Sub ASharedFileIsReadInTheEncodingNamed()
         NewDb("WEnc")
-        IO.File.WriteAllText(Shared_("Wenc.txt"), "Kunde;Umsatz" & vbLf & "Müller;1" & vbLf & "Weiß;2" & vbLf, Text.Encoding.GetEncoding(1252))
+        IO.File.WriteAllText(SharedFile("Wenc.txt"), "Kunde;Umsatz" & vbLf & "Müller;1" & vbLf & "Weiß;2" & vbLf, Text.Encoding.GetEncoding(1252))
         Net_Valet.VLT_GetValetFilesAtConnect(Req(""))
         Dim v = WithValet(Function() Net_Valet.VLT_ManageSharedFile(Req("WEnc"), "Wenc.txt", False, False, False, False, "1252"))
         Assert.Equal({"Müller", "Weiß"}, v.Values(0))
