@@ -45,7 +45,7 @@ Namespace Global.BoardSharedStructures
     Public Enum BlockFunctionEnum
         Statistical = 100 ' Lay_Rga2.NBuffer_3for064, Lay_Rga2.NBuf_ALL and Lay_Rga5ten.NBuffer_3 test BlockFunction = 100
         ' The time-series IDs (15000 to 15300) are forecast by Frcst_Do_IdsiARX, which runs only for
-        ' BlockFunction 200 (src/Lay_Fct.vb:213, 1349; BLK_00.vb:3921).
+        ' BlockFunction 200 (src/Lay_Fct.vb, src/BLK_00.vb).
         Trend = 200
     End Enum
 
