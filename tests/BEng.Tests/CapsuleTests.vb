@@ -55,7 +55,7 @@ Public Class CapsuleTests
 
 #End Region
 
-#Region "C1 tree"
+#Region "Tree"
 
     <Fact>
     Public Sub C1_FoldersAndCapsulesAreMadeRenamedAndDeleted()
@@ -135,7 +135,7 @@ Public Class CapsuleTests
 
 #End Region
 
-#Region "C2 capsule files"
+#Region "Capsule files"
 
     <Fact>
     Public Sub C2_CapsuleIsSavedReadDownloadedAndUploaded()
@@ -174,7 +174,7 @@ Public Class CapsuleTests
 
 #End Region
 
-#Region "C3 screens"
+#Region "Screens"
 
     <Fact>
     Public Sub C3_ScreenIsSavedReadAndDeleted()
@@ -210,7 +210,7 @@ Public Class CapsuleTests
 
 #End Region
 
-#Region "C4 locks and properties"
+#Region "Locks and properties"
 
     <Fact>
     Public Sub C4_CapsuleLockHoldsAgainstOthersUntilReleased()
@@ -257,7 +257,7 @@ Public Class CapsuleTests
 
 #End Region
 
-#Region "C5 procedures"
+#Region "Procedures"
 
     <Fact>
     Public Sub C5_CapsuleProcedureIsSavedLoadedAndDeleted()
@@ -341,7 +341,7 @@ Public Class CapsuleTests
 
 #End Region
 
-#Region "C6 media"
+#Region "Media"
 
     <Fact>
     Public Sub C6_MediaIsAddedReadAndDeleted()
@@ -372,7 +372,7 @@ Public Class CapsuleTests
 
 #End Region
 
-#Region "C7 globalization"
+#Region "Globalization"
 
     <Fact>
     Public Sub C7_TranslationsAreStoredAndServed()

@@ -2,7 +2,7 @@ Imports BoardSharedStructures
 Imports BoardSharedStructures.DBManagement
 Imports BoardUtilities
 
-''' <summary>Area B database jobs on cubes, entities and elements: expressions, replication,
+''' <summary>Database calls on cubes, entities and elements: expressions, replication,
 ''' item-number saturation, cube align, verify, migrate, groups, variances, clear-all, sparsity,
 ''' relation scans, codes and the ATO element calls.</summary>
 Public Class CubeTests
@@ -50,7 +50,7 @@ Public Class CubeTests
         Return Net_Database.DTB_OpenByName(Req(db)).DD.Cubes.Single(Function(x) x.Name.Trim = "V001")
     End Function
 
-    ' J8 expressions
+    ' Expressions
 
     Private Shared Function ExpressionLayout(db As String, label As String, ByRef id As Guid) As CoreLayout
         Dim lay As New CoreLayout With {.DatabaseName = db}
@@ -87,7 +87,7 @@ Public Class CubeTests
         Assert.Equal("TWICE", BEng_DB.DTBs("UExpR").ExpressionsList.Values.Single().est)
     End Sub
 
-    ' J4 replication
+    ' Replication
 
     <Fact>
     Public Sub ReplicateCopiesTheEntityAndTheEntitiesAboveIt()
@@ -124,7 +124,7 @@ Public Class CubeTests
         Assert.Equal(13, r.DD.Entities.Count)
     End Sub
 
-    ' J4 saturation: the target is the items held times the multiplier, rounded up on the second digit.
+    ' Saturation: the target is the items held times the multiplier, rounded up on the second digit.
 
     <Fact>
     Public Sub MaxItemNrMaximizeEnlargesTheEntitiesOfTheCube()
@@ -141,7 +141,7 @@ Public Class CubeTests
         Assert.Equal(100, r.DD.Entities(Cust).CoreEntity.MaxItemNumber)
     End Sub
 
-    ' J7 cubes
+    ' Cubes
 
     <Fact>
     Public Sub CubeVerifyGivesTheTotalOfEachVersion()
@@ -243,7 +243,7 @@ Public Class CubeTests
         Assert.Empty(Net_Database.DTB_CubeVerify(Req("UClrE"), Cube("UClrE")).Values.Where(Function(v) v <> 0))
     End Sub
 
-    ' J7 sparsity and tensor cleaning
+    ' Sparsity and tensor cleaning
 
     ' Customer x Region holds 3 of its 3 x 2 combinations: 50 percent.
     <Fact>
@@ -263,7 +263,7 @@ Public Class CubeTests
         Assert.Empty(Net_Database.DTB_OpenByName(Req("UTen")).DD.Cubes)
     End Sub
 
-    ' J6 relation scans: they list the relations whose members lack a parent.
+    ' Relation scans: they list the relations whose members lack a parent.
 
     <Fact>
     Public Sub RelationScansListRelationsWithMembersWithoutParent()
@@ -277,7 +277,7 @@ Public Class CubeTests
         Assert.Empty(Net_Database.DTB_RelationsTopDownScan(Req("URelS")))
     End Sub
 
-    ' J5 codes and ATO elements
+    ' Codes and ATO elements
 
     <Fact>
     Public Sub CodeOfTheElementItselfAndBlankCodesAreNotTaken()

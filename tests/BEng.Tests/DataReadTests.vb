@@ -52,7 +52,7 @@ Public Class DataReadTests
         Return If(dv.BAR5064 Is Nothing, 0, dv.BAR5064.Count)
     End Function
 
-    ' J1 data-reader protocols and groups
+    ' Data-reader protocols and groups
 
     <Fact>
     Public Sub AsciiProtocolIsStoredListedAndReadBack()
@@ -119,7 +119,7 @@ Public Class DataReadTests
         Assert.Equal({4}, all.DrillThroughGroups(0).Items.ToArray())
     End Sub
 
-    ' J2 SQL connections, tables, preview (no database server here: the calls end at the connection)
+    ' SQL connections, tables, preview (no database server here: the calls end at the connection)
 
     <Fact>
     Public Sub SqlConnectionIsSavedListedAndRemoved()
@@ -145,7 +145,7 @@ Public Class DataReadTests
         Assert.Throws(Of BoardServerException)(Sub() Net_DataRead.RED_GetSqlDataTable(TestEngine.Request(""), p))
     End Sub
 
-    ' J3 source-file preview
+    ' Source-file preview
 
     <Fact>
     Public Sub CsvPreviewSkipsTheHeaderAndStartsAtTheRow()
@@ -186,7 +186,7 @@ Public Class DataReadTests
         Assert.Equal("x", CStr(r.DataTable.Rows(0)(0)))
     End Sub
 
-    ' J4 a data read into cubes and entities
+    ' A data read into cubes and entities
 
     <Fact>
     Public Sub DataReadOfACsvFileAppendsMembersAndFillsTheCube()
@@ -261,7 +261,7 @@ Public Class DataReadTests
         Assert.Equal(BoardErrorCodes.UnknownDataProtocol, ex.ErrorCode)
     End Sub
 
-    ' J5 SAP and connector sources: the SAP licence gate is closed, no connector server
+    ' SAP and connector sources: the SAP licence gate is closed, no connector server
 
     <Fact>
     Public Sub SapSourcesStopAtTheLicenceGate()
@@ -275,7 +275,7 @@ Public Class DataReadTests
         Assert.Throws(Of NotSupportedException)(Function() Net_DataRead.RED_BoardConnectorGetQueries(TestEngine.Request("")))
     End Sub
 
-    ' J6 clear and maintain
+    ' Clear and maintain
 
     <Fact>
     Public Sub ClearCubeEmptiesItAndClearEntityDropsTheMembers()
@@ -290,7 +290,7 @@ Public Class DataReadTests
         Assert.Equal(0, BEng_DB.DTBs("C1Clear").DDe(BEng_DB.DTBs("C1Clear").EntTbl(Customer)).ItemNr)
     End Sub
 
-    ' Library engine codes: a new sparse structure has EngineBit 0, which SetDDvEngineCNJ must
+    ' A new sparse structure has EngineBit 0, which SetDDvEngineCNJ must
     ' take as unset to give it the 64-bit engine; then the read finds its combinations.
     <Fact>
     Public Sub DataReadIntoASparseCubeFindsItsCombinations()

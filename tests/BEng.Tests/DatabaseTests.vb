@@ -32,7 +32,6 @@ Public Class DatabaseTests
         Return Net_Database.DTB_EntityElementsSet(TestEngine.Request(Db), EntIdx, lst)
     End Function
 
-    ' J1
     <Fact>
     Public Sub CreateDatabaseWritesItsTimeDictionary()
         Dim r = Net_Database.DTB_TimeSet(TestEngine.Request("BSales"), Years(), True)
@@ -42,7 +41,6 @@ Public Class DatabaseTests
         Assert.Equal(2022, t.YearTo)
     End Sub
 
-    ' J2
     <Fact>
     Public Sub UnloadThenOpenReadsTheDatabaseBack()
         NewDb("BOpen")
@@ -55,7 +53,6 @@ Public Class DatabaseTests
         Assert.Contains("BOpen", log("DB List"))
     End Sub
 
-    ' J3
     <Fact>
     Public Sub RenameThenDeleteMovesAndRemovesTheFolder()
         NewDb("BOld")
@@ -68,7 +65,6 @@ Public Class DatabaseTests
         Assert.False(Directory.Exists(DbFolder("BNew")))
     End Sub
 
-    ' J4
     <Fact>
     Public Sub NewEntityIsDefined()
         NewDb("BEnt")
@@ -76,7 +72,6 @@ Public Class DatabaseTests
         Assert.True(idx > 10)
     End Sub
 
-    ' J5
     <Fact>
     Public Sub ElementsAreAddedAndFoundByCode()
         NewDb("BElm")
@@ -107,7 +102,6 @@ Public Class DatabaseTests
         Assert.False(Net_Database.DTB_CodeExists(TestEngine.Request("BElmUpd"), idx, 0, "I1"))
     End Sub
 
-    ' J6
     <Fact>
     Public Sub RelationIsDefinedAndItsElementsLinked()
         NewDb("BRel")
@@ -131,7 +125,6 @@ Public Class DatabaseTests
         Return Net_Database.DTB_CubeDefine(TestEngine.Request(Db), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
     End Function
 
-    ' J7
     <Fact>
     Public Sub CubeIsDefinedThenDeleted()
         NewDb("BCub")
@@ -153,7 +146,6 @@ Public Class DatabaseTests
         Assert.Equal({9, prod}, made.Version.Single().Dimensions.Select(Function(d) d.EntityIdx).OrderBy(Function(x) x).ToArray())
     End Sub
 
-    ' J8
     <Fact>
     Public Sub RulesAreSavedAndLoadedBack()
         NewDb("BRul")
@@ -181,7 +173,6 @@ Public Class DatabaseTests
         Assert.Equal("B2+A1", BEng_DB.DTBs("BRulLag").Rules(1).RuleText(3))
     End Sub
 
-    ' J9
     <Fact>
     Public Sub SecurityProfilesAreSavedAndLoadedBack()
         NewDb("BSec")
@@ -196,7 +187,6 @@ Public Class DatabaseTests
         Assert.Equal(Security.CubeAccessMode.Read, back("Readers").CubesProfiles("V001"))
     End Sub
 
-    ' J10
     <Fact>
     Public Sub DatabaseImageGoesFromOneDatabaseToAnother()
         NewDb("BTrpSrc")
@@ -213,7 +203,6 @@ Public Class DatabaseTests
         Assert.Contains(files.Keys, Function(k) k.StartsWith("E_", StringComparison.OrdinalIgnoreCase))
     End Sub
 
-    ' J11
     <Fact>
     Public Sub SideConfigurationsAreSavedAndLoadedBack()
         NewDb("BSide")
@@ -228,7 +217,6 @@ Public Class DatabaseTests
         Assert.Single(Net_Database.NXL_ConfigurationsLoad(TestEngine.Request("BSide")))
     End Sub
 
-    ' J12
     <Fact>
     Public Sub RandomizerListsEntitiesWithItemsAndCubes()
         NewDb("BRnd")
@@ -525,7 +513,7 @@ Public Class DatabaseTests
         End Try
     End Sub
 
-    ' Library sparsity and versioning levels: a big-data cube defined again as the engine gives it
+    ' A big-data cube defined again as the engine gives it
     ' back (Partial sparsity, no versioning) keeps its tenMode instead of turning into a plain cube.
     <Fact>
     Public Sub BigDataCubeDefinedAgainAsReadBackStaysBigData()
@@ -540,7 +528,7 @@ Public Class DatabaseTests
         Assert.Equal(1S, BEng_DB.DTBs("EBig").DDv(1).tenMode)
     End Sub
 
-    ' J10: an image unpacked over a longer file of the database replaces it whole.
+    ' An image unpacked over a longer file of the database replaces it whole.
     <Fact>
     Public Sub DatabaseImageOverALongerFileLeavesNoneOfItsOldBytes()
         NewDb("BTrcSrc")

@@ -5,7 +5,7 @@ Imports BoardSharedStructures.DBManagement
 Imports BoardSharedStructures.Security
 Imports BoardUtilities
 
-''' <summary>Area A job 4, data entry, and job 3's other renders (spread, sync, pivot, Excel check file).
+''' <summary>Data entry, and the other renders (spread, sync, pivot, Excel check file).
 ''' The renders use SalesDatabase (an empty cube and an algorithm block); the entries write the
 ''' Revenue cube of RevenueDatabase and read the values back.</summary>
 Public Class EntryTests
@@ -64,7 +64,7 @@ Public Class EntryTests
         End Try
     End Sub
 
-#Region "Job 3: renders"
+#Region "Renders"
 
     ' The spread has a row per customer and a column for the algorithm block (row 0 tags it "b");
     ' the cube block, whose cube holds no data, gets no column.
@@ -132,7 +132,7 @@ Public Class EntryTests
 
 #End Region
 
-#Region "Job 4: data entry"
+#Region "Data entry"
 
     ''' <summary>Revenue (V001), or another cube, of RevenueDatabase by store, with the total row.</summary>
     Private Shared Function RevLay(Db As String, Optional Cube As String = "V001") As CoreLayout

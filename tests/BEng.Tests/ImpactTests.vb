@@ -33,7 +33,7 @@ Public Class ImpactTests
         End Try
     End Sub
 
-#Region "Job 11: impact analysis"
+#Region "Impact analysis"
 
     ''' <summary>Polls until Done holds: the watchers index a change half a minute after the last event.</summary>
     Private Shared Sub WaitFor(Done As Func(Of Boolean))
@@ -145,7 +145,7 @@ Public Class ImpactTests
 
 #End Region
 
-#Region "Job 15: crawler"
+#Region "Crawler"
 
     Private Shared Sub Scan(Db As String)
         Net_Procedure.FLW_CrawlerScan(TestEngine.Request(Db), "scan", "", New List(Of String) From {Db}, True)

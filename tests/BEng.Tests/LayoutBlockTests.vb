@@ -62,7 +62,7 @@ Public Class LayoutBlockTests
     Private Const Rows As String = ";;a;b;c;d" & vbLf & ";L title;Revenue;Store;5*5;5" & vbLf & "1;Store ROM;150;Store ROM;25;300" & vbLf & "2;Store MIL;45.5;Store MIL;25;91" & vbLf &
         "3;Store TUR;8;Store TUR;25;16" & vbLf & "4;Store NAP;0;Store NAP;25;0" & vbLf & ";TOTAL;203.5;4;100;407" & vbLf
 
-    ' ---- Job 3: render layouts, through each entry point ----
+    ' ---- Render layouts, through each entry point ----
 
     ' A layout by store with a cube, an entity, a formula and a Nexel rule column: the cube column
     ' holds each store's sum over the months, the rule doubles it, the total row sums them.

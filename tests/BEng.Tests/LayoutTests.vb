@@ -24,7 +24,7 @@ Public Class LayoutTests
         Return Net_Interface.NET_LayoutToScreen(TestEngine.Request(Db), args, id)(id)
     End Function
 
-    ' Job 3: a block on a cube the database lacks finds no view; the layout answers with code 3001.
+    ' A block on a cube the database lacks finds no view; the layout answers with code 3001.
     <Fact>
     Public Sub LayoutOnAMissingCubeAnswers3001()
         TestEngine.SalesDatabase("A2NoCube")
@@ -33,7 +33,7 @@ Public Class LayoutTests
         Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube", lay).ErrorCode)
     End Sub
 
-    ' Job 3: a block on a missing cube keeps the layout unservable even when a later block fits its cube.
+    ' A block on a missing cube keeps the layout unservable even when a later block fits its cube.
     <Fact>
     Public Sub MissingCubeBeforeAFittingBlockAnswers3001()
         TestEngine.SalesDatabase("A2NoCube2")
@@ -44,7 +44,7 @@ Public Class LayoutTests
         Assert.Equal(CType(3001, BoardErrorCodes), Render("A2NoCube2", lay).ErrorCode)
     End Sub
 
-    ' Job 5: a selection based on a cube keeps the members that have data in it.
+    ' A selection based on a cube keeps the members that have data in it.
     <Fact>
     Public Sub SelectionBasedOnACubeKeepsTheMembersWithData()
         TestEngine.RevenueDatabase("A2Based")
@@ -54,7 +54,7 @@ Public Class LayoutTests
         Assert.Equal({1, 2, 3}, rq.ClientFilters.Selections("A2Based").Single(Function(x) x.EntityIdx = 11).ElementsList.Select(Function(e) e.ElementIdx))
     End Sub
 
-    ' Job 8: an attachment written straight into a cube's archive is read back; NewValue 0 removes it.
+    ' An attachment written straight into a cube's archive is read back; NewValue 0 removes it.
     <Fact>
     Public Sub AttachmentIsWrittenReadAndRemoved()
         TestEngine.SalesDatabase("A2Blob")
@@ -71,7 +71,7 @@ Public Class LayoutTests
         Assert.Equal(BoardErrorCodes.DtbFileMAKER_ERR, Assert.Throws(Of BoardServerException)(Function() Net_Interface.NET_GetBLOBfromDatabase(q)).ErrorCode)
     End Sub
 
-    ' Job 9: a presentation saved with its model and a scenario is listed, read back and deleted.
+    ' A presentation saved with its model and a scenario is listed, read back and deleted.
     <Fact>
     Public Sub PresentationIsSavedListedAndDeleted()
         Dim id = Guid.NewGuid
@@ -87,7 +87,7 @@ Public Class LayoutTests
         Assert.DoesNotContain(Net_Interface.NET_GetAvailablePresentations(TestEngine.Request("A2Deck"), Nothing), Function(p) p.Id = id)
     End Sub
 
-    ' Job 10: a file uploaded to the dataset folder is listed and deleted; names that leave the folder are refused.
+    ' A file uploaded to the dataset folder is listed and deleted; names that leave the folder are refused.
     <Fact>
     Public Sub DatasetFileIsUploadedListedAndDeleted()
         EmptyDb("A2Files")
@@ -103,7 +103,7 @@ Public Class LayoutTests
         Assert.Throws(Of BoardServerException)(Sub() Net_Interface.CLOUD_UploadFile(New CloudFileInfo With {.Request = TestEngine.Request(), .FileName = "sub\A2x.txt", .Stream = New MemoryStream({65})}))
     End Sub
 
-    ' Job 10: customisations are written into the dataset folder.
+    ' Customisations are written into the dataset folder.
     <Fact>
     Public Sub CustomizationIsSaved()
         Assert.True(Net_Interface.NET_SaveColorCustomization(TestEngine.Request(), "A2#112233"))
@@ -113,7 +113,7 @@ Public Class LayoutTests
         Assert.Contains("A2tools", texts)
     End Sub
 
-    ' Job 15: the crawler lists the loaded databases; a search without a scan is refused.
+    ' The crawler lists the loaded databases; a search without a scan is refused.
     <Fact>
     Public Sub CrawlerListsDatabasesAndNeedsAScan()
         TestEngine.SalesDatabase("A2Crawl")

@@ -2,7 +2,7 @@ Imports BoardSharedStructures
 Imports BoardSharedStructures.DBManagement
 Imports BoardUtilities
 
-''' <summary>Area C maintenance steps: normalize, relation adjust, align, variations, exclusive use;
+''' <summary>Maintenance: normalize, relation adjust, align, variations, exclusive use;
 ''' selections on entities and cubes; extract, reload and data marts; restore.</summary>
 Public Class MaintenanceTests
 
@@ -56,7 +56,7 @@ Public Class MaintenanceTests
         Return r.ClientFilters.Selections(db).Single(Function(x) x.EntityIdx = Cust).ElementsList.Select(Function(e) e.ElementIdx).OrderBy(Function(x) x).ToArray()
     End Function
 
-    ' J6 clear and maintain
+    ' Clear and maintain
 
     <Fact>
     Public Sub NormalizeAndRelationAdjustsRunOnTheDatabase()
@@ -112,7 +112,7 @@ Public Class MaintenanceTests
         Assert.NotNull(Net_Procedure.FLW_Normalize(Req("M6Excl"), "P", "", 0))
     End Sub
 
-    ' J7 selections
+    ' Selections
 
     <Fact>
     Public Sub CutIronOnEntitySelectsTheCodeOrItsNeighbours()
@@ -171,7 +171,7 @@ Public Class MaintenanceTests
         Assert.Contains("C002", cells)
     End Sub
 
-    ' J8 extract, reload, data mart
+    ' Extract, reload, data mart
 
     ' The cells are read from the cube's file, which the save does not write yet: the header alone is checked.
     <Fact>
@@ -190,7 +190,7 @@ Public Class MaintenanceTests
         Assert.Equal(5.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M8Mart C002"), "P", "", "V001")))
     End Sub
 
-    ' J9 restore
+    ' Restore
 
     <Fact>
     Public Sub RestoreTakesTheDatabaseBackToItsBackup()

@@ -1,7 +1,7 @@
 Imports BoardSharedStructures
 Imports BoardUtilities
 
-''' <summary>Procedure steps of area C: calculations and selections, extract and reload, backup,
+''' <summary>Procedure steps: calculations and selections, extract and reload, backup,
 ''' outside sources, Valet and predictive runs, each through its Net_* entry point.</summary>
 Public Class ProcedureTests
 
@@ -32,7 +32,7 @@ Public Class ProcedureTests
         Return Path.Combine(TestEngine.BoardFolder, "Dataset", db)
     End Function
 
-    ' J7: calculations and selections
+    ' Calculations and selections
 
     <Fact>
     Public Sub SelectionAnswersWithAnActionResponse()
@@ -61,7 +61,7 @@ Public Class ProcedureTests
         Assert.DoesNotContain(Cust, l)
     End Sub
 
-    ' J8: extract, reload, data mart
+    ' Extract, reload, data mart
 
     <Fact>
     Public Sub ExtractEntityWritesCodesAndDescriptionsWithItsCfg()
@@ -97,7 +97,7 @@ Public Class ProcedureTests
         Assert.Contains("Folder_does_not_exists", ex.Message)
     End Sub
 
-    ' J9: backup, restore, crawler, cluster
+    ' Backup, restore, crawler, cluster
 
     <Fact>
     Public Sub BackupThenRestoreByName()
@@ -115,7 +115,7 @@ Public Class ProcedureTests
         Assert.Contains("BackupDirectoryError", ex.Message)
     End Sub
 
-    ' J10: outside sources (no SQL Server, SSAS or BW here)
+    ' Outside sources (no SQL Server, SSAS or BW here)
 
     <Fact>
     Public Sub FastTrackWithoutASourceEndsWithDatabaseNotAvailable()
@@ -124,7 +124,7 @@ Public Class ProcedureTests
         Assert.Contains("FastTrackDatabaseNotAvailable", ex.Message)
     End Sub
 
-    ' J11, J12: Valet
+    ' Valet
 
     Private Shared Function WithValet(Of T)(f As Func(Of T)) As T
         Dim u = NetTask.oUsrList(TestEngine.TestUser)
@@ -175,7 +175,7 @@ Public Class ProcedureTests
         Assert.Equal({"C2b.csv", "C2a.json"}, l)
     End Sub
 
-    ' J13: predictive scenarios and clustering
+    ' Predictive scenarios and clustering
 
     <Fact>
     Public Sub PredictiveRunOfAnUnknownScenarioFailsQuietly()

@@ -42,7 +42,7 @@ Public Class QueryTests
         End Try
     End Function
 
-    ' ---- Job 13: the pages that sign in with a user name and password ----
+    ' ---- The pages that sign in with a user name and password ----
 
     ' They sign in as the thread's principal with no cookie, so the full sign-in runs: a wrong
     ' password is refused, and a right one reaches the key check, which the stand-in key closes.

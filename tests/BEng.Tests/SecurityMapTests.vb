@@ -5,7 +5,7 @@ Imports BoardSharedStructures.DBManagement
 Imports BoardSharedStructures.Security
 Imports BoardUtilities
 
-''' <summary>Area D, the security map: the ~Security database (users, profiles, languages, disabled
+''' <summary>The security map: the ~Security database (users, profiles, languages, disabled
 ''' users, folder profiles) and the ~X companion of a database X (entities and cubes per user). The
 ''' layouts over the map's cubes fill the maps; sign-in refuses a new user at the key before it reads them.</summary>
 Public Class SecurityMapTests

@@ -4,7 +4,7 @@ Imports System.Threading
 Imports BoardSharedStructures
 
 ''' <summary>
-''' Area A: start/stop, sign-in and session, selections and elements, single values, server
+''' Start/stop, sign-in and session, selections and elements, single values, server
 ''' information and task control, through the Net_* entry points.
 ''' </summary>
 Public Class SessionTests
@@ -46,7 +46,7 @@ Public Class SessionTests
 
     Private Shared ReadOnly Year2021 As Integer() = {TimeEnts.Year, 2}
 
-    ' ---- Job 1: start / stop -------------------------------------------------------------
+    ' ---- Start / stop --------------------------------------------------------------------
 
     <Fact>
     Public Sub ServerCloseSavesAndRemovesTheLockOfEachLoadedDatabase()
@@ -66,7 +66,7 @@ Public Class SessionTests
         Assert.False(Net_Interface.NET_WebServicesAllowed(TestEngine.KeyFile()))
     End Sub
 
-    ' ---- Job 2: sign in / session --------------------------------------------------------
+    ' ---- Sign in / session ---------------------------------------------------------------
 
     <Fact>
     Public Sub ConnectOfAnUnknownPrincipalIsRefusedAndLeavesTheSignedInUser()
@@ -131,7 +131,7 @@ Public Class SessionTests
         Assert.Contains("SAML not configured", ex.Message)
     End Sub
 
-    ' ---- Job 5: selections and elements --------------------------------------------------
+    ' ---- Selections and elements ---------------------------------------------------------
 
     <Fact>
     Public Sub SelectKeepAnswersTheActiveCountsOfTheSelection()
@@ -229,7 +229,7 @@ Public Class SessionTests
         Assert.Equal("All", Net_Interface.NET_GetSelectionAsText(Sel(), 0))
     End Sub
 
-    ' ---- Job 6: single values ------------------------------------------------------------
+    ' ---- Single values -------------------------------------------------------------------
 
     <Fact>
     Public Sub GetValueOfAnEmptyCubeIsZero()
@@ -244,7 +244,7 @@ Public Class SessionTests
         Assert.Equal(0.0, Net_Interface.NET_DataPickerGetValue(Sel(), Db & "[A1Sales]", Nothing))
     End Sub
 
-    ' ---- Job 12: server information ------------------------------------------------------
+    ' ---- Server information --------------------------------------------------------------
 
     <Fact>
     Public Sub LoadedDatabasesListTheDatabasesTheEngineCanOpen()
@@ -270,7 +270,7 @@ Public Class SessionTests
         Assert.Contains("CPU", Net_Interface.NET_SpeedTest(Plain()))
     End Sub
 
-    ' ---- Job 14: task control ------------------------------------------------------------
+    ' ---- Task control --------------------------------------------------------------------
 
     Private Shared Function AddTask(User As String, Method As String, Optional Worker As Thread = Nothing) As BoardTaskInfo
         TestEngine.Start()

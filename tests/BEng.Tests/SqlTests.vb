@@ -82,7 +82,7 @@ Public Class SqlTests
         Return If(dv.BAR5064 Is Nothing, 0, dv.BAR5064.Count)
     End Function
 
-    ' J2 SQL connections, tables, query preview
+    ' SQL connections, tables, query preview
 
     <Fact>
     Public Sub TablesOfTheSourceAreListedByNamePrefixes()
@@ -170,7 +170,7 @@ Public Class SqlTests
         Assert.Contains("s_no_such_table", ex.Message)
     End Sub
 
-    ' J4 a data read from the source into cubes
+    ' A data read from the source into cubes
 
     <Fact>
     Public Sub OdbcDataReadAppendsMembersAndFillsTheCube()
@@ -219,7 +219,7 @@ Public Class SqlTests
         Assert.Equal(2, CubeCells("SDays"))
     End Sub
 
-    ' Area A job 7: a drill-through adds the selected members to its protocol's SQL and gives those
+    ' A drill-through adds the selected members to its protocol's SQL and gives those
     ' rows; without a protocol there is none to load, and the call ends on it.
     <Fact>
     Public Sub DrillThroughGivesTheRowsOfTheSelectedMembers()
@@ -241,7 +241,7 @@ Public Class SqlTests
         Assert.Equal({"ROM 120", "ROM 30", "TUR 8"}, t.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString).OrderBy(Function(x) x))
     End Sub
 
-    ' Area C job 10: a fast track builds its entity and cube from the rows of its query. No query
+    ' A fast track builds its entity and cube from the rows of its query. No query
     ' asks for hierarchies, so the cube takes its sparsity from a scan of its own.
     <Fact>
     Public Sub FastTrackBuildsTheEntityAndTheCubeFromTheQueryRows()

@@ -51,7 +51,7 @@ Public Class TensorTests
         Return IO.File.ReadAllLines(file).Skip(1).Select(Function(l) l.Replace(vbTab, " ")).OrderBy(Function(l) l).ToArray()
     End Function
 
-    ' C J4: a data read fills the tensor cube; its cells are read back by the cube extract.
+    ' A data read fills the tensor cube; its cells are read back by the cube extract.
     <Fact>
     Public Sub DataReadFillsTheTensorCube()
         MakeDb("T4Read", {Month, Cust}, "202101;C001;10|202102;C002;5|202102;C001;2")
@@ -81,7 +81,7 @@ Public Class TensorTests
         Assert.Equal({"202101 C001 12", "202101 C002 5"}, Extract("T4Sum"))
     End Sub
 
-    ' B J7: the database with a tensor cube unloads and loads back with its cells (maps and join).
+    ' The database with a tensor cube unloads and loads back with its cells (maps and join).
     ' Year x Month: entity members are not written on save yet, so the cube's dimensions are time
     ' entities; Hourly saves a cube as soon as the read books it.
     <Fact>
@@ -98,7 +98,7 @@ Public Class TensorTests
         Assert.Equal({"202101 2021 10", "202102 2021 5", "202203 2022 2"}, Extract("T7Load"))
     End Sub
 
-    ' C J7: a cut on a filled text tensor cube selects the members whose text holds the word.
+    ' A cut on a filled text tensor cube selects the members whose text holds the word.
     <Fact>
     Public Sub CutIronOnAFilledTensorCubeSelectsTheMembersWhoseTextHoldsTheWord()
         MakeDb("T7Cut", {Month, Cust}, "202101;C001;red apple|202102;C002;green pear|202102;C003;apple pie", DataTypeEnum.Text)

@@ -4,7 +4,7 @@ Imports BoardUtilities
 Imports ValetSharedStructures
 Imports ValetSharedStructures.TYPES_VLT
 
-''' <summary>Valet import and blend (J12), predictive scenarios and clustering (J13).</summary>
+''' <summary>Valet import and blend, predictive scenarios and clustering.</summary>
 Public Class ValetBeamTests
 
     Private Const Cust As Integer = 11
@@ -46,7 +46,7 @@ Public Class ValetBeamTests
         Return WithValet(Function() Net_Procedure.FLW_ValetDetectAndBlend(Req(db), file, "", True, ""))
     End Function
 
-    ' J12 Valet import and blend
+    ' Valet import and blend
 
     <Fact>
     Public Sub DetectAndBlendOfASharedCsvBuildsEntitiesAndCubes()
@@ -107,7 +107,7 @@ Public Class ValetBeamTests
         Assert.False(File.Exists(SharedFile("V1table.csv~")))
     End Sub
 
-    ' J13 predictive scenarios and clustering
+    ' Predictive scenarios and clustering
 
     <Fact>
     Public Sub PredictiveRunWithoutATargetCubeDoesNothing()
@@ -141,7 +141,7 @@ Public Class ValetBeamTests
         Assert.Null(Net_Procedure.FLW_BeamClusteringRun(Req("V2Clu"), True, c, "P", ""))
     End Sub
 
-    ' J12 shared files, upload, renew and blend (W)
+    ' Shared files, upload, renew and blend
 
     Private Shared Function Xlsx(file As String, ParamArray rows As Object()()) As String
         Dim wb As New NPOI.XSSF.UserModel.XSSFWorkbook
@@ -295,7 +295,7 @@ Public Class ValetBeamTests
         Assert.Equal(2, CInt(d.DDv(1).Dims.nrd)) ' a numeric entity with no link is no dimension
     End Sub
 
-    ' J13 on a time cube filled by a data read (W)
+    ' Predictive scenarios and clustering on a time cube filled by a data read
 
     ''' <summary>A database whose cube V001 (Customer x Month) is read from a shared file of lines "yyyyMM;customer;sales".</summary>
     Private Shared Function SalesDb(db As String, rows As IEnumerable(Of String)) As CoreLayout
