@@ -173,7 +173,7 @@ Public Class MaintenanceTests
 
     ' Extract, reload, data mart
 
-    ' The cells are read from the cube's file, which the save does not write yet: the header alone is checked.
+    ' The cells are read from the cube's file, which the save does not write: the header alone is checked.
     <Fact>
     Public Sub ExtractCubeWritesItsHeaderInTheDatabaseDatasetFolder()
         MakeDb("M8Ext")

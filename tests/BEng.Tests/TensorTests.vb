@@ -82,7 +82,7 @@ Public Class TensorTests
     End Sub
 
     ' The database with a tensor cube unloads and loads back with its cells (maps and join).
-    ' Year x Month: entity members are not written on save yet, so the cube's dimensions are time
+    ' Year x Month: entity members are not written on save, so the cube's dimensions are time
     ' entities; Hourly saves a cube as soon as the read books it.
     <Fact>
     Public Sub TensorCubeUnloadsAndLoadsBackWithItsCells()
