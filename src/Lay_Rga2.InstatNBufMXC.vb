@@ -416,7 +416,7 @@ Lay_Prox_INH_MMJ_Get:
 
                 oDDv.BAR5Load(oStm, True) 'Mode ROW avrà sempre più senso....
 
-                Dim nRec As Integer = oDDv.GetNrRec(0, 0)
+                Dim nRec As Integer = oDDv.GetNrRec(0, VarianceModeEnum.BaseLine)
                 ' Leaves before the reader is opened. Finally then finds BR set to Nothing.
                 If nRec = 0 Then
                     Exit Sub
@@ -637,7 +637,7 @@ JokerMultiNext1:
 
             oDDv.BAR5Load(oStm, False)
 
-            i_rec = oDDv.GetNrRec(0, 0)
+            i_rec = oDDv.GetNrRec(0, VarianceModeEnum.BaseLine)
             ' Row modes 1 and 2 keep the mNRD already in LP. Every other mode takes it from
             ' oDDv.
             If LP.ROWmode(wBlk) < 1 Or LP.ROWmode(wBlk) > 2 Then
@@ -700,7 +700,7 @@ JokerMultiNext1:
             Dim i_j As Integer, CNJ As Short
             LP.SubStrada = VS_TSL_PackageCls.enumStradaHFrom.None
             oDDv.BAR5Load(oStm, False)
-            If oDDv.GetNrRec(0, 0) = 0 Then
+            If oDDv.GetNrRec(0, VarianceModeEnum.BaseLine) = 0 Then
                 Exit Sub
             End If
             ' OFF_i_arr stays 0 when there is a joint dimension and becomes 1 otherwise. This

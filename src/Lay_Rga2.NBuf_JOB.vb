@@ -40,7 +40,7 @@ Partial Public NotInheritable Class RGT
             ' with no buffer work.
             oDDv.BAR5Load(oStm, False)
             ' integrazione 3.2.2 che legge DTBDDV solo se è valorizzato 
-            If oDDv.GetNrRec(0, 0) = 0 Then GoTo uscita
+            If oDDv.GetNrRec(0, VarianceModeEnum.BaseLine) = 0 Then GoTo uscita
         End If
 
         LP.mNRD = oDDv.Dims.nrd
@@ -260,7 +260,7 @@ uscita:
         If oDDv.prot = 0 Then
             oDDv.BAR5Load(oStm, False)
             ' integrazione 3.2.2 che legge DTBDDV solo se è valorizzato 
-            If oDDv.GetNrRec(0, 0) = 0 Then GoTo uscita
+            If oDDv.GetNrRec(0, VarianceModeEnum.BaseLine) = 0 Then GoTo uscita
         End If
 
         LP.mNRD = oDDv.Dims.nrd

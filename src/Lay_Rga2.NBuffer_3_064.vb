@@ -310,7 +310,7 @@ Partial Module Lay_Rga2
                 ' Cells are filled only when every dimension from mNRJ+1 to mNRD has at least one
                 ' selected member (NEB >= 0). Otherwise the block is left untouched.
                 If f >= (LP.mNRD - LP.mNRJ) Then
-                    If LayBlk.BlockFunction = (100) Then
+                    If LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation Then
                         ' hs exists only under this condition, and the loop uses it only under the
                         ' same condition.
                         If _rank AndAlso iRelIdx > 0 Then
@@ -412,7 +412,7 @@ Partial Module Lay_Rga2
                             If iLagIdx > 0 Then
                                 gt = Not NBuffer_3_IsTheLastLogicPeriod(oStm, iEntIdxLag, iLagIdx, (r / v_nrPyear) + 1, iOldPeriodCounter, iNewPeriodCounter, keepLastEqualElementAmount)
                             End If
-                        ElseIf LayBlk.BlockFunction = (100) Then
+                        ElseIf LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation Then
                             If _rank AndAlso iRelIdx > 0 Then
                                 gt = False
                                 Dim periodcounter As Double = BlkNEB.NEB(s1c(LP.mNRD))
@@ -476,7 +476,7 @@ Partial Module Lay_Rga2
                             End If
                         Next g
                     Loop
-                    If LayBlk.BlockFunction = (100) Then
+                    If LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation Then
 
                         ' Statistics are computed once, after all cells have been collected in
                         ' pDic.

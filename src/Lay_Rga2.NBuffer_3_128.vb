@@ -352,7 +352,7 @@ Partial Module Lay_Rga2
                 ' member with NEB >= 0. If any dimension is empty, nothing is read.
                 If d >= LP.mNRD - LP.mNRJ Then
 
-                    If LayBlk.BlockFunction = 100 Then
+                    If LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation Then
                         If xcolN AndAlso idi > 0 Then
                             HashSetValues = New HashSet(Of Double)
                         End If
@@ -436,7 +436,7 @@ Partial Module Lay_Rga2
                             ' set and the load below is skipped for this combination.
                             If EntLastLoadedIdx > 0 Then flgNewValue = Not NBuffer_3_IsTheLastLogicPeriod(oStm, itim, EntLastLoadedIdx, CInt(dmr / prd + 1), LastLogicalPeriod, ValLastLoadedIdx, TimeXmax)
 
-                        ElseIf LayBlk.BlockFunction = 100 AndAlso xcolN = True AndAlso idi > 0 Then
+                        ElseIf LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation AndAlso xcolN = True AndAlso idi > 0 Then
                             flgNewValue = False
                             ' Only the first combination with a given NEB value in the last
                             ' dimension is loaded; later repeats set flgNewValue and are skipped.
@@ -500,7 +500,7 @@ Partial Module Lay_Rga2
                         Next dd
                     Loop
 
-                    If LayBlk.BlockFunction = 100 Then
+                    If LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation Then
                         StatsValuesSet(SL, oDDv, LayBlk.XlsStats, LayBlk.BlockFunctionAnalytical, mSDic, _
                         idd, oStm.oDtb.DDe(itim).xMin, chd, nrCycle, chdMTplus, ir, chdMTminus, 0)
                     End If

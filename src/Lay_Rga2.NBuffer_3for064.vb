@@ -48,7 +48,7 @@ Partial Module Lay_Rga2
                                                Me.oStm.SessionDTB.oJob.JOBcnj = oStm.enuJobProblem.Woptim
             fepgth = Math.Truncate(HshH / CDbl(HsLag))
             NewRec = False
-            If HereBlockFunction = 100 Then
+            If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                 IsTemp = True
                 If NrCycleLogic = 0 Then
                     ' With TimePunt set, the call goes on only when its whole-step count equals
@@ -63,7 +63,7 @@ Partial Module Lay_Rga2
                 ' period directly, so the array needs wLast + 1 rows.
                 wValues = New Object(wLast, LP.h_FLD_NR) {}
             Else
-                If HereBlockFunction = 6 Then
+                If HereBlockFunction = TimeSeriesSpecialFunction.BySum Then
                     IsTemp = True
                     If TimePunt > 0 And fepgth <> TimePunt - 1 Then
                         Exit Sub 'Mix
@@ -97,7 +97,7 @@ Partial Module Lay_Rga2
             If oDDv.EngineBit = BoardSharedStructures.EngineBit.Alpha Then
                 For fepgth = wFirst To wLast
                     Dim offsTempDominio As Integer
-                    If HereBlockFunction = 100 Then
+                    If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                         ' Mode 100 works with periods relative to DDeTimeXmin, and adding it back
                         ' gives the absolute period used in the key.
                         offsTempDominio = fepgth + DDeTimeXmin
@@ -278,7 +278,7 @@ Partial Module Lay_Rga2
 
                 For fepgth = wFirst To wLast
                     Dim offsTempDominio As Integer
-                    If HereBlockFunction = 100 Then
+                    If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                         offsTempDominio = fepgth + DDeTimeXmin
                     Else
                         offsTempDominio = fepgth
@@ -460,7 +460,7 @@ Partial Module Lay_Rga2
                         Dim dumRow = CInt(wRow)
                         GetMyRowCol064(dumRow, wColumn, SparCur, LastCycle)
                         wRow = dumRow
-                        If HereBlockFunction = 6 Then
+                        If HereBlockFunction = TimeSeriesSpecialFunction.BySum Then
                             ' Scans from the newest period back and stops at the first non-empty
                             ' value that is text, a date, an attachment or non-zero. A period newer
                             ' than VLast replaces the cell and is recorded in VLast. The same period
@@ -486,7 +486,7 @@ Partial Module Lay_Rga2
                                     End If
                                 End If
                             Next wb
-                        ElseIf HereBlockFunction = 100 Then
+                        ElseIf HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                             For fepgth = wFirst To wLast
                                 If Not IsNothing(wValues(fepgth, rc)) Then
                                     Dim PVPeriod As New BoardUtilities.TypedPairFast(Of Integer, Integer)(wRow, wColumn)

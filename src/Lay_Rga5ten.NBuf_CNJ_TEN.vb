@@ -186,7 +186,7 @@ Partial Public Module Lay_Rga5ten
 
             'Setta numero RighE
             oDDv.BAR5Load(oStm, False)
-            oDDv.GetNrRec(0, CType(0, VarianceModeEnum))
+            oDDv.GetNrRec(0, VarianceModeEnum.BaseLine)
             ' mNRD is reset from the view's dimensions only outside row modes 1 and 2; in those
             ' modes it keeps its earlier value.
             If (LP.ROWmode(wBlk) < 1) Or (LP.ROWmode(wBlk) > 2) Then

@@ -115,7 +115,7 @@ Partial Public Module Lay_Rga5ten
             '
             '=== Set LP.mNRD
             '
-            If oDDv.GetNrRec(iMap0, CType(0, VarianceModeEnum)) = 0 Then Exit Sub
+            If oDDv.GetNrRec(iMap0, VarianceModeEnum.BaseLine) = 0 Then Exit Sub
             '
             LP.mNRD = oDDv.Dims.nrd
             ' Reset before filling, so nothing is left over from an earlier block.

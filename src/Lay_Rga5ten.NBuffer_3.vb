@@ -326,7 +326,7 @@ Partial Public Module Lay_Rga5ten
             Next
             ' If any dimension has no selected member, nothing is read.
             If Num >= LP.mNRD - LP.mNRJ Then
-                If LayBlk.BlockFunction = 100 Then
+                If LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation Then
                     If band1 _
                         AndAlso TimeDDeLockTmpFlag > 0 Then
                         ' With time on the layout and a time relation found, only the first
@@ -389,7 +389,7 @@ Partial Public Module Lay_Rga5ten
                                                          CInt(lagcumul / lag + 1), _
                                                          LogicFirstPeriod, LogicLastPeriod, LogicMaxPeriod)
                         End If
-                    ElseIf LayBlk.BlockFunction = 100 Then
+                    ElseIf LayBlk.BlockFunction = eBlockFunction.AnalyticalOperation Then
                         If band1 _
                             AndAlso TimeDDeLockTmpFlag > 0 Then
                             bypassDates = False
@@ -496,7 +496,7 @@ Partial Public Module Lay_Rga5ten
             Dim bFound As Boolean = False
             Dim wC As Integer
 
-            If HereBlockFunction = 100 Then
+            If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                 pianoBand = True
                 If NrCycleLogic = 0 Then
                     If TimePunt > 0 Then
@@ -515,7 +515,7 @@ Partial Public Module Lay_Rga5ten
                 ' Rows 0..wLast let pianoCol be indexed by i directly.
                 ReDim pianoCol(wLast, oDDv.h_FLD_NR)
             Else
-                If HereBlockFunction = 6 Then
+                If HereBlockFunction = TimeSeriesSpecialFunction.BySum Then
                     pianoBand = True
                     If TimePunt > 0 And indice <> TimePunt - 1 Then
                         GoTo labAvanti1_4ten
@@ -542,7 +542,7 @@ Partial Public Module Lay_Rga5ten
 
             For i As Int32 = wFirst To wLast
                 Dim iActualTimeXLogic As Integer
-                If HereBlockFunction = 100 Then
+                If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                     iActualTimeXLogic = i + DDeTimeXmin
                 Else
                     iActualTimeXLogic = i
@@ -691,7 +691,7 @@ Partial Public Module Lay_Rga5ten
                     wC = CInt(Cur)
                     GetMyRowColTEN(wC, jc, SparCur, bIsSummaryColumn)
                     Cur = wC
-                    If HereBlockFunction = 6 Then
+                    If HereBlockFunction = TimeSeriesSpecialFunction.BySum Then
                         For i As Int32 = wLast To wFirst Step -1
                             ' Scans from newest to oldest and takes the first non-zero period, so
                             ' a zero in the latest period never counts as available. VLast holds
@@ -718,7 +718,7 @@ Partial Public Module Lay_Rga5ten
                             End If
                         Next
 
-                    ElseIf HereBlockFunction = 100 Then
+                    ElseIf HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                         For i As Int32 = wFirst To wLast
                             If Not IsNothing(pianoCol(i, iCol)) Then
                                 Dim TimePPF As BoardUtilities.TypedPairFast(Of Integer, Integer) = _
@@ -765,7 +765,7 @@ Partial Public Module Lay_Rga5ten
                         wC = CInt(Cur)
                         GetMyRowColTEN(wC, jc, SparCur, bIsSummaryColumn)
                         Cur = wC
-                        If HereBlockFunction = 6 Then
+                        If HereBlockFunction = TimeSeriesSpecialFunction.BySum Then
                             For i As Int32 = wLast To wFirst Step -1
                                 ' Same last-value rule, applied per field. Exit For leaves only
                                 ' the period scan, so the next field is still processed.
@@ -787,7 +787,7 @@ Partial Public Module Lay_Rga5ten
                                     End If
                                 End If
                             Next
-                        ElseIf HereBlockFunction = 100 Then
+                        ElseIf HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                             For i As Int32 = wFirst To wLast
                                 If Not IsNothing(pianoCol(i, iCol)) Then
                                     Dim TimePPF As BoardUtilities.TypedPairFast(Of Integer, Integer) = _
