@@ -510,7 +510,7 @@ Lay_Prox_INH_MMJ_Get:
                                 ' Bits are set rather than counted, so a record that reaches
                                 ' the same row and column twice is added only once in the
                                 ' totalling pass.
-                                CacheMatrix(CInt(B), bVcol)(CInt(nlidx)) = True
+                                CacheMatrix(CInt(B), bVcol)(nlidx) = True
 
                             Next
 LOOP_OBJ_TOT_NEXT_128:
@@ -570,7 +570,7 @@ LOOP_OBJ_TOT_NEXT_128:
                                     '20150711 ricordare che overbooking è posizionato poi ad ultimo giro. . .
                                     CacheMatrix(CInt(B), bVcol) = New BitArray(LP.nrcnjBit + 1)
                                 End If
-                                CacheMatrix(CInt(B), bVcol)(CInt(nlidx)) = True
+                                CacheMatrix(CInt(B), bVcol)(nlidx) = True
 
                             Next
 LOOP_OBJ_TOT_NEXT_64:

@@ -369,26 +369,21 @@ Partial Module Lay_Rga2
                             gt = False
                             If o = 7 Then 'I.Y.
                                 If LayBlk.FiscalYear = 1 Then
-                                    Dim peripr As Integer = GetPeriodFirstFY(oStm, o, CInt(r / v_nrPyear + 1), r)
-                                    x = peripr
+                                    x = GetPeriodFirstFY(oStm, o, CInt(r / v_nrPyear + 1), r)
                                 Else
                                     If nh Then
-                                        Dim peripr As Integer = GetPeriodFirstYCV(oStm, o, CInt(r / v_nrPyear + 1), SL.Block(LP.blk).CalendarSamePeriodDDe, ni)
-                                        x = peripr
+                                        x = GetPeriodFirstYCV(oStm, o, CInt(r / v_nrPyear + 1), SL.Block(LP.blk).CalendarSamePeriodDDe, ni)
                                     Else
-                                        Dim peripr As Integer = GetPeriodFirst(oStm, o, CInt(r / v_nrPyear + 1))
-                                        x = peripr
+                                        x = GetPeriodFirst(oStm, o, CInt(r / v_nrPyear + 1))
                                     End If
                                 End If
                             Else
                                 'Indexes
                                 If oStm.oDtb.DDe(o).CustomTimeEntity.Compliant Then
                                     If nh Then
-                                        Dim peripr As Integer = GetPeriodFirstYCV(oStm, o, CInt(r / v_nrPyear + 1), SL.Block(LP.blk).CalendarSamePeriodDDe, ni)
-                                        x = peripr
+                                        x = GetPeriodFirstYCV(oStm, o, CInt(r / v_nrPyear + 1), SL.Block(LP.blk).CalendarSamePeriodDDe, ni)
                                     Else
-                                        Dim peripr As Integer = GetPeriodFirst(oStm, o, CInt(r / v_nrPyear + 1))
-                                        x = peripr
+                                        x = GetPeriodFirst(oStm, o, CInt(r / v_nrPyear + 1))
                                     End If
                                 Else
                                     If LayBlk.FiscalYear = 1 Then

@@ -46,7 +46,7 @@ Partial Module Lay_Rga2
             ' resolved.
             Dim LastCycle As Boolean = LP.MayBeEmpty AndAlso Not SL.RowsShowAll AndAlso
                                                Me.oStm.SessionDTB.oJob.JOBcnj = oStm.enuJobProblem.Woptim
-            fepgth = Math.Truncate(HshH / CDbl(HsLag))
+            fepgth = Math.Truncate(HshH / HsLag)
             NewRec = False
             If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                 IsTemp = True
@@ -90,7 +90,7 @@ Partial Module Lay_Rga2
             DimQ = Math.Abs(wLast - wFirst)
             ' fepgth is reused as the loop variable below, so it is recomputed here for the
             ' remainder.
-            fepgth = Math.Truncate(HshH / CDbl(HsLag))
+            fepgth = Math.Truncate(HshH / HsLag)
             HerePRD = HshH - fepgth * HsLag
             ' Alpha storage keys are Decimal in BAR5128, and other engines use Double keys in
             ' BAR5064. Both branches hold the same per-type handling and must be changed together.

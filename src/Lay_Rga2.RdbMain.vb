@@ -248,7 +248,7 @@ Partial Public Class RGT
 
         Finally
             If Not IsNothing(state) Then
-                DirectCast((state), System.Threading.AutoResetEvent).Set()
+                DirectCast(state, System.Threading.AutoResetEvent).Set()
             End If
         End Try
     End Sub
