@@ -38,7 +38,7 @@ Partial Module Lay_Rga2
             Dim wf As Short
             Dim rc As Short
             Dim wb As Integer
-            Dim fepgth As Integer
+            Dim t As Integer
             Dim NewRec As Boolean
             Dim Values(LP.h_FLD_NR) As Object
             Dim IsTemp As Boolean = False
@@ -46,17 +46,17 @@ Partial Module Lay_Rga2
             ' resolved.
             Dim LastCycle As Boolean = LP.MayBeEmpty AndAlso Not SL.RowsShowAll AndAlso
                                                Me.oStm.SessionDTB.oJob.JOBcnj = oStm.enuJobProblem.Woptim
-            fepgth = Math.Truncate(HshH / HsLag)
+            t = Math.Truncate(HshH / HsLag)
             NewRec = False
             If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                 IsTemp = True
                 If NrCycleLogic = 0 Then
                     ' With TimePunt set, the call goes on only when its whole-step count equals
                     ' TimePunt - 1. The NrCycleLogic branch below applies the same test.
-                    If TimePunt > 0 AndAlso (fepgth <> TimePunt - 1) Then
+                    If TimePunt > 0 AndAlso (t <> TimePunt - 1) Then
                         Exit Sub
                     End If       'sett 2010
-                ElseIf TimePunt > 0 AndAlso (fepgth <> TimePunt - 1) Then
+                ElseIf TimePunt > 0 AndAlso (t <> TimePunt - 1) Then
                     Exit Sub 'Mix
                 End If
                 ' Mode 100 leaves wFirst and wLast unshifted and indexes wValues by the loop
@@ -65,21 +65,21 @@ Partial Module Lay_Rga2
             Else
                 If HereBlockFunction = TimeSeriesSpecialFunction.BySum Then
                     IsTemp = True
-                    If TimePunt > 0 And fepgth <> TimePunt - 1 Then
+                    If TimePunt > 0 And t <> TimePunt - 1 Then
                         Exit Sub 'Mix
                     End If
-                    wValues = New Object(fepgth + Math.Max(wLast, 0), LP.h_FLD_NR) {}
+                    wValues = New Object(t + Math.Max(wLast, 0), LP.h_FLD_NR) {}
                     ' With no cycle, the range starts at the first period of the time dimension.
-                    ' With a cycle, it starts fepgth steps past wFirst.
+                    ' With a cycle, it starts t steps past wFirst.
                     If LayBlk.Cycle = 0 Then
                         wFirst = (oStm.oDtb.DDe(oDDv.time).xMin - 1)
                     Else
-                        wFirst = fepgth + wFirst
+                        wFirst = t + wFirst
                     End If
                 Else
-                    wFirst = fepgth + wFirst
+                    wFirst = t + wFirst
                 End If
-                wLast = fepgth + wLast
+                wLast = t + wLast
                 ' wFirst never goes below xMin - 1 of the time dimension, so no lookup is made
                 ' before its first period.
                 If wFirst + 1 < oStm.oDtb.DDe(oDDv.time).xMin Then wFirst = oStm.oDtb.DDe(oDDv.time).xMin - 1
@@ -88,21 +88,21 @@ Partial Module Lay_Rga2
 
             Dim DimQ As Integer
             DimQ = Math.Abs(wLast - wFirst)
-            ' fepgth is reused as the loop variable below, so it is recomputed here for the
+            ' t is reused as the loop variable below, so it is recomputed here for the
             ' remainder.
-            fepgth = Math.Truncate(HshH / HsLag)
-            HerePRD = HshH - fepgth * HsLag
+            t = Math.Truncate(HshH / HsLag)
+            HerePRD = HshH - t * HsLag
             ' Alpha storage keys are Decimal in BAR5128, and other engines use Double keys in
             ' BAR5064. Both branches hold the same per-type handling and must be changed together.
             If oDDv.EngineBit = BoardSharedStructures.EngineBit.Alpha Then
-                For fepgth = wFirst To wLast
+                For t = wFirst To wLast
                     Dim offsTempDominio As Integer
                     If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
                         ' Mode 100 works with periods relative to DDeTimeXmin, and adding it back
                         ' gives the absolute period used in the key.
-                        offsTempDominio = fepgth + DDeTimeXmin
+                        offsTempDominio = t + DDeTimeXmin
                     Else
-                        offsTempDominio = fepgth
+                        offsTempDominio = t
                     End If
 
                     ' The lookup needs an exact key match, so this sum must give the same value
@@ -132,7 +132,7 @@ Partial Module Lay_Rga2
                                             wCol += 1
                                             ' CDbl raises InvalidCastException if a stored text is
                                             ' not numeric.
-                                            wValues(fepgth, wf) = wValues(fepgth, wf) + CDbl(vSb.vals(wCol))
+                                            wValues(t, wf) = wValues(t, wf) + CDbl(vSb.vals(wCol))
 
                                         End If
                                     Next
@@ -153,7 +153,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitDb(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) += vDb.vals(wCol)
+                                            wValues(t, wf) += vDb.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -174,7 +174,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitIb(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) += vIb.vals(wCol)
+                                            wValues(t, wf) += vIb.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -197,7 +197,7 @@ Partial Module Lay_Rga2
                                             wCol += 1
                                             ' Currency is stored scaled by 10000, so a stored
                                             ' 123450 becomes 12.345.
-                                            wValues(fepgth, wf) += vCb.vals(wCol) / 10000
+                                            wValues(t, wf) += vCb.vals(wCol) / 10000
                                         End If
                                     Next
                                 Else
@@ -217,7 +217,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitT1b(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = vTb1.vals(wCol)
+                                            wValues(t, wf) = vTb1.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -239,7 +239,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = vGb.vals(wCol)
+                                            wValues(t, wf) = vGb.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -259,7 +259,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGb.pagIdx, wf, SparCur + wf + 1, LP)
+                                            wValues(t, wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGb.pagIdx, wf, SparCur + wf + 1, LP)
                                         End If
                                     Next
                                 Else
@@ -273,15 +273,15 @@ Partial Module Lay_Rga2
 
                         End Select
                     End If
-                Next fepgth
+                Next t
             Else
 
-                For fepgth = wFirst To wLast
+                For t = wFirst To wLast
                     Dim offsTempDominio As Integer
                     If HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
-                        offsTempDominio = fepgth + DDeTimeXmin
+                        offsTempDominio = t + DDeTimeXmin
                     Else
-                        offsTempDominio = fepgth
+                        offsTempDominio = t
                     End If
                     Dim PBar5064 As New BoardUtilities.TypedPairFast(Of Integer, Double)(NpgJ, HerePRD + (offsTempDominio * HsLag))
                     If oDDv.BAR5064.ContainsKey(PBar5064) Then
@@ -299,7 +299,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitSs(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = wValues(fepgth, wf) + CDbl(vSs.vals(wCol))
+                                            wValues(t, wf) = wValues(t, wf) + CDbl(vSs.vals(wCol))
 
                                         End If
                                     Next
@@ -322,7 +322,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitDs(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) += vDs.vals(wCol)
+                                            wValues(t, wf) += vDs.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -343,7 +343,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitIs(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) += vIs.vals(wCol)
+                                            wValues(t, wf) += vIs.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -365,7 +365,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitCs(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) += vCs.vals(wCol) / 10000
+                                            wValues(t, wf) += vCs.vals(wCol) / 10000
                                         End If
                                     Next
                                 Else
@@ -385,7 +385,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTs1(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = vTs1.vals(wCol)
+                                            wValues(t, wf) = vTs1.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -406,7 +406,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = vGs.vals(wCol)
+                                            wValues(t, wf) = vGs.vals(wCol)
                                         End If
                                     Next
                                 Else
@@ -427,7 +427,7 @@ Partial Module Lay_Rga2
                                     For wf = 0 To LP.h_FLD_NR - 1
                                         If bitTG(wf) = True Then
                                             wCol += 1
-                                            wValues(fepgth, wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGs.pagIdx, wf, SparCur + wf + 1, LP)
+                                            wValues(t, wf) = RTrimT3(oStm, Nothing, oDDv, wIniMem, vGs.pagIdx, wf, SparCur + wf + 1, LP)
                                         End If
                                     Next
                                 Else
@@ -441,7 +441,7 @@ Partial Module Lay_Rga2
 
                         End Select
                     End If
-                Next fepgth
+                Next t
             End If
 
             ' Cells are written only when at least one period had a record. Otherwise SparCur
@@ -487,8 +487,8 @@ Partial Module Lay_Rga2
                                 End If
                             Next wb
                         ElseIf HereBlockFunction = TimeSeriesSpecialFunction.ByMovingAverage Then
-                            For fepgth = wFirst To wLast
-                                If Not IsNothing(wValues(fepgth, rc)) Then
+                            For t = wFirst To wLast
+                                If Not IsNothing(wValues(t, rc)) Then
                                     Dim PVPeriod As New BoardUtilities.TypedPairFast(Of Integer, Integer)(wRow, wColumn)
                                     ' A new cell first gets a Nothing entry. Its array is made on
                                     ' first use, sized NrCycle slots on the plain time axis or
@@ -502,7 +502,7 @@ Partial Module Lay_Rga2
                                         End If
                                         ' The slot is the period's distance from wFirst, so wLast
                                         ' - wFirst must stay below NrCycle.
-                                        VPeriods(PVPeriod)(fepgth - wFirst) += wValues(fepgth, rc)
+                                        VPeriods(PVPeriod)(t - wFirst) += wValues(t, rc)
                                     Else
                                         If IsNothing(VPeriods(PVPeriod)) Then
                                             VPeriods(PVPeriod) = New Double(0 To NrCycleLogic - 1) {}
@@ -512,8 +512,8 @@ Partial Module Lay_Rga2
                                         ' DDeTimeXminLogic taken off leave a position relative to
                                         ' that axis, and subtracting wFirstLogic turns it into a
                                         ' slot.
-                                        Dim PosDominioRelazione As Integer = oENT.B_RelMoreGet(oStm.oDtb.DDr(iDDrLogic).offs, fepgth + DDeTimeXmin + 1) - 1 - DDeTimeXminLogic
-                                        VPeriods(PVPeriod)(PosDominioRelazione - wFirstLogic) += wValues(fepgth, rc)
+                                        Dim PosDominioRelazione As Integer = oENT.B_RelMoreGet(oStm.oDtb.DDr(iDDrLogic).offs, t + DDeTimeXmin + 1) - 1 - DDeTimeXminLogic
+                                        VPeriods(PVPeriod)(PosDominioRelazione - wFirstLogic) += wValues(t, rc)
                                     End If
                                 End If
                             Next
