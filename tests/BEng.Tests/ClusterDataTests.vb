@@ -70,7 +70,7 @@ Public Class ClusterDataTests
         Next
         Net_Database.DTB_EntityElementsSet(TestEngine.Request(name), Customer, els)
         Dim cube As New Cube With {.Idx = -1, .Name = "Amount", .Extended = "Amount", .DataType = DataTypeEnum.Floating}
-        cube.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {1, Customer}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
+        cube.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = {TimeEnts.Month, Customer}.Select(Function(d) New Dimension With {.EntityIdx = d}).ToList})
         Net_Database.DTB_CubeDefine(TestEngine.Request(name), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
         Return BEng_DB.DTBs(name)
     End Function

@@ -377,7 +377,7 @@ Public Class EntryTests
         cube.Version(0).Dimensions.Add(New Dimension With {.EntityIdx = 11})
         Net_Database.DTB_CubeDefine(TestEngine.Request("NDateLast"), cube, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
         For Each m In {Tuple.Create(13, #2021-01-20#), Tuple.Create(14, #2021-02-20#)}
-            Dim axis As New GenericSerializableHashtable(Of Integer, Integer) From {{1, m.Item1}, {11, 1}}
+            Dim axis As New GenericSerializableHashtable(Of Integer, Integer) From {{TimeEnts.Month, m.Item1}, {11, 1}}
             Dim vals As New GenericSerializableHashtable(Of String, Object) From {{"V002", m.Item2}}
             Assert.True(Net_Interface.NET_InsertRows(RevReq("NDateLast", "NCache"), axis, vals, False))
         Next

@@ -137,7 +137,7 @@ Public Class ValetBeamTests
     <Fact>
     Public Sub ClusteringNeedsARelationFromTheSourceToTheTargetEntity()
         NewDb("V2Clu")
-        Dim c As New BeamClusteringModel With {.Name = "k", .ClientFilters = New ClientFilters, .SourceEntityIdx = 6, .TargetEntityIdx = 1, .NumberOfClusters = 2}
+        Dim c As New BeamClusteringModel With {.Name = "k", .ClientFilters = New ClientFilters, .SourceEntityIdx = TimeEnts.Year, .TargetEntityIdx = TimeEnts.Month, .NumberOfClusters = 2}
         Assert.Null(Net_Procedure.FLW_BeamClusteringRun(Req("V2Clu"), True, c, "P", ""))
     End Sub
 
