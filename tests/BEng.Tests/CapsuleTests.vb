@@ -58,7 +58,7 @@ Public Class CapsuleTests
 #Region "Tree"
 
     <Fact>
-    Public Sub C1_FoldersAndCapsulesAreMadeRenamedAndDeleted()
+    Public Sub FoldersAndCapsulesAreMadeRenamedAndDeleted()
         Net_Capsules.CPS_MakeDirectory(Req, "C1Tree\Sub")
         NewCapsule("C1Tree\Sub\A.cpsx")
         Net_Capsules.CPS_RenameCapsule(Req, "C1Tree\Sub\A.cpsx", "C1Tree\B.cpsx")
@@ -71,7 +71,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C1_ProfileFoldersLimitTheTreeAndTheCapsules()
+    Public Sub ProfileFoldersLimitTheTreeAndTheCapsules()
         NewCapsule("C1Open\A.cpsx")
         NewCapsule("C1Closed\A.cpsx")
         NewCapsule("C1Open\Sub\A.cpsx")
@@ -99,7 +99,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C1_FullTreeShowsEveryFileAndPathsStayInTheCapsulesFolder()
+    Public Sub FullTreeShowsEveryFileAndPathsStayInTheCapsulesFolder()
         Net_Capsules.CPS_MakeDirectory(Req, "C1Full")
         File.WriteAllText(Path.Combine(TestEngine.BoardFolder, "Capsules", "C1Full", "notes.txt"), "x")
         Assert.Equal({"notes.txt"}, Net_Capsules.CPS_GetFullCapsulesTree(Req, False).Directories.Single(Function(d) d.Name = "C1Full").Files)
@@ -108,7 +108,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C1_ChangesAreLoggedWhenAsked()
+    Public Sub ChangesAreLoggedWhenAsked()
         NewCapsule("C1Log\A.cpsx")
         Dim was = DB10params.CpsModificationLogEvents
         DB10params.CpsModificationLogEvents = True
@@ -121,7 +121,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C1_LicenceBelowAdvancedIsRefusedCapsuleWrites()
+    Public Sub LicenceBelowAdvancedIsRefusedCapsuleWrites()
         NewCapsule("C1Lic\A.cpsx")
         AsUser("c1standard", Profile(LicenseType.Standard), Sub(q)
                                                                Assert.Throws(Of BoardSecurityException)(Function() Net_Capsules.CPS_MakeDirectory(q, "C1Lic\Sub"))
@@ -138,7 +138,7 @@ Public Class CapsuleTests
 #Region "Capsule files"
 
     <Fact>
-    Public Sub C2_CapsuleIsSavedReadDownloadedAndUploaded()
+    Public Sub CapsuleIsSavedReadDownloadedAndUploaded()
         NewCapsule("C2Files\A.cpsx", "<Capsule Name='A'/>")
         Assert.Equal("<Capsule Name='A'/>", Text(Net_Capsules.CPS_GetCapsule(New CapsuleFileRequest With {.CapsulePath = "C2Files\A.cpsx"}).Stream))
         Dim file = Net_Capsules.CPS_DownloadCapsuleFile(New CapsuleFileRequest With {.CapsulePath = "C2Files\A.cpsx"})
@@ -150,7 +150,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C2_FailedUploadsCopiesAndRenamesKeepTheFilesThere()
+    Public Sub FailedUploadsCopiesAndRenamesKeepTheFilesThere()
         NewCapsule("C2Keep\A.cpsx", "A")
         NewCapsule("C2Keep\B.cpsx", "B")
         Assert.ThrowsAny(Of Exception)(Sub() Net_Capsules.CPS_UploadCapsuleFile(New CapsuleFileInfo With {.CapsulePath = "C2Keep\A.cpsx", .Stream = Bytes("not a zip")}))
@@ -161,7 +161,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C2_DatabaseRenameReachesScreensAndProcedures()
+    Public Sub DatabaseRenameReachesScreensAndProcedures()
         NewCapsule("C2Rename\A.cpsx")
         Dim g = Guid.NewGuid
         Net_Capsules.CPS_SaveScreen(New ScreenFileInfo With {.CapsulePath = "C2Rename\A.cpsx", .ScreenGuid = g, .Stream = Bytes("<Screen DefaultDatabase='Old'><Block><DatabaseName>old</DatabaseName></Block><Other DatabaseName='Keep'/></Screen>")})
@@ -177,7 +177,7 @@ Public Class CapsuleTests
 #Region "Screens"
 
     <Fact>
-    Public Sub C3_ScreenIsSavedReadAndDeleted()
+    Public Sub ScreenIsSavedReadAndDeleted()
         NewCapsule("C3Screens\A.cpsx")
         Dim g = Guid.NewGuid
         Net_Capsules.CPS_SaveScreen(New ScreenFileInfo With {.CapsulePath = "C3Screens\A.cpsx", .ScreenGuid = g, .Stream = Bytes("<Screen/>")})
@@ -188,7 +188,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C3_ScreenLocksAndNewerVersionsRefuseOthers()
+    Public Sub ScreenLocksAndNewerVersionsRefuseOthers()
         NewCapsule("C3Locks\A.cpsx")
         Dim g = Guid.NewGuid
         Dim opened = Now.AddMinutes(-5)
@@ -213,7 +213,7 @@ Public Class CapsuleTests
 #Region "Locks and properties"
 
     <Fact>
-    Public Sub C4_CapsuleLockHoldsAgainstOthersUntilReleased()
+    Public Sub CapsuleLockHoldsAgainstOthersUntilReleased()
         NewCapsule("C4Locks\A.cpsx")
         Assert.Equal(1, Net_Capsules.CPS_LockCapsule(Req, "C4Locks\A.cpsx"))
         AsUser("c4other", Profile, Sub(q) Assert.Equal(0, Net_Capsules.CPS_LockCapsule(q, "C4Locks\A.cpsx")))
@@ -222,7 +222,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C4_UserAndTilePropertiesAreKept()
+    Public Sub UserAndTilePropertiesAreKept()
         NewCapsule("C4Props\A.cpsx")
         Net_Capsules.CPS_SaveCapsulesProperties(Req, "C4Props\A.cpsx", New CapsuleUserPropertiesShared With {.IsFavorite = True})
         Net_Capsules.CPS_SaveOpenedTime(Req, "C4Props\A.cpsx")
@@ -234,7 +234,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C4_DatabaseManagerAndProcedureLocksHoldAgainstOthers()
+    Public Sub DatabaseManagerAndProcedureLocksHoldAgainstOthers()
         Net_Capsules.DBM_LockDBManager(Req, "C4Db", DbManagerLockType.Undefined)
         Net_Capsules.DBM_LockDBProcedure(Req, "C4Db", "P1")
         AsUser("c4other", Profile, Sub(q)
@@ -251,7 +251,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C4_QueryMessagesOfAUserWithoutQueriesAreEmpty()
+    Public Sub QueryMessagesOfAUserWithoutQueriesAreEmpty()
         AsUser("c4new", Profile, Sub(q) Assert.Empty(Net_Capsules.DBM_GetQueryMessages(q)))
     End Sub
 
@@ -260,7 +260,7 @@ Public Class CapsuleTests
 #Region "Procedures"
 
     <Fact>
-    Public Sub C5_CapsuleProcedureIsSavedLoadedAndDeleted()
+    Public Sub CapsuleProcedureIsSavedLoadedAndDeleted()
         NewCapsule("C5Proc\A.cpsx")
         Net_Capsules.PRO_SaveCapsuleProcedure(Req, "C5Proc\A.cpsx", "P1", "<Procedure Name='P1'/>")
         Assert.Equal("<Procedure Name='P1'/>", Net_Capsules.PRO_LoadCapsuleProcedure(Req, "C5Proc\A.cpsx", "P1"))
@@ -269,7 +269,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C5_DatabaseProcedureIsSavedAndListed()
+    Public Sub DatabaseProcedureIsSavedAndListed()
         Net_Database.DTB_TimeSet(TestEngine.Request("C5Db"), New DBManagement.DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2021}, True)
         Net_Capsules.PRO_SaveDatabaseProcedure(Req, "P1", "C5Db", "<Procedure Name='Load sales'/>")
         Assert.Equal({"Load sales"}, Net_Capsules.PRO_GetDatabaseProcedures(Req, "C5Db"))
@@ -279,7 +279,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C5_FailedProcedureIsFrozenAndRunAgain()
+    Public Sub FailedProcedureIsFrozenAndRunAgain()
         Dim id = Guid.NewGuid
         Dim context = "<Context ID='" & id.ToString & "'/>"
         Net_Capsules.PRO_UpdateCheckPoint(Req, context)
@@ -293,7 +293,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C5_ProfileWithoutProcedureEditingIsRefused()
+    Public Sub ProfileWithoutProcedureEditingIsRefused()
         NewCapsule("C5Deny\A.cpsx")
         Dim p = Profile()
         p.DenyProcedureEditing = True
@@ -302,7 +302,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C5_ContextIdComesFromXmlOrJson()
+    Public Sub ContextIdComesFromXmlOrJson()
         Net_Capsules.PRO_UpdateCheckPoint(Req, "<Context><ContextID>C5x</ContextID></Context>")
         Net_Capsules.PRO_UpdateCheckPoint(Req, "{""ID"": ""C5j"", ""Step"": 2}")
         Assert.Contains("C5x", Net_Capsules.PRO_GetCheckPoint(Req, "C5x"))
@@ -313,7 +313,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C5_BatchFilesAndMessagesAreServed()
+    Public Sub BatchFilesAndMessagesAreServed()
         File.WriteAllText(Path.Combine(TestEngine.BoardFolder, "Job", "C5Run.BAT"), "echo")
         Assert.Contains(Net_Capsules.PRO_GetBatchFiles(Req), Function(f) f.Path.EndsWith("C5Run.BAT"))
         Dim m As New MailboxMessagesBoard.MailboxMessage With {.Text = "C5 done"}
@@ -330,7 +330,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C5_SecuredDatabaseProcedureGoesThroughTheDatabaseSession()
+    Public Sub SecuredDatabaseProcedureGoesThroughTheDatabaseSession()
         Net_Database.DTB_TimeSet(TestEngine.Request("C5Sec"), New DBManagement.DBManager_TimeProperties With {.YearFrom = 2020, .YearTo = 2021}, True)
         Net_Database.DTB_SecuritySave(TestEngine.Request("C5Sec"), Nothing)
         Assert.True(BEng_Security.DtbHasSecurityFile("C5Sec"))
@@ -344,7 +344,7 @@ Public Class CapsuleTests
 #Region "Media"
 
     <Fact>
-    Public Sub C6_MediaIsAddedReadAndDeleted()
+    Public Sub MediaIsAddedReadAndDeleted()
         NewCapsule("C6Media\A.cpsx")
         Dim g = Guid.NewGuid
         Dim before = Now.AddMinutes(-1)
@@ -359,7 +359,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C6_MediaOfTheSameGuidIsReplaced()
+    Public Sub MediaOfTheSameGuidIsReplaced()
         NewCapsule("C6Replace\A.cpsx")
         Dim g = Guid.NewGuid
         Net_Capsules.CPS_AddMedia(New MediaFileInfo With {.CapsulePath = "C6Replace\A.cpsx", .MediaGuid = g, .FileName = "a.png", .Stream = Bytes("1")})
@@ -375,7 +375,7 @@ Public Class CapsuleTests
 #Region "Globalization"
 
     <Fact>
-    Public Sub C7_TranslationsAreStoredAndServed()
+    Public Sub TranslationsAreStoredAndServed()
         Net_Capsules.CPS_SaveGlobalizationStrings(New List(Of String) From {"C7 Sales"})
         Net_Capsules.CPS_UpdateGlobalizationStrings(Req, "C7it", Now, New List(Of BoardUtilities.TypedPair(Of String, String)) From {New BoardUtilities.TypedPair(Of String, String) With {.First = "C7 Sales", .Second = "Vendite"}})
         Assert.Contains("C7it", Net_Capsules.CPS_GlobalizationGetAvailableFiles(Req, "C7it"))
@@ -386,7 +386,7 @@ Public Class CapsuleTests
     End Sub
 
     <Fact>
-    Public Sub C7_StaleCopiesAreRefusedAndNotSentAgain()
+    Public Sub StaleCopiesAreRefusedAndNotSentAgain()
         Dim pairs = New List(Of BoardUtilities.TypedPair(Of String, String)) From {New BoardUtilities.TypedPair(Of String, String) With {.First = "C7 Cost", .Second = "Coste"}}
         Net_Capsules.CPS_UpdateGlobalizationStrings(Req, "C7es", Now, pairs)
         Dim d = Net_Capsules.CPS_GetGlobalizationDictionary(New GlobalizationDictionaryRequest With {.Language = "C7es", .LastUpdateDateTime = Date.MinValue})

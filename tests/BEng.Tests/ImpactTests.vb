@@ -75,7 +75,7 @@ Public Class ImpactTests
     ' elements only; a procedure without a name, a non-numeric entity, a system database and a
     ' database named in the AvoidIndexingDBs setting are left out.
     <Fact>
-    Public Sub I11_DatabaseProceduresAreFoundWithScopesDetailsAndSkips()
+    Public Sub DatabaseProceduresAreFoundWithScopesDetailsAndSkips()
         MakeDb("I11Db")
         MakeDb("I11Scope")
         MakeDb("I11Avoid")
@@ -102,7 +102,7 @@ Public Class ImpactTests
     ' its blocks, its procedure under the cube it writes; saved again, its new entries replace
     ' the old ones.
     <Fact>
-    Public Sub I11_CapsuleScreenAndProcedureAreFoundAndReplaced()
+    Public Sub CapsuleScreenAndProcedureAreFoundAndReplaced()
         MakeDb("I11Cps")
         Dim g = Guid.NewGuid
         SaveCapsule("I11Cps\Home.cpsx", "I11Cps", g, "Sales review", "<InfoCubeBlock DatabaseName='I11Cps' CubeName='V001'/><EntityBlock DatabaseName='I11Cps' EntityIdx='11'/>", "<Procedure Name='Load'><Step DatabaseName='I11Cps' CubeName='V001'/></Procedure>")
@@ -126,7 +126,7 @@ Public Class ImpactTests
     ' Capsules under Pinboard, and those in a folder or file starting with an underscore, are left
     ' out of the running index, the full index and the crawler; a third with the same screen stays.
     <Fact>
-    Public Sub I11_PinboardAndUnderscoreCapsulesAreSkipped()
+    Public Sub PinboardAndUnderscoreCapsulesAreSkipped()
         MakeDb("I11Skip")
         Dim blocks = "<EntityBlock DatabaseName='I11Skip' EntityIdx='11'/>"
         SaveCapsule("Pinboard\Notes.cpsx", "I11Skip", Guid.NewGuid, "I11 skipped", blocks, "<Procedure Name='P'/>")
@@ -163,7 +163,7 @@ Public Class ImpactTests
     End Function
 
     <Fact>
-    Public Sub I15_ScannedMemberIsFoundWithItsLayoutAndSelection()
+    Public Sub ScannedMemberIsFoundWithItsLayoutAndSelection()
         MakeDb("I15Db")
         Scan("I15Db")
         Dim found = Net_Crawler.CRW_Find(TestEngine.Request("I15Db"), "Acme")(CrawlerSourceEnum.SrcDDv)
@@ -186,7 +186,7 @@ Public Class ImpactTests
     ' Cubes and entities of the current database are found by prefix and by contained text;
     ' an explicit entity and member skip the ID; an unknown ID is refused.
     <Fact>
-    Public Sub I15_CubesEntitiesAndExplicitIndexes()
+    Public Sub CubesEntitiesAndExplicitIndexes()
         MakeDb("I15Find")
         Scan("I15Find")
         Dim rq = TestEngine.Request("I15Find")
@@ -200,7 +200,7 @@ Public Class ImpactTests
 
     ' A capsule is found by its name, which leads to its home screen, and its screen by its title.
     <Fact>
-    Public Sub I15_CapsuleAndItsHomeScreenAreFound()
+    Public Sub CapsuleAndItsHomeScreenAreFound()
         MakeDb("I15Cps")
         Dim g = Guid.NewGuid
         SaveCapsule("I15Cps\Planning.cpsx", "I15Cps", g, "Quarterly review", "<EntityBlock DatabaseName='I15Cps' EntityIdx='11'/>", "<Procedure Name='P'/>")
@@ -213,7 +213,7 @@ Public Class ImpactTests
 
     ' Words split by a double space are each searched: the screen is found by one of them.
     <Fact>
-    Public Sub I15_ScreenIsFoundByOneOfWordsSplitByADoubleSpace()
+    Public Sub ScreenIsFoundByOneOfWordsSplitByADoubleSpace()
         MakeDb("I15Words")
         Dim g = Guid.NewGuid
         SaveCapsule("I15Words\Budget.cpsx", "I15Words", g, "Quarterly review", "<EntityBlock DatabaseName='I15Words' EntityIdx='11'/>", "<Procedure Name='P'/>")
