@@ -104,7 +104,7 @@ Partial Public Module BEng_DB
         Dim xDms As Integer
         Dim Eidx As Integer
         Dim TmpCol As Integer = ThisCube.Idx
-        Dim OriginalCubeName As Integer = TmpCol
+        Dim OriginalCubeIdx As Integer = TmpCol
         Dim i As Integer
         Dim NewCube As Boolean
         Dim IsItGrouped As Boolean
@@ -178,11 +178,11 @@ Partial Public Module BEng_DB
         '---------------------------------------
         TmpCol = BDB_VrbDfnDo(oStm, ThisCube.Hidden, IsRubberCube, IsRubberCubeWriteEnabled, BMeasureName, CubeName, BuildingNewRubberCube, ThisCube.BLOBExtension, tenMode, tenVariances, tenRuledEidx, ThisCube.Group)
         IsItGrouped = False
-        If (Not IsNothing(DbGroups)) AndAlso OriginalCubeName < 0 Then
+        If (Not IsNothing(DbGroups)) AndAlso OriginalCubeIdx < 0 Then
             IsItGrouped = True
             For Each xGroup As DB_Group In DbGroups
-                If xGroup.Items.Contains(OriginalCubeName) Then
-                    Dim x As Integer = xGroup.Items.IndexOf(OriginalCubeName)
+                If xGroup.Items.Contains(OriginalCubeIdx) Then
+                    Dim x As Integer = xGroup.Items.IndexOf(OriginalCubeIdx)
                     xGroup.Items(x) = TmpCol
                     Exit For
                 End If
@@ -458,7 +458,7 @@ Partial Public Module BEng_DB
 #Region "File CSV"
 
     Public Function BDB_FileParse_CSV(ByVal oStm As COMMON_TYPES_NET.oStmType, ByVal wPath As String, ByVal wFile As String, ByVal Row As Integer, ByVal RowsNeeded As Integer, ByVal CSVchar As Char, ByVal HasHeaders As Boolean) As CSVParseFileResponse
-        Dim bBuild As String
+        Dim line As String
         Dim Row_Splitted, HeadersSplitted As String()
         Dim wFileHeaders As String
         Dim Dt As DataTable
@@ -482,18 +482,18 @@ Partial Public Module BEng_DB
                 Dim req As BoardWebRequest = BoardWebRequest.Create(FileAdress, oStm.oDtb.DbNam, TYPES_DREAD.CreateCallback(oStm))
                 req.Timeout = Integer.MaxValue
                 Using WebSR As BoardConnectorStreamReader = req.GetResponseStreamReader()
-                    bBuild = String.Empty
+                    line = String.Empty
                     If HasHeaders Then
                         wFileHeaders = WebSR.ReadLine()
                     End If
                     For j As Integer = 1 To Row - 1
-                        bBuild = WebSR.ReadLine()
-                        If IsNothing(bBuild) Then Exit For
+                        line = WebSR.ReadLine()
+                        If IsNothing(line) Then Exit For
                     Next
                     For j As Integer = 1 To RowsNeeded
-                        bBuild = WebSR.ReadLine()
-                        If IsNothing(bBuild) Then Exit For
-                        Rows_List.Add(bBuild)
+                        line = WebSR.ReadLine()
+                        If IsNothing(line) Then Exit For
+                        Rows_List.Add(line)
                     Next
                 End Using
             Else
@@ -553,27 +553,27 @@ Partial Public Module BEng_DB
                 End If
                 ' Instantiate reader
                 SR = New StreamReader(FileSelected)
-                bBuild = String.Empty
+                line = String.Empty
                 If HasHeaders Then
                     wFileHeaders = SR.ReadLine()
                 End If
                 For j As Integer = 1 To Row - 1
                     If SR.EndOfStream Then Exit For
-                    bBuild = SR.ReadLine()
+                    line = SR.ReadLine()
                 Next
 
                 For j As Integer = 1 To RowsNeeded
                     If SR.EndOfStream Then Exit For
-                    bBuild = SR.ReadLine()
-                    Rows_List.Add(bBuild)
+                    line = SR.ReadLine()
+                    Rows_List.Add(line)
                 Next
                 SR.Close()
             End If
 
             Dt = New DataTable
 
-            For Each bBuild In Rows_List
-                Row_Splitted = GetRigaSplitted(bBuild, CSVchar, False)
+            For Each line In Rows_List
+                Row_Splitted = GetRigaSplitted(line, CSVchar, False)
 
                 If Row_Splitted IsNot Nothing Then
 

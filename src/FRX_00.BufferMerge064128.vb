@@ -26,7 +26,7 @@ Partial Public Module FRX_00
         Dim pagNR As Int16
         Dim fldX As Int16
         Dim bitIDX As Integer = -1
-        Dim limiGo4trasf064128 As DeltaCubeBitsAndValuesType = Nothing
+        Dim DeltaCubeBitsAndValues As DeltaCubeBitsAndValuesType = Nothing
         Dim iGo4Delta As Boolean = oStm.oDtb.iSlave AndAlso iSlaveData.DataProvider AndAlso oDDv.iBiggest AndAlso Not oDDv.tmpLocalCube
         For pagNR = 1 To oBuf.PageVRB
             ' The key pairs the page's Jbuf value with its Pbuf128 value; BAR5064 maps it to the
@@ -39,7 +39,7 @@ Partial Public Module FRX_00
             If iGo4Delta Then
                 ' Fetched for every key, new or existing, before any field is written, so the
                 ' delta record exists by the time fields are copied into it.
-                limiGo4trasf064128 = GetMyBitsAndValues(oStm, oDDv, k, Nothing)
+                DeltaCubeBitsAndValues = GetMyBitsAndValues(oStm, oDDv, k, Nothing)
             End If
             If addBit Then
                 Dim bit As New BitArray(oDDv.h_FLD_NR)
@@ -65,8 +65,8 @@ Partial Public Module FRX_00
                                 bitIDX += 1
                                 BAR5.vals(bitIDX) = oBuf.FbufS(pagNR).f(fldX)
                                 If iGo4Delta Then
-                                    limiGo4trasf064128.Bits(fldX) = True
-                                    limiGo4trasf064128.wrecX(fldX) = BAR5.vals(bitIDX)
+                                    DeltaCubeBitsAndValues.Bits(fldX) = True
+                                    DeltaCubeBitsAndValues.wrecX(fldX) = BAR5.vals(bitIDX)
                                 End If
                             End If
                         Next fldX
@@ -90,8 +90,8 @@ Partial Public Module FRX_00
                                 bitIDX += 1
                                 BAR5.vals(bitIDX) = oBuf.FbufD(pagNR).f(fldX)
                                 If iGo4Delta Then
-                                    limiGo4trasf064128.Bits(fldX) = True
-                                    limiGo4trasf064128.wrecX(fldX) = BAR5.vals(bitIDX)
+                                    DeltaCubeBitsAndValues.Bits(fldX) = True
+                                    DeltaCubeBitsAndValues.wrecX(fldX) = BAR5.vals(bitIDX)
                                 End If
                             End If
                         Next fldX
@@ -115,8 +115,8 @@ Partial Public Module FRX_00
                                 bitIDX += 1
                                 BAR5.vals(bitIDX) = oBuf.FbufI(pagNR).f(fldX)
                                 If iGo4Delta Then
-                                    limiGo4trasf064128.Bits(fldX) = True
-                                    limiGo4trasf064128.wrecX(fldX) = BAR5.vals(bitIDX)
+                                    DeltaCubeBitsAndValues.Bits(fldX) = True
+                                    DeltaCubeBitsAndValues.wrecX(fldX) = BAR5.vals(bitIDX)
                                 End If
                             End If
                         Next fldX
@@ -141,8 +141,8 @@ Partial Public Module FRX_00
                                 ' scaled value.
                                 BAR5.vals(bitIDX) = oBuf.FbufC(pagNR).f(fldX) * 10000
                                 If iGo4Delta Then
-                                    limiGo4trasf064128.Bits(fldX) = True
-                                    limiGo4trasf064128.wrecX(fldX) = BAR5.vals(bitIDX)
+                                    DeltaCubeBitsAndValues.Bits(fldX) = True
+                                    DeltaCubeBitsAndValues.wrecX(fldX) = BAR5.vals(bitIDX)
                                 End If
                             End If
                         Next fldX
@@ -165,8 +165,8 @@ Partial Public Module FRX_00
                                 bitIDX += 1
                                 BAR5.vals(bitIDX) = oBuf.FbufT1(pagNR).f(fldX)
                                 If iGo4Delta Then
-                                    limiGo4trasf064128.Bits(fldX) = True
-                                    limiGo4trasf064128.wrecX(fldX) = BAR5.vals(bitIDX)
+                                    DeltaCubeBitsAndValues.Bits(fldX) = True
+                                    DeltaCubeBitsAndValues.wrecX(fldX) = BAR5.vals(bitIDX)
                                 End If
                             End If
                         Next fldX
@@ -189,8 +189,8 @@ Partial Public Module FRX_00
                                 bitIDX += 1
                                 BAR5.vals(bitIDX) = oBuf.FbufG(pagNR).f(fldX)
                                 If iGo4Delta Then
-                                    limiGo4trasf064128.Bits(fldX) = True
-                                    limiGo4trasf064128.wrecX(fldX) = BAR5.vals(bitIDX)
+                                    DeltaCubeBitsAndValues.Bits(fldX) = True
+                                    DeltaCubeBitsAndValues.wrecX(fldX) = BAR5.vals(bitIDX)
                                 End If
                             End If
                         Next fldX
@@ -264,8 +264,8 @@ Partial Public Module FRX_00
                             ' every set field of the entry, including fields this page left
                             ' unchanged.
                             If iGo4Delta AndAlso b(fldX) Then
-                                limiGo4trasf064128.Bits(fldX) = True
-                                limiGo4trasf064128.wrecX(fldX) = bar.vals(bitIDX)
+                                DeltaCubeBitsAndValues.Bits(fldX) = True
+                                DeltaCubeBitsAndValues.wrecX(fldX) = bar.vals(bitIDX)
                             End If
                         Next fldX
                         bar.BitArr = b
@@ -292,8 +292,8 @@ Partial Public Module FRX_00
                                 bar.vals(bitIDX) = oBuf.FbufD(pagNR).f(fldX)
                             End If
                             If iGo4Delta AndAlso b(fldX) Then
-                                limiGo4trasf064128.Bits(fldX) = True
-                                limiGo4trasf064128.wrecX(fldX) = bar.vals(bitIDX)
+                                DeltaCubeBitsAndValues.Bits(fldX) = True
+                                DeltaCubeBitsAndValues.wrecX(fldX) = bar.vals(bitIDX)
                             End If
                         Next fldX
                         bar.BitArr = b
@@ -320,8 +320,8 @@ Partial Public Module FRX_00
                                 bar.vals(bitIDX) = oBuf.FbufI(pagNR).f(fldX)
                             End If
                             If iGo4Delta AndAlso barX(fldX) Then
-                                limiGo4trasf064128.Bits(fldX) = True
-                                limiGo4trasf064128.wrecX(fldX) = bar.vals(bitIDX)
+                                DeltaCubeBitsAndValues.Bits(fldX) = True
+                                DeltaCubeBitsAndValues.wrecX(fldX) = bar.vals(bitIDX)
                             End If
                         Next fldX
                         barX.CopyTo(bar.bits, 0)
@@ -347,8 +347,8 @@ Partial Public Module FRX_00
                                 bar.vals(bitIDX) = oBuf.FbufC(pagNR).f(fldX) * 10000
                             End If
                             If iGo4Delta AndAlso b(fldX) Then
-                                limiGo4trasf064128.Bits(fldX) = True
-                                limiGo4trasf064128.wrecX(fldX) = bar.vals(bitIDX)
+                                DeltaCubeBitsAndValues.Bits(fldX) = True
+                                DeltaCubeBitsAndValues.wrecX(fldX) = bar.vals(bitIDX)
                             End If
                         Next fldX
                         bar.BitArr = b
@@ -373,8 +373,8 @@ Partial Public Module FRX_00
                                 bar.vals(bitIDX) = oBuf.FbufT1(pagNR).f(fldX)
                             End If
                             If iGo4Delta AndAlso barX(fldX) Then
-                                limiGo4trasf064128.Bits(fldX) = True
-                                limiGo4trasf064128.wrecX(fldX) = bar.vals(bitIDX)
+                                DeltaCubeBitsAndValues.Bits(fldX) = True
+                                DeltaCubeBitsAndValues.wrecX(fldX) = bar.vals(bitIDX)
                             End If
                         Next fldX
                         barX.CopyTo(bar.bits, 0)
@@ -397,8 +397,8 @@ Partial Public Module FRX_00
                                 bar.vals(bitIDX) = oBuf.FbufG(pagNR).f(fldX)
                             End If
                             If iGo4Delta AndAlso barX(fldX) Then
-                                limiGo4trasf064128.Bits(fldX) = True
-                                limiGo4trasf064128.wrecX(fldX) = bar.vals(bitIDX)
+                                DeltaCubeBitsAndValues.Bits(fldX) = True
+                                DeltaCubeBitsAndValues.wrecX(fldX) = bar.vals(bitIDX)
                             End If
                         Next fldX
                         barX.CopyTo(bar.bits, 0)

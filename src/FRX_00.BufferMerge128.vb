@@ -17,7 +17,7 @@ Partial Public Module FRX_00
         ' LOADING > 
         '
         ' creano le liste BAR5lstx (castings);    per la gestione della chiave in memoria provvede la collection  
-        Dim oStmGr As oDtbType = oStm.oDtb
+        Dim oDtb As oDtbType = oStm.oDtb
 
 #End Region
 
@@ -32,7 +32,7 @@ Partial Public Module FRX_00
         Dim ab As Boolean
         Dim tmpCubDltBitsAndValue As WCF_ServiceObjectTypes.DeltaCubeBitsAndValuesType
 
-        Dim amDataProvider As Boolean = oStmGr.iSlave AndAlso CLST_VISIBLE_CommonTypes.iSlaveData.DataProvider
+        Dim amDataProvider As Boolean = oDtb.iSlave AndAlso CLST_VISIBLE_CommonTypes.iSlaveData.DataProvider
         ' Cube changes are tracked only on a data-provider slave, when oDDv.iBiggest is set and
         ' oDDv.tmpLocalCube is not. tmpCubDltBitsAndValue is assigned and read only under this
         ' flag.

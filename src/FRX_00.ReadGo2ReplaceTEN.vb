@@ -44,12 +44,12 @@ Partial Public Module FRX_00
         Dim MVFgrV() As Integer
         Dim NrGrV As Integer
         Dim MDXNameString As String
-        Dim CountryObj As COMMON_TYPES_D.oDtbType
+        Dim oDtb As COMMON_TYPES_D.oDtbType
         Dim SelRep As Boolean ' gestione del reset dei Sel 
         Dim hasRow As Boolean
         Dim ddvz As TYPES_DB.DDvType
         Dim fso As BoardConnectorStreamReader = Nothing
-        CountryObj = oStm.oDtb
+        oDtb = oStm.oDtb
 
         With oStm.oFrx
             On Error GoTo Ret11
@@ -336,7 +336,7 @@ Partial Public Module FRX_00
 Mark1:
                 '------------------------------// clear RepVar
                 For .frI = 1 To .frCubeVer
-                    ddvz = CountryObj.DDv(.RVars(.frI).DDv)
+                    ddvz = oDtb.DDv(.RVars(.frI).DDv)
                     ' Variables mapped to XESCLUDI and those not flagged for replace are left
                     ' untouched.
                     If .RVars(.frI).tbl = "XESCLUDI" Then Continue For
@@ -421,7 +421,7 @@ Mark1:
             ' read entities are reloaded.
             If r1ok Then
                 For .frI = 1 To .frE
-                    CountryObj.ENT(.Rents(.frI).TABL).BLoadCodeDic(oStm)
+                    oDtb.ENT(.Rents(.frI).TABL).BLoadCodeDic(oStm)
                 Next
             End If
         End With

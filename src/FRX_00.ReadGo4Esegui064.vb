@@ -62,8 +62,8 @@ Partial Public Module FRX_00
 
         Dim TIPOn As readCubeVerType
         Dim Fwk As Boolean
-        ' Character 44 is a comma, so appJA means the decimal separator is a comma.
-        Dim appJA As Boolean = (wbDecChar = 44)
+        ' Character 44 is a comma, so ITA means the decimal separator is a comma.
+        Dim ITA As Boolean = (wbDecChar = 44)
 
 
         Dim oDtb As oDtbType = oStm.oDtb
@@ -318,7 +318,7 @@ L1:
                             Case 0
                                 ' With a comma decimal separator, CDbl is used because it follows
                                 ' the locale. Val only accepts a period.
-                                If appJA Then
+                                If ITA Then
                                     oFrx.Vals(r).VarValOK = CDbl(oFrx.Vals(r).VarVal) <> 0
                                 Else
                                     oFrx.Vals(r).VarValOK = Val(oFrx.Vals(r).VarVal) <> 0
@@ -350,7 +350,7 @@ L1:
                         End Select
 
                         If oFrx.Vals(r).VarValType = 0 Then
-                            If appJA Then
+                            If ITA Then
                                 ' divi scales the value. For example, "1500" with divi 1000 gives
                                 ' 1.5.
                                 oFrx.Vals(r).VarDbl = CDbl(oFrx.Vals(r).VarVal) / oFrx.Vals(r).divi
@@ -367,7 +367,7 @@ L1:
                             oFrx.ValAcr(oFrx.iacr, d, r) = oCon.NDST.GetValue(CInt(oFrx.Vals(r).sVal) - 1 + (d - 1)).ToString()
                         Else
                             oFrx.ValAcr(oFrx.iacr, d, r) = Mid(Line, oFrx.Vals(r).sVal + (oFrx.Vals(r).wVal * (d - 1)), oFrx.Vals(r).wVal)
-                            If appJA Then
+                            If ITA Then
                                 oFrx.ValAcr(oFrx.iacr, d, r) = oFrx.ValAcr(oFrx.iacr, d, r).Replace(","c, "."c)
                             End If
                         End If

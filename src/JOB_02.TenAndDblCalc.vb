@@ -145,11 +145,11 @@ Partial Public Module JOB_02
             If TimeLagUse Then
                 HsLag = 0
                 Dim LagUse As Boolean = False
-                Dim huecoConTimeLag As Int32 = vSid(oDDv.Dims.nrd)
-                If Not TimeLag.ContainsKey(huecoConTimeLag) Then
+                Dim iTime As Int32 = vSid(oDDv.Dims.nrd)
+                If Not TimeLag.ContainsKey(iTime) Then
                     LagUse = True
                 Else
-                    If TimeLag(huecoConTimeLag) = 0 Then LagUse = True
+                    If TimeLag(iTime) = 0 Then LagUse = True
                 End If
                 ' A missing or zero lag yields 0. The source indices and the 0 are cached, so a
                 ' repeat of the same indices also returns 0.
@@ -161,7 +161,7 @@ Partial Public Module JOB_02
 
                 ' The lag moves the last dimension index backwards. For example, a lag of 2
                 ' gives HsLag -2, so index 100 reads index 98.
-                HsLag = -TimeLag(huecoConTimeLag)
+                HsLag = -TimeLag(iTime)
             End If
             If HsLag <> 0D Then vSid(oDDv.Dims.nrd) = CInt(vSid(oDDv.Dims.nrd) + HsLag)
 
@@ -188,14 +188,14 @@ Partial Public Module JOB_02
             For Each skey As UInt32() In BAR5TEN(iMap0).Keys() 'ho + rowkeys
                 If InstatH(oDDvTgt.Dims, skey) Then
                     Dim dicHs = BAR5TEN(iMap0)(skey)
-                    For Each inuh As Int32 In dicHs.Keys()
+                    For Each iH As Int32 In dicHs.Keys()
                         ' Only slices that are in status and columns with SelJ = 1 are recomputed.
                         ' All other cells keep their stored values.
-                        If JarrModListTgtTEN(iMap0)(inuh).InStatus = False Then Continue For
+                        If JarrModListTgtTEN(iMap0)(iH).InStatus = False Then Continue For
 
-                        Dim ba5 = dicHs(inuh)
+                        Dim ba5 = dicHs(iH)
                         For j As Int16 = 0 To oDDvTgt.h_FLD_UB
-                            If JarrModListTgtTEN(iMap0)(inuh).SelJ(j) <> 1 Then Continue For
+                            If JarrModListTgtTEN(iMap0)(iH).SelJ(j) <> 1 Then Continue For
 
                             For i As Int16 = 0 To bTgt0 - 1
                                 ' Block i is bound to formula variable A plus i, so block 0 is A
@@ -206,7 +206,7 @@ Partial Public Module JOB_02
                             ' stored as 2500.
                             ba5(bTgt0)(j) = EngAlg.formula.Value * coeff 'Evaluator_Parse
                         Next j 'END_FOR
-                    Next inuh
+                    Next iH
                 End If
             Next skey
         End Sub
@@ -221,11 +221,11 @@ Partial Public Module JOB_02
                 If InstatH(oDDvTgt.Dims, skey) = False Then Continue For
 
                 Dim dicHs As Dictionary(Of Int32, List(Of Double())) = BAR5TEN(iMap0)(skey)
-                For Each inuh As Int32 In dicHs.Keys()
-                    If JarrModListTgtTEN(iMap0)(inuh).InStatus = False Then Continue For
-                    Dim ba5 As List(Of Double()) = dicHs(inuh)
+                For Each iH As Int32 In dicHs.Keys()
+                    If JarrModListTgtTEN(iMap0)(iH).InStatus = False Then Continue For
+                    Dim ba5 As List(Of Double()) = dicHs(iH)
                     For j As Int16 = 0 To oDDvTgt.h_FLD_UB
-                        If JarrModListTgtTEN(iMap0)(inuh).SelJ(j) <> 1 Then Continue For
+                        If JarrModListTgtTEN(iMap0)(iH).SelJ(j) <> 1 Then Continue For
                         '=== Patron Formulas por Dimension usando Engine-Numerico ========================
                         For i2 As Int16 = 1 To oLay.BlockNr
                             ' Sheet row i2 receives block i2, read from list slot i2 - 1. The
@@ -239,7 +239,7 @@ Partial Public Module JOB_02
                         EngAlg.SF.Recalculate()
                         ba5(bTgt0)(j) = EngAlg.SF.GetValue(bTgt, 0)
                     Next j 'END_FOR
-                Next inuh
+                Next iH
             Next skey
         End Sub
         '=================================================================================================

@@ -720,11 +720,11 @@ JokerMultiNext1:
             'INSTAT Condizionale . . .
             LP.DHcnj = 0.0#
 
-            Dim BitHitJumpStart As Boolean = False
+            Dim OsBit As Boolean = False
 
             'DIM MatchBit . . .
             If CNJ > 0 Then
-                BitHitJumpStart = oStm.oDtb.DDj(CNJ).EngineBit = BoardSharedStructures.EngineBit.BtDM
+                OsBit = oStm.oDtb.DDj(CNJ).EngineBit = BoardSharedStructures.EngineBit.BtDM
                 JarrGet_AJ(CNJ, 0)
             ElseIf LP.mNRD = 1 Then  'SpaceAnalysis . . .
                 JarrSet_AN(oDDv.Dims.DDe(1), wDDv)
@@ -737,9 +737,9 @@ JokerMultiNext1:
             End If
 
             ' The outer test picks the key type of oDDv: Decimal keys for BtDM and Double keys
-            ' otherwise. BitHitJumpStart picks the joint array, jarr128 or jarr064.
+            ' otherwise. OsBit picks the joint array, jarr128 or jarr064.
             If oDDv.EngineBit = BoardSharedStructures.EngineBit.BtDM Then
-                If BitHitJumpStart Then
+                If OsBit Then
                     For i_key As Integer = 0 To oDDv.BAR5128.Count - 1
                         Dim KeyVals As BoardUtilities.TypedPairFast(Of Integer, Decimal) = oDDv.BAR5128.tpKeys(i_key)
                         If InstatH(KeyVals.Second) Then
@@ -789,7 +789,7 @@ JokerMultiNext1:
 
                 End If
 
-            ElseIf BitHitJumpStart Then
+            ElseIf OsBit Then
                 For i_key As Integer = 0 To oDDv.BAR5064.Count - 1
                     Dim KeyVals As BoardUtilities.TypedPairFast(Of Integer, Double) = oDDv.BAR5064.tpKeys(i_key)
                     If InstatH(KeyVals.Second) Then

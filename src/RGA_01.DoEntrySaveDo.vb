@@ -502,10 +502,10 @@ Partial Module RGA_01
             End If
             ' Packs page and cube into one key, e.g. PAG 12 with iDDv 7 gives 120007. Keys stay
             ' distinct only while iDDv is below 10000.
-            Dim h101 As UInt64 = (PAG * 10000 + oDDv.iDDv)
+            Dim Pag0 As UInt64 = (PAG * 10000 + oDDv.iDDv)
             ' TryAdd ignores a key that is already present, so each page is queued for alignment
             ' only once per session.
-            oStm.SessionDTB.tenPagesToAlign(absSLC).TryAdd(h101, Nothing)
+            oStm.SessionDTB.tenPagesToAlign(absSLC).TryAdd(Pag0, Nothing)
             '#End Region
 
             '#Region "indexing the CNJ target page AND position inside page"

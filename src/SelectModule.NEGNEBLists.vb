@@ -256,8 +256,8 @@ Partial Module SelectModule
         End If
     End Sub
     Public Sub SelNEBList6log(oStm As oStmType, ByRef wNEB() As Double, ByRef wNEBini As Integer, ByRef FisDDe As Short, ByRef VisDDe As Short, ByRef TbyDDe As Short, ByRef punta As Integer, ByRef Rofs As Short, ByRef RofsTby As Short)
-        Dim CuoriSss() As Integer
-        Dim errore As Integer
+        Dim ListRelated() As Integer
+        Dim ListRelatedNr As Integer
         oStm.oDtb.ENT(VisDDe).BIdxSeek(oStm, punta)
         If Not oStm.SessionDTB.oEnt(VisDDe).NoMatch Then
             Dim p As Integer
@@ -268,30 +268,30 @@ Partial Module SelectModule
                 ' GetListRelated.
                 p = oStm.oDtb.ENT(VisDDe).B_RelMoreGet(oStm, Rofs)
             End If
-            oStm.oDtb.ENT(FisDDe).GetListRelated(oStm, RofsTby, p, CuoriSss, errore)
+            oStm.oDtb.ENT(FisDDe).GetListRelated(oStm, RofsTby, p, ListRelated, ListRelatedNr)
 
 
-            ' errore is read as the number of entries in CuoriSss, starting from index 1.
-            For ii As Integer = 1 To errore
+            ' ListRelatedNr is read as the number of entries in ListRelated, starting from index 1.
+            For ii As Integer = 1 To ListRelatedNr
                 ' wNEB holds Doubles, so True is stored as -1.
-                wNEB(wNEBini + CuoriSss(ii)) = True
+                wNEB(wNEBini + ListRelated(ii)) = True
             Next
         End If
     End Sub
 
     Public Sub SelNEBList6fis(oStm As oStmType, ByRef wNEB() As Double, ByRef wNEBini As Integer, ByRef FisDDe As Short, ByRef punta As Integer, ByRef Rofs As Short)
-        Dim CuoriSss() As Integer
-        Dim errore As Integer
+        Dim ListRelated() As Integer
+        Dim ListRelatedNr As Integer
         oStm.oDtb.ENT(FisDDe).BIdxSeek(oStm, punta)
         If Not oStm.SessionDTB.oEnt(FisDDe).NoMatch Then
             If Rofs = 0 Then
                 wNEB(wNEBini + punta) = True
             Else
                 Dim p As Integer = oStm.oDtb.ENT(FisDDe).B_RelMoreGet(oStm, Rofs)
-                oStm.oDtb.ENT(FisDDe).GetListRelated(oStm, Rofs, p, CuoriSss, errore)
+                oStm.oDtb.ENT(FisDDe).GetListRelated(oStm, Rofs, p, ListRelated, ListRelatedNr)
 
-                For ii As Integer = 1 To errore
-                    wNEB(wNEBini + CuoriSss(ii)) = True
+                For ii As Integer = 1 To ListRelatedNr
+                    wNEB(wNEBini + ListRelated(ii)) = True
                 Next
             End If
 

@@ -425,7 +425,7 @@ Partial Module SelectModule
 		Dim ini As Integer
 		Dim ret As Integer
 		Dim th As Short = oStm.oDtb.EntTbl(oStm.SessionDTB.oScr.Ents(e).idx)
-		Dim TmXdm As Byte = oStm.SessionDTB.oSel.SelFlag(oStm.oDtb.DDe(th).Tree)
+		Dim curFLG As Byte = oStm.SessionDTB.oSel.SelFlag(oStm.oDtb.DDe(th).Tree)
 		ini = oStm.SessionDTB.oScr.Ents(e).LstIni + 1
 		pk = oStm.SessionDTB.oScr.Ents(e).LstEnd
 		ret = 0
@@ -459,7 +459,7 @@ Partial Module SelectModule
 				XelPeriods(oStm, per, True, it)
 				If it > 0 Then
 					If oStm.SessionDTB.oScr.Ents(e).G3period = 2 Then it -= 1
-					If oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + it) = TmXdm Then fnd = True
+					If oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + it) = curFLG Then fnd = True
 					If fnd Then
 						ret = it
 						Return ret
@@ -475,7 +475,7 @@ Partial Module SelectModule
 						Case 1, 2
 							per = "-" & th.ToString("00") & oStm.SessionDTB.oScr.Ents(e).G3period
 							XelPeriods(oStm, per, True, it)
-							If it > 0 AndAlso oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + it) = TmXdm Then fnd = True
+							If it > 0 AndAlso oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + it) = curFLG Then fnd = True
 					End Select
 					If fnd Then
 						ret = it
@@ -484,7 +484,7 @@ Partial Module SelectModule
 					' Entities 1, 7 and 6 scan the NEG list backwards and return here even when
 					' nothing matched, so G3noAll never applies to them.
 					For lp = pk To ini Step -1
-						If oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + oStm.oLay.NEG(lp).idx) = TmXdm Then
+						If oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + oStm.oLay.NEG(lp).idx) = curFLG Then
 							ret = oStm.oLay.NEG(lp).idx
 							Return ret
 						End If
@@ -495,7 +495,7 @@ Partial Module SelectModule
 		If oStm.SessionDTB.oScr.Ents(e).G3noAll Then
 			' Other entities take the first selected NEG entry in list order.
 			For lp = ini To pk
-				If oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + oStm.oLay.NEG(lp).idx) = TmXdm Then
+				If oStm.SessionDTB.oSel.SelA(oStm.oDtb.DDe(th).SelIni - oStm.oDtb.DDe(th).xMin + 1 + oStm.oLay.NEG(lp).idx) = curFLG Then
 					ret = oStm.oLay.NEG(lp).idx
 					Exit For
 				End If

@@ -62,9 +62,9 @@ Partial Public Module TYPES_DB
                         ' The sync key packs the page number and iDDv into one number, for example
                         ' page 7 with iDDv 3 gives 70003. Keys stay distinct only while iDDv is
                         ' below 10000.
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                         If Me.oDDv.tenVarianceList.Count > 0 Then
                             ' In this branch the variance copy is made only when page alignment is
                             ' active. It is taken before Clear, while the page can still be read
@@ -118,9 +118,9 @@ Partial Public Module TYPES_DB
 
                         ' The original page number is used, matching the numbering in effect
                         ' before this call.
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                     End If
 
                 Next
@@ -220,9 +220,9 @@ Partial Public Module TYPES_DB
                         Dim tenNDCpageNr As UInt32 = tenNDC_DICS(tenNDC_PK)
 
                         ' Page number times 10000 plus iDDv, so page 7 with iDDv 3 gives 70003.
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                         If Me.oDDv.tenVarianceList.Count > 0 Then
                             ' The variance copy is taken only with page alignment active, and
                             ' before Clear.
@@ -264,9 +264,9 @@ Partial Public Module TYPES_DB
 
                     If bPageAlign = True Then
 
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                     End If
 
                 Next
@@ -357,9 +357,9 @@ Partial Public Module TYPES_DB
                     For Each tenNDC_PK In tenNDC_PKs_toRemove
                         Dim tenNDCpageNr As UInt32 = tenNDC_DICS(tenNDC_PK)
 
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                     Next
                 End If
 
@@ -389,9 +389,9 @@ Partial Public Module TYPES_DB
 
                     If bPageAlign = True Then
 
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                     End If
 
                 Next
@@ -482,9 +482,9 @@ Partial Public Module TYPES_DB
                     For Each tenNDC_PK In tenNDC_PKs_toRemove
                         Dim tenNDCpageNr As UInt32 = tenNDC_DICS(tenNDC_PK)
 
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNr * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                     Next
                 End If
 
@@ -514,9 +514,9 @@ Partial Public Module TYPES_DB
 
                     If bPageAlign = True Then
 
-                        Dim tmpTHRcrc8 As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
+                        Dim IdxIJ As ULong = CULng(tenNDCpageNrCNYcbl * 10000.0 + Me.oDDv.iDDv)
 
-                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(tmpTHRcrc8, 0)
+                        oStm.SessionDTB.tenPagesToAlign(Me.iMap0).TryAdd(IdxIJ, 0)
                     End If
 
                 Next
