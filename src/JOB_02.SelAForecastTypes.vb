@@ -38,7 +38,7 @@ Partial Public Module JOB_02
                     Dim tenDDj = oDDv.BAR5TEN.tenDDj
                     ' Pages of this type are read with variance mode 0. The input branch below
                     ' calls PageGet_I, which takes no mode.
-                    Dim page = oDDv.BAR5TEN.PageGet_S(iMap0, referredKey, CType(0, VarianceModeEnum))
+                    Dim page = oDDv.BAR5TEN.PageGet_S(iMap0, referredKey, VarianceModeEnum.BaseLine)
                     For Each pageKey In page.cptr.Keys
                         ' Pages whose target entry is not InStatus are skipped whole, so none of
                         ' their cells reach the target key set.
@@ -95,7 +95,7 @@ Partial Public Module JOB_02
                 ' These steps match the branch above; only the page getter differs.
                 Case TYPE_.JGRID_, TYPE_.JFILt_
                     Dim tenDDj = oDDv.BAR5TEN.tenDDj
-                    Dim page = oDDv.BAR5TEN.PageGet_D(iMap0, referredKey, CType(0, VarianceModeEnum))
+                    Dim page = oDDv.BAR5TEN.PageGet_D(iMap0, referredKey, VarianceModeEnum.BaseLine)
                     For Each pageKey In page.cptr.Keys
                         If JarrModListTgtTEN(iMap0) (pageKey).InStatus Then
                             Dim pageCbits = page.cptr (pageKey).bits

@@ -54,7 +54,7 @@ Partial Public Module TYPES_DB
 
                 Dim pageIdx As UInteger = d2(keyH)
                 ' Pages are always read with variance mode 0 here.
-                Dim oPage As BAR5TENpageTypeS = oDDv.BAR5TEN.PageGet_S(CShort(iMap0), pageIdx, CType(0, VarianceModeEnum))
+                Dim oPage As BAR5TENpageTypeS = oDDv.BAR5TEN.PageGet_S(CShort(iMap0), pageIdx, VarianceModeEnum.BaseLine)
 
                 For Each chapterKey As Integer In oPage.cptr.Keys
 
