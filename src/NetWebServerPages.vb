@@ -67,6 +67,7 @@ Module NetWebServerPages
             layout.DD = oStm.oDtb.DDChangedAsk(oStm, "")
             Return layout
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -101,6 +102,7 @@ Module NetWebServerPages
             Return strCmpO
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Function

@@ -130,16 +130,17 @@ Public Class QueryTests
         Assert.Equal(2, lay.KeepTop)
     End Sub
 
-    ' ---- Error paths: the pages swallow every error and answer Nothing ----
+    ' ---- Error paths: a failed query ends with its error ----
 
     <Fact>
-    Public Sub FailedQueriesAnswerNothing()
+    Public Sub FailedQueriesEndWithTheirError()
         TestEngine.RevenueDatabase("QErr")
-        Assert.Null(Query("QErr", "DATABASE ""QErrMissing""|BYROW ""Store""|SHOW ""Revenue"""))
+        Dim Fails = Function(Text As String, Pivot As Boolean) Assert.Throws(Of BoardServerException)(Function() Query("QErr", Text, Pivot)).ErrorCode
+        Assert.Equal(BoardErrorCodes.SERVER_DATABASE_NOT_FOUND, Fails("DATABASE ""QErrMissing""|BYROW ""Store""|SHOW ""Revenue""", False))
         ' no cube block: no view to compute the rows on
-        Assert.Null(Query("QErr", "DATABASE ""QErr""|BYROW ""Store""|SHOW ""1+2"""))
+        Assert.Equal(CType(3001, BoardErrorCodes), Fails("DATABASE ""QErr""|BYROW ""Store""|SHOW ""1+2""", False))
         ' a pivot table needs an entity by row; with one it adds the row entity as a column
-        Assert.Null(Query("QErr", "DATABASE ""QErr""|SHOW ""Revenue""|SHOW ""1+2""", True))
+        Assert.Equal(BoardErrorCodes.CANNOT_DO_PIVOT_TABLE_ON_COL, Fails("DATABASE ""QErr""|SHOW ""Revenue""|SHOW ""1+2""", True))
         Assert.Contains("1;Store ROM;150;3;Store ROM", Grid(Query("QErr", "DATABASE ""QErr""|BYROW ""Store""|SHOW ""Revenue""|SHOW ""1+2""", True)))
     End Sub
 
@@ -149,11 +150,12 @@ Public Class QueryTests
     Public Sub QueryCountLimitHoldsWithoutAKey()
         TestEngine.SalesDatabase("QLim")
         Dim q = "DATABASE ""QLim""|BYROW ""Customer""|SHOW ""Sales""|SHOW ""1+2"""
-        Dim last As LayoutResponse = Nothing
-        For i = 1 To 11
-            last = Direct("QLim", q, Unlimited:=False)
-        Next
-        Assert.Null(last)
+        Dim ex = Assert.Throws(Of BoardServerException)(Sub()
+                                                            For i = 1 To 11
+                                                                Direct("QLim", q, Unlimited:=False)
+                                                            Next
+                                                        End Sub)
+        Assert.Equal(BoardErrorCodes.LICENSE_QUERY_LIMIT, ex.ErrorCode)
         Assert.NotNull(Query("QLim", q))
     End Sub
 
@@ -172,6 +174,9 @@ Public Class QueryTests
             Assert.Equal({Nothing, "Store MIL", "45.5", "3"}, a(3).Select(Function(x) If(x Is Nothing, Nothing, CStr(x))).ToArray())
             Assert.EndsWith("1;Store ROM;150;3" & vbLf & "2;Store MIL;45.5;3" & vbLf & "3;Store TUR;8;3" & vbLf & "4;Store NAP;;3" & vbLf & ";TOTAL;203.5;12" & vbLf,
                             Grid(NetWebServerPages.WSPgetLayoutResponse(oStm, q, New FPSpreadParams(FPSpreadParams.OutputTypeEnum.AsArray), False, rq)))
+            ' a failed query ends with its error, as on the layout page
+            Dim ex = Assert.Throws(Of BoardServerException)(Function() NetWebServerPages.WSPgetArray(oStm, "DATABASE ""QArr""|BYROW ""Store""|SHOW ""1+2""", New FPSpreadParams(FPSpreadParams.OutputTypeEnum.AsArray), False, rq))
+            Assert.Equal(CType(3001, BoardErrorCodes), ex.ErrorCode)
         Finally
             PreStreamOUT(rq, oStm, rc)
         End Try
