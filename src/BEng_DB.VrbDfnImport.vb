@@ -577,10 +577,10 @@ Partial Public Module BEng_DB
 
                 If Row_Splitted IsNot Nothing Then
 
-                    If Dt.Rows.Count = 0 Then
-                        'create columns
-                        For j As Integer = 0 To UBound(Row_Splitted)
-                            If HasHeaders Then
+                    If Dt.Columns.Count <= UBound(Row_Splitted) Then
+                        'create columns, and more for a row with more fields
+                        For j As Integer = Dt.Columns.Count To UBound(Row_Splitted)
+                            If HasHeaders AndAlso j <= UBound(GetRigaSplitted(wFileHeaders, CSVchar, False)) Then
                                 HeadersSplitted = GetRigaSplitted(wFileHeaders, CSVchar, False)
 
                                 'fix columns name to prevent duplicate columnName of datatable

@@ -149,11 +149,13 @@ Public Class DataReadTests
 
     <Fact>
     Public Sub CsvPreviewSkipsTheHeaderAndStartsAtTheRow()
-        Dim dir = SourceFolder("C1Preview", "p.csv", "D;C;V" & vbCrLf & "1;a;10" & vbCrLf & "2;b;20" & vbCrLf & "3;c;30" & vbCrLf)
+        Dim dir = SourceFolder("C1Preview", "p.csv", "D;C;V" & vbCrLf & "1;a;10" & vbCrLf & "2;b;20" & vbCrLf & "3;c;30;x" & vbCrLf)
         Dim r = Net_DataRead.RED_GetCSVparseFile(TestEngine.Request(""), dir, "p.csv", 2, 5, ";"c, True)
         Assert.Equal(2, r.DataTable.Rows.Count)
         Assert.Equal("b", CStr(r.DataTable.Rows(0)(1)))
         Assert.Equal("C", r.DataTable.Columns(1).ColumnName)
+        ' a row with more fields than the header adds a column for them
+        Assert.Equal("x", CStr(r.DataTable.Rows(1)("Field#4")))
     End Sub
 
     <Fact>
