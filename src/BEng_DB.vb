@@ -387,7 +387,7 @@ Partial Public Module BEng_DB
                     End If
                 Next
                 ' Decimal multiplication throws OverflowException above Decimal.MaxValue. The
-                ' Catch below swallows it, so nothing after this point is computed or saved.
+                ' Catch below passes it on, and nothing after this point is computed or saved.
                 If PK_CNJ * DimsPk_CNJ > H_ENG_128 Then
                     BitDDv(DDv) = EngineBit.EB3
                 Else
@@ -522,9 +522,10 @@ Partial Public Module BEng_DB
                 Next
             End If
         Catch ex As Exception
-            ' Any exception ends the call silently. Definitions already serialized before it stay
+            ' Any exception goes on to the caller. Definitions already serialized before it stay
             ' written.
             Err.Clear()
+            Throw
         Finally
             For iDDe As Integer = 11 To oDtb.DDeNr
                 If oDtb.DDe(iDDe).dmx = 0 Then oDtb.DDe(iDDe).dmx = DmxKept(iDDe)
