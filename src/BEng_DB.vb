@@ -32,7 +32,18 @@ Partial Public Module BEng_DB
     Public oUsrMain As New oUsrType
     Public DtbList As New List(Of String)
     Public DTBs As New Dictionary(Of String, oDtbType)(StringComparer.InvariantCultureIgnoreCase)
-    Public DTBsSecurityActive As Boolean = False
+    Private SecurityActiveSetting As Boolean = False
+    ' True only on the thread that defines the security database's own entities and cubes, which
+    ' sees security off while other requests keep their checks.
+    <ThreadStatic()> Public SecurityOffOnThisThread As Boolean
+    Public Property DTBsSecurityActive As Boolean
+        Get
+            Return SecurityActiveSetting AndAlso Not SecurityOffOnThisThread
+        End Get
+        Set(value As Boolean)
+            SecurityActiveSetting = value
+        End Set
+    End Property
     Public DTBSecurityActive As New List(Of String)
     Public MkFolderListDone As New HashSet(Of String)(StringComparer.InvariantCultureIgnoreCase)
     ''' <summary>

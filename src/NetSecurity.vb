@@ -939,15 +939,15 @@ Public Module NetSecurity
           cRequest.CacheVersion = String.Empty
           cRequest.DbName = "~Security"
 
-          ' DTBsSecurityActive is False only while the definition call runs, and it is set to
-          ' True afterwards whatever it was before. Errors from the call are ignored; the rescan
-          ' below decides whether to go on.
-          DTBsSecurityActive = False
+          ' Security is off on this thread only while the definition call runs, so other requests
+          ' keep their checks. Errors from the call are ignored; the rescan below decides whether
+          ' to go on.
+          SecurityOffOnThisThread = True
           Try
             Net_Database.DTB_EntitiesDefinitionSet(cRequest, groupsList, allEntities, oDtb.BeXmlHDR.EntCutOff, False)
           Catch ex As Exception
           End Try
-          DTBsSecurityActive = True
+          SecurityOffOnThisThread = False
 
           For c_de As Short = 11 To oDtb.DDeNr
             If oDtb.DDe(c_de).est.ToUpper = "FOLDER PROFILE LIST" Then
@@ -990,12 +990,12 @@ Public Module NetSecurity
           newCubeVersion.ProtocolIdx = 0
           userHasProfileCube.Version.Add(newCubeVersion)
 
-          DTBsSecurityActive = False
+          SecurityOffOnThisThread = True
           Try
             Net_Database.DTB_CubeDefine(cRequest, userHasProfileCube, BoardSharedStructures.CubeVersionsCreationMode.FullCreation, userHasProfile_Groups, False, False)
           Catch ex As Exception
           End Try
-          DTBsSecurityActive = True
+          SecurityOffOnThisThread = False
 
         End If
 
