@@ -1445,6 +1445,12 @@ Public NotInheritable Class Net_Procedure
 
 #If Not LightVersion Then
 
+    ' Valet blends and variation resets that run at once share one saved saving policy: the first
+    ' to start keeps it and the last to end puts it back.
+    Private Shared ReadOnly TmpValetLock As New Object
+    Private Shared TmpValetUsers As Integer
+    Private Shared TmpValet As BoardUtilities.SavingPolicyEnum
+
     <SoftKill>
     Public Shared Function FLW_ValetDetectAndBlend(ByVal Request As BoardSharedStructures.ClientRequest, ShortFileNameWithExtension As String, ValetFilterName As String, CubesModeReplace As Boolean, Encoding As String) As BoardSharedStructures.ActionResponse
 
@@ -1452,10 +1458,13 @@ Public NotInheritable Class Net_Procedure
         Dim oStm As COMMON_TYPES_NET.oStmType
         Dim MyPreStream As InnedModeEnum = InnedModeEnum.NoValue
 
-        Dim TmpValet As BoardUtilities.SavingPolicyEnum = ServerSettings.Default.SavingPolicy
         Try
 
-            ServerSettings.Default.SavingPolicy = BoardUtilities.SavingPolicyEnum.DetachFacts
+            SyncLock TmpValetLock
+                If TmpValetUsers = 0 Then TmpValet = ServerSettings.Default.SavingPolicy
+                TmpValetUsers += 1
+                ServerSettings.Default.SavingPolicy = BoardUtilities.SavingPolicyEnum.DetachFacts
+            End SyncLock
 
             'PROCEDURE STARTUP LOGIC
             MyPreStream = Z_Users.PreStreamIN(oStm, Request, DbModeEnum.DD_RESETTABLE, False, False, False, "", "", False, Nothing, False, False, False, False, True, False, Nothing)
@@ -1515,7 +1524,10 @@ Public NotInheritable Class Net_Procedure
 
         Finally
 
-            ServerSettings.Default.SavingPolicy = TmpValet
+            SyncLock TmpValetLock
+                TmpValetUsers -= 1
+                If TmpValetUsers = 0 Then ServerSettings.Default.SavingPolicy = TmpValet
+            End SyncLock
 
             'PROCEDURE STOP LOGIC
             Z_Users.PreStreamOUT(Request, oStm, MyPreStream)
@@ -1534,10 +1546,13 @@ Public NotInheritable Class Net_Procedure
         Dim oStm As COMMON_TYPES_NET.oStmType
         Dim MyPreStream As InnedModeEnum = InnedModeEnum.NoValue
 
-        Dim TmpValet As BoardUtilities.SavingPolicyEnum = ServerSettings.Default.SavingPolicy
         Try
 
-            ServerSettings.Default.SavingPolicy = BoardUtilities.SavingPolicyEnum.DetachFacts
+            SyncLock TmpValetLock
+                If TmpValetUsers = 0 Then TmpValet = ServerSettings.Default.SavingPolicy
+                TmpValetUsers += 1
+                ServerSettings.Default.SavingPolicy = BoardUtilities.SavingPolicyEnum.DetachFacts
+            End SyncLock
 
             'PROCEDURE STARTUP LOGIC
             MyPreStream = Z_Users.PreStreamIN(oStm, Request, DbModeEnum.READ_ONLY, True, False, False, "", "", False, Nothing, False, False, False, False, False, False, Nothing)
@@ -1574,7 +1589,10 @@ Public NotInheritable Class Net_Procedure
 
         Finally
 
-            ServerSettings.Default.SavingPolicy = TmpValet
+            SyncLock TmpValetLock
+                TmpValetUsers -= 1
+                If TmpValetUsers = 0 Then ServerSettings.Default.SavingPolicy = TmpValet
+            End SyncLock
 
             'PROCEDURE STOP LOGIC
             Z_Users.PreStreamOUT(Request, oStm, MyPreStream)
