@@ -334,7 +334,7 @@ Module NetWebServerPages
 
                             ElseIf SoU(1) = "RULE" Then
 
-                                i = ParseText("Rule", rowL)
+                                i = ParseText(ap1 & "Rule" & ap1, rowL)
                                 If Not String.IsNullOrEmpty(i) Then
                                     For Each oRul As RULES_00.oRulType In oStm.oDtb.Rules.Values
                                         ' Titles compare without regard to case; only the first
