@@ -388,9 +388,10 @@ Module NetWebServerPages
                                     oStm.oLay.Block(oStm.oLay.BlockNr).BlockFunction = BlockFunction
                                 End If
 
-                                If Not isFormula Then
-                                    ' A one-character name, or one holding ( + - * / ^ &, is taken
-                                    ' as a formula and stored as both expression and heading.
+                                If Not isFormula AndAlso BlockFunction = 0 Then
+                                    ' A name that is no function, of one character or holding
+                                    ' ( + - * / ^ &, is taken as a formula and stored as both
+                                    ' expression and heading.
                                     isFormula = (Len(So(1)) = 1 Or InStr(So(1), "(") > 0 Or InStr(So(1), "+") > 0 Or InStr(So(1), "-") > 0 Or InStr(So(1), "*") > 0 Or InStr(So(1), "/") > 0)
                                     If Not isFormula Then
                                         isFormula = (InStr(So(1), "^") > 0 Or InStr(So(1), "&") > 0)

@@ -109,6 +109,13 @@ Public Class QueryTests
         g = Grid(Query("QFun", "DATABASE ""QFun""|BYROW ""Store""|BYCOLUMN ""Year""|SHOW ""Revenue""|SHOW ""1+2"""))
         Assert.Contains("Revenue" & vbLf & "2021", g)
         Assert.Contains("1;Store ROM;;150;;150;3" & vbLf & "2;Store MIL;;45.5;;45.5;3" & vbLf & "3;Store TUR;;8;;8;3" & vbLf & "4;Store NAP;;;;;3" & vbLf & ";TOTAL;;203.5;;203.5;12", g)
+        ' "80-95" is the ranking function alone, no formula; "Rule" "title" adds that rule's block
+        Dim rules As New RulesXmlList
+        rules.Records.Add(New RecordRule With {.RuleIdx = 1, .Title = "Double", .EntityIdx = 11, .RuleElement = {New RuleElementType With {.ElementIdx = 4, .Formula = "ROM*2"}}})
+        Net_Database.DTB_RulesSave(TestEngine.Request("QFun"), rules)
+        Dim lay As TYPES_Layout.LayoutType = Nothing
+        Direct("QFun", "DATABASE ""QFun""|BYROW ""Store""|SHOW ""Revenue""|SHOW ""80-95""|SHOW ""Rule"" ""Double""", Layout:=lay)
+        Assert.Equal({"1:0", "3:6", "4:1"}, Enumerable.Range(1, lay.BlockNr).Select(Function(n) lay.Block(n).tipo & ":" & If(lay.Block(n).tipo = 4, lay.Block(n).RuleIdx, lay.Block(n).BlockFunction)).ToArray())
     End Sub
 
     ' Options of a SHOW row: REFERTO gives each entity the element after it (by name or {index}),
