@@ -441,7 +441,7 @@ UsciteNBlocchi:
                     End If
                 Next LayProps.blk 'For
                 ' All queued blocks must finish before rows are hidden or ValuesJ is resized.
-                If EvtBlkList.Count > 0 Then Z_Common.WAIT_JOIN_HERE(EvtBlkList)
+                If EvtBlkList.Count > 0 Then Z_Common.WAIT_JOIN_HERE(EvtBlkList) : EvtBlkList.Clear()
                 ' Reached after a pass that ran with doM False. Rows are hidden and ValuesJ sized
                 ' from ThisRow before the full pass. A running job stops here instead.
                 If LayProps.MayBeEmpty And Not doM And Not oStm.oLay.LancioBreak Then
@@ -522,10 +522,13 @@ FineNBlocchi:
                 Next
             End If
         Catch ex As Exception
+            oStm.oLay.LancioBreak = -1
+            oStm.oLay.LancioBreakErrNr = Err.Number
         Finally
-            ' Always runs, even after Exit Sub. It undoes the forecast selection made with mode 1
-            ' at the start, and errors there are swallowed so the entity indexes for 1 to DDeNr
-            ' are still rebuilt.
+            ' Always runs, even after Exit Sub. Blocks still queued to pool threads finish first.
+            ' It then undoes the forecast selection made with mode 1 at the start, and errors
+            ' there are swallowed so the entity indexes for 1 to DDeNr are still rebuilt.
+            If EvtBlkList.Count > 0 Then Z_Common.WAIT_JOIN_HERE(EvtBlkList)
             Try
                 If oStm.oLay.WintOn > 0 Then SelectModule.A_Sel_Frcst_Do_A(oStm, 2)
             Catch exx As Exception
