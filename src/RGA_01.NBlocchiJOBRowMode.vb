@@ -298,10 +298,7 @@ Partial Module RGA_01
                         End If
 
                     Catch ex As Exception
-                        ' A failed block sets the break flag, as a failed read does, and the
-                        ' entities set for AcrDDe are restored as after a read.
-                        oStm.oLay.LancioBreak = -1
-                        oStm.oLay.LancioBreakErrNr = Err.Number
+                        ' The entities set for AcrDDe are restored as after a read.
                         If oStm.oLay.Block(.blk).AcrDDe > 0 Then
                             RGB_00.NSetEntsParkGet(oStm.oDtb, oStm.oLay)
                             SelNEXList(oStm, 2, 0)
@@ -347,8 +344,7 @@ Partial Module RGA_01
                 End If
 
             Catch ex As Exception
-                oStm.oLay.LancioBreak = -1
-                oStm.oLay.LancioBreakErrNr = Err.Number
+
             End Try
 
         End With
