@@ -913,8 +913,6 @@ Module Z_Users
 
         Dim T0 As Integer = GetTickCount
 
-        HereDbMode = DbModeEnum.READ_ONLY
-
         If Not IsNothing(TimerBoardIdle) Then TimerBoardIdle.Stop()
 
         ' BoardAuthorize runs outside the Try, so a sign-in failure skips the Finally below.

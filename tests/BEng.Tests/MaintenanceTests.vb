@@ -101,14 +101,16 @@ Public Class MaintenanceTests
         Assert.Equal(2, Cells("M6Var"))
     End Sub
 
-    ' Every request opens the database read-only (Z_Users.PreStreamIN), so the lock is never taken.
+    ' The request opens the database in the mode its caller asks for: locked, the database stays
+    ' the user's after the request; released, it is shared again.
     <Fact>
-    Public Sub DbExclusiveTakesNoLockAndLeavesTheDatabaseShared()
+    Public Sub DbExclusiveKeepsTheLockUntilReleased()
         MakeDb("M6Excl", "")
         Net_Procedure.FLW_DbExclusive(Req("M6Excl"), "P", "", True)
-        Assert.Null(BEng_DB.DTBs("M6Excl").LK_ExclusiveUser)
-        Assert.False(BEng_DB.DTBs("M6Excl").LK_ExclusivePersistency)
+        Assert.NotNull(BEng_DB.DTBs("M6Excl").LK_ExclusiveUser)
+        Assert.True(BEng_DB.DTBs("M6Excl").LK_ExclusivePersistency)
         Net_Procedure.FLW_DbExclusive(Req("M6Excl"), "P", "", False)
+        Assert.Null(BEng_DB.DTBs("M6Excl").LK_ExclusiveUser)
         Assert.NotNull(Net_Procedure.FLW_Normalize(Req("M6Excl"), "P", "", 0))
     End Sub
 
