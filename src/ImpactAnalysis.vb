@@ -14,6 +14,11 @@ Public Class ImpactAnalysis
 
 
     Private Property _result As Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry)))
+    ''' <summary>
+    ''' Held while _result or its lists are read or changed: the timers, the watcher callbacks and
+    ''' the queries each run on their own thread.
+    ''' </summary>
+    Private ReadOnly _resultLock As New Object
 
     Private _DTBsCRW As Dictionary(Of String, oDtbCrwType)
     Private CrwCpsScr As Dictionary(Of Integer, Tuple(Of String, String, Guid))
@@ -133,28 +138,30 @@ Public Class ImpactAnalysis
     ''' only entries not already contained are appended.
     ''' </summary>
     Private Sub MergeResults(result As Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry))), tempResult As Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry))))
-        If Not IsNothing(tempResult) Then
-            If IsNothing(_result) Then
-                _result = New Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry)))
-            End If
-            For Each db In tempResult.Keys
-                If Not _result.ContainsKey(db) Then
-                    _result.Add(db, tempResult(db))
-                Else
-                    For Each itm In tempResult(db).Keys
-                        If Not _result(db).ContainsKey(itm) Then
-                            _result(db).Add(itm, tempResult(db)(itm))
-                        Else
-                            For Each antry In tempResult(db)(itm)
-                                If Not _result(db)(itm).Contains(antry) Then
-                                    _result(db)(itm).Add(antry)
-                                End If
-                            Next
-                        End If
-                    Next
+        SyncLock _resultLock
+            If Not IsNothing(tempResult) Then
+                If IsNothing(_result) Then
+                    _result = New Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry)))
                 End If
-            Next
-        End If
+                For Each db In tempResult.Keys
+                    If Not _result.ContainsKey(db) Then
+                        _result.Add(db, tempResult(db))
+                    Else
+                        For Each itm In tempResult(db).Keys
+                            If Not _result(db).ContainsKey(itm) Then
+                                _result(db).Add(itm, tempResult(db)(itm))
+                            Else
+                                For Each antry In tempResult(db)(itm)
+                                    If Not _result(db)(itm).Contains(antry) Then
+                                        _result(db)(itm).Add(antry)
+                                    End If
+                                Next
+                            End If
+                        Next
+                    End If
+                Next
+            End If
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Parsed once from the AvoidIndexingDBs setting. For example, "Sales; HR;Budget" becomes
@@ -258,20 +265,22 @@ Public Class ImpactAnalysis
                 ' "...\Database\Sales.hbmp\bm1Procedures.dat" gives "Sales.hbmp", then "Sales". A
                 ' folder name shorter than ".hbmp" throws, and the outer Catch drops the event.
                 tmpDbProcFile = tmpDbProcFile.Remove(tmpDbProcFile.Length - ".hbmp".Length)
-                If Not IsNothing(_result) Then
-                    If _result.ContainsKey(tmpDbProcFile) Then
-                        For Each itm In _result(tmpDbProcFile).Keys
-                            Try
-                                ' The whole procedures file is re-parsed later, so every
-                                ' DatabaseProcedureEntry of this database is dropped first.
-                                ' CapsuleProcedureEntry and ScreenEntry items stay.
-                                _result(tmpDbProcFile)(itm).RemoveAll(Function(el2 As ImpactAnalysisEntry) TypeOf el2 Is DatabaseProcedureEntry)
-                            Catch ex As Exception
+                SyncLock _resultLock
+                    If Not IsNothing(_result) Then
+                        If _result.ContainsKey(tmpDbProcFile) Then
+                            For Each itm In _result(tmpDbProcFile).Keys
+                                Try
+                                    ' The whole procedures file is re-parsed later, so every
+                                    ' DatabaseProcedureEntry of this database is dropped first.
+                                    ' CapsuleProcedureEntry and ScreenEntry items stay.
+                                    _result(tmpDbProcFile)(itm).RemoveAll(Function(el2 As ImpactAnalysisEntry) TypeOf el2 Is DatabaseProcedureEntry)
+                                Catch ex As Exception
 
-                            End Try
-                        Next
+                                End Try
+                            Next
+                        End If
                     End If
-                End If
+                End SyncLock
                 'Verra ammesso un solo _procIndexerTimerNewFile, se il timer era attivo lo resetta.
                 'Cosi evito il caso in cui il timer parte durante l'indicizzazione di un procedimento
                 'Nel caso in cui non ho resettato un timer ne aspetto ancora 30secondi prima dell'indicizzazione
@@ -292,33 +301,37 @@ Public Class ImpactAnalysis
     ''' exactly. Emptied lists and their keys remain in the index.
     ''' </summary>
     Private Sub RemoveCapsuleFromResult(cpsName As String)
-        If Not IsNothing(_result) Then
-            For Each db In _result.Keys
-                For Each itm In _result(db).Keys
-                    Try
-                        _result(db)(itm).RemoveAll(Function(el2 As ImpactAnalysisEntry)
-                                                       If TypeOf el2 Is ScreenEntry Then
-                                                           Dim el As ScreenEntry = el2
-                                                           If IsNothing(el) Then Return False
-                                                           Return (el.CapsulePath = cpsName)
-                                                       ElseIf TypeOf el2 Is CapsuleProcedureEntry Then
-                                                           Dim el As CapsuleProcedureEntry = el2
-                                                           If IsNothing(el) Then Return False
-                                                           Return (el.CapsulePath = cpsName)
-                                                       Else
-                                                           Return False
-                                                       End If
-                                                   End Function)
-                    Catch ex As Exception
+        SyncLock _resultLock
+            If Not IsNothing(_result) Then
+                For Each db In _result.Keys
+                    For Each itm In _result(db).Keys
+                        Try
+                            _result(db)(itm).RemoveAll(Function(el2 As ImpactAnalysisEntry)
+                                                           If TypeOf el2 Is ScreenEntry Then
+                                                               Dim el As ScreenEntry = el2
+                                                               If IsNothing(el) Then Return False
+                                                               Return (el.CapsulePath = cpsName)
+                                                           ElseIf TypeOf el2 Is CapsuleProcedureEntry Then
+                                                               Dim el As CapsuleProcedureEntry = el2
+                                                               If IsNothing(el) Then Return False
+                                                               Return (el.CapsulePath = cpsName)
+                                                           Else
+                                                               Return False
+                                                           End If
+                                                       End Function)
+                        Catch ex As Exception
 
-                    End Try
+                        End Try
+                    Next
                 Next
-            Next
-        End If
+            End If
+        End SyncLock
     End Sub
 
     Private Sub CpsIndexerTimerElapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles CpsIndexerTimerNewFile.Elapsed
         Dim result As New Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry)))
+        ' Until the initial scan publishes _result, the queued files wait for another countdown.
+        If IsNothing(_result) Then ActivateTimer(CpsIndexerTimerNewFile) : Exit Sub
         If IsNothing(_newScreensList) Then
             _newScreensList = New Concurrent.ConcurrentQueue(Of String)
             Exit Sub
@@ -336,6 +349,8 @@ Public Class ImpactAnalysis
 
     Private Sub ProcIndexerTimerElapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles ProcIndexerTimerNewFile.Elapsed
         Dim result As New Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry)))
+        ' Until the initial scan publishes _result, the queued files wait for another countdown.
+        If IsNothing(_result) Then ActivateTimer(ProcIndexerTimerNewFile) : Exit Sub
         If IsNothing(_newProcsList) Then
             _newProcsList = New Concurrent.ConcurrentQueue(Of String)
             Exit Sub
@@ -791,27 +806,29 @@ Public Class ImpactAnalysis
         End If
 
         Dim ret = New Dictionary(Of String, Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry)))
-        For Each singleDb In _instance._result.Keys
+        SyncLock _instance._resultLock
+            For Each singleDb In _instance._result.Keys
 
-            If singleDb.StartsWith("~") Then Continue For
+                If singleDb.StartsWith("~") Then Continue For
 
-            Try
+                Try
 
-                If Not DTBs.Keys.Contains(singleDb) Then Continue For
+                    If Not DTBs.Keys.Contains(singleDb) Then Continue For
 
-                If Not BDB_SessionOpen_Init(oStm, singleDb, False, DbModeEnum.READ_ONLY) Then Continue For
-                Dim sngleDbItem As New Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry))
-                ret.Add(singleDb, sngleDbItem)
+                    If Not BDB_SessionOpen_Init(oStm, singleDb, False, DbModeEnum.READ_ONLY) Then Continue For
+                    Dim sngleDbItem As New Dictionary(Of DataBaseItem, List(Of ImpactAnalysisEntry))
+                    ret.Add(singleDb, sngleDbItem)
 
-                For Each singleItem In _instance._result(singleDb).Keys
-                    sngleDbItem.Add(singleItem, FilterSearchResult(oStm, singleDb, singleItem))
-                Next
+                    For Each singleItem In _instance._result(singleDb).Keys
+                        sngleDbItem.Add(singleItem, FilterSearchResult(oStm, singleDb, singleItem))
+                    Next
 
-            Catch ex As Exception
+                Catch ex As Exception
 
-            End Try
+                End Try
 
-        Next
+            Next
+        End SyncLock
         Return ret
 
     End Function
@@ -825,24 +842,26 @@ Public Class ImpactAnalysis
         If IsNothing(_instance) OrElse IsNothing(_instance._result) Then Return Ret
 
         If tmpDb.StartsWith("~") Then Return Ret
-        If _instance._result.ContainsKey(tmpDb) Then
-            If _instance._result(tmpDb).ContainsKey(dbitem) Then
-                For Each ent In _instance._result(tmpDb)(dbitem)
-                    If TypeOf ent Is ScreenEntry Then
-                        Try
-                            Security.CapsulesSecurity.RequestPermission(CType(ent, ScreenEntry).CapsulePath, oStm.oUsr.SecProfile, Security.CapsulePermissionType.Filtered)
+        SyncLock _instance._resultLock
+            If _instance._result.ContainsKey(tmpDb) Then
+                If _instance._result(tmpDb).ContainsKey(dbitem) Then
+                    For Each ent In _instance._result(tmpDb)(dbitem)
+                        If TypeOf ent Is ScreenEntry Then
+                            Try
+                                Security.CapsulesSecurity.RequestPermission(CType(ent, ScreenEntry).CapsulePath, oStm.oUsr.SecProfile, Security.CapsulePermissionType.Filtered)
+                                Ret.Add(ent)
+                            Catch
+                                '# User is not present in ScreenEntry.Owner
+                            End Try
+                        Else
                             Ret.Add(ent)
-                        Catch
-                            '# User is not present in ScreenEntry.Owner
-                        End Try
-                    Else
-                        Ret.Add(ent)
-                    End If
+                        End If
 
-                Next
+                    Next
 
+                End If
             End If
-        End If
+        End SyncLock
 
         Return Ret
 
@@ -867,18 +886,20 @@ Public Class ImpactAnalysis
 
         If String.IsNullOrEmpty(Database) OrElse Database.StartsWith("~") Then Return Nothing
 
-        If _result.ContainsKey(Database) Then
-            Try
-                If Not DTBs.Keys.Contains(Database) Then Return Nothing
-                If Not BDB_SessionOpen_Init(oStm, Database, False, DbModeEnum.READ_ONLY) Then Return Nothing
-            Catch ex As Exception
-                Return Nothing
-            End Try
+        SyncLock _resultLock
+            If _result.ContainsKey(Database) Then
+                Try
+                    If Not DTBs.Keys.Contains(Database) Then Return Nothing
+                    If Not BDB_SessionOpen_Init(oStm, Database, False, DbModeEnum.READ_ONLY) Then Return Nothing
+                Catch ex As Exception
+                    Return Nothing
+                End Try
 
-            If _result.Item(Database).ContainsKey(objectType) Then
-                Return FilterSearchResult(oStm, Database, objectType)
+                If _result.Item(Database).ContainsKey(objectType) Then
+                    Return FilterSearchResult(oStm, Database, objectType)
+                End If
             End If
-        End If
+        End SyncLock
 
         Return Nothing
 
