@@ -296,7 +296,7 @@ Partial Module Lay_Rga2
                             EntVal(sr) = wx1
                         End If
                     Else
-                        EntVal(sr) = "'" & oStm.oDtb.ENT(w).B_CodeGet(oStm) & "'"
+                        EntVal(sr) = "'" & Replace(oStm.oDtb.ENT(w).B_CodeGet(oStm), "'", "''") & "'"
                     End If
                 Next
                 For sr = 1 To nDims
