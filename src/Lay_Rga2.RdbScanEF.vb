@@ -74,7 +74,7 @@ Partial Module Lay_Rga2
                     If sr <> DimNr Then w1 &= ", " & vbCrLf
                 Next
                 Dim wVal As String = CStr(NewValT)
-                If oStm.oDtb.DDv(wDDv).typ <> 7 Then wVal = NumericLiteral(NewValT)
+                If oStm.oDtb.DDv(wDDv).typ <> 7 Then wVal = NumericLiteral(NewValT) Else wVal = "'" & Format(CDate(NewValT), K_DATE_FMT) & "'"
                 If IsNothing(OldVal) Then
                     w1 = w1 + ") = " + wVal + vbCrLf + "USE_EQUAL_ALLOCATION"
                 ElseIf Val(OldVal) = 0.0# Then
