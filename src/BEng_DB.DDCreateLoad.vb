@@ -503,27 +503,31 @@ Partial Public Module BEng_DB
                             rj.EngineBit = BoardSharedStructures.EngineBit.T4
                     End Select
                 Else
-                    Dim dmx As Decimal = 1
-                    For nta As Short = 1 To nrd
-                        Dim IdxEnt = rj.nam.Substring((nta - 1) * 4, 4)
-                        ' The search starts at 11, so the ten time pseudo entities are never
-                        ' matched. A segment that matches no entity leaves dmx unchanged.
-                        For i As Short = 11 To oDtb.DDeNr
-                            If oDtb.DDe(i).nam = IdxEnt Then
-                                dmx *= oDtb.DDe(i).dmx
-                                Exit For
-                            End If
+                    Try
+                        Dim dmx As Decimal = 1
+                        For nta As Short = 1 To nrd
+                            Dim IdxEnt = rj.nam.Substring((nta - 1) * 4, 4)
+                            ' The search starts at 11, so the ten time pseudo entities are never
+                            ' matched. A segment that matches no entity leaves dmx unchanged.
+                            For i As Short = 11 To oDtb.DDeNr
+                                If oDtb.DDe(i).nam = IdxEnt Then
+                                    dmx *= oDtb.DDe(i).dmx
+                                    Exit For
+                                End If
+                            Next
                         Next
-                    Next
-                    ' There is no Try in this method, so an overflow of the product reaches the
-                    ' caller instead of becoming KO.
-                    If dmx > 79000000000000000000000000000D Then
-                        rj.EngineBit = BoardSharedStructures.EngineBit.X3
-                    ElseIf dmx > 1000000000000000D Then
-                        rj.EngineBit = BoardSharedStructures.EngineBit.X2
-                    Else
-                        rj.EngineBit = BoardSharedStructures.EngineBit.X1
-                    End If
+                        ' A product past Decimal's range throws an OverflowException, which the
+                        ' Catch below turns into KO.
+                        If dmx > 79000000000000000000000000000D Then
+                            rj.EngineBit = BoardSharedStructures.EngineBit.X3
+                        ElseIf dmx > 1000000000000000D Then
+                            rj.EngineBit = BoardSharedStructures.EngineBit.X2
+                        Else
+                            rj.EngineBit = BoardSharedStructures.EngineBit.X1
+                        End If
+                    Catch ex As Exception
+                        rj.EngineBit = BoardSharedStructures.EngineBit.KO
+                    End Try
                 End If
             End If
         Next
