@@ -2038,31 +2038,37 @@ entityStart:
                         Next
                     End Try
                 Else
-                    For iDDv = oStm.oDtb.DDv(k).Dims.nrd To 1 Step -1
-                        If Not oStm.oDtb.DDv(k).Dims.isj(iDDv) Then ' key
-                            ' strutt fissate per cubi estese e key
-                            oStm.oDtb.DDv(k).Dims.dmk(iDDv) = 1
-                            If iDDv > 1 Then
-                                For y = 1 To iDDv - 1
-                                    If Not oStm.oDtb.DDv(k).Dims.isj(y) Then
-                                        oStm.oDtb.DDv(k).Dims.dmk(iDDv) *= oStm.oDtb.DDv(k).Dims.dmk(y)
-                                    End If
-                                Next y
-                            End If
-                        Else ' pkey
-                            ' strutt fissate per cubi estese e key
-                            oStm.oDtb.DDv(k).Dims.dmk(iDDv) = 1
-                            If iDDv > 1 Then
-                                For y = 1 To iDDv - 1
-                                    If oStm.oDtb.DDv(k).Dims.isj(y) Then
-                                        oStm.oDtb.DDv(k).Dims.dmk(iDDv) *= oStm.oDtb.DDv(k).Dims.dmk(y)
-                                    End If
-                                Next y
+                    Try
+                        For iDDv = oStm.oDtb.DDv(k).Dims.nrd To 1 Step -1
+                            If Not oStm.oDtb.DDv(k).Dims.isj(iDDv) Then ' key
+                                ' strutt fissate per cubi estese e key
+                                oStm.oDtb.DDv(k).Dims.dmk(iDDv) = 1
+                                If iDDv > 1 Then
+                                    For y = 1 To iDDv - 1
+                                        If Not oStm.oDtb.DDv(k).Dims.isj(y) Then
+                                            oStm.oDtb.DDv(k).Dims.dmk(iDDv) *= oStm.oDtb.DDv(k).Dims.dmk(y)
+                                        End If
+                                    Next y
+                                End If
+                            Else ' pkey
+                                ' strutt fissate per cubi estese e key
+                                oStm.oDtb.DDv(k).Dims.dmk(iDDv) = 1
+                                If iDDv > 1 Then
+                                    For y = 1 To iDDv - 1
+                                        If oStm.oDtb.DDv(k).Dims.isj(y) Then
+                                            oStm.oDtb.DDv(k).Dims.dmk(iDDv) *= oStm.oDtb.DDv(k).Dims.dmk(y)
+                                        End If
+                                    Next y
+                                End If
+
                             End If
 
-                        End If
-
-                    Next iDDv
+                        Next iDDv
+                    Catch ex As Exception
+                        For iDDv = oStm.oDtb.DDv(k).Dims.nrd To 1 Step -1
+                            oStm.oDtb.DDv(k).Dims.dmk(iDDv) = 0
+                        Next
+                    End Try
                 End If
             End If
         Next

@@ -146,6 +146,26 @@ Public Class DatabaseTests
         Assert.Equal({9, prod}, made.Version.Single().Dimensions.Select(Function(d) d.EntityIdx).OrderBy(Function(x) x).ToArray())
     End Sub
 
+    ' A sparsity of six entities of a million members each is past Decimal's range: the structure
+    ' is marked KO and the cube is still defined, and read back after a reload.
+    <Fact>
+    Public Sub CubeOnASparsityPastDecimalRangeMarksTheStructureKO()
+        NewDb("BCubKO")
+        Dim dims As New List(Of Dimension) From {New Dimension With {.EntityIdx = TimeEnts.Month}}
+        For n = 1 To 6
+            Dim ents As New GenericSerializableHashtable(Of CoreEntity, DBActionEnum)
+            ents.Add(New CoreEntity With {.Idx = -1, .Description = "E" & n, .CodeWidth = 6, .DescWidth = 20, .MaxItemNumber = 1000000}, DBActionEnum.Add)
+            Dim r = Net_Database.DTB_EntitiesDefinitionSet(TestEngine.Request("BCubKO"), Nothing, ents, -1, False)
+            dims.Add(New Dimension With {.EntityIdx = r.DD.Entities.Values.First(Function(e) e.CoreEntity.Description.Trim = "E" & n).Idx, .IsSparse = True})
+        Next
+        Dim c As New Cube With {.Idx = -1, .Extended = "Wide", .DataType = DataTypeEnum.Amount}
+        c.Version.Add(New CubeVersion With {.VersionNumber = 1, .Dimensions = dims})
+        Net_Database.DTB_CubeDefine(TestEngine.Request("BCubKO"), c, CubeVersionsCreationMode.None, New List(Of DB_Group), False, False)
+        Assert.Equal(EngineBit.KO, BEng_DB.DTBs("BCubKO").BeXmlDDj.Records.Single().EngineBit)
+        Assert.True(Net_Database.DTB_Unload(TestEngine.Request("BCubKO"), True))
+        Assert.Equal("Wide", Net_Database.DTB_OpenByName(TestEngine.Request("BCubKO")).DD.Cubes.Single().Extended.Trim)
+    End Sub
+
     <Fact>
     Public Sub RulesAreSavedAndLoadedBack()
         NewDb("BRul")
