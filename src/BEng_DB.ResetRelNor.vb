@@ -344,7 +344,7 @@ Partial Public Module BEng_DB
                                 Do
                                     TblFilename = String.Empty
                                     TblFilename = FileSystem.Dir()
-                                    If Not IsNothing(TblFilename) Then
+                                    If TblFilename <> "" Then
                                         TblFilename = oStm.oDtb.pathDbNam & TblFilename
                                         FileLen = FileSystem.FileLen(TblFilename)
                                         totSize += FileLen / 1024
