@@ -241,14 +241,12 @@ Partial Public Module TYPES_DB
                         End If
                         If oldBits(kFld) And newBits(kFld) Then
                             ' the fld exists on both Old & New chapters
-                            If newChapter.vals(newIn) <> oldChapter.vals(oldIn) Then
-                                deltaIn += 1
-                                deltaBits(kFld) = True
-                                ' Differing cells present on both sides are summed, which
-                                ' accumulates deltas. Example: stored delta {fld2: 3} merged with
-                                ' {fld2: 4, fld5: -1} gives {fld2: 7, fld5: -1}.
-                                deltaVals(deltaIn) = newChapter.vals(newIn) + oldChapter.vals(oldIn)
-                            End If
+                            deltaIn += 1
+                            deltaBits(kFld) = True
+                            ' Cells present on both sides are summed, which accumulates deltas.
+                            ' Example: stored delta {fld2: 3} merged with {fld2: 4, fld5: -1}
+                            ' gives {fld2: 7, fld5: -1}.
+                            deltaVals(deltaIn) = newChapter.vals(newIn) + oldChapter.vals(oldIn)
                         ElseIf oldBits(kFld) Then
                             ' the fld does not exist on the New chapters.
                             deltaIn += 1
@@ -316,11 +314,9 @@ Partial Public Module TYPES_DB
                         End If
                         If oldBits(kFld) And newBits(kFld) Then
                             ' the fld exists on both Old & New chapters
-                            If newChapter.vals(newIn) <> oldChapter.vals(oldIn) Then
-                                deltaIn += 1
-                                deltaBits(kFld) = True
-                                deltaVals(deltaIn) = newChapter.vals(newIn) + oldChapter.vals(oldIn)
-                            End If
+                            deltaIn += 1
+                            deltaBits(kFld) = True
+                            deltaVals(deltaIn) = newChapter.vals(newIn) + oldChapter.vals(oldIn)
                         ElseIf oldBits(kFld) Then
                             ' the fld does not exist on the New chapters.
                             deltaIn += 1

@@ -107,6 +107,20 @@ Public Class TensorTests
         Assert.Equal({1, 3}, s.ElementsList.Select(Function(e) e.ElementIdx).OrderBy(Function(x) x).ToArray())
     End Sub
 
+    ' Merging a new variance delta into the stored variance sums every field that both hold, an
+    ' equal value on both sides too: stored {2: 3} and delta {2: 3, 5: -1} give {2: 6, 5: -1}.
+    <Fact>
+    Public Sub VarianceMergeSumsAFieldThatHoldsTheSameValueOnBothSides()
+        MakeDb("T9Var", {Month, Cust}, "202101;C001;10")
+        Dim dv = BEng_DB.DTBs("T9Var").DDv(1)
+        Dim storedS As New BAR5TENpageTypeS(dv.h_FLD_NR), deltaS As New BAR5TENpageTypeS(dv.h_FLD_NR)
+        Dim storedD As New BAR5TENpageTypeD(dv.h_FLD_NR), deltaD As New BAR5TENpageTypeD(dv.h_FLD_NR)
+        storedS.AddLast(2, 3, False) : deltaS.AddLast(2, 3, False) : deltaS.AddLast(5, -1, False)
+        storedD.AddLast(2, 3, False) : deltaD.AddLast(2, 3, False) : deltaD.AddLast(5, -1, False)
+        Assert.Equal({6.0F, -1.0F}, dv.BAR5TEN.MAPSlist(0).VarGetMerge_hbmp_S(storedS, deltaS).cptr(0).vals)
+        Assert.Equal({6.0, -1.0}, dv.BAR5TEN.MAPSlist(0).VarGetMerge_hbmp_D(storedD, deltaD).cptr(0).vals)
+    End Sub
+
     ''' <summary>The lines of an extract of db, a tensor cube of the given type with C001 to C009 in 202101,
     ''' under a selection of C009 alone: C001 and C009 lie in one page of the same map, C001 first.</summary>
     Private Shared Function ExtractOfC009Only(db As String, type As DataTypeEnum) As String()
