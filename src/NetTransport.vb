@@ -671,7 +671,7 @@ Public Module NetTransport
             Dim source As String = BEng_DB.pathBASE & "\Database\" & CurDbName & ".hbmp"
             Dim dest As String
             If String.IsNullOrEmpty(BoardSharedStructures.ServerSettings.Default.BackupDirectory) Then
-                dest = source.Insert(source.ToLower.IndexOf("\board\database\") + 16, "_Backup\")
+                dest = BEng_DB.pathBASE & "\Database\_Backup\" & CurDbName & ".hbmp"
             Else
                 If Not Directory.Exists(BoardSharedStructures.ServerSettings.Default.BackupDirectory) Then
                     Throw New BoardSharedStructures.BoardServerException(5014)

@@ -718,7 +718,7 @@ Public NotInheritable Class Net_Procedure
 
             If String.IsNullOrEmpty(BkupFolderName) Then
                 If String.IsNullOrEmpty(GlobalLoadedBackupDir) Then
-                    BkupFolderName = DbFullPath.Insert(DbFullPath.ToLower().IndexOf("\board\database\") + 16, "_Backup\").Replace(RQdbName & ".hbmp", DestDbName)
+                    BkupFolderName = BEng_DB.pathBASE & "\Database\_Backup\" & DestDbName
                     BackupRoot = BEng_DB.pathBASE & "\Database\_Backup"
 
                 Else
