@@ -108,8 +108,9 @@ Partial Public Module FRX_00
                       Optional SampleTopRecs As Integer = 0,
                       Optional ByVal EachOneVersion As Boolean = False)
         ' Runtime errors in this routine do not reach the caller. Each phase below runs only while
-        ' ReadGoing is still True, so a phase stops the rest by clearing it.
-        On Error Resume Next
+        ' ReadGoing is still True, so a phase stops the rest by clearing it, and an error here
+        ' clears it too (ReadGoE).
+        On Error GoTo ReadGoE
         Dim HasTen As Boolean = False
         ' Setup di tutto
         oStm.oFrx = New oFrxType()
@@ -284,7 +285,10 @@ Partial Public Module FRX_00
                 ' The appending flag is set to 1 only if setup asked for the database to be
                 ' locked.
                 If oStm.oFrx.LockDtb Then oStm.oDtb.DataReadAppendingSet(1, oStm.oUsr.UserName)
+                ' Where there is no desktop the message pump fails, and the read goes on without it.
+                On Error Resume Next
                 System.Windows.Forms.Application.DoEvents()
+                On Error GoTo ReadGoE
                 If HasTen Then
                     Z_TestUtils.TestStart()
                     If oStm.oFrx.AnyAppend Then Call ReadGo4EseguiTREES(oStm, FileName, prot, errSTOP, doLog)
@@ -358,6 +362,14 @@ Partial Public Module FRX_00
             End If
             ' Finalizing needs both the DoFinalize request and a read that is still going.
             If TheReadFinalize.DoFinalize AndAlso TheReadFinalize.ReadGoing Then TheReadFinalize.ReadFinalize(oStm)
+            Exit Sub
+' A failed read goes on to the closing steps and is logged there as any other. ReadFinalize, which
+' would release the appending flag, no longer runs, so it is released here.
+ReadGoE:
+        Err.Clear()
+        TheReadFinalize.ReadGoing = False
+        oStm.oDtb.DataReadAppendingSet(0, oStm.oUsr.UserName)
+        Resume Next
     End Sub
 #End Region
 

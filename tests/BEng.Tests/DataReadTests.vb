@@ -203,6 +203,21 @@ Public Class DataReadTests
         Assert.Equal(0, p.DiscRec)
     End Sub
 
+    ' An ETL formula that can't be set fails the read, so no rows are loaded untransformed.
+    <Fact>
+    Public Sub DataReadWhoseEtlFormulaCannotBeSetLoadsNothing()
+        Dim rq = NewDb("C1Etl")
+        Dim dir = SourceFolder("C1EtlFiles", "sales.csv", "20210115;C01;10" & vbCrLf)
+        Dim p = CsvProtocol(dir, True)
+        ' (1,4) accepts each row and column 4 gives each field's value; the last formula is cut short.
+        For Each f In {"1,1", "3,C3", "4,C4", "5,C5*"}
+            p.ETLFormulas.Add(New ETLFormula With {.Row = CInt(f.Split(","c)(0)), .Col = 4, .Formula = f.Split(","c)(1)})
+        Next
+        Dim idx = Net_DataRead.RED_SetAsciiProtocol(rq, p, New List(Of DB_Group))
+        Dim r = Net_Procedure.FLW_DataRead(TestEngine.Request("C1Etl"), "", "", idx, DataReadProtocolType.Text, "all", False, True, False)
+        Assert.Equal(0, r.DD.Entities(Customer).ItemNumber)
+    End Sub
+
     ' A data picker names a cube by its display name, here one starting with V.
     <Fact>
     Public Sub DataPickerFindsACubeByADisplayNameStartingWithV()
