@@ -384,7 +384,7 @@ ErrorHandler:
             wCheckOrder = False
             If oStm.oDtb.DDv(wDDv).tenMode <= 0 Then
 
-                If oStm.oDtb.DDv(wDDv).EngineBit = BoardSharedStructures.EngineBit.NUMdouble Then
+                If oStm.oDtb.DDv(wDDv).EngineBit = BoardSharedStructures.EngineBit.HUGE Then
                     wCheckNUM = True
                 Else
                     wCheckNUM = False
@@ -414,6 +414,19 @@ ErrorHandler:
                     End If
 
                     If Not wCheckOrder Then
+                        ' The loaded records' keys, from 1: the page in Cstp, the cell key in Csth
+                        ' for HUGE cubes and in Cstn otherwise. Crdo lists the records in key order.
+                        ReDim Cstp(IdxMax), Csth(IdxMax), Cstn(IdxMax)
+                        For I = 1 To IdxMax
+                            If wCheckNUM Then
+                                Cstp(I) = oStm.oDtb.DDv(wDDv).BAR5128.Keys()(I - 1).First
+                                Csth(I) = oStm.oDtb.DDv(wDDv).BAR5128.Keys()(I - 1).Second
+                            Else
+                                Cstp(I) = oStm.oDtb.DDv(wDDv).BAR5064.Keys()(I - 1).First
+                                Cstn(I) = oStm.oDtb.DDv(wDDv).BAR5064.Keys()(I - 1).Second
+                            End If
+                        Next I
+                        Crdo = {0}.Concat(Enumerable.Range(1, IdxMax).OrderBy(Function(r) Cstp(r)).ThenBy(Function(r) Csth(r)).ThenBy(Function(r) Cstn(r))).ToArray
                         For I = 1 To IdxMax
                             If Crdo(I) = 0 Then
                                 wCheckOrder = True
@@ -429,7 +442,7 @@ ErrorHandler:
 
                     If Not wCheckOrder Then
                         ' Keys must strictly increase. A tie is allowed only when the secondary
-                        ' value increases, using Csth for NUMdouble cubes and Cstn otherwise.
+                        ' value increases, using Csth for HUGE cubes and Cstn otherwise.
                         For I = 2 To IdxMax
                             If Cstp(Crdo(I)) <= Cstp(Crdo(I - 1)) Then
                                 If wCheckNUM Then
