@@ -398,9 +398,10 @@ ErrorHandler:
 
                     k = oStm.oDtb.h_REC_LEN(wDDv)
 
-                    ' The .bm5 length must equal the record count times the record length
-                    ' exactly, so 490 bytes at 40 per record for 12 records fails.
-                    If FileLen(oStm.oDtb.pathDbNam & oStm.oDtb.DDv(wDDv).tbl & ".bm5") <> CLng(IdxMax) * k Then
+                    ' Each record of the .bm5 holds a page bitmap of k bytes besides its key and
+                    ' values, so the file must be at least the record count times k long: 490
+                    ' bytes at 40 per record for 13 records fails.
+                    If FileLen(oStm.oDtb.pathDbNam & oStm.oDtb.DDv(wDDv).tbl & ".bm5") < CLng(IdxMax) * k Then
                         wCheckOrder = True
                         ' ".bm?" removes every single-character .bm extension of the table, .bm5
                         ' included.

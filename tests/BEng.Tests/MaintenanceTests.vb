@@ -85,6 +85,25 @@ Public Class MaintenanceTests
         Assert.Equal(5.0, CDbl(Net_Procedure.FLW_GetCubeValue(Req("M6Clear"), "P", "", "V001"))) ' C001's 12 cleared, C002's 5 kept
     End Sub
 
+    ' The database check keeps a sound cube whose records were saved out of key order.
+    <Fact>
+    Public Sub DatabaseCheckKeepsTheDataOfASoundCube()
+        MakeDb("M6Check", "20210220;C002;5|20210115;C001;10")
+        Dim rq = Req("M6Check")
+        Dim oStm As COMMON_TYPES_NET.oStmType = Nothing
+        Dim rc = PreStreamIN(oStm, rq)
+        Dim bm5 = oStm.oDtb.pathDbNam & oStm.oDtb.DDv(1).tbl & ".bm5"
+        Dim report As String
+        Try
+            report = BEng_Verify.DtbVerify(oStm, False)
+        Finally
+            PreStreamOUT(rq, oStm, rc)
+        End Try
+        Assert.DoesNotContain("Cleared", report)
+        Assert.DoesNotContain("Corrupted", report)
+        Assert.True(File.Exists(bm5))
+    End Sub
+
     <Fact>
     Public Sub AlignCubeKeepsItsCells()
         MakeDb("M6Align")
