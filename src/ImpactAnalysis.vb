@@ -21,6 +21,8 @@ Public Class ImpactAnalysis
     Private ReadOnly _resultLock As New Object
 
     Private _DTBsCRW As Dictionary(Of String, oDtbCrwType)
+    ''' <summary>Held while _DTBsCRW or bannedDB is read or changed: both timers index at once.</summary>
+    Private ReadOnly _DTBsCRWLock As New Object
     Private CrwCpsScr As Dictionary(Of Integer, Tuple(Of String, String, Guid))
 
     Private WithEvents _CpsFileSystemWatcher As FileSystemWatcher
@@ -90,29 +92,31 @@ Public Class ImpactAnalysis
     ''' cached, so it is retried on the next call.
     ''' </summary>
     Private Function GetDTBsCRW(db As String) As oDtbCrwType
-        If IsNothing(bannedDB) Then
-            bannedDB = New HashSet(Of String)
-        End If
-        If bannedDB.Contains(db) Then Return Nothing
-
-        If IsNothing(_DTBsCRW) Then
-            _DTBsCRW = New Dictionary(Of String, oDtbCrwType)
-        End If
-
-        Try
-            If Not _DTBsCRW.ContainsKey(db) Then
-                If FileExists(pathBASE & "\Database\" & db & ".hbmp\" & "bm1DDv.dat") Then
-
-                    _DTBsCRW.Add(db, New oDtbCrwType(db))
-                Else
-                    bannedDB.Add(db)
-                    Return Nothing
-                End If
+        SyncLock _DTBsCRWLock
+            If IsNothing(bannedDB) Then
+                bannedDB = New HashSet(Of String)
             End If
-            Return _DTBsCRW.Item(db)
-        Catch ex As Exception
-            Return Nothing
-        End Try
+            If bannedDB.Contains(db) Then Return Nothing
+
+            If IsNothing(_DTBsCRW) Then
+                _DTBsCRW = New Dictionary(Of String, oDtbCrwType)
+            End If
+
+            Try
+                If Not _DTBsCRW.ContainsKey(db) Then
+                    If FileExists(pathBASE & "\Database\" & db & ".hbmp\" & "bm1DDv.dat") Then
+
+                        _DTBsCRW.Add(db, New oDtbCrwType(db))
+                    Else
+                        bannedDB.Add(db)
+                        Return Nothing
+                    End If
+                End If
+                Return _DTBsCRW.Item(db)
+            Catch ex As Exception
+                Return Nothing
+            End Try
+        End SyncLock
 
     End Function
     ''' <summary>
