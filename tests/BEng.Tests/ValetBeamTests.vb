@@ -103,7 +103,15 @@ Public Class ValetBeamTests
     Public Sub SqlToCsvWithoutADatabaseServerGivesNothing()
         Dim p As New ODBCDataReadProtocol With {.Title = "q", .SqlSelect = "select 1"}
         p.ProtocolConnection.ConName = "V1NoConn"
-        Assert.Null(WithValet(Function() Net_Valet.VLT_SQLtoCSV(Req(""), p, "V1table", False, False)))
+        Dim policy = ServerSettings.Default.SavingPolicy
+        ServerSettings.Default.SavingPolicy = SavingPolicyEnum.Lazy
+        Try
+            Assert.Null(WithValet(Function() Net_Valet.VLT_SQLtoCSV(Req(""), p, "V1table", False, False)))
+            ' The export puts the server's saving policy back.
+            Assert.Equal(SavingPolicyEnum.Lazy, ServerSettings.Default.SavingPolicy)
+        Finally
+            ServerSettings.Default.SavingPolicy = policy
+        End Try
         Assert.False(File.Exists(SharedFile("V1table.csv~")))
     End Sub
 
