@@ -384,7 +384,7 @@ ErrorHandler:
             wCheckOrder = False
             If oStm.oDtb.DDv(wDDv).tenMode <= 0 Then
 
-                If oStm.oDtb.DDv(wDDv).EngineBit = BoardSharedStructures.EngineBit.HUGE Then
+                If oStm.oDtb.DDv(wDDv).EngineBit = BoardSharedStructures.EngineBit.NUMdouble Then
                     wCheckNUM = True
                 Else
                     wCheckNUM = False
@@ -416,7 +416,7 @@ ErrorHandler:
 
                     If Not wCheckOrder Then
                         ' The loaded records' keys, from 1: the page in Cstp, the cell key in Csth
-                        ' for HUGE cubes and in Cstn otherwise. Crdo lists the records in key order.
+                        ' for NUMdouble cubes and in Cstn otherwise. Crdo lists the records in key order.
                         ReDim Cstp(IdxMax), Csth(IdxMax), Cstn(IdxMax)
                         For I = 1 To IdxMax
                             If wCheckNUM Then
@@ -443,7 +443,7 @@ ErrorHandler:
 
                     If Not wCheckOrder Then
                         ' Keys must strictly increase. A tie is allowed only when the secondary
-                        ' value increases, using Csth for HUGE cubes and Cstn otherwise.
+                        ' value increases, using Csth for NUMdouble cubes and Cstn otherwise.
                         For I = 2 To IdxMax
                             If Cstp(Crdo(I)) <= Cstp(Crdo(I - 1)) Then
                                 If wCheckNUM Then

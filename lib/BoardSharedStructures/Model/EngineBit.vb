@@ -131,7 +131,7 @@ Namespace Global.BoardSharedStructures
         MODULAR_TENDAILY = 13 ' JOB_00: the BAR5TEN engines
         MODULAR_TENMONTHLY = 14 ' JOB_00: the BAR5TEN engines
         MODULAR_WEEKLY = 12 ' JOB_00: the BAR5TEN engines
-        NUMdouble = 135
+        NUMdouble = 2 ' BEng_Verify checks its cubes on the 128-bit BAR5128 keys
         NotApplicable = 0 ' BEng_DB.DDCreateLoad SetDDvEngineCNJ classifies a new structure, whose EngineBit is 0
         OneTwentyEight_bit = 2 ' reads the 128-bit BAR5128/JAR5128
         Other = 138
